@@ -277,6 +277,36 @@ Public Class svg_polygon
 
 End Class
 
+''' <summary>
+''' A path element. Its data d holds SVG path commands (M, L, H, V, C, Q, A, Z and their relative
+''' forms), which the Svg package's path builder turns into Path. Without data Path stays empty.
+''' </summary>
+<Serializable>
+Public Class svg_path
+
+    Public Fill As String
+    Public Stroke As String
+    Public StrokeWidth As Single
+    Public Path As Drawing2D.GraphicsPath
+
+    Public Sub New(fill As String, stroke As String, strokeWidth As Single, d As String)
+        Me.Fill = fill
+        Me.Stroke = stroke
+        Me.StrokeWidth = strokeWidth
+        Me.Path = New Drawing2D.GraphicsPath
+
+        If d Is Nothing OrElse d.Trim.Length = 0 Then Exit Sub
+
+        ' Each segment starts where the one before it ended.
+        Dim segments As Svg.Pathing.SvgPathSegmentList = Svg.SvgPathBuilder.Parse(d)
+        Dim start As PointF = PointF.Empty
+        For Each segment In segments
+            start = segment.AddToPath(Me.Path, start, segments)
+        Next
+    End Sub
+
+End Class
+
 <Serializable>
 Public Class svg_rect
 

@@ -233,4 +233,15 @@ Partial Public Class page_ComplexList
 
     Public Delegate Sub ExclamationsUpdatedEventHandler()
 
+
+  ''' <summary>
+  ''' Cleared once GetStationsGroups has finished rebuilding mGroups.
+  ''' </summary>
+  Private mNeedUpdateGroups As Boolean ' bool flag need update groups 
+  ''' <summary>
+  ''' Lock object shared by the station tasks around mGroupsState reads and sortedStations adds. It
+  ''' must be non-Nothing before GetStationsGroups runs, because SyncLock on Nothing throws.
+  ''' </summary>
+  Private mSyncLock As Object
+
 End Class

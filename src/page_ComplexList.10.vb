@@ -11,15 +11,6 @@ Partial Public Class page_ComplexList : Inherits ui_Page_Template
 
   Public Delegate Sub ExclamationsUpdatedEventHandler()
 
-  ''' <summary>
-  ''' Cleared once GetStationsGroups has finished rebuilding mGroups.
-  ''' </summary>
-  Private mNeedUpdateGroups As Boolean ' bool flag need update groups 
-  ''' <summary>
-  ''' Lock object shared by the station tasks around mGroupsState reads and sortedStations adds. It
-  ''' must be non-Nothing before GetStationsGroups runs, because SyncLock on Nothing throws.
-  ''' </summary>
-  Private mSyncLock As Object
 
 #Region "Filling ListView"
   ''' <summary>

@@ -494,7 +494,7 @@ Public Class page_FactionList : Inherits ui_Page_Template
             GroupDrawer.Tag = EnumerationItem
             '\___________________________________
             Dim XSortingKey As String = EnumerationItem.Item("id")
-            If uiSORT_METHOD = main.SORT_METHOD.BY_NAME Then
+            If uiSORT_METHOD = uiSortMethods.Name Then
                 XSortingKey = Languages.GetText(EnumerationItem.Item("name")) & "_" & EnumerationItem.Item("id")
             End If
             '\___________________________________
@@ -505,7 +505,7 @@ Public Class page_FactionList : Inherits ui_Page_Template
                 Dim XText As String = Languages.GetText(Faction.Item("name"))
                 If XText Is Nothing Then XText = Faction.Item("id")
                 Dim itemKey As String = Faction.Item("id")
-                If uiSORT_METHOD = main.SORT_METHOD.BY_NAME Then itemKey = XText & "_" & Faction.Item("id")
+                If uiSORT_METHOD = uiSortMethods.Name Then itemKey = XText & "_" & Faction.Item("id")
 
                 ' Race factions are filtered by main.CheckFilterMask, using the translated name or
                 ' the id as its text.
@@ -543,7 +543,7 @@ Public Class page_FactionList : Inherits ui_Page_Template
                 Dim XSortingKey As String = Faction.Item("id")
                 Dim XText As String = Languages.GetText(Faction.Item("name"))
                 If XText Is Nothing Then XText = Faction.Item("id")
-                If uiSORT_METHOD = main.SORT_METHOD.BY_NAME Then XSortingKey = XText & "_" & Faction.Item("id")
+                If uiSORT_METHOD = uiSortMethods.Name Then XSortingKey = XText & "_" & Faction.Item("id")
                 '
                 If Not mask Is Nothing Then
                     ' A mask such as "id=ven" gives FId "ven" and keeps factions whose id contains

@@ -591,7 +591,7 @@ Public Class page_Military
     Public Sub Update()
 
         'Rebuild groups if necessary
-        CreateGroups()
+        CreateGroups(mFilterMask)
 
         'Draw page
         Painting()

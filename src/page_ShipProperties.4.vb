@@ -210,7 +210,7 @@ Partial Public Class page_ShipProperties
                     ' example 1100 / 50 gives 22.
                     If (Not IsNothing(z_mass)) Then z_value1 = z_engineThrust / z_mass
 
-                    mShip("statistics.acceleration") = 1
+                    mShip("statistics.acceleration") = CInt(z_value1)
 
                     z_rectangle = ui_draw.uiGetRectangle(dx, dy, g.VisibleClipBounds.Width - dx - 5, ui_draw.uiSIZE_GROUP_HEIGHT)
                     If (RectangleF.Intersect(g.VisibleClipBounds, z_rectangle).IsEmpty = False) Then

@@ -896,7 +896,7 @@ Public Class page_TerraformingProperties
                   End If
                   Exit Do
                 End If
-                iWorkString &= Mid(iResult, iStart + 1, iIndx - iStart)
+                iWorkString &= Strings.Mid(iResult, iStart + 1, iIndx - iStart)
                 If iWorkString.Length >= expectedSign Then
                   If iResultString.Length = 0 Then
                     iResultString = iWorkString.Trim
@@ -905,7 +905,7 @@ Public Class page_TerraformingProperties
                   End If
                   ' Drops the part already emitted; iStart restarts at the beginning of the
                   ' shortened string.
-                  iResult = Mid(iResult, iWorkString.Length + 1, iResult.Length)
+                  iResult = Strings.Mid(iResult, iWorkString.Length + 1, iResult.Length)
                   iStart = 0
                   iWorkString = ""
                 Else

@@ -531,7 +531,7 @@ Public Class page_WareProperties : Inherits ui_Page_Template
                     ' SortedList.Add throw.
                     For Each _method As xml_node In _productions
                         Dim _key2 As String = _method.Item("method")
-                        If uiSORT_METHOD = uiSORT_METHODS.UseTexts Then
+                        If uiSORT_METHOD = uiSortMethods.Name Then
                             _key2 = Languages.GetText(_method.Item("name")) & "_" & _method.Item("method")
                         End If
                         _list.Add(_key2, _method)
@@ -642,7 +642,7 @@ Public Class page_WareProperties : Inherits ui_Page_Template
                     For Each _method As xml_node In method.Item("primary").Nodes
                         Dim _key As String = _method.Item("ware")
                         Dim _name As String = Languages.GetText(Wares.Item(_key)("name"))
-                        If uiSORT_METHOD = uiSORT_METHODS.UseTexts Then
+                        If uiSORT_METHOD = uiSortMethods.Name Then
                             _key = _name & "_" & _key
                         End If
 
@@ -724,7 +724,7 @@ Public Class page_WareProperties : Inherits ui_Page_Template
                     For Each _method As xml_node In method.Item("secondary").Nodes
                         Dim _key As String = _method.Item("ware")
                         Dim _name As String = Languages.GetText(Wares.Item(_key)("name"))
-                        If uiSORT_METHOD = uiSORT_METHODS.UseTexts Then
+                        If uiSORT_METHOD = uiSortMethods.Name Then
                             _key = _name & "_" & _key
                         End If
 
@@ -892,7 +892,7 @@ Public Class page_WareProperties : Inherits ui_Page_Template
                     ' once; a repeated pair would make SortedList.Add throw. With text sorting,
                     ' the visible label is prefixed so rows sort as they read.
                     Dim _key2 As String = _licence.Item("type") & "_" & _licence.Item("faction")
-                    If uiSORT_METHOD = uiSORT_METHODS.UseTexts Then
+                    If uiSORT_METHOD = uiSortMethods.Name Then
                         Dim _faction As xml_node = Factions.Item(_licence.Item("faction"))
                         _key2 = Languages.GetText(_faction.Item("shortname")) & " " & Languages.GetText(_licence.Item("name")) & "_" & _key2
                     End If

@@ -64,10 +64,12 @@ Public Module ui_draw
     ''' members must keep their values. The numbers 24 to 29 are not used.
     ''' ToolTipInfoString.SignState carries these values as plain integers and compares them with -1
     ''' for NONE.
+    ''' Undefined shares 0 with Produced: a sign that still holds it has not been set to a fault.
     ''' </summary>
     <Serializable>
     Public Enum uiSTYLES_STATE_ICON
         NONE = -1
+        Undefined = 0
 
         '====Производство=====
         Produced = 0
@@ -108,6 +110,40 @@ Public Module ui_draw
         ShipAmmunitionOut = 35
         ShipNoOrder = 36
         ShipNoPilot = 37
+
+        '========= Map: sector balance and trade offers ============
+        ' The Gray variants mark a sector that holds no best price.
+        BalancePlusGray = 38
+        BalanceMinusGray = 39
+        OfferPlus = 40
+        OfferMinus = 41
+        OfferPlusGray = 42
+        OfferMinusGray = 43
+
+        '========= Tooltip captions ============
+        ICON_EXCLAMATION_1 = 44
+        ' A neutral grey mark for a caption whose rows carry no sign.
+        NCLASS = 45
+    End Enum
+
+    ''' <summary>
+    ''' Signs of the rows of a production tooltip (ToolTipInfoString.SignState).
+    ''' </summary>
+    Public Enum enumProductionSignState
+        None = uiSTYLES_STATE_ICON.NONE
+        Current_Credit = uiSTYLES_STATE_ICON.Info
+    End Enum
+
+    ''' <summary>
+    ''' Sign of a sector's ware tooltip caption: its balance, or with the select_ variants its
+    ''' trade offers.
+    ''' </summary>
+    Public Enum SignState
+        none = uiSTYLES_STATE_ICON.NONE
+        add = uiSTYLES_STATE_ICON.BalancePlus
+        remove = uiSTYLES_STATE_ICON.BalanceMinus
+        select_add = uiSTYLES_STATE_ICON.OfferPlus
+        select_remove = uiSTYLES_STATE_ICON.OfferMinus
     End Enum
 
     Public Enum uiSTYLES_TRACKED_ITEM
@@ -650,7 +686,7 @@ Public Module ui_draw
     ''' whatever rect.Height is. Column signs are returned here, with Tag set to the column's
     ''' position counted from the right, starting at 1.
     ''' </summary>
-    Public Function uiDraw_GroupItem(enabled As Boolean, name As String, columns() As uiGROUP_COLUMN, g As Graphics, rect As Rectangle, font As Font, backColor As Color, foreColor As Color, mouseOver As Boolean,
+    Public Function uiDraw_GroupItem(enabled As Boolean, name As String, columns() As uiGROUP_COLUMN, g As Graphics, rect As Rectangle, font As Font, backColor As Color, foreColor As Color, Optional mouseOver As Boolean = False,
                                      Optional checkBox As Boolean = False, Optional checked As Boolean = False, Optional selected As Boolean = False,
                                      Optional buttons() As String = Nothing, Optional format As StringFormat = Nothing, Optional sign As uiSTYLES_STATE_ICON = uiSTYLES_STATE_ICON.NONE,
                                      Optional shipParams As Object = Nothing, Optional addSigns() As uiSTYLES_STATE_ICON = Nothing, Optional withSeparator As Boolean = True) As uiTRACKED_ITEM()
@@ -982,10 +1018,12 @@ Public Module ui_draw
     ''' <summary>
     ''' Draws text in rect and returns a tracked item. For single-row cells its TrackRect covers
     ''' only the text. item.Font is the caller's font, and the item colours are the ones passed in,
-    ''' even when the row is selected.
+    ''' even when the row is selected. Without a font or format, uiF_NORMAL and uiSF_LEFT are used.
     ''' </summary>
-    Public Function uiDRAW_Text(text As String, g As Graphics, rect As Rectangle, foreColor As Color, backColor As Color, font As Font, format As StringFormat, mouseOver As Boolean, Optional selected As Boolean = False) As uiTRACKED_ITEM
+    Public Function uiDRAW_Text(text As String, g As Graphics, rect As Rectangle, foreColor As Color, backColor As Color, Optional font As Font = Nothing, Optional format As StringFormat = Nothing, Optional mouseOver As Boolean = False, Optional selected As Boolean = False) As uiTRACKED_ITEM
         If g Is Nothing Or rect.IsEmpty Then Return Nothing
+        If font Is Nothing Then font = uiF_NORMAL
+        If format Is Nothing Then format = uiSF_LEFT
 
         Dim fillBrush As New SolidBrush(backColor)
         Dim txtBrush As New SolidBrush(foreColor)
@@ -1200,11 +1238,12 @@ Public Module ui_draw
                 g.DrawLine(borderPen, pos.X, pos.Y + 2, pos.X, pos.Y + 5)
 
             Case uiSTYLES_STATE_ICON.Exclamation,
-                 uiSTYLES_STATE_ICON.Warning 'Восклицательный знак
+                 uiSTYLES_STATE_ICON.Warning,
+                 uiSTYLES_STATE_ICON.ICON_EXCLAMATION_1 'Восклицательный знак
                 mouseOver = Not mouseOver
                 borderPen.Color = Color.Red
                 fillBrush1.Color = Color.Red
-                If state = uiSTYLES_STATE_ICON.Exclamation Then
+                If state = uiSTYLES_STATE_ICON.Exclamation Or state = uiSTYLES_STATE_ICON.ICON_EXCLAMATION_1 Then
                     borderPen.Color = Color.Orange
                     fillBrush1.Color = Color.Orange
                 End If
@@ -1226,22 +1265,44 @@ Public Module ui_draw
                 g.DrawLine(borderPen, pos.X, pos.Y + 2, pos.X, pos.Y + 5)
 
             Case uiSTYLES_STATE_ICON.BalancePlus,
-                uiSTYLES_STATE_ICON.BalanceMinus 'Баланс вкл | выкл
+                uiSTYLES_STATE_ICON.BalanceMinus,
+                uiSTYLES_STATE_ICON.BalancePlusGray,
+                uiSTYLES_STATE_ICON.BalanceMinusGray,
+                uiSTYLES_STATE_ICON.OfferPlus,
+                uiSTYLES_STATE_ICON.OfferMinus,
+                uiSTYLES_STATE_ICON.OfferPlusGray,
+                uiSTYLES_STATE_ICON.OfferMinusGray 'Баланс вкл | выкл
+                Dim isPlus As Boolean = (state = uiSTYLES_STATE_ICON.BalancePlus Or state = uiSTYLES_STATE_ICON.BalancePlusGray Or
+                                         state = uiSTYLES_STATE_ICON.OfferPlus Or state = uiSTYLES_STATE_ICON.OfferPlusGray)
+                Dim isOffer As Boolean = (state >= uiSTYLES_STATE_ICON.OfferPlus And state <= uiSTYLES_STATE_ICON.OfferMinusGray)
                 borderPen.Color = Color.LimeGreen
                 fillBrush1.Color = Color.LimeGreen
-                If state = uiSTYLES_STATE_ICON.BalanceMinus Then
+                If Not isPlus Then
                     borderPen.Color = Color.DarkRed
                     fillBrush1.Color = Color.DarkRed
                 End If
+                If state = uiSTYLES_STATE_ICON.BalancePlusGray Or state = uiSTYLES_STATE_ICON.BalanceMinusGray Or
+                    state = uiSTYLES_STATE_ICON.OfferPlusGray Or state = uiSTYLES_STATE_ICON.OfferMinusGray Then
+                    borderPen.Color = Color.Gray
+                    fillBrush1.Color = Color.Gray
+                End If
                 ' The margin is painted white here, and hover has no effect on the balance icons.
+                ' Offers fill the disk and draw the sign in white.
                 fillBrush.Color = Color.White
                 g.FillEllipse(fillBrush, backRect)
+                If isOffer Then g.FillEllipse(fillBrush1, drawRect)
                 g.DrawEllipse(borderPen, drawRect)
                 borderPen.Width += 1
+                If isOffer Then borderPen.Color = Color.White
                 g.DrawLine(borderPen, pos.X - 4, pos.Y, pos.X + 4, pos.Y)
-                If state = uiSTYLES_STATE_ICON.BalancePlus Then
+                If isPlus Then
                     g.DrawLine(borderPen, pos.X, pos.Y - 4, pos.X, pos.Y + 4)
                 End If
+
+            Case uiSTYLES_STATE_ICON.NCLASS
+                fillBrush1.Color = Color.LightGray
+                g.FillEllipse(fillBrush, backRect)
+                g.FillEllipse(fillBrush1, drawRect)
 
             Case uiSTYLES_STATE_ICON.Info 'Информация
                 ' Info always draws a blue disk with a white glyph, whatever mouseOver is.
@@ -1417,9 +1478,11 @@ Public Module ui_draw
 
     ''' <summary>
     ''' Draws a closed drop-down: a frame inset by 1 px, the selected text on the left and a 12 px
-    ''' arrow area on the right. The disabled colours override the hover colours.
+    ''' arrow area on the right. The disabled colours override the hover colours. For a selected
+    ''' military part (militaryItem), its compatibility marks stand in front of the text, as in
+    ''' the open list.
     ''' </summary>
-    Public Function uiDRAW_DropList(selectedText As String, g As Graphics, rect As Rectangle, foreColor As Color, backColor As Color, mouseOver As Boolean, Optional enabled As Boolean = True) As uiTRACKED_ITEM
+    Public Function uiDRAW_DropList(selectedText As String, g As Graphics, rect As Rectangle, foreColor As Color, backColor As Color, Optional mouseOver As Boolean = False, Optional enabled As Boolean = True, Optional militaryItem As xml_node = Nothing) As uiTRACKED_ITEM
         If g Is Nothing Or rect.IsEmpty Then Return Nothing
 
         Dim frontBrush As New SolidBrush(backColor)
@@ -1459,6 +1522,14 @@ Public Module ui_draw
         g.FillRectangle(frontBrush, rect)
         g.FillRectangle(backBrush, headerBackRect)
         g.DrawRectangle(borderPen, headerBackRect)
+        If militaryItem IsNot Nothing Then
+            ' The part's tags are read as the open list reads them.
+            Dim tags As Object = militaryItem("connection")
+            If TypeOf tags Is xml_node Then tags = Replace(militaryItem("con_tags"), ".", " ")
+            Dim marks As Integer = uiDRAW_Military_Compatibility(g, headerFrontRect.X, CInt(headerBackRect.Y + (headerBackRect.Height - uiSIZE_CELL_HEIGHT) / 2), tags, militaryItem("properties.identification.makerrace"), False, True, False).Count
+            headerFrontRect.X += marks * 15
+            headerFrontRect.Width -= marks * 15
+        End If
         g.DrawString(selectedText, uiF_NORMAL, txtBrush, headerFrontRect, uiSF_LEFT)
         ' The chevron is drawn twice, one pixel apart vertically, which makes it 2 px thick.
         For I = 1 To 2
@@ -1484,6 +1555,63 @@ Public Module ui_draw
         ' Tip is set only when the text does not fit its area.
         If selectSize.Width + 1 > headerFrontRect.Width Then track.Tip = selectedText
         Return track
+    End Function
+
+    ''' <summary>
+    ''' Draws the compatibility marks of a military slot or part in a row from (x, y), one 14 px
+    ''' mark every 15 px: its size (filled, e.g. "M" for medium), each further tag of its kind
+    ''' (framed, e.g. "HI" for highpower) and the maker race (framed in blue, e.g. "AR" for argon).
+    ''' The class words weapon and turret get no mark. Returns one tracked item per mark, with the
+    ''' tag as its tip, so that hovering a mark names it.
+    ''' </summary>
+    Public Function uiDRAW_Military_Compatibility(g As Graphics, x As Integer, y As Integer, tags As String, race As String,
+                                                  Optional withSize As Boolean = True, Optional withKinds As Boolean = True, Optional withRace As Boolean = True) As Collection
+        Dim result As New Collection
+        If g Is Nothing Then Return result
+
+        ' Each mark is {label, tip, kind}.
+        Dim marks As New List(Of String())
+        Dim sizes As New Dictionary(Of String, String) From {{"extrasmall", "XS"}, {"small", "S"}, {"medium", "M"}, {"large", "L"}, {"extralarge", "XL"}}
+        If tags IsNot Nothing Then
+            For Each tag As String In tags.Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
+                If sizes.ContainsKey(tag) Then
+                    If withSize Then marks.Add({sizes(tag), tag, "size"})
+                ElseIf withKinds And tag <> "weapon" And tag <> "turret" Then
+                    marks.Add({UCase(Left(tag, 2)), tag, "kind"})
+                End If
+            Next
+        End If
+        If withRace AndAlso Len(race) > 0 Then marks.Add({UCase(Left(race, 2)), race, "race"})
+
+        Dim markFont As New Font(uiF_NORMAL.FontFamily, 6, FontStyle.Bold)
+        Dim brush As New SolidBrush(Color.DimGray)
+        Dim pen As New Pen(Color.DimGray, 1)
+        Dim rect As Rectangle = uiGetRectangle(x, CInt(y + (uiSIZE_CELL_HEIGHT - uiSIZE_ICON) / 2), uiSIZE_ICON, uiSIZE_ICON)
+        For Each mark In marks
+            brush.Color = If(mark(2) = "race", Color.SteelBlue, Color.DimGray)
+            pen.Color = brush.Color
+            If mark(2) = "size" Then
+                g.FillRectangle(brush, rect)
+                brush.Color = Color.White
+            Else
+                g.DrawRectangle(pen, rect.X, rect.Y, rect.Width - 1, rect.Height - 1)
+            End If
+            g.DrawString(mark(0), markFont, brush, rect, uiSF_CENTER)
+
+            Dim item As New uiTRACKED_ITEM
+            item.Style = uiSTYLES_TRACKED_ITEM.StateImage
+            item.TrackRect = rect
+            item.DrawRect = rect
+            item.Tip = mark(1)
+            item.ToolTip = New ToolTip
+            result.Add(item)
+            rect.X += 15
+        Next
+
+        markFont.Dispose()
+        brush.Dispose()
+        pen.Dispose()
+        Return result
     End Function
 
     Public Function UIDraw_DropListScroller(style As uiSTYLES_TRACKED_ITEM, g As Graphics, rect As Rectangle, mouseOver As Boolean) As uiTRACKED_ITEM
@@ -2354,9 +2482,9 @@ Public Module ui_draw
                 If sign = uiSTYLES_STATE_ICON.HasWrecked Or sign = uiSTYLES_STATE_ICON.ProductionExclamation Or sign = uiSTYLES_STATE_ICON.NotWorking Then
                     mainColor = Color.Orange
                 End If
-            Case uiSTYLES_STATE_ICON.Exclamation, uiSTYLES_STATE_ICON.Warning
+            Case uiSTYLES_STATE_ICON.Exclamation, uiSTYLES_STATE_ICON.Warning, uiSTYLES_STATE_ICON.ICON_EXCLAMATION_1
                 mainColor = Color.Red
-                If sign = uiSTYLES_STATE_ICON.Exclamation Then mainColor = Color.Orange
+                If sign = uiSTYLES_STATE_ICON.Exclamation Or sign = uiSTYLES_STATE_ICON.ICON_EXCLAMATION_1 Then mainColor = Color.Orange
             Case uiSTYLES_STATE_ICON.Info, uiSTYLES_STATE_ICON.NONE
                 mainColor = Color.Blue
             Case uiSTYLES_STATE_ICON.MilitaryNone, uiSTYLES_STATE_ICON.ShipNone

@@ -73,7 +73,7 @@
             End If
             _node.Nodes = New Collection
             If nodes Then
-                For Each item In mNodes
+                For Each item As Object In mNodes
                     If item.Name <> "analyzer" Then
                         If item IsNot Nothing AndAlso TypeOf item Is xml_node Then
                             Dim fixedname As String = Nothing
@@ -161,6 +161,18 @@
                     End If
                 End If
             End SyncLock
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' The name that most callers use for Value.
+    ''' </summary>
+    Public Property Item(ByVal name As String) As Object
+        Get
+            Return Value(name)
+        End Get
+        Set(value As Object)
+            Me.Value(name) = value
         End Set
     End Property
 
