@@ -10,8 +10,6 @@ Partial Public Class Form_Main
 
 #Region "Fields - X4 Complexes"
 
-    Dim mCode As String = ""
-    Dim mCodeActive = False
 
 #End Region
 
@@ -36,13 +34,10 @@ Partial Public Class Form_Main
 
 #Region "Fields - Threads"
 
-    Private taskOperationBlocked As Boolean = False
 
 #End Region
 
 
-    Private mAnimatorProccess As ui_draw.AnimatorProcess = ui_draw.AnimatorProcess.None
-    Private mAnimatorAngle As Integer = 0
 
     ''' <summary>
     ''' The culture is set before InitializeComponent so that values formatted while the controls

@@ -706,24 +706,6 @@ Partial Public Class Form_Main
 
 #End Region
 
-#Region "File watcher"
-
-    Private Sub FileWatcher_OnChanged(sender As Object, e As FileSystemEventArgs)
-        ' Only Changed and Renamed events start the timer. While the timer exists, further events
-        ' are ignored.
-        If e.ChangeType = IO.WatcherChangeTypes.Changed Or e.ChangeType = IO.WatcherChangeTypes.Renamed Then
-            If mFileWatcherTimer Is Nothing Then
-                mFileWatcherTimer = New System.Threading.Timer(AddressOf FileWatcherTimer_Tick)
-                ' This is the second within the current minute plus a millisecond fraction, so 42
-                ' s and 350 ms gives 42.35. It goes back to 0 each minute.
-                mTimeStart = Now.Second + Now.Millisecond / 1000
-                ' A period of 0 makes the timer fire once, 1000 ms later, on a thread pool thread.
-                mFileWatcherTimer.Change(1000, 0)
-            End If
-        End If
-    End Sub
-
-#End Region
 
 
 End Class

@@ -308,7 +308,7 @@ Partial Public Class Form_Main
 
 #Region "Ship-Comparison"
 
-    Private Sub mShipComparison_ItemClicked(item As Object)
+    Private Sub mShipComparison_ItemClicked(item As Object) Handles mShipComparison.ItemClicked
         If Not TypeOf item Is xml_node Then Return
         Dim mCompareShip As xml_node = item
 
@@ -335,7 +335,7 @@ Partial Public Class Form_Main
     ''' Any click on an entry's button removes the ship; buttonId and the mouse button are not
     ''' checked.
     ''' </summary>
-    Private Sub mShipComparison_ButtonClicked(ByVal buttonId As String, ByVal item As Object, ByVal button As MouseButtons)
+    Private Sub mShipComparison_ButtonClicked(ByVal buttonId As String, ByVal item As Object, ByVal button As MouseButtons) Handles mShipComparison.ButtonClicked
 
         If Not TypeOf item Is xml_node Then Return
         Dim mCompareShip As xml_node = item
@@ -401,7 +401,7 @@ Partial Public Class Form_Main
         End If
     End Sub
 
-    Private Sub mMapDefaultsList_GetFocus(ByVal sender As Object)
+    Private Sub mMapDefaultsList_GetFocus(ByVal sender As Object) Handles mMapDefaultsList.GotFocus
         Try
             ' Late-bound member access: any sender without a Scroll member throws, and the catch
             ' then clears the active scrollbar.
@@ -470,7 +470,7 @@ Partial Public Class Form_Main
         End If
     End Sub
 
-    Private Sub mXMLViewer_GotFocus(ByVal sender As Object)
+    Private Sub mXMLViewer_GotFocus(ByVal sender As Object) Handles mXMLViewer.GotFocus
 
         'set current scrollbar
         Try
@@ -489,7 +489,7 @@ Partial Public Class Form_Main
     ''' station's group and updates the complex. The Tag list is offset by one from the drop-list
     ''' index, e.g. selectedIndex 3 picks Tag(2).
     ''' </summary>
-    Private Sub mDropList_SelectedIndexChanged(ByVal Tag As Object, ByVal selectedIndex As Integer)
+    Private Sub mDropList_SelectedIndexChanged(ByVal Tag As Object, ByVal selectedIndex As Integer) Handles mDropList.SelectedIndexChanged
         If mActiveComplex IsNot Nothing Then
             Dim station As xml_node = module_complex.GetPlayerStations(mActiveComplex)(mActiveComplex("selected_station"))
 
@@ -639,7 +639,7 @@ Partial Public Class Form_Main
         SetOperationInfo(Nothing, Nothing, False)
     End Sub
 
-    Private Sub Panel_Animation_Paint(sender As Object, e As PaintEventArgs)
+    Private Sub Panel_Animation_Paint(sender As Object, e As PaintEventArgs) Handles Panel_Animation.Paint
 
         ' Called from worker tasks; Invoke runs the paint on the UI thread and blocks the worker
         ' until the frame is drawn, which keeps the frame rate tied to the sleeps.

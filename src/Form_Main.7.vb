@@ -6,6 +6,51 @@ Partial Public Class Form_Main
 
     ' für den Content der einzelnen Seiten des Hautpfenters:
 
+#Region "Members"
+    ''' <summary>
+    ''' Clickable regions drawn on the map search panel. Panel_MapSearch_Paint clears and refills it
+    ''' on every paint, and the mouse handlers hit-test against it, so the hover and click handlers
+    ''' only work on items added by the latest paint.
+    ''' </summary>
+    Private mMap_SearchTrackedItems As Collection
+    ''' <summary>
+    ''' Declared WithEvents so the Handles clauses below can bind each page's ItemClicked, GotFocus
+    ''' and ButtonClicked events; routing between tabs happens in those handlers.
+    ''' </summary>
+    Private WithEvents mModulesList As page_ModulesList
+    Private WithEvents mWareProperties As page_WareProperties
+    Private WithEvents mEquipModsList As page_EquipModsList
+    Private WithEvents mEquipModsProperties As page_EquipModsProperties
+    Private WithEvents mTerraformingList As page_TerraformingList
+    Private WithEvents mTerraformingProperties As page_TerraformingProperties
+    Private WithEvents mShipList As page_ShipList
+    Private WithEvents mShipProperties As page_ShipProperties
+    Private WithEvents mShipComparison As page_ShipComparison
+    Private WithEvents mMilitaryList As page_Military
+    Public WithEvents mXMLViewer As page_XMLViewer
+
+    ''' <summary>
+    ''' Expansion selector; its events set ext.ActiveExtension and push "patch=" filters into the
+    ''' list on the current tab.
+    ''' </summary>
+    Private WithEvents mDlcPanel As ui_dlc_panel
+
+    Friend WithEvents Tab_Groups As TabControl
+    Friend WithEvents tabWares As TabPage
+    Friend WithEvents tabFaction As TabPage
+    Friend WithEvents tabShips As TabPage
+    Friend WithEvents tabComplex As TabPage
+    Friend WithEvents TabControl1 As TabControl
+    Friend WithEvents tabBuildmodules As TabPage
+    Friend WithEvents tabMap As TabPage
+    Friend WithEvents TabShipProps As TabControl
+    Friend WithEvents tabMilitary As TabPage
+    Friend WithEvents tabTerraform As TabPage
+    Friend WithEvents TabEquipmentMods As TabPage
+    Friend WithEvents Panel_MapSearch As Panel
+    Friend WithEvents Text_MapSearch As TextBox
+#End Region
+
 #Region "... tabMap ..."
 
     Private Sub Panel_MapSearch_Paint(sender As Object, e As PaintEventArgs) Handles Panel_MapSearch.Paint

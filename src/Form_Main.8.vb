@@ -12,6 +12,11 @@ Partial Public Class Form_Main
     Inherits System.Windows.Forms.Form
 
 #Region "definitions"
+    Dim mCode As String = ""
+    Dim mCodeActive = False
+    Private taskOperationBlocked As Boolean = False
+    Private mAnimatorProccess As ui_draw.AnimatorProcess = ui_draw.AnimatorProcess.None
+    Private mAnimatorAngle As Integer = 0
     ' recieves dropListBox selection for building 
     ' window has to be opend in selected sub section page of selected complex
 

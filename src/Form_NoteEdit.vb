@@ -13,7 +13,7 @@ Public Class Form_NoteEdit
     ''' Shows the dialog modally with the given note, Nothing showing as an empty box, and returns
     ''' OK only after the OK button.
     ''' </summary>
-    Public ReadOnly Property [Result](ByVal note As String) As DialogResult
+    Public ReadOnly Property Item(ByVal note As String) As DialogResult
         Get
             If note IsNot Nothing Then
                 Me.TextBox_Note.Text = note

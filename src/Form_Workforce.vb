@@ -15,7 +15,7 @@ Public Class Form_Workforce
     ''' Shows the dialog modally starting at val and returns OK only via OK or Enter; Value then
     ''' holds the accepted number.
     ''' </summary>
-    Public ReadOnly Property [Result](ByVal val As Integer, ByVal max As Integer, ByVal caption As String, Optional ByVal min As Integer = 0) As DialogResult
+    Public ReadOnly Property ShowPan(ByVal val As Integer, ByVal max As Integer, ByVal caption As String, Optional ByVal min As Integer = 0) As DialogResult
         Get
             mValue = val
             mMax = max

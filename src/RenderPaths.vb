@@ -349,12 +349,8 @@ Partial Public Class page_Map
         End Sub
 
     End Class
-    ''' <summary>
-    ''' A list of labels painted in insertion order; after Dispose, Content is Nothing.
-    ''' </summary>
     Private Class RenderStrings
         Public Content As List(Of RenderString)
-
         Public Sub New()
             Me.Content = New List(Of RenderString)
         End Sub
@@ -363,19 +359,26 @@ Partial Public Class page_Map
             Me.Content.Add(New RenderString(text, rectPaint, font, stringFormat))
         End Sub
 
+
         Public Sub Paint(g As Graphics)
-            For Each item In Me.Content
-                item.Paint(g)
+
+            For Each l_String As RenderString In Me.Content
+                l_String.Paint(g)
             Next
+
         End Sub
 
         Public Sub Dispose()
-            For Each item In Me.Content
-                item.Dispose()
+
+            For Each l_String As RenderString In Me.Content
+                l_String.Dispose()
             Next
+
             Me.Content.Clear()
             Me.Content = Nothing
+
         End Sub
+
     End Class
     ''' <summary>
     ''' A vector shape such as a region, highway, border or target marker. Tag selects how it is

@@ -3,11 +3,10 @@ Public Class form_StationExpanding
     Private WithEvents mStationExpanding As page_StationExpanding
 
     ''' <summary>
-    ''' Reading this property shows the form modally and blocks until it closes; it returns mResult,
-    ''' not the value from ShowDialog.
+    ''' Shows the form modally for the station and blocks until it closes; it returns mResult,
+    ''' not the value from the parameterless ShowDialog.
     ''' </summary>
-    Default Public ReadOnly Property Result(station As xml_node) As DialogResult
-        Get
+    Public Overloads Function ShowDialog(station As xml_node) As DialogResult
             Me.Font = ui_draw.uiF_NORMAL
             Button_OK.Text = module_translate.Languages.GetText("{101,1}")
             Button_Cancel.Text = module_translate.Languages.GetText("{101,2}")
@@ -20,9 +19,8 @@ Public Class form_StationExpanding
             mStationExpanding.Station = station
             Me.ShowDialog()
             Return mResult
-        End Get
 
-    End Property
+    End Function
 
 
     Public ReadOnly Property Expandings As xml_node

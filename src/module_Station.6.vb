@@ -268,7 +268,7 @@ Partial Module module_Station
                         If ship Is Nothing Then Continue For
 
                         ' Each ship's own subordinates are nested under its entry.
-                        Dim analyzer As xml_node = module_ship.Analyzer_Ship_Subordinates(ship, complex)
+                        Dim analyzer As xml_node = Analyzer_Subordinates_Ships(ship, complex)
                         Dim nN As Object() = GetShipNameParams(ship, True)
 
                         Dim subord As New xml_node("subordinated")

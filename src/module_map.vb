@@ -901,4 +901,60 @@ Partial Module module_map
 
 	End Function
 
+
+    Private Function load_Sechighways() As Boolean
+        Dim macroFile As Object = main.data_GetMacroFiles("superhighway*")(1)
+        Dim file As data_File = data_GetDataFile(macroFile.path)
+        Dim rules As New xml_rules("macro")
+        Dim content As String
+        Dim count As Integer
+
+        With rules
+            .SkipNodes = New String() {"properties.controls"}
+            .Collector = New String() {"connections", "properties.boundaries.boundary"}
+        End With
+        count = 0
+        content = data_GetData(file, True)
+        For Each node As xml_node In parse_xml_data(content, rules, Nothing)
+            mSechighways.Add(node, CStr(node("name")))
+            count += 1
+        Next
+        If count = 0 Then Return False
+
+        ' Sector highways are merged the same way from the sechighways files.
+        ext.Extensions_Add_Data(mSechighways, "maps\xu_ep2_universe", rules, True, Nothing, Nothing, "name", 4, "sechighways")
+        Return True
+    End Function
+
+    Private Function load_Zones() As Boolean
+        Dim macroFile As Object = main.data_GetMacroFiles("zone*")(1)
+        Dim file As data_File = data_GetDataFile(macroFile.path)
+        Dim rules As New xml_rules("macro")
+        Dim count As Integer
+
+        With rules
+            .SkipNodes = New String() {"properties.controls"}
+            .Collector = New String() {"connections", "connections.connection.offset"}
+        End With
+        Dim content As String = data_GetData(file, True)
+        count = 0
+        Dim zones As Collection = parse_xml_data(content, rules, Nothing)
+        parse_Zones(zones, count)
+        ' Only the base zone count decides success.
+        If count = 0 Then Return False
+
+        For Each extension As ext.Extension In ext.Extensions
+            ' The count is reset for each extension and not checked afterwards. An extension with
+            ' no zone files, or zone files with no zones, does not fail the load.
+            count = 0
+            Dim files As Collection = ext.Extension_Get_Files(extension.Id, "maps\xu_ep2_universe", "zones")
+            If files IsNot Nothing Then
+                For Each extensionFile As data_File In files
+                    Dim extensionZones As Collection = parse_xml_data(data_GetData(extensionFile, True), rules, Nothing)
+                    parse_Zones(extensionZones, count)
+                Next
+            End If
+        Next
+        Return True
+    End Function
 End Module

@@ -27,7 +27,7 @@ Partial Module module_Station
                     ' still under construction.
                     If targets.Contains(id) Then ship = targets(id)
                     If ship IsNot Nothing AndAlso ship("state") <> "construction" Then
-                        Analyzer_Ship_Docked(ship, complex)
+                        Analyzer_Docked_Ships(ship, complex)
                         ' Index 0 of the returned array is the name and index 2 its colour. The
                         ' build-task list also uses index 4 for the icon.
                         Dim name() As Object = GetShipNameParams(ship, True)

@@ -12,19 +12,6 @@ Partial Module module_Station
 
     Private mIsDefaulGalaxy As Boolean = True
 
-    ''' <summary>
-    ''' Each value is the position of one character in the exclamations flag string.
-    ''' </summary>
-    Enum exclamationParameter
-        blockadeTrigger = 0 'Blockadetrigger
-        qualityBuy = 1
-        qualityBuyMin = 2
-        qualitySell = 3
-        qualitySellMax = 4
-        workforce = 5
-        lowEnergy = 6
-    End Enum
-
     Public Function GetExclamationTrigger(station As xml_node, exclamation As exclamationParameter) As Boolean
         If station Is Nothing Then Return False
         If station("owner") Is Nothing Then Return False
@@ -281,7 +268,7 @@ Partial Module module_Station
         Return result
     End Function
 
-    Public Function GetFoodConsumption(workAmount As Integer, workRace As String, idle As Boolean, sort As ui_draw.uiSortMethods, Optional time As Single = 3600) As Collection
+    Public Function GetFoodConsumption(workAmount As Integer, workRace As String, idle As Boolean, Optional sort As ui_draw.uiSortMethods = ui_draw.uiSortMethods.None, Optional time As Single = 3600) As Collection
         Dim result As Collection = New Collection
         Dim factor As Single = 1
         Dim primary As xml_node

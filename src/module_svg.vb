@@ -298,7 +298,7 @@ Public Class svg_path
         If d Is Nothing OrElse d.Trim.Length = 0 Then Exit Sub
 
         ' Each segment starts where the one before it ended.
-        Dim segments As Svg.Pathing.SvgPathSegmentList = Svg.SvgPathBuilder.Parse(d)
+        Dim segments As Global.Svg.Pathing.SvgPathSegmentList = Global.Svg.SvgPathBuilder.Parse(d)
         Dim start As PointF = PointF.Empty
         For Each segment In segments
             start = segment.AddToPath(Me.Path, start, segments)

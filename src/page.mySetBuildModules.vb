@@ -1526,7 +1526,7 @@ Public Class page_ModulesList : Inherits ui_Page_Template
                 With My.Forms.Form_Workforce
                     .Left = CInt(Cursor.Position.X - My.Forms.Form_Workforce.Width / 2)
                     .Top = Cursor.Position.Y + 20
-                    If .Insert(count, maxCount, "{1001,3105}: {1001,1202}", minCount) = DialogResult.OK Then
+                    If .ShowPan(count, maxCount, "{1001,3105}: {1001,1202}", minCount) = DialogResult.OK Then
                         count = CInt(CDbl(.Value) - 1)
                         ' Repaints only when the count really changed.
                         If Not n("add_amount") = count Then

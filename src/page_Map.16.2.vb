@@ -706,8 +706,12 @@ Partial Public Class page_Map
 
     End Class
 
+    ''' <summary>
+    ''' A list of labels painted in insertion order; after Dispose, Content is Nothing.
+    ''' </summary>
     Private Class RenderStrings
         Public Content As List(Of RenderString)
+
         Public Sub New()
             Me.Content = New List(Of RenderString)
         End Sub
@@ -716,26 +720,19 @@ Partial Public Class page_Map
             Me.Content.Add(New RenderString(text, rectPaint, font, stringFormat))
         End Sub
 
-
         Public Sub Paint(g As Graphics)
-
-            For Each l_String As RenderString In Me.Content
-                l_String.Paint(g)
+            For Each item In Me.Content
+                item.Paint(g)
             Next
-
         End Sub
 
         Public Sub Dispose()
-
-            For Each l_String As RenderString In Me.Content
-                l_String.Dispose()
+            For Each item In Me.Content
+                item.Dispose()
             Next
-
             Me.Content.Clear()
             Me.Content = Nothing
-
         End Sub
-
     End Class
 
     Private Class RenderPath
