@@ -700,7 +700,7 @@ Partial Public Class Form_Main
         End Select
     End Sub
 
-    Private Sub mComplexList_GotFocus(sender As Object) Handles mComplexList.GotFocus
+    Private Sub mComplexList_GotFocus(sender As Object) Handles mComplexList.GotFocus, mComplexProperties.GotFocus, mModulesList.GotFocus, mWareList.GotFocus
         Try
             ' sender is late bound. A sender without a Scroll member throws, and the active scroll
             ' is then cleared.

@@ -312,6 +312,7 @@ Partial Public Class Form_Main
             mCode &= ChrW(e.KeyCode)
             If mCode = mSecretCode Then
                 addMapDefaults()
+                addXMLViewer()
                 mCodeActive = True
             End If
         End If

@@ -3,10 +3,14 @@ Imports System.Drawing.Drawing2D
 Partial Public Class Form_Main
 	Inherits System.Windows.Forms.Form
 
-	Private Sub mComplexList_ItemClicked(item As Object) Handles mComplexList.ItemClicked
+	Private Sub mComplexList_ItemClicked(item As Object) Handles mComplexList.ItemClicked, mComplexProperties.ItemClicked, mModulesList.ItemClicked, mBuildCosts.ItemClicked
 		If TypeOf item Is xml_node Then
 			Select Case item("class")
 				Case "complex" : SetActiveComplex(item, False, Nothing, True)
+				Case "ware"
+					mWareList.SetSelection(item("id"))
+					mWareProperties.Ware = item
+					Tab_Groups.SelectTab("tabWares")
 				Case "station"
 					Dim complexkey As xml_node = Nothing
 					' A string parent key takes precedence over the "complex" entry.
@@ -89,7 +93,7 @@ Partial Public Class Form_Main
 		End If
 	End Sub
 
-	Private Sub mComplexList_ItemChanged(item As Object) Handles mComplexList.ItemChanged
+	Private Sub mComplexList_ItemChanged(item As Object) Handles mComplexList.ItemChanged, mComplexProperties.ItemChanged
 		If TypeOf item Is xml_node Then
 			Select Case item("class")
 				Case "station"
@@ -116,6 +120,56 @@ Partial Public Class Form_Main
 			' Build costs refresh for every node class, including unhandled ones.
 			mBuildCosts.Update()
 		End If
+	End Sub
+
+	Private Sub mComplexList_ExclamationsUpdated() Handles mComplexList.ExclamationsUpdated
+		mComplexProperties.Update()
+		mBuildCosts.Update()
+	End Sub
+
+	Private Sub mComplexProperties_NameChanged(item As Object) Handles mComplexProperties.NameChanged
+		mComplexList.Update()
+		mComplexBar.Update()
+	End Sub
+
+	Private Sub mComplexProperties_MilitaryChanged(station As xml_node) Handles mComplexProperties.MilitaryChanged
+		StationUpdate(station, True, True, True)
+		mComplexList_ItemChanged(station)
+	End Sub
+
+	''' <summary>
+	''' The add button of a station's ware balance carries the ware's factories, the production
+	''' module macros that make it; the drop list offers them and mDropList_SelectedIndexChanged
+	''' builds the chosen one into the selected station.
+	''' </summary>
+	Private Sub mComplexProperties_ButtonClicked(buttonId As String, item As Object, button As MouseButtons) Handles mComplexProperties.ButtonClicked
+		If buttonId = "button_add" AndAlso TypeOf item Is String Then
+			Dim macros As String() = CStr(item).Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
+			Dim list As New Collection
+			For i As Integer = 1 To macros.Length
+				Dim listItem As New Form_DropList.DropListItem
+				listItem.Name = Languages.GetText(GetMacro(macros(i - 1))("properties.identification.name"))
+				listItem.Index = i
+				listItem.ForeColor = Color.Black
+				list.Add(listItem, i)
+			Next
+			mDropList = New Form_DropList
+			mDropList.SetList(list, 0, macros)
+			mDropList.ShowDropList(200, Cursor.Position.X, Cursor.Position.Y)
+		End If
+	End Sub
+
+	Private Sub mModulesList_ButtonClicked(buttonId As String, item As Object, button As MouseButtons) Handles mModulesList.ButtonClicked
+		If buttonId = "button_add" AndAlso TypeOf item Is xml_node AndAlso mActiveComplex IsNot Nothing Then
+			Dim station As xml_node = module_complex.GetPlayerStations(mActiveComplex)(mActiveComplex("selected_station"))
+			module_Station.StationAddConnection(station, item("name"), -1, True, True, True, CInt(item("add_amount")) + 1)
+			mComplexList.OpenStationGroup(station)
+			mActiveComplex.Update(Nothing)
+		End If
+	End Sub
+
+	Private Sub mBuildCosts_ItemChanged(item As Object) Handles mBuildCosts.ItemChanged
+		mBuildCosts.Update()
 	End Sub
 
 End Class

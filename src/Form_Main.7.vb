@@ -266,6 +266,12 @@ Partial Public Class Form_Main
             mActiveScroll = Nothing
         End Try
     End Sub
+    Private Sub mWareList_ItemClicked(item As Object) Handles mWareList.ItemClicked
+        If TypeOf item Is xml_node Then
+            mWareList.Ware = item
+            mWareProperties.Ware = item
+        End If
+    End Sub
     Private Sub mWareProperties_ItemClicked(item As Object) Handles mWareProperties.ItemClicked
         If TypeOf item Is xml_node Then
             Select Case item.Name

@@ -92,7 +92,7 @@ Partial Friend Class GameImporter_Ships
                     ' The connection id selects its sequence entry, whose "index" becomes the sort
                     ' key. Example: ids A, B with indexes 3, 1 are re-added as B, A. A repeated
                     ' index makes SortedList.Add throw, and the method then returns HasError.
-                    connId = sequence(node("id"))("index")
+                    connId = sequence(CStr(node("id")))("index")
                     sortedList.Add(connId, node)
                 Next
 

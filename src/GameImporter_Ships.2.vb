@@ -70,7 +70,7 @@ Partial Class GameImporter_Ships
                         tZone.Item("connections.objects") Is Nothing AndAlso
                         tZone.Item("connections.ships") Is Nothing AndAlso
                         tZone.Item("connections.buildstorages") Is Nothing Then
-                        parent.Item("connections.zones").Nodes.Remove(tZone.Item("id"))
+                        parent.Item("connections.zones").Nodes.Remove(CStr(tZone.Item("id")))
                     End If
                 End If
             End With

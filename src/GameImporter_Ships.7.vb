@@ -511,4 +511,118 @@ Partial Class GameImporter_Ships
 
 #End Region
 
+
+    Private Function Read_Economylog_Money_NonCondensed(reader As Xml.XmlTextReader, gameTime As Double) As OperationStatus
+        Dim gameTime24 As Double = gameTime - 3600
+        Try
+            With reader
+                .Read()
+                Do
+                    If .IsStartElement Then
+                        If .Name = "log" Then
+                            Dim type = .GetAttribute("type")
+                            Dim stationid = Helper_Get_ID(.GetAttribute("owner"))
+                            If type Is Nothing Or stationid Is Nothing Then
+                                .Read()
+                                Continue Do
+                            End If
+                            'check if station has buildmodules
+                            If mStationWithBuildmodules.Contains(stationid) = False Then
+                                .Read()
+                                Continue Do
+                            End If
+                            Dim station = DirectCast(mStationWithBuildmodules(stationid), xml_node)
+                            'check if station is player owned
+                            If Not station("owner") = "player" Then
+                                .Read()
+                                Continue Do
+                            End If
+                            'check if "economylog" exists
+                            If station("economylog") Is Nothing Then
+                                station.Nodes.Add(New xml_node("economylog"))
+                            End If
+                            'check if "economylog.money" exists
+                            If station("economylog.money") Is Nothing Then
+                                Dim moneyNode = New xml_node("money")
+                                moneyNode("trade") = 0
+                                moneyNode("transfer") = 0
+                                moneyNode("total") = 0
+                                ' A value of -1 means no baseline yet. The first money entry for a
+                                ' station only records the balance.
+                                moneyNode("value") = -1
+                                station("economylog").Nodes.Add(moneyNode)
+                            End If
+                            'get "economylog.money" node
+                            Dim economyMoneyNode = DirectCast(station("economylog.money"), xml_node)
+                            'get changes
+                            Dim time2 = Val(.GetAttribute("t2"))
+                            Dim v2 = CLng(Val(.GetAttribute("v2")))
+                            If time2 = 0 Or v2 = 0 Then
+                                time2 = Val(.GetAttribute("time"))
+                                v2 = CLng(Val(.GetAttribute("v")))
+                            End If
+                            Dim is24 As Boolean
+                            If time2 >= gameTime24 Then
+                                is24 = True
+                            Else
+                                is24 = False
+                            End If
+                            If type = "transfer" Then
+                                'update transfer
+                                If is24 And Not economyMoneyNode("value") = -1 Then
+                                    Dim change As Long = v2 - economyMoneyNode("value")
+                                    economyMoneyNode("transfer") += change
+                                    economyMoneyNode("total") += change
+                                End If
+                            Else
+                                'update trade and money
+                                If is24 And Not economyMoneyNode("value") = -1 Then
+                                    Dim change As Long = v2 - economyMoneyNode("value")
+                                    economyMoneyNode("trade") += change
+                                    economyMoneyNode("total") += change
+                                End If
+                            End If
+
+                            'update value
+                            economyMoneyNode("value") = v2
+                        End If
+                    End If
+                    .Read()
+                Loop Until .Name = "entries"
+            End With
+        Catch ex As Exception
+            Return OperationStatus.HasError
+        End Try
+
+        Return OperationStatus.Successfully
+    End Function
+
+    Private Function GetStationEconomyLogWare(station As xml_node, wareId As String) As xml_node
+        ' Requires economylog.cargo to exist already. Ware nodes are keyed by ware id, so repeated
+        ' calls return the same node.
+        If Not station("economylog.cargo").Nodes.Contains(wareId) Then
+            Dim wareNode = New xml_node("log")
+            wareNode("ware") = wareId
+            wareNode("production") = 0 'production + refine
+            wareNode("trade") = 0
+            wareNode("construction") = 0
+            wareNode("total") = 0
+            wareNode("amount") = 0
+            ' A value of -1 means no baseline yet. The first entry for a ware only records its
+            ' value and adds nothing to the sums.
+            wareNode("value") = -1
+            station("economylog.cargo").Nodes.Add(wareNode, wareId)
+        End If
+        Return DirectCast(station("economylog.cargo").Nodes(wareId), xml_node)
+    End Function
+
+    Private Function CalculateStationWithBuildmodules_By_Cargo_Log() As OperationStatus
+        ' Every station in the collection is passed, including stations that got no economylog
+        ' entries.
+        For Each station As xml_node In mStationWithBuildmodules
+            Call StationAddToBalanceEconomylog(station, True)
+        Next
+        Return OperationStatus.Successfully
+    End Function
+
 End Class

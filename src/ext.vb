@@ -149,7 +149,9 @@ Module ext
           If hasImage Then
             Dim dlc As New Extension
             dlc.Id = content_xml("id")
-            dlc.Folder = dir_path
+            ' Built with backslashes as the catalog index writes Storage, which the loaders compare
+            ' it with (GetDirectories may join with "/" elsewhere than on Windows).
+            dlc.Folder = extension_data_path & "\" & IO.Path.GetFileName(dir_path)
             dlc.Data = content_xml
             dlc.Image = dlcImage
 

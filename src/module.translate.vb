@@ -1,6 +1,7 @@
 Imports System.IO
 Imports System.Text
 Imports System.Xml
+Imports System.Text.RegularExpressions
 
 Module module_translate
 
@@ -10,6 +11,12 @@ Module module_translate
     ''' run before translate_Controls translates any text.
     ''' </summary>
     Public Languages As translate_Class = Nothing
+
+    ''' <summary>
+    ''' Commands keyed by control name: translate_Controls hands such a control to its command
+    ''' instead of translating it. Nothing while no command is registered.
+    ''' </summary>
+    Public UI_Commands As Collection = Nothing
 
     ''' <summary>
     ''' Builds a fresh language list and, only if the list loads, restores the saved current
@@ -498,4 +505,124 @@ Public Class translate_Page
         Me.Text = New Collection()
 
     End Sub
+End Class
+
+''' <summary>
+''' The languages of the game folder and the texts of the current one. GetText replaces each
+''' "{page,id}" in a text by that text of the current language.
+''' </summary>
+Public Class translate_Class
+
+    ''' <summary>
+    ''' The languages that translate_LoadLanguages found, keyed by id.
+    ''' </summary>
+    Public Existing As New Collection
+
+    Private mCurrent As String = Nothing
+    Private mPages As Collection = Nothing
+
+    Public Sub Add(language As translate_Language)
+        If language Is Nothing OrElse language.Id Is Nothing OrElse Existing.Contains(language.Id) Then Exit Sub
+        Existing.Add(language, language.Id)
+    End Sub
+
+    ''' <summary>
+    ''' The id of the current language. Setting it loads that language's pages; an id that is
+    ''' Nothing or not among Existing selects English (44), else the first language.
+    ''' </summary>
+    Public Property Current As String
+        Get
+            Return mCurrent
+        End Get
+        Set(value As String)
+            If value Is Nothing OrElse Not Existing.Contains(value) Then
+                value = If(Existing.Contains("44"), "44", If(Existing.Count > 0, CType(Existing(1), translate_Language).Id, Nothing))
+            End If
+            mCurrent = value
+            mPages = If(value Is Nothing, Nothing, translate_LoadLanguage(value))
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' Replaces each "{page,id}" in text by that text, also inside the texts it brings in; a
+    ''' reference the language lacks stays as it is. As in the game's texts, a part in parentheses
+    ''' is a comment and is dropped, and "\(" and "\)" stand for parentheses. Nothing for Nothing.
+    ''' </summary>
+    Public Function GetText(text As String) As String
+        If text Is Nothing Then Return Nothing
+
+        ' Ten rounds cover nested references and stop on references that name themselves.
+        For round As Integer = 1 To 10
+            Dim replaced As Boolean = False
+            text = Regex.Replace(text, "\{\s*(\d+)\s*,\s*(\d+)\s*\}",
+                                 Function(m As Match)
+                                     Dim found As String = GetPageText(m.Groups(1).Value, m.Groups(2).Value)
+                                     If found Is Nothing Then Return m.Value
+                                     replaced = True
+                                     Return found
+                                 End Function)
+            If Not replaced Then Exit For
+        Next
+
+        text = Regex.Replace(text, "(?<!\\)\((?:\\.|[^\\()])*\)", "")
+        Return text.Replace("\(", "(").Replace("\)", ")")
+    End Function
+
+    Private Function GetPageText(page As String, id As String) As String
+        If mPages Is Nothing OrElse Not mPages.Contains(page) Then Return Nothing
+        Dim texts As Collection = CType(mPages(page), translate_Page).Text
+        If Not texts.Contains(id) Then Return Nothing
+        Return texts(id)
+    End Function
+
+End Class
+
+''' <summary>
+''' One language of the game folder: its id (e.g. "44") and its name.
+''' </summary>
+Public Class translate_Language
+
+    Public Id As String
+    Public Name As String
+
+    Public Sub New(id As String, name As String)
+        Me.Id = id
+        Me.Name = name
+    End Sub
+
+    ''' <summary>
+    ''' The name that Combo_Languages shows (its DisplayMember).
+    ''' </summary>
+    Public ReadOnly Property GetName As String
+        Get
+            Return Name
+        End Get
+    End Property
+
+End Class
+
+''' <summary>
+''' Kept in a control's Tag by translate_Controls: the control's name and its original caption
+''' and tooltip, from which every language is translated.
+''' </summary>
+Public Class translate_Control
+
+    Public Id As String
+    Public Text As String = ""
+    Public ToolTip As String = ""
+
+    Public Sub New(id As String)
+        Me.Id = id
+    End Sub
+
+End Class
+
+''' <summary>
+''' A command of UI_Commands and the control that translate_Controls binds to it.
+''' </summary>
+Public Class ui_command
+
+    Public Id As String
+    Public Control As Control
+
 End Class

@@ -20,8 +20,8 @@ Module module_complex
 
     Public Equipment As New xml_node("equipment")
     ''' <summary>
-    ''' Loads the embedded defaults, keyed by node name. Returns False unless the parse yields
-    ''' exactly one root. A repeated name makes Collection.Add throw.
+    ''' Loads the embedded complex and npc defaults, each keyed by node name. Returns False unless
+    ''' each parse yields exactly one root. A repeated name makes Collection.Add throw.
     ''' </summary>
     Public Function load_ComplexDefaults() As Boolean
         If Complexes Is Nothing Then Complexes = New Collection
@@ -35,6 +35,15 @@ Module module_complex
         If result Is Nothing OrElse result.Count <> 1 Then Return False
         For Each node As xml_node In result(1).Nodes
             ComplexDefaults.Add(node, node.Name)
+        Next node
+
+        ' The skills shown for each crew post (GetPersonInfo), keyed by the post id.
+        If NPCDefaults Is Nothing Then NPCDefaults = New Collection
+        NPCDefaults.Clear()
+        result = module_xml.parse_xml_data(My.Resources.npc_defaults, New xml_rules("defaults"), Nothing)
+        If result Is Nothing OrElse result.Count <> 1 Then Return False
+        For Each node As xml_node In result(1).Nodes
+            NPCDefaults.Add(node, node.Name)
         Next node
         Return True
     End Function

@@ -181,18 +181,23 @@ Module module_diplomacy
             nhiaaction("name") = Languages.GetText("{1001,12844}")
             Dim groupiaaction As New uiGROUP("interference", groupState, nhiaaction, Nothing)
 
+            ' Actions are grouped in the order of their sort key: name_id when sorting by name, else id.
+            Dim sortedActions As New SortedList(Of String, xml_node)
             For Each action As xml_node In Diplomacy("actions").Nodes
                 Dim addClass As String = CStr(action("id"))
                 If CheckFilterMask(mask, action, Languages.GetText(CStr(action("name")))) Then
                     If uiSORT_METHOD = 0 Then addClass = Languages.GetText(CStr(action("name"))) & "_" & addClass
-                    ' Actions whose category is none of the three groups are left out.
-                    If action("category") = "negotiation" Then
-                        groupnaction.Items.Add(action, CStr(action("id")))
-                    ElseIf action("category") = "espionage" Then
-                        groupesaction.Items.Add(action, CStr(action("id")))
-                    ElseIf action("category") = "interference" Then
-                        groupiaaction.Items.Add(action, CStr(action("id")))
-                    End If
+                    sortedActions.Add(addClass, action)
+                End If
+            Next
+            For Each action As xml_node In sortedActions.Values
+                ' Actions whose category is none of the three groups are left out.
+                If action("category") = "negotiation" Then
+                    groupnaction.Items.Add(action, CStr(action("id")))
+                ElseIf action("category") = "espionage" Then
+                    groupesaction.Items.Add(action, CStr(action("id")))
+                ElseIf action("category") = "interference" Then
+                    groupiaaction.Items.Add(action, CStr(action("id")))
                 End If
             Next
 

@@ -27,22 +27,22 @@ Module module_equipment_mods
             EquipmentMods = parse_xml_data(data_GetData(data_GetDataFile("libraries\equipmentmods"), True), xmlRules, Nothing)(1)
 
             Dim collection As Collection
-            ' Each group's node collection goes through Add_Diffs for its own path and is then
+            ' Each group's node collection goes through Extensions_Add_Diffs for its own path and is then
             ' assigned back, so the group node holds the collection after that call.
             collection = EquipmentMods("weapon").Nodes
-            collection.Add_Diffs("/equipmentmods/weapon", "libraries\equipmentmods", groups, False, False, "id", Nothing, 2, Nothing, Nothing)
+            Extensions_Add_Diffs(collection, "/equipmentmods/weapon", "libraries\equipmentmods", groups, False, False, "id", Nothing, 2, Nothing, Nothing)
             EquipmentMods("weapon").Nodes = collection
 
             collection = EquipmentMods("engine").Nodes
-            collection.Add_Diffs("/equipmentmods/engine", "libraries\equipmentmods", groups, False, False, "id", Nothing, 2, Nothing, Nothing)
+            Extensions_Add_Diffs(collection, "/equipmentmods/engine", "libraries\equipmentmods", groups, False, False, "id", Nothing, 2, Nothing, Nothing)
             EquipmentMods("engine").Nodes = collection
 
             collection = EquipmentMods("ship").Nodes
-            collection.Add_Diffs("/equipmentmods/ship", "libraries\equipmentmods", groups, False, False, "id", Nothing, 2, Nothing, Nothing)
+            Extensions_Add_Diffs(collection, "/equipmentmods/ship", "libraries\equipmentmods", groups, False, False, "id", Nothing, 2, Nothing, Nothing)
             EquipmentMods("ship").Nodes = collection
 
             collection = EquipmentMods("shield").Nodes
-            collection.Add_Diffs("/equipmentmods/shield", "libraries\equipmentmods", groups, False, False, "id", Nothing, 2, Nothing, Nothing)
+            Extensions_Add_Diffs(collection, "/equipmentmods/shield", "libraries\equipmentmods", groups, False, False, "id", Nothing, 2, Nothing, Nothing)
             EquipmentMods("shield").Nodes = collection
 
         Catch ex As Exception

@@ -251,6 +251,137 @@ Partial Module module_map
     End Sub
 
     ''' <summary>
+    ''' Rebuilds each raw zone macro into typed containers (gates and the like, named by each
+    ''' connection's ref) under its connections node, stores it in mZones, and adds one to counter
+    ''' per zone. A gate gets the class "gate", its zone as parent and the properties of its own
+    ''' macro; the way it faces on the map goes to MapGlobal.Jumpgates under the gate's name.
+    ''' </summary>
+    Private Sub parse_Zones(data As Collection, ByRef counter As Integer)
+        If data Is Nothing Then Return
+
+        For Each zone As xml_node In data
+            If zone("connections") IsNot Nothing Then
+                Dim entries As New Collection
+                For Each connection As xml_node In zone("connections").Nodes
+                    ' Containers added below are walked too; only raw connections are sorted.
+                    If connection.Name <> "connection" Then Continue For
+                    Dim ref As String = connection("ref")
+                    If ref Is Nothing Or connection("name") Is Nothing Then Continue For
+
+                    If Not zone("connections").Nodes.Contains(ref) Then
+                        zone("connections").Nodes.Add(New xml_node(ref), ref)
+                    End If
+                    connection("parent") = zone
+
+                    If ref = "gates" Then
+                        connection("class") = "gate"
+                        Dim gateMacro As xml_node = GetMacro(connection("macro.ref"))
+                        If gateMacro IsNot Nothing AndAlso gateMacro("properties") IsNot Nothing Then connection.Nodes.Add(gateMacro("properties"))
+
+                        ' The jump highway that leaves the gate bends the way the gate faces.
+                        Dim direction As Vector3 = New Quaternion(connection("offset.quaternion")).GetMapVector()
+                        Dim jumpgate As New xml_node("jumpgate")
+                        jumpgate("x") = direction.x
+                        jumpgate("z") = direction.z
+                        If Not MapGlobal.Jumpgates.Contains(connection("name")) Then MapGlobal.Jumpgates.Add(jumpgate, connection("name"))
+                    End If
+
+                    zone("connections").Nodes(ref).Nodes.Add(connection, connection("name"))
+                    entries.Add(connection("name"), connection("name"))
+                Next
+
+                For Each entry As String In entries
+                    zone("connections").Nodes.Remove(entry)
+                Next
+            End If
+
+            zone("name") = zone("name").tolower
+            mZones.Add(zone, zone("name"))
+            counter += 1
+        Next
+
+    End Sub
+
+    ''' <summary>
+    ''' Rebuilds each raw sector macro: default macro content of the same name is appended, every
+    ''' zone connection places its zone from mZones (with the connection's offset and the sector as
+    ''' parent), and every zone highway becomes a node whose shape and offset go to
+    ''' MapGlobal.Zonehighways under the highway's name. The sector is stored in mSectors, and
+    ''' counter grows by one per sector.
+    ''' </summary>
+    Private Sub parse_Sectors(data As Collection, ByRef counter As Integer)
+        If data Is Nothing Then Return
+
+        For Each sector As xml_node In data
+            If mDefaults.Contains(sector("name")) Then
+                For Each subnode As xml_node In CType(mDefaults(sector("name")), xml_node).Nodes
+                    sector.Nodes.Add(subnode)
+                Next
+            End If
+
+            If sector("connections") IsNot Nothing Then
+                Dim entries As New Collection
+                For Each connection As xml_node In sector("connections").Nodes
+                    If connection.Name <> "connection" Then Continue For
+                    Dim ref As String = connection("ref")
+                    If connection("name") Is Nothing Or connection("macro.ref") Is Nothing Then Continue For
+
+                    Dim item As xml_node = Nothing
+                    Select Case ref
+                        Case "zones"
+                            If Not mZones.Contains(connection("macro.ref")) Then Continue For
+                            item = mZones(connection("macro.ref"))
+                            If connection("offset") Is Nothing Then
+                                Dim node1 As New xml_node("offset")
+                                Dim node2 As New xml_node("position")
+                                node2("x") = 0 : node2("y") = 0 : node2("z") = 0
+                                node1.Nodes.Add(node2)
+                                item.Nodes.Add(node1)
+                            Else
+                                item.Nodes.Add(connection("offset"))
+                            End If
+                            item("parent") = sector
+
+                        Case "zonehighways"
+                            If Not mZonehighways.Contains(connection("macro.ref")) Then Continue For
+                            item = New xml_node("macro")
+                            item("name") = connection("macro.ref")
+                            item("class") = "highway"
+                            item("parent") = sector
+
+                            ' The shape is kept together with the place of the highway in the sector.
+                            Dim shape As New xml_node("zonehighway")
+                            If connection("offset") IsNot Nothing Then shape.Nodes.Add(connection("offset"))
+                            Dim boundaries As xml_node = CType(mZonehighways(connection("macro.ref")), xml_node)("properties.boundaries")
+                            If boundaries IsNot Nothing Then shape.Nodes.Add(boundaries)
+                            If Not MapGlobal.Zonehighways.Contains(item("name")) Then MapGlobal.Zonehighways.Add(shape, item("name"))
+
+                        Case Else
+                            Continue For
+                    End Select
+
+                    If Not sector("connections").Nodes.Contains(ref) Then
+                        sector("connections").Nodes.Add(New xml_node(ref), ref)
+                    End If
+                    sector("connections").Nodes(ref).Nodes.Add(item, connection("name"))
+                    entries.Add(connection("name"), connection("name"))
+                Next
+
+                For Each entry As String In entries
+                    sector("connections").Nodes.Remove(entry)
+                Next
+                sector("connections").RemoveSubNodes({"connection"})
+            End If
+            sector.RemoveSubNodes({"component"})
+
+            sector("name") = sector("name").tolower
+            mSectors.Add(sector, sector("name"))
+            counter += 1
+        Next
+
+    End Sub
+
+    ''' <summary>
     ''' Loads the universe macro, applies extension diffs to its nodes, then calls parse_Galaxy.
     ''' Returns False if the file yields no macro, if the macro has no connections before patching,
     ''' or if the clusters container is empty afterwards.

@@ -286,4 +286,120 @@ Partial Module module_map
         Return sector("name")
     End Function
 
+    ''' <summary>
+    ''' Galaxy counterpart of GetSectorAnalizeExclamation: the rows for one ware over all visible
+    ''' clusters, the ware's trade balance (or, with showOffers, its trade offers) and its best
+    ''' mining yield, headed by the galaxy's name with the ware's sign. Building the balance also
+    ''' fills the galaxy's "analyzer.offers", which the map reads for the price extremes.
+    ''' </summary>
+    Public Function GetGalaxyAnalizeExclamations(ByVal galaxy As xml_node, ByVal analizedWareId As String, ByVal checkRelation As Boolean, ByVal relations As Collection, ByVal showOffers As Boolean) As Collection
+        If galaxy Is Nothing Or analizedWareId Is Nothing Then Return Nothing
+
+        Dim tti As New ui_draw.ToolTipInfoString, result As New Collection, galaxyValue As Long = 0
+        If checkRelation And relations Is Nothing Then checkRelation = False
+
+        Dim trade As xml_node = GetGalaxyAnalyzerWare(galaxy, analizedWareId, checkRelation, relations)
+        If showOffers Then
+            trade = galaxy("analyzer.offers")
+            If trade.Nodes.Contains(analizedWareId) Then trade = trade.Nodes(analizedWareId) Else trade = Nothing
+        End If
+        Dim minings As Collection = GetGalaxyAnalyzerMining(galaxy)
+
+        If trade IsNot Nothing Then
+            If Not showOffers Then
+                galaxyValue = trade("amount")
+                Dim statusColor As Color = Color.Gray, status As String = Format(Math.Abs(galaxyValue), "### ### ### ###").Trim
+                If galaxyValue > 0 Then status = "+" & status : statusColor = Color.Green
+                If galaxyValue < 0 Then status = "-" & status : statusColor = Color.DarkRed
+                Dim number As Integer = trade("manufacturers") + trade("consumers")
+                result.Add(New ui_draw.ToolTipInfoString With {.IsGroupCaption = True, .Caption = Languages.GetText("{1001,2004}") & " (" & number & "): ", .SignState = -1, .Status = status, .StatusColor = statusColor})
+                If trade("manufacturers") > 0 Then
+                    tti = New ui_draw.ToolTipInfoString With {.IsGroupCaption = False, .Caption = Space(4) & Languages.GetText("{1001,1600}") & " (" & trade("manufacturers") & ")", .SignState = -1, .Status = Format(Math.Abs(trade("debit")), "### ### ### ##0").Trim, .StatusColor = Color.Black}
+                    If trade("debit") > 0 Then tti.Status = "+" & tti.Status
+                    result.Add(tti)
+                End If
+                If trade("consumers") > 0 Then
+                    tti = New ui_draw.ToolTipInfoString With {.IsGroupCaption = False, .Caption = Space(4) & Languages.GetText("{1001,1609}") & " (" & trade("consumers") & ")", .SignState = -1, .Status = Format(Math.Abs(trade("credit")), "### ### ### ##0").Trim, .StatusColor = Color.Black}
+                    If trade("credit") < 0 Then tti.Status = "-" & tti.Status
+                    result.Add(tti)
+                End If
+            Else
+                Dim offerBalance As Integer = trade("sell") - trade("buy")
+                galaxyValue = offerBalance
+                tti = New ui_draw.ToolTipInfoString With {.IsGroupCaption = True, .Caption = Languages.GetText("{1001,1113}") & " (" & trade("offers") & "):", .SignState = -1, .Status = Format(Math.Abs(offerBalance), "### ### ### ##0").Trim, .StatusColor = Color.Gray}
+                If offerBalance > 0 Then tti.Status = "+" & tti.Status : tti.StatusColor = Color.Green
+                If offerBalance < 0 Then tti.Status = "-" & tti.Status : tti.StatusColor = Color.DarkRed
+                result.Add(tti)
+                If Not trade("sell") = 0 Then
+                    result.Add(New ui_draw.ToolTipInfoString With {.IsGroupCaption = False, .Caption = Space(4) & Languages.GetText("{1001,8308}") & " (" & trade("sellers") & ")", .SignState = -1, .Status = "+" & Format(trade("sell"), "### ### ### ##0").Trim, .StatusColor = Color.Black})
+                End If
+                If Not trade("buy") = 0 Then
+                    result.Add(New ui_draw.ToolTipInfoString With {.IsGroupCaption = False, .Caption = Space(4) & Languages.GetText("{1001,8309}") & " (" & trade("buyers") & ")", .SignState = -1, .Status = "-" & Format(trade("buy"), "### ### ### ##0").Trim, .StatusColor = Color.Black})
+                End If
+            End If
+        End If
+
+        If minings IsNot Nothing AndAlso minings.Contains(analizedWareId) Then
+            tti = New ui_draw.ToolTipInfoString With {.IsGroupCaption = True, .Caption = Languages.GetText("{1001,8616}:"), .SignState = -1}
+            SetRegionYieldValueParams(CInt(minings(analizedWareId)("yield")), tti.Status, tti.StatusColor)
+            result.Add(tti)
+        End If
+
+        If result.Count = 0 Then
+            result.Add(New ui_draw.ToolTipInfoString With {.IsGroupCaption = False, .Caption = Languages.GetText("{1001,39}"), .SignState = -1})
+        End If
+
+        tti = New ui_draw.ToolTipInfoString With {.IsGroupCaption = True, .Caption = Languages.GetText(galaxy("properties.identification.name"))}
+        If galaxyValue = 0 Then
+            tti.SignState = ui_draw.SignState.none
+        ElseIf galaxyValue > 0 Then
+            tti.SignState = If(showOffers, ui_draw.SignState.select_add, ui_draw.SignState.add)
+        Else
+            tti.SignState = If(showOffers, ui_draw.SignState.select_remove, ui_draw.SignState.remove)
+        End If
+        tti.Status = Languages.GetText(module_ware.Wares(analizedWareId)("name"))
+        tti.StatusColor = ui_draw.ui_WareTransportColor(module_ware.Wares(analizedWareId)("transport"))
+        result.Add(tti, , 1)
+
+        Return result
+    End Function
+
+    ''' <summary>
+    ''' Galaxy counterpart of GetSectorBalanceExclamations: one row per ware whose galaxy-wide
+    ''' balance is not zero, under the balance header and the galaxy's name.
+    ''' </summary>
+    Public Function GetGalaxyBalanceExclamations(ByVal galaxy As xml_node, ByVal checkRelation As Boolean, ByVal relations As Collection) As Collection
+        If galaxy Is Nothing Then Return Nothing
+
+        Dim info As New ui_draw.ToolTipInfoString
+        Dim result As New Collection
+        If checkRelation And relations Is Nothing Then checkRelation = False
+        Dim balances As Collection = GetGalaxyAnalyzerBalance(galaxy, checkRelation, relations)
+        If balances IsNot Nothing AndAlso balances.Count > 0 Then
+            result.Add(New ui_draw.ToolTipInfoString With {.IsGroupCaption = True, .Caption = Languages.GetText("{1001,2004}:"), .SignState = -1})
+            For Each child As xml_node In balances
+                If Not child("amount") = 0 Then
+                    info = New ui_draw.ToolTipInfoString With {.IsGroupCaption = False, .Caption = Space(4) + Languages.GetText(child("name")), .SignState = -1}
+                    info.Status = Format(Math.Abs(child("amount")), "### ### ### ##0").Trim
+                    If child("amount") > 0 Then
+                        info.StatusColor = Color.Green
+                        info.Status = "+" + info.Status
+                    Else
+                        info.StatusColor = Color.DarkRed
+                        info.Status = "-" + info.Status
+                    End If
+                    result.Add(info)
+                End If
+            Next
+        End If
+
+        If result.Count = 0 Then
+            result.Add(New ui_draw.ToolTipInfoString With {.IsGroupCaption = False, .Caption = Languages.GetText("{1001,39}"), .SignState = -1})
+        End If
+
+        result.Add(New ui_draw.ToolTipInfoString With {.IsGroupCaption = True, .Caption = Languages.GetText(galaxy("properties.identification.name")), .SignState = 19}, Before:=1)
+
+        Return result
+    End Function
+
 End Module

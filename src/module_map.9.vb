@@ -281,6 +281,82 @@ Partial Module module_map
     End Function
 
     ''' <summary>
+    ''' Refreshes the map search of every sector for the mask, so each station, ship and object
+    ''' carries its map.search.enabled flag and each sector its match count. An empty mask matches
+    ''' every name, which clears a search.
+    ''' </summary>
+    Public Sub GalaxyUpdateSearchParams(galaxy As xml_node, mask As String)
+        If galaxy Is Nothing OrElse galaxy("connections.clusters") Is Nothing Then Return
+        For Each cluster As xml_node In galaxy("connections.clusters").Nodes
+            If cluster("connections.sectors") Is Nothing Then Continue For
+            For Each sector As xml_node In cluster("connections.sectors").Nodes
+                GetSectorSearchExclamation(sector, mask)
+            Next
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Galaxy counterpart of GetSectorSearchExclamation: a header with the total number of
+    ''' matches, then one row per sector of a visible cluster that has matches (its name and count),
+    ''' at most 14, then a row counting the sectors left out.
+    ''' </summary>
+    Public Function GetGalaxySearchExclamation(galaxy As xml_node, mask As String) As Collection
+        If galaxy Is Nothing Or mask Is Nothing Then Return Nothing
+
+        Dim exclList As New Collection
+        Dim exclInfo As New ui_draw.ToolTipInfoString
+        Dim total As Integer = 0
+        Dim sectors As Integer = 0
+
+        If galaxy("connections.clusters") IsNot Nothing Then
+            For Each cluster As xml_node In galaxy("connections.clusters").Nodes
+                If cluster("hidden") OrElse cluster("connections.sectors") Is Nothing Then Continue For
+                For Each sector As xml_node In cluster("connections.sectors").Nodes
+                    GetSectorSearchExclamation(sector, mask)
+                    Dim count As Integer = Val(sector("map.search.count"))
+                    If count = 0 Then Continue For
+                    total += count
+                    sectors += 1
+                    exclInfo = Nothing
+                    exclInfo.IsGroupCaption = False
+                    exclInfo.Caption = GetSectorName(sector)
+                    exclInfo.CaptionColor = Color.Black
+                    exclInfo.Status = Format(count, "### ### ### ### ##0").Trim
+                    exclInfo.StatusColor = Color.Black
+                    exclInfo.SignState = -1
+                    If sectors < 15 Then exclList.Add(exclInfo)
+                Next
+            Next
+        End If
+
+        If sectors > 14 Then
+            exclInfo = Nothing
+            exclInfo.IsGroupCaption = False
+            exclInfo.Caption = Languages.GetText("{1002,16008}")
+            exclInfo.Status = Format((sectors - 14), "### ### ### ### ##0").Trim
+            exclInfo.StatusColor = Color.Black
+            exclInfo.SignState = -1
+            exclList.Add(exclInfo)
+        End If
+
+        exclInfo = Nothing
+        exclInfo.IsGroupCaption = True
+        If mask = "*free_ships_search*" Then
+            exclInfo.Caption = Languages.GetText("{30139,2}:")
+        ElseIf mask = "*free_agents_search*" Then
+            exclInfo.Caption = Languages.GetText("{1001,12817}:")
+        Else
+            exclInfo.Caption = Languages.GetText("{1001,3223}:")
+        End If
+        exclInfo.Status = Format(total, "### ### ### ### ##0").Trim
+        exclInfo.StatusColor = Color.Black
+        exclInfo.SignState = 19
+        exclList.Add(exclInfo, , 1)
+
+        Return exclList
+    End Function
+
+    ''' <summary>
     ''' Walks every zone of the sector and adds each station to the player or NPC collection,
     ''' creating either one only when needed. It returns how many stations were added in this call,
     ''' not the collections' totals.

@@ -957,4 +957,67 @@ Partial Module module_map
         Next
         Return True
     End Function
+
+    ''' <summary>
+    ''' Parses the sector macros into mSectors through parse_Sectors, then those of each
+    ''' extension. Runs after load_Zones, because sectors take their zones from mZones. Only the
+    ''' base sector count decides success.
+    ''' </summary>
+    Private Function load_Sectors() As Boolean
+        Dim macroFile As Object = main.data_GetMacroFiles("cluster_*_sector*_macro")(1)
+        Dim file As data_File = data_GetDataFile(macroFile.path)
+        Dim rules As New xml_rules("macro")
+        Dim count As Integer
+
+        With rules
+            .SkipNodes = New String() {"properties.controls"}
+            .Collector = New String() {"connections", "connections.connection.offset"}
+        End With
+        count = 0
+        parse_Sectors(parse_xml_data(data_GetData(file, True), rules, Nothing), count)
+        If count = 0 Then Return False
+
+        For Each extension As ext.Extension In ext.Extensions
+            Dim files As Collection = ext.Extension_Get_Files(extension.Id, "maps\xu_ep2_universe", "sectors")
+            If files IsNot Nothing Then
+                For Each extensionFile As data_File In files
+                    parse_Sectors(parse_xml_data(data_GetData(extensionFile, True), rules, Nothing), count)
+                Next
+            End If
+        Next
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Parses the cluster macros into mClusters through parse_Clusters, then those of each
+    ''' extension, whose clusters carry the extension's id as their patch. Runs after load_Sectors
+    ''' and load_Sechighways, whose macros the clusters place. Only the base cluster count decides
+    ''' success.
+    ''' </summary>
+    Private Function load_Clusters() As Boolean
+        Dim macroFile As Object = main.data_GetMacroFiles("cluster_*_macro")(1)
+        Dim file As data_File = data_GetDataFile(macroFile.path)
+        Dim rules As New xml_rules("macro")
+        Dim count As Long
+
+        ' The entry and exit points of a highway are both read, so the connections inside a
+        ' connection's macro are collected as well.
+        With rules
+            .SkipNodes = New String() {"properties.controls"}
+            .Collector = New String() {"connections", "connections.connection.offset", "connections.connection.macro.connections"}
+        End With
+        count = 0
+        parse_Clusters(parse_xml_data(data_GetData(file, True), rules, Nothing), count)
+        If count = 0 Then Return False
+
+        For Each extension As ext.Extension In ext.Extensions
+            Dim files As Collection = ext.Extension_Get_Files(extension.Id, "maps\xu_ep2_universe", "clusters")
+            If files IsNot Nothing Then
+                For Each extensionFile As data_File In files
+                    parse_Clusters(parse_xml_data(data_GetData(extensionFile, True), rules, Nothing), count, extension.Id)
+                Next
+            End If
+        Next
+        Return True
+    End Function
 End Module

@@ -1758,7 +1758,7 @@ Module module_military
 
 			Dim tagAccess As Boolean = True
 
-			For Each filter In tags_filtered
+			For Each filter As String In tags_filtered
 
 				Dim filter_ As String = filter
 

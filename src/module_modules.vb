@@ -582,8 +582,9 @@ Module module_modules
                 End SyncLock
             Else
                 ' Untagged modules are kept only as plain macros for later GetMacro-style lookups.
-                ' The first definition wins, so later duplicates are ignored.
-                SyncLock mSyncLock
+                ' The first definition wins, so later duplicates are ignored. The index is locked
+                ' as main.data_GetIndexFiles locks it while other tasks look files up in it.
+                SyncLock Macros
                     ' added macro to library
                     If Macros.Contains(ModuleMacro) = False Then Macros.Add(buildmodule, ModuleMacro)
                 End SyncLock
@@ -750,7 +751,7 @@ Module module_modules
     ''' Returns a sorted copy of the precomputed build balance. The clone keeps SortBalance from
     ''' reordering the node stored in the module.
     ''' </summary>
-    Public Function GetBuildBalance(moduleMacro As xml_node, sort As ui_draw.uiSortMethods) As xml_node
+    Public Function GetBuildBalance(moduleMacro As xml_node, Optional sort As ui_draw.uiSortMethods = ui_draw.uiSortMethods.None) As xml_node
 
         If moduleMacro Is Nothing Then Return Nothing
         Dim buildbalance As xml_node = moduleMacro("calculator.buildbalance").Clone
@@ -981,7 +982,7 @@ Module module_modules
     ''' comes from GetFabricProductionEffects_New, which covers hull, workforce and sunlight. The
     ''' queue amount comes from the connection's macro. Sorting is skipped when sort is None.
     ''' </summary>
-    Public Function GetProductionModuleBalance(station As xml_node, fabric As xml_node, sort As ui_draw.uiSortMethods, Optional time As Single = 0) As Collection
+    Public Function GetProductionModuleBalance(station As xml_node, fabric As xml_node, Optional sort As ui_draw.uiSortMethods = ui_draw.uiSortMethods.None, Optional time As Single = 0) As Collection
 
         If station Is Nothing Or fabric Is Nothing Then Return Nothing
 
@@ -1547,7 +1548,7 @@ Module module_modules
     ''' Returns a sorted copy of the stored dock entries, or Nothing when SetDockParts never ran on
     ''' this module.
     ''' </summary>
-    Public Function GetDockParts(dockMacro As xml_node, sort As ui_draw.uiSortMethods) As Collection
+    Public Function GetDockParts(dockMacro As xml_node, Optional sort As ui_draw.uiSortMethods = ui_draw.uiSortMethods.None) As Collection
 
         If dockMacro Is Nothing Then Return Nothing
         If dockMacro("calculator.docks") Is Nothing Then Return Nothing
@@ -1777,7 +1778,7 @@ Module module_modules
     ''' Returns a sorted copy of the stored defence entries, or Nothing when SetDefenceParts never
     ''' ran on this module.
     ''' </summary>
-    Public Function GetDefenceParts(defenceMacro As xml_node, sort As ui_draw.uiSortMethods) As Collection
+    Public Function GetDefenceParts(defenceMacro As xml_node, Optional sort As ui_draw.uiSortMethods = ui_draw.uiSortMethods.None) As Collection
 
         If defenceMacro Is Nothing Then Return Nothing
         If defenceMacro("calculator.defences") Is Nothing Then Return Nothing

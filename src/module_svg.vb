@@ -219,6 +219,10 @@ End Class
 <Serializable>
 Public Class svg_line
 
+    ''' <summary>
+    ''' Always Nothing: a line has no fill, but uiDRAW_SVG reads Fill of every item.
+    ''' </summary>
+    Public Fill As String
     Public Stroke As String
     Public StrokeWidth As Single
     Public X1 As Single

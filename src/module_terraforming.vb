@@ -80,7 +80,7 @@ Module module_terraforming
           ' When sorting by name, the id is appended so that equal translated names still give
           ' distinct keys, e.g. name "Alpha" with id "a1" gives "Alpha_a1". A repeated id within
           ' one group makes SortedList.Add throw.
-          If ui_draw.uiSORT_METHOD = ui_draw.uiSORT_METHODS.NAME Then
+          If ui_draw.uiSORT_METHOD = ui_draw.uiSortMethods.Name Then
             k = Languages.GetText(project("name")) & "_" & k
           End If
           ts.Add(k, project)
@@ -96,7 +96,7 @@ Module module_terraforming
         End If
       Next
 
-      If ui_draw.uiSORT_METHOD = ui_draw.uiSORT_METHODS.NAME Then
+      If ui_draw.uiSORT_METHOD = ui_draw.uiSortMethods.Name Then
         ' gi is reused only as the sort key; group_item already carries the real id.
         gi = Languages.GetText(Group("name")) & "_" & Group("id")
       End If

@@ -340,7 +340,7 @@ Module module_ware
                         'Sort groups names:
                         Dim name As String = wareGroup("id")
                         Select Case uiSORT_METHOD
-                            Case SortBy.name
+                            Case uiSortMethods.Name
                                 ' Appending the id keeps keys unique when translations coincide:
                                 ' two groups translated "Drones" with ids d1 and d2 give
                                 ' "Drones_d1" and "Drones_d2".
@@ -368,7 +368,7 @@ Module module_ware
             For Each item As xml_node In source
                 Dim name As String = item("id")
                 Select Case uiSORT_METHOD
-                    Case SortBy.name
+                    Case uiSortMethods.Name
                         name = Languages.GetText(item("name")) & "_" & item("id")
                 End Select
                 ' Uses the same key scheme as the groups. SortedDictionary.Add rejects a repeated

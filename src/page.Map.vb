@@ -14,15 +14,6 @@ Partial Public Class page_Map
     Private mRenderBuffer As Collection
 
 
-    'monitor if the map is in Sector view mode or Galaxy view state
-    'sector mode items have been drawn in map space at a scale of 0.8m per unit, the destination will be convert back to this scale from the new pre projected size in gslass space.
-    'galaxy mode items are drawn in map space at the scles used by the orginal engien which is held in gate/path destinations 
-    'galaxy items are converted 
-    ''' <summary>
-    ''' In Paint_Sectors this is a fraction of the visible clip size, not a metre scale. A sector
-    ''' whose width or height reaches 80% of the view switches to sector view.
-    ''' </summary>
-    Private Const sectorViewValue As Single = 0.8
 
     ''' <summary>
     ''' Lays out each sector of every non-hidden cluster in the render buffer. It returns True only

@@ -440,107 +440,91 @@ Partial Public Class page_ComplexProperies
         dy += rec.Height
     End Sub
 
-    ''' <summary>
-    ''' Draw group description
-    ''' </summary>
-    Private Sub Paint_Description(g As Graphics, dx As Integer, ByRef dy As Integer, item As xml_node, groupId As String)
-        ' The method exits, drawing nothing and leaving dy unchanged, when there is no node or no
-        ' group id.
-        If item Is Nothing Or groupId Is Nothing Then Exit Sub
+  Private Sub Paint_Description(ByVal g As Graphics, ByVal dx As Integer, ByRef dy As Integer, ByVal item As xml_node, ByVal groupId As String)
 
-        Dim fontBrush As New SolidBrush(mForeColor)
-        Dim linePen As New Pen(Color.LightGray, 1)
-        Dim rec As New Rectangle
+    If item Is Nothing Or groupId Is Nothing Then Exit Sub
+    Dim textBrush As New SolidBrush(mForeColor)
+    Dim backBrush As New Pen(Color.LightGray, 1)
 
-        'Draw group description
-        Dim text As String = item("note")
-        If text Is Nothing Then
-            text = Languages.GetText("{20006,102}")
-            fontBrush.Color = Color.LightGray
+    ' Draw group caption
+    Dim rect As New Rectangle()
+    Dim note As String = item("note")
+    ' A missing note is replaced by placeholder text drawn in light gray.
+    If note Is Nothing Then
+      note = Languages.GetText("{20006,102}")
+      textBrush.Color = Color.LightGray
+    End If
+
+    If Not note Is Nothing Then
+      rect = uiGetRectangle(dx, dy, g.VisibleClipBounds.Width - dx - 5, uiSIZE_GROUP_HEIGHT)
+      Dim uiSortBy As String() = Nothing
+
+      ' Check group state
+      Dim collapsed As Boolean = True
+      ' The note group keeps its state in mGroupsState and builds a fresh uiGROUP on every paint.
+      ' SetGroup runs only the first time.
+      If mGroupsState.Contains(groupId) Then collapsed = mGroupsState(groupId).state Else Me.SetGroup(groupId, collapsed)
+      Dim ug As uiGROUP = New uiGROUP(groupId, collapsed)
+
+      If Not RectangleF.Intersect(g.VisibleClipBounds, rect).IsEmpty Then
+
+        If Not collapsed Then uiSortBy = New String() {"button_edit"}
+        Dim trackedItems_caption As uiTRACKED_ITEM() =
+                    uiDraw_GroupCaption(True, Languages.GetText("{1001,2404}"), , ug.Collapsed, g, rect, uiF_BOLD, mGroupBackColor, mForeColor,
+                                        False, True, uiSortBy, )
+
+        For Each ti As uiTRACKED_ITEM In trackedItems_caption
+          Select Case ti.Style
+            Case uiSTYLES_TRACKED_ITEM.GroupCollapser
+              ' The collapser is tagged with this paint's uiGROUP, not with an mGroups entry as in
+              ' the other sections.
+              ti.Tag = ug
+              Me.mTrackedItems.Add(ti)
+            Case uiSTYLES_TRACKED_ITEM.GroupColumn, uiSTYLES_TRACKED_ITEM.Text
+              If ti.Tip.Length Then
+                ti.tooltip = New ToolTip
+                Me.mTrackedItems.Add(ti)
+              End If
+            Case uiSTYLES_TRACKED_ITEM.SVGButton
+              ti.Tag = New Object() {ti.Tag, New Object() {"note", item}}
+              ti.Tip = Languages.GetText("{1001,3105}: {1001,2404}").Trim
+              ti.tooltip = New ToolTip
+              ti.BackColor = mBackColor
+              Me.mTrackedItems.Add(ti)
+            Case uiSTYLES_TRACKED_ITEM.CheckBox ' Do not need this style here
+          End Select
+        Next
+      End If
+
+      dy += rect.Height
+
+      If Not ug.Collapsed Then
+        ' The width is inset by one more cell height to match the indented text start.
+        Dim availableWidth As Integer = g.VisibleClipBounds.Width - dx - 5 - uiSIZE_CELL_HEIGHT
+        ' Measuring with a wrap width lets the height grow with the number of wrapped lines.
+        Dim sizeF As SizeF = g.MeasureString(note, uiF_NORMAL, availableWidth, uiSF_LEFT)
+        ' Fix plus one rounds the measured height up. For example, 37.6 gives 38.
+        rect = uiGetRectangle(dx + uiSIZE_CELL_HEIGHT, dy, availableWidth, Fix(sizeF.Height) + 1)
+
+        If Not RectangleF.Intersect(g.VisibleClipBounds, rect).IsEmpty Then
+
+          g.DrawString(note, uiF_NORMAL, textBrush, rect, uiSF_LEFT)
+          ' The separator sits one cell height below the top, under the first text line.
+          g.DrawLine(backBrush, rect.X, rect.Y + uiSIZE_CELL_HEIGHT + 1,
+                     rect.X + rect.Width, rect.Y + uiSIZE_CELL_HEIGHT + 1)
         End If
 
-        If Not text Is Nothing Then
-            rec = uiGetRectangle(dx, dy, CInt(g.VisibleClipBounds.Width - dx - 5), uiSIZE_GROUP_HEIGHT)
+        ' Three extra pixels separate the note from whatever is drawn next.
+        dy += rect.Height + 3
+      End If
+    End If
 
-            Dim buttons() As String = Nothing
-            ' The description group defaults to collapsed. Its state comes from mGroupsState, and
-            ' only a missing state is registered through SetGroup.
-            Dim toggle As Boolean = True
-            If mGroupsState.Contains(groupId) Then
-                toggle = mGroupsState(groupId).state
-            Else
-                SetGroup(groupId, toggle, True)
-            End If
+    ' The early exit above happens before these are created, so every created brush and pen
+    ' reaches this point.
+    textBrush.Dispose()
+    backBrush.Dispose()
 
-            ' A fresh uiGROUP is built on each paint and attached to the collapser, which then
-            ' toggles this id.
-            Dim group As New uiGROUP(groupId, toggle, Nothing, Nothing)
-            If Not RectangleF.Intersect(g.VisibleClipBounds, rec).IsEmpty Then
-                ' The edit button appears only while the description is expanded.
-                If Not toggle Then buttons = {"button_edit"}
-                'DrawGroupTitle
-                Dim items As uiTRACKED_ITEM() =
-                    uiDraw_GroupCaption(True, Languages.GetText("{1001,2404}"), Nothing, group.Collapsed, g, rec, uiF_BOLD, mGroupBackColor, mForeColor, False, True, buttons, False, False, False, uiSTYLES_STATE_ICON.NONE, Nothing, Nothing)
-
-                For Each _item In items
-                    Select Case _item.Style
-                        Case uiSTYLES_TRACKED_ITEM.CheckBox
-                            Continue For
-
-                        Case uiSTYLES_TRACKED_ITEM.GroupCollapser 'Group Collapser 
-                            _item.Tag = group
-                            mTrackedItems.Add(_item)
-
-                        Case uiSTYLES_TRACKED_ITEM.GroupColumn, uiSTYLES_TRACKED_ITEM.Text
-                            If _item.Tip.Length = 0 Then Continue For
-                            _item.ToolTip = New ToolTip
-                            mTrackedItems.Add(_item)
-
-                        Case uiSTYLES_TRACKED_ITEM.SVGButton
-
-                            ' The edit button's tag pairs its original tag with a "note" flag and
-                            ' the node. The handler can then edit that node's note.
-                            Dim flag() As Object = {"note", item}
-                            _item.Tag = {_item.Tag, flag}
-                            _item.Tip = Languages.GetText("{1001,3105}: {1001,2404}").Trim
-                            _item.ToolTip = New ToolTip
-                            _item.BackColor = mBackColor
-                            mTrackedItems.Add(_item)
-                    End Select
-                Next
-            End If
-
-            'Next group
-            dy += rec.Height
-
-            ' The expanded body wraps the text to the width left after indenting by one cell
-            ' height.
-            If Not group.Collapsed Then
-                Dim width As Integer = CInt(g.VisibleClipBounds.Width - dx - 5 - uiSIZE_CELL_HEIGHT)
-                'Draw group description
-                Dim area As SizeF = g.MeasureString(text, uiF_NORMAL, width, uiSF_LEFT)
-
-                ' The body height is the measured height, truncated, plus one pixel. For example,
-                ' a measured 41.7 becomes 42.
-                rec = uiGetRectangle(dx + uiSIZE_CELL_HEIGHT, dy, width, CInt(Fix(area.Height) + 1))
-
-                If Not RectangleF.Intersect(g.VisibleClipBounds, rec).IsEmpty Then
-                    g.DrawString(text, uiF_NORMAL, fontBrush, rec, uiSF_LEFT)
-                    ' A light separator is drawn one pixel below the first cell height of the text
-                    ' block.
-                    g.DrawLine(linePen, rec.X, rec.Y + uiSIZE_CELL_HEIGHT + 1, rec.X + rec.Width, rec.Y + uiSIZE_CELL_HEIGHT + 1)
-                End If
-                'Next group
-                dy += rec.Height + 3
-            End If
-        End If
-
-        ' The brush and pen are created for each call and released here on every path that reaches
-        ' this point.
-        fontBrush.Dispose()
-        linePen.Dispose()
-
-    End Sub
+  End Sub
 
 
 End Class

@@ -404,7 +404,7 @@ Public Class page_FactionList : Inherits ui_Page_Template
             mItemForSearch = New SearchingGroupItem(factionId)
             For Each XItem In mGroups
                 ' Searching stops at the first group that reports it held and expanded the target.
-                If TypeOf XItem Is uiGROUP Then XFounded = CType(XItem, uiGROUP).ExpandItemGroup(factionId, Nothing, Nothing)
+                If TypeOf XItem Is uiGROUP Then XFounded = CType(XItem, uiGROUP).ExpandItemGroup(factionId, Nothing, "id")
                 If XFounded Then Exit For
             Next
             '

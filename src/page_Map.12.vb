@@ -241,58 +241,54 @@ Partial Public Class page_Map
 
     End Sub
 
-    ''' <summary>
-    ''' Draws a black bar with the ship icon (when its SVG is loaded), the bold ship code
-    ''' right-aligned and the name filling the space between them. Without a code, the name uses
-    ''' the full bar width after the icon.
-    ''' </summary>
     Private Sub Paint_Ship_Caption(g As Graphics, dx As Integer, ByRef dy As Integer, ship As xml_node)
-        Dim ship_node As xml_node = ShipInfo(ship)("properties")
-        If ship_node IsNot Nothing Then
-            Dim r As Rectangle
+        Dim product As xml_node = ShipInfo(ship).Item("properties")
 
-            Dim brush As New SolidBrush(Color.Black)
+        If Not product Is Nothing Then
 
-            'background
-            r = uiGetRectangle(0, 0, mStationInfoWidth, uiSIZE_CELL_HEIGHT + 1)
-            g.FillRectangle(brush, r)
+            'Очищаем прямоугольную область.
+            Dim rect As New Rectangle
+            'Кисть для очистки фона.
+            Dim b As New SolidBrush(Color.Black)
+            ' The header row is cleared one pixel taller than a cell so that content painted
+            ' earlier does not show through the caption.
+            rect = uiGetRectangle(0, 0, mStationInfoWidth, uiSIZE_CELL_HEIGHT + 1)
+            g.FillRectangle(b, rect)
 
-            'icon
-            If SVGImages.Contains(ship_node("icon")) Then
-                r = uiGetRectangle(dx, dy, uiSIZE_CELL_HEIGHT - 2, uiSIZE_CELL_HEIGHT - 2)
-                Dim svg As svg
-                svg = SVGImages(ship_node("icon"))
-                uiDRAW_SVG(True, svg, ImageLayout.Zoom, g, r, mBackColor, ship_node("nameColor"), False, Nothing, 0, False, "black")
+
+            'Изображение товара.
+            If SVGImages.Contains(product.Item("icon")) Then
+                rect = uiGetRectangle(dx, dy, uiSIZE_CELL_HEIGHT - 2, uiSIZE_CELL_HEIGHT - 2)
+                uiDRAW_SVG(True, DirectCast(SVGImages(product.Item("icon")), svg), ImageLayout.Zoom, g, rect, mBackColor, product.Item("nameColor"), False, Nothing, 0.0F, False, New String() {"black"})
             End If
 
-            'background
-            r = uiGetRectangle(dx + uiSIZE_CELL_HEIGHT, dy, mStationInfoWidth + 2 - uiSIZE_CELL_HEIGHT, uiSIZE_CELL_HEIGHT + 1)
-            g.FillRectangle(brush, r)
-            'ID
-            Dim text As String
-            If ship("code") IsNot Nothing Then
-                text = ship("code")
-                Dim textwidth = g.MeasureString(text, uiF_BOLD).Width + 1
-                ' The code is right-aligned 2 pixels in from the panel edge; the name
-                ' rectangle is then narrowed to end where the code begins.
-                r = uiGetRectangle(mStationInfoWidth - textwidth - 2, dy, textwidth, uiSIZE_CELL_HEIGHT)
-                uiDRAW_Text(text, g, r, ship_node("nameColor"), Color.Transparent, uiF_BOLD, uiSF_RIGHT, False, False)
+            'Прямоугольник текста ID.
+            rect = uiGetRectangle(dx + uiSIZE_CELL_HEIGHT, dy, mStationInfoWidth + 2 - uiSIZE_CELL_HEIGHT, uiSIZE_CELL_HEIGHT + 1)
+            g.FillRectangle(b, rect)
 
-                r.X = dx + uiSIZE_CELL_HEIGHT
-                r.Width = CInt(mStationInfoWidth - textwidth - uiSIZE_CELL_HEIGHT - 2)
+            'ID/КОД корабля.
+            If Not ship.Item("code") Is Nothing Then
+                Dim txt As String = ship.Item("code")
+                Dim txtW As Single = (g.MeasureString(txt, uiF_BOLD).Width) + 1
+                rect = uiGetRectangle(mStationInfoWidth - txtW - 2, dy, txtW, uiSIZE_CELL_HEIGHT)
+                uiDRAW_Text(txt, g, rect, product.Item("nameColor"), Color.Transparent, uiF_BOLD, uiSF_RIGHT, False, False)
+                rect.X = dx + uiSIZE_CELL_HEIGHT
+                ' The name then takes only the space left of the ID, so the two never overlap.
+                ' Without a code, the name uses the rectangle set above.
+                rect.Width = mStationInfoWidth - txtW - uiSIZE_CELL_HEIGHT - 2
             End If
 
-            text = ship_node("name")
-            uiDRAW_Text(text, g, r, ship_node("nameColor"), Color.Transparent, uiF_BOLD, uiSF_LEFT, False, False)
+            'Название производимого товара.
+            uiDRAW_Text(product.Item("name"), g, rect, product.Item("nameColor"), Color.Transparent, uiF_BOLD, uiSF_LEFT, False, False)
 
-            'text
-            dy = dy + uiSIZE_CELL_HEIGHT + 3
-            brush.Dispose()
-            ' Drawn at dy - 4 to sit just under the caption bar; dy itself goes back to the
-            ' caller and is discarded.
+            'Сдвигаем курсор.
+            dy += uiSIZE_CELL_HEIGHT + 3
+            b.Dispose()
+
+            'Разделитель.
             Paint_Separator(g, dx, dy - 4)
-        End If
 
+        End If
     End Sub
 
     ''' <summary>

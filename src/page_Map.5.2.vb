@@ -4,6 +4,15 @@ Imports X4Builder.page_Map
 Partial Public Class page_Map
     Inherits ui_Page_Template
 
+    'monitor if the map is in Sector view mode or Galaxy view state
+    'sector mode items have been drawn in map space at a scale of 0.8m per unit, the destination will be convert back to this scale from the new pre projected size in gslass space.
+    'galaxy mode items are drawn in map space at the scles used by the orginal engien which is held in gate/path destinations 
+    'galaxy items are converted 
+    ''' <summary>
+    ''' In Paint_Sectors this is a fraction of the visible clip size, not a metre scale. A sector
+    ''' whose width or height reaches 80% of the view switches to sector view.
+    ''' </summary>
+    Private Const sectorViewValue As Single = 0.8
 
     Private Function Paint_Sectors(ByVal g As Graphics, ByVal galaxy As xml_node) As Boolean
         Dim rect As Rectangle

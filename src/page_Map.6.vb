@@ -59,7 +59,7 @@ Partial Public Class page_Map
         Dim yos As Single = sh_max / 2
         Dim xoc As Single = cw_max / 2
         Dim yoc As Single = ch_max / 2
-        ' Scale-dependent value handed only to Paint_System_Borders.
+        ' Scale-dependent pen width handed to Paint_System_Borders and Paint_Highways.
         Dim dpd As Single = 1.5 * map_scale
 
         mRenderClusterSize = mw * 2
@@ -312,7 +312,7 @@ Partial Public Class page_Map
         Dim path_layerHighway As New RenderPaths
         ' Highways are computed on a separate task while the sector loop below runs. It is
         ' joined by t.Wait before its layer is stored.
-        Dim t As System.Threading.Tasks.Task = New Threading.Tasks.Task(Sub() Paint_Highways(g, galaxy, path_layerHighway))
+        Dim t As System.Threading.Tasks.Task = New Threading.Tasks.Task(Sub() Paint_Highways(path_layerHighway, galaxy, dpd))
         t.Start()
 
         Dim sw_dbg As New Stopwatch

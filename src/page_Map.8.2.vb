@@ -630,26 +630,25 @@ Partial Public Class page_Map
         Return res
     End Function
 
-    Private Function GetStationToolTipExclamations(station As xml_node) As Collection
+    ''' <summary>
+    ''' Stations have no search branch. In analysis mode, a station without a "calculator.balance"
+    ''' node falls back to the normal station exclamations.
+    ''' </summary>
+    Private Function GetStationToolTipExclamations(station As xml_node) As Microsoft.VisualBasic.Collection
         If station Is Nothing Then Return Nothing
-        Dim res As Collection = Nothing
-
-        ' Stations have no search mode. Analysis needs calculator.balance; without it, the default
-        ' station set is used.
-        If mSettingsAnalize And Not mAnalizedWareId Is Nothing Then
+        Dim exclamations As Microsoft.VisualBasic.Collection = Nothing
+        If mSettingsAnalize And mAnalizedWareId IsNot Nothing Then
             If station("calculator.balance") IsNot Nothing Then
-                res = GetStationAnalizeExclamation(station, mAnalizedWareId, mSettingsTradeRelation, mRelations)
+                exclamations = GetStationAnalizeExclamation(station, mAnalizedWareId, mSettingsTradeRelation, mRelations, mSettingsAnalyzeOffers)
             Else
-                res = GetStationExclamations(station, True, True, True, True, False)
+                exclamations = GetStationExclamations(station, True, True, True, True, False)
             End If
         ElseIf mTooltipBalanceMode Then
-            ' добавляем в вывод показ потребностей
-            res = GetStationBalanceExclamations(station)
+            exclamations = GetStationBalanceExclamations(station)
         Else
-            res = GetStationExclamations(station, True, True, True, True, False)
+            Return GetStationExclamations(station, True, True, True, True, False)
         End If
-
-        Return res
+        Return exclamations
     End Function
 
 End Class

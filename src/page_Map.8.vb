@@ -1468,4 +1468,53 @@ Partial Public Class page_Map
 
 	End Sub
 
+	''' <summary>
+	''' Lays out one ship of a zone in sector full view; Paint_Sector runs it on a task per ship and
+	''' draws the results itself. The ship's zone and sector give the same layout that Paint_Sector
+	''' uses for stations and objects. Returns Nothing for a ship that is not drawn (not in space,
+	''' or left out by the search); otherwise found by the search, highlighted, icon, icon
+	''' rectangle, colour, rotation, plane point x and y, height, shift x and y, and the ship.
+	''' </summary>
+	Private Function Paint_Ship_SectorView(state As Object) As Object
+		Dim ship As xml_node = state
+		If ship Is Nothing OrElse ship("connection") <> "space" Then Return Nothing
+		If mSearchEnabled AndAlso ship("map.search.enabled") = 0 Then Return Nothing
+		Dim zone As xml_node = ship("parent")
+		If zone Is Nothing OrElse zone("parent") Is Nothing Then Return Nothing
+		Dim sector As xml_node = zone("parent")
+
+		Dim iconScale As Single = GetSectorScale(sector) / 400
+		If iconScale < 1 Then iconScale = 1
+		If iconScale > 2 Then iconScale = 2
+		Dim iconSize As Integer = 40 / iconScale
+
+		Dim scaleSector As Single = GetSectorFullViewScale(sector)
+		Dim sectorSize As Size = sector("map.size")
+		Dim scaleRect As RectangleF = sector("map.sizeRect")
+		Dim offsetSectorX As Integer = ((-sectorSize.Width / 2) - scaleRect.X) / scaleSector
+		Dim offsetSectorY As Integer = ((-sectorSize.Height / 2) - scaleRect.Y) / scaleSector
+		offsetSectorX = sector("map.x") + mMouseMoveOffsetX + offsetSectorX
+		offsetSectorY = sector("map.y") + mMouseMoveOffsetY - offsetSectorY
+		Dim scaleStiationSize As Single = 1.0F / scaleSector
+
+		Dim objectCenterX As Single = offsetSectorX + (zone("offset.position.x") + ship("offset.position.x")) * scaleStiationSize
+		Dim objectCenterY As Single = offsetSectorY - (zone("offset.position.z") + ship("offset.position.z")) * scaleStiationSize
+		Dim objectChangeZ As Single = (zone("offset.position.y") + ship("offset.position.y")) * scaleStiationSize * -0.0016666
+		Dim objectChange() As Single = {0, 0}
+		Dim shipRect As New Rectangle(objectCenterX - iconSize / 2, objectCenterY - iconSize / 2, iconSize, iconSize)
+		If objectChangeZ <> 0 Then
+			objectChange = GetEclipticOffset(objectCenterX, objectCenterY, objectChangeZ, Container.ClientRectangle.Width / 2, Container.ClientRectangle.Height / 2)
+			shipRect.Offset(objectChange(0), objectChange(1))
+		End If
+
+		Dim svgImage As svg = GetShipIconSVG(ship)
+		If svgImage Is Nothing Then svgImage = SVGImages("unknown")
+		Dim found As Boolean = mSearchEnabled AndAlso ship("map.search.enabled") = 1
+		Dim highlighted As Boolean = mHighlightObject IsNot Nothing AndAlso mHighlightObject Is ship
+		Dim rotation As Single = ship("offset.position.yaw")
+
+		Return New Object() {found, highlighted, svgImage, shipRect, GetFactionColor(ship("owner")), rotation,
+							 objectCenterX, objectCenterY, objectChangeZ, objectChange(0), objectChange(1), ship}
+	End Function
+
 End Class

@@ -433,24 +433,25 @@ Partial Public Class page_Map
         End If
         Return exclamations
     End Function
-    ''' <summary>
-    ''' Stations have no search branch. In analysis mode, a station without a "calculator.balance"
-    ''' node falls back to the normal station exclamations.
-    ''' </summary>
-    Private Function GetStationToolTipExclamations(station As xml_node) As Microsoft.VisualBasic.Collection
+    Private Function GetStationToolTipExclamations(station As xml_node) As Collection
         If station Is Nothing Then Return Nothing
-        Dim exclamations As Microsoft.VisualBasic.Collection = Nothing
-        If mSettingsAnalize And mAnalizedWareId IsNot Nothing Then
+        Dim res As Collection = Nothing
+
+        ' Stations have no search mode. Analysis needs calculator.balance; without it, the default
+        ' station set is used.
+        If mSettingsAnalize And Not mAnalizedWareId Is Nothing Then
             If station("calculator.balance") IsNot Nothing Then
-                exclamations = GetStationAnalizeExclamation(station, mAnalizedWareId, mSettingsTradeRelation, mRelations, mSettingsAnalyzeOffers)
+                res = GetStationAnalizeExclamation(station, mAnalizedWareId, mSettingsTradeRelation, mRelations)
             Else
-                exclamations = GetStationExclamations(station, True, True, True, True, False)
+                res = GetStationExclamations(station, True, True, True, True, False)
             End If
         ElseIf mTooltipBalanceMode Then
-            exclamations = GetStationBalanceExclamations(station)
+            ' добавляем в вывод показ потребностей
+            res = GetStationBalanceExclamations(station)
         Else
-            Return GetStationExclamations(station, True, True, True, True, False)
+            res = GetStationExclamations(station, True, True, True, True, False)
         End If
-        Return exclamations
+
+        Return res
     End Function
 End Class

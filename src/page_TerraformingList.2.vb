@@ -84,7 +84,7 @@ Partial Class page_TerraformingList
     Dim ti As uiTRACKED_ITEM() = Nothing
     Dim r As Rectangle = uiGetRectangle(dx, dy, 1, uiSIZE_GROUP_HEIGHT)
     ' The group is registered even when its caption lies off screen.
-    SetGroup(group.Tag.Name, group.Collapsed, False)
+    SetGroup(group.Id, group.Collapsed, False)
     If Not RectangleF.Intersect(g.VisibleClipBounds, r).IsEmpty Then
       r.Width = g.VisibleClipBounds.Width - dx - 5
       Dim t = Languages.GetText(group.Tag("name")).Trim & " (" & group.Items.Count & ")"

@@ -343,7 +343,7 @@ Public Class page_WareList
                 If TypeOf item Is uiGROUP Then
                     ' Only the first top-level group that expands to contain the ware is opened;
                     ' the loop stops there.
-                    found = CType(item, uiGROUP).ExpandItemGroup(wareId, Nothing, Nothing)
+                    found = CType(item, uiGROUP).ExpandItemGroup(wareId, Nothing, "id")
                 End If
                 If found Then : Exit For
                 End If

@@ -374,7 +374,7 @@ Public Module ui_draw
     ''' Draws a 12 px box, vertically centred at the left of rect. Only that box is returned as
     ''' TrackRect. The disabled border colour overrides the hover colour.
     ''' </summary>
-    Public Function uiDRAW_Checkbox(enabled As Boolean, checked As Boolean, g As Graphics, rect As Rectangle, backColor As Color, mouseOver As Boolean) As uiTRACKED_ITEM
+    Public Function uiDRAW_Checkbox(enabled As Boolean, checked As Boolean, g As Graphics, rect As Rectangle, backColor As Color, Optional mouseOver As Boolean = False) As uiTRACKED_ITEM
         ' Rectangle.IsEmpty is true only when position and size are all zero. A zero-width
         ' rectangle at a non-zero position is still drawn. The other draw routines use the same
         ' guard.
@@ -456,7 +456,7 @@ Public Module ui_draw
     ''' hover. When expanded it shows a filled corner triangle in the border colour, or in HotTrack
     ''' on hover.
     ''' </summary>
-    Public Function uiDRAW_Collapser(enabled As Boolean, collaped As Boolean, g As Graphics, rect As Rectangle, backColor As Color, mouseOver As Boolean) As uiTRACKED_ITEM
+    Public Function uiDRAW_Collapser(enabled As Boolean, collaped As Boolean, g As Graphics, rect As Rectangle, backColor As Color, Optional mouseOver As Boolean = False) As uiTRACKED_ITEM
 
         If g Is Nothing Or rect.IsEmpty Then Return Nothing
 
@@ -507,7 +507,7 @@ Public Module ui_draw
     ''' whatever width is left between the two.
     ''' </summary>
     Public Function uiDraw_GroupCaption(enabled As Boolean, name As String, columns() As uiGROUP_COLUMN, collapsed As Boolean,
-                                        g As Graphics, rect As Rectangle, font As Font, backColor As Color, foreColor As Color, mouseOver As Boolean,
+                                        g As Graphics, rect As Rectangle, font As Font, backColor As Color, foreColor As Color, Optional mouseOver As Boolean = False,
                                         Optional hideColumns As Boolean = True, Optional buttons() As String = Nothing, Optional selected As Boolean = False,
                                         Optional checkBox As Boolean = False, Optional ByVal checked As Boolean = False,
                                         Optional sign As uiSTYLES_STATE_ICON = uiSTYLES_STATE_ICON.NONE, Optional shipParams As Object = Nothing,

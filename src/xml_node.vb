@@ -74,7 +74,7 @@
             _node.Nodes = New Collection
             If nodes Then
                 For Each item As Object In mNodes
-                    If item.Name <> "analyzer" Then
+                    If TypeOf item Is xml_node AndAlso item.Name <> "analyzer" Then
                         If item IsNot Nothing AndAlso TypeOf item Is xml_node Then
                             Dim fixedname As String = Nothing
                             If item("name") IsNot Nothing Then
@@ -165,7 +165,7 @@
     End Property
 
     ''' <summary>
-    ''' The name that most callers use for Value.
+    ''' The names that callers use for Value: Item by most, val, fv and Attribute by some pages.
     ''' </summary>
     Public Property Item(ByVal name As String) As Object
         Get
@@ -174,6 +174,27 @@
         Set(value As Object)
             Me.Value(name) = value
         End Set
+    End Property
+    Public Property val(ByVal name As String) As Object
+        Get
+            Return Value(name)
+        End Get
+        Set(value As Object)
+            Me.Value(name) = value
+        End Set
+    End Property
+    Public Property Attribute(ByVal name As String) As Object
+        Get
+            Return Value(name)
+        End Get
+        Set(value As Object)
+            Me.Value(name) = value
+        End Set
+    End Property
+    Public ReadOnly Property fv(ByVal name As String) As Object
+        Get
+            Return Value(name)
+        End Get
     End Property
 
     ''' <summary>
@@ -212,7 +233,7 @@
     ''' Removes Named Attributes
     ''' </summary>
     ''' <param name="attibs">unused attributes</param>
-    Public Sub RemoveAttributes(ByVal attibs() As String)
+    Public Sub RemoveAttributes(ByVal ParamArray attibs() As String)
         SyncLock mSyncLock
             If mAttributes.Count = 0 Then Exit Sub
             For Each value As String In attibs
@@ -227,7 +248,7 @@
     ''' </summary>
     ''' <param name="subnodesNames">unused subnodes</param>
     ''' <remarks>only subnodes of actual node are considered.</remarks>
-    Public Sub RemoveSubNodes(ByVal subnodesNames() As String)
+    Public Sub RemoveSubNodes(ByVal ParamArray subnodesNames() As String)
         SyncLock mSyncLock
             If mNodes.Count = 0 Then Exit Sub
             Dim cntr As Integer = 0

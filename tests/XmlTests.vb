@@ -16,4 +16,26 @@ Public Class XmlTests
         Assert.Null(root("missing.value"))
     End Sub
 
+    <Fact>
+    Public Sub ParsesEntriesWithCollectorsAndSkippedNodes()
+        Dim xml As String = "<wares><defaults><ware id=""d""/></defaults><ware id=""a"" price=""12""><production method=""x""/>" &
+                            "<production method=""y""/><icon/><owner faction=""f1""/><owner faction=""f2""/></ware><ware id=""b""/></wares>"
+        ' "defaults" is skipped where it stands outside the entries, ".icon" as a child of an entry.
+        Dim rules As New xml_rules("ware") With {.Collector = {""}, .SkipNodes = {"defaults", ".icon"}}
+        Dim wares As Collection = parse_xml_data(xml, rules)
+        Assert.Equal(2, wares.Count)
+        Dim a As xml_node = wares("a")
+        Assert.Equal(12L, a("price"))
+        ' Collected children stay apart; a path through several of them resolves to Nothing.
+        Assert.Equal(2, CType(a("production"), Collection).Count)
+        Assert.Null(a("production.method"))
+        Assert.Null(a("icon"))
+        Assert.False(wares.Contains("d"))
+
+        a.RemoveSubNodes("production", "owner")
+        Assert.Equal(0, a.Nodes.Count)
+        a.RemoveAttributes("id", "price")
+        Assert.Equal(0, a.Attributes.Count)
+    End Sub
+
 End Class

@@ -57,27 +57,11 @@ Namespace My.Resources
         End Property
         
         '''<summary>
-        '''  Looks up a localized string similar to [Base]
-        '''id = &quot;default&quot;
-        '''source = &quot;0001-remote&quot;
-        '''landmark = &quot;X4: Foundations&quot;
-        '''name = &quot;Default&quot;,&quot;DefaultDefault&quot;,&quot;VeryDefault&quot;
-        '''description = &quot;The original X4.&quot;,&quot;&quot;,&quot;&quot;
-        '''ID,NAME,TEXTID,MIN,MAX,MIN,MAX
-        ''',Loaded,,0,1,0,1
-        ''',TypeID,,286,3,286,3
-        ''',Version,,1,1
-        ''',RecoveryTime,,24,24
-        ''',Unknown1,,1,1
-        ''',Unknown12,,1,1
-        ''',Tutorial,,True,True
-        ''',Unknown14,,2000000000,2000000000
-        ''',Unknown15,,10000,10000
-        ''',EventCounters,,5000,5000
-        ''',CounterID,,,,,
-        ''',Val,,1,1,1,1
-        ''',Trigger1ID,,,,,
-        ''',Ind [rest of string was truncated]&quot;;.
+        '''  Looks up a localized string similar to &lt;!-- Templates of a new complex and a new station, and the groups of the module list. --&gt;
+        '''&lt;defaults&gt;
+        '''  &lt;complex class=&quot;complex&quot; name=&quot;Complex&quot;&gt;
+        '''    &lt;connections&gt;
+        ''' [rest of string was truncated]&quot;;.
         '''</summary>
         Friend ReadOnly Property complex_defaults() As String
             Get
@@ -86,7 +70,8 @@ Namespace My.Resources
         End Property
         
         '''<summary>
-        '''  Looks up a localized resource of type System.Byte[].
+        '''  Looks up a localized resource of type System.Byte[]. The resource file holds no such
+        '''  entry (DDS textures are decoded with the Pfim package), so this returns Nothing.
         '''</summary>
         Friend ReadOnly Property DDS_dll() As Byte()
             Get
@@ -185,17 +170,11 @@ Namespace My.Resources
         End Property
         
         '''<summary>
-        '''  Looks up a localized string similar to [Base]
-        '''id = &quot;default&quot;
-        '''source = &quot;0001-remote&quot;
-        '''landmark = &quot;X4: Foundations&quot;
-        '''name = &quot;Default&quot;
-        '''description = &quot;The original X4.&quot;
-        '''ID,LOADED,TYPEID,BLUEPRINT_EMP,FILTER_FACTION,FILTER_RACE,FILTER_SIZE_MAX,NAME,TEXTID,FACTION,FILTER_VERSION,FACTION0,FACTION1,FACTION2,FACTION3,FACTION4,FACTION5,FACTION6,FACTION7,FACTION8,FACTION9
-        '''engine_arg_spectator_01_mk1,,arguments,,,,,,100115801,,,,,,,,,,,,,
-        '''engine_arg_pilot_combat_01_mk1,,arguments,,,,,,100115831,,,,,,,,,,internally consistent;indicated;systematic;
-        '''engine_arg_pilot_combat_02_mk1,,arguments,,,,,,100115832,,,,,,,,,,descriptive;qualitative;assigned;
-        '''engine_arg_pilot_combat_03_mk1,,argumen [rest of string was truncated]&quot;;.
+        '''  Looks up a localized string similar to &lt;!-- Classes of equipment modifications (matched by the element names of libraries/equipmentmods)
+        '''     and their effects. negative: a rising value is bad; absolute: the value is an amount, not a
+        '''     factor; noncalc: the value is shown as it is, as a percentage. --&gt;
+        '''&lt;resources&gt;
+        ''' [rest of string was truncated]&quot;;.
         '''</summary>
         Friend ReadOnly Property equipmentmods_defaults() As String
             Get
@@ -204,21 +183,11 @@ Namespace My.Resources
         End Property
         
         '''<summary>
-        '''  Looks up a localized string similar to [Base]
-        '''id = &quot;default&quot;
-        '''source = &quot;0001-remote&quot;
-        '''landmark = &quot;X4: Foundations&quot;
-        '''name = &quot;Default&quot;
-        '''description = &quot;The original X4.&quot;
-        '''ID,Loaded,Safe,Type,UnitGroups
-        ''',connections/connection?/conditions/costs,Ware,Amount
-        '''cls_arg_knife_char_barman,,,,
-        ''',connections/connection/conditions/costs,ware_arg_knife_01_mk1,1
-        '''cls_arg_spectator_char_barman,,,,
-        ''',connections/connection/conditions/costs,ware_arg_spectator_01_mk1,1
-        '''cls_arg_worker_sci_char_barman,,,,
-        ''',connections/connection/conditions/costs,ware_arg_worker_sci_01_mk1,1
-        '''cls_arg_worker_tech_char_ba [rest of string was truncated]&quot;;.
+        '''  Looks up a localized string similar to &lt;!-- Groups of the military list, in the order of their index (an item joins the first group whose
+        '''     class matches and whose tags all stand in its slot tags; groups without tags head the groups
+        '''     that name them as top_group), turret group orders, and the column sets of the groups. --&gt;
+        '''&lt;defaults&gt;
+        ''' [rest of string was truncated]&quot;;.
         '''</summary>
         Friend ReadOnly Property military_defaults() As String
             Get
@@ -227,17 +196,11 @@ Namespace My.Resources
         End Property
         
         '''<summary>
-        '''  Looks up a localized string similar to [Base]
-        '''id = &quot;default&quot;
-        '''source = &quot;0001-remote&quot;
-        '''landmark = &quot;X4: Foundations&quot;
-        '''name = &quot;Default&quot;
-        '''description = &quot;The original X4.&quot;
-        '''ID,NAME,GROUP,LEVEL,BOARDING_DEFENCE,SKILLVARIATION,EXPERT_TRADER
-        ''',Personal. Spr,,6,0.9,7,True
-        '''Personal_02_Arg_M2_Dual_SysDef_r1,,--- Argon Prime - S&apos;a Cerberus Med Dock --- A,1,0.5,1,False
-        '''Personal_01_Arg_XL_PlanDef_r1,,--- Argon Prime - S&apos;a Cerberus Med Dock --- B,7,1,1,False
-        '''Personal_01_Arg_L_DefBig_r2,,--- Argon Prime  [rest of string was truncated]&quot;;.
+        '''  Looks up a localized string similar to &lt;!-- Skills shown for each crew post, keyed by the post id: base marks the post&#x27;s main skill
+        '''     (bold), skill marks the others (indented). Each skill id is a skill type of the savegame. --&gt;
+        '''&lt;defaults&gt;
+        '''  &lt;manager&gt;
+        ''' [rest of string was truncated]&quot;;.
         '''</summary>
         Friend ReadOnly Property npc_defaults() As String
             Get
@@ -246,15 +209,11 @@ Namespace My.Resources
         End Property
         
         '''<summary>
-        '''  Looks up a localized string similar to [Base]
-        '''id = &quot;default&quot;
-        '''source = &quot;0001-remote&quot;
-        '''landmark = &quot;X4: Foundations&quot;
-        '''name = &quot;Default&quot;
-        '''description = &quot;The original X4.&quot;
-        '''ID,LOADED,TYPEID,CROSSSECTION,COLLISIONFACTOR,HYDRODYNAMICFACTOR,DESC_ID,FACTION,MASS,NAME,NODROP,PERSONNEL,POSITIONINASSEMBLY,RACE,TEXTID,TYPE,VARIATION,VARIATIONGROUP,SECONDARY_GROUP
-        '''generic_dlc_black_templar_xs_fighter_01_a_macro,,class,3.095329129999989,0.138,100,801273,generic,2.5,GENERIC_2796594033,,5,98000,generic,801273,fighter,macro_common_a,4,911001U
-        '''ship_arg_s_fighter_01_a_m [rest of string was truncated]&quot;;.
+        '''  Looks up a localized string similar to &lt;!-- Names of the ship types, the size groups of the ship list and the subordinate assignments. --&gt;
+        '''&lt;defaults&gt;
+        '''  &lt;classes&gt;
+        '''    &lt;fighter name=&quot;Fighter&quot;/&gt;
+        ''' [rest of string was truncated]&quot;;.
         '''</summary>
         Friend ReadOnly Property ships_defaults() As String
             Get
@@ -263,20 +222,11 @@ Namespace My.Resources
         End Property
         
         '''<summary>
-        '''  Looks up a localized string similar to [Base]
-        '''id = &quot;default&quot;
-        '''source = &quot;0001-remote&quot;
-        '''landmark = &quot;X4: Foundations&quot;
-        '''name = &quot;Default&quot;
-        '''description = &quot;The original X4.&quot;
-        '''&lt;svg width=&quot;100%&quot; height=&quot;100%&quot; viewBox=&quot;0 0 190 190&quot; version=&quot;1.1&quot;
-        '''xmlns=&quot;http://www.w3.org/2000/svg&quot;
-        '''xmlns:xlink=&quot;http://www.w3.org/1999/xlink&quot; xml:space=&quot;preserve&quot;
-        '''xmlns:serif=&quot;http://www.serif.com/&quot; style=&quot;fill-rule:even-odd;clip-rule:evenodd;stroke-linejoin:round;stroke-miterlimit:2;&quot;&gt;
-        '''    &lt;g id=&quot;bg&quot; opacity=&quot;0&quot;&gt;
-        '''        &lt;path d=&quot;M0,0l190,-0l0,190l-190,0l0,-190Z&quot; style=&quot;fill:white;&quot;/&gt;
-        '''    &lt;/g&gt;
-        '''&lt;!--  [rest of string was truncated]&quot;;.
+        '''  Looks up a localized string similar to &lt;images&gt;
+        '''  &lt;!-- Buttons: 16 x 16, drawn with plain shapes. --&gt;
+        '''  &lt;svg id=&quot;button_add&quot; width=&quot;16&quot; height=&quot;16&quot; quality=&quot;2&quot; smooth=&quot;4&quot;&gt;
+        '''    &lt;line stroke=&quot;green&quot; stroke-width=&quot;2&quot; x1=&quot;8&quot; y1=&quot;2&quot; x2=&quot;8&quot; y2=&quot;14&quot;/&gt;
+        ''' [rest of string was truncated]&quot;;.
         '''</summary>
         Friend ReadOnly Property svg_images() As String
             Get
@@ -285,15 +235,11 @@ Namespace My.Resources
         End Property
         
         '''<summary>
-        '''  Looks up a localized string similar to [Base]
-        '''id = &quot;default&quot;
-        '''source = &quot;0001-remote&quot;
-        '''landmark = &quot;X4: Foundations&quot;
-        '''name = &quot;Default&quot;
-        '''description = &quot;The original X4.&quot;
-        '''ID,Loaded,TypeID,MediumID,Transport,Volume,Price_Avg,Price_Min,Price_Max,PriceDeviation,PriceSpreadRatio,Container,Economy,MiningEffect,ProductionTime,ProductionMethodID,ProductionBasePrice,StoryRelevant,Illegal,TextID,Purpose
-        '''ware_con_satellite_01,,container,large,universe,28444,3500000,2915000,4085000,,,ware_con_containersatellite_01,true,true,,,,,,102976,
-        '''ware_con_satellite_02,,container,large,universe,28444,3500000,2915 [rest of string was truncated]&quot;;.
+        '''  Looks up a localized string similar to &lt;!-- Classes of the ware list (sorted by id; tags name the ware groups and transports each class
+        '''     takes), transport types and production methods. --&gt;
+        '''&lt;defaults&gt;
+        '''  &lt;classes&gt;
+        ''' [rest of string was truncated]&quot;;.
         '''</summary>
         Friend ReadOnly Property wares_defaults() As String
             Get

@@ -1,0 +1,68 @@
+Partial Public Class Form_Main
+    Inherits System.Windows.Forms.Form
+
+#Region "... tabMap ..."
+
+    ''' <summary>
+    ''' Repaints the map search strip, so its button and text follow the map's search state; the
+    ''' map calls it after it switched its abandoned-ships or agents search on by itself.
+    ''' </summary>
+    Public Sub Panel_MapSearch_Update()
+        Panel_MapSearch_Paint(Nothing, Nothing)
+    End Sub
+
+    ''' <summary>
+    ''' The map turned its search and filter off while showing a sector.
+    ''' </summary>
+    Private Sub mMap_FilterOrSearchDisabled() Handles mMap.FilterOrSearchDisabled
+        Panel_MapSearch_Update()
+    End Sub
+
+    ''' <summary>
+    ''' A ship or station clicked in the map's info panel is selected the way the complex pages
+    ''' select it.
+    ''' </summary>
+    Private Sub mMap_ItemClicked(item As Object) Handles mMap.ItemClicked
+        mComplexList_ItemClicked(item)
+    End Sub
+
+    ''' <summary>
+    ''' Places the station the map was relocating at the clicked point of the sector (x, z in sector
+    ''' coordinates): it moves from its zone, or from the complex's station list, into a new zone of
+    ''' that sector at the point, and the map ends the relocation and draws it there.
+    ''' </summary>
+    Private Sub mMap_StatonRelocated(station As xml_node, sector As xml_node, location As PointF) Handles mMap.StatonRelocated
+        If station Is Nothing Or sector Is Nothing Then Exit Sub
+
+        If TypeOf station("parent") Is xml_node Then
+            Dim oldStations As xml_node = station("parent")("connections.stations")
+            If oldStations IsNot Nothing Then
+                For i As Integer = oldStations.Nodes.Count To 1 Step -1
+                    If oldStations.Nodes(i) Is station Then oldStations.Nodes.Remove(i)
+                Next
+            End If
+        ElseIf station("parent") IsNot Nothing AndAlso Complexes.Contains(station("parent")) Then
+            Complexes(station("parent"))("connections.stations").Nodes.Remove(station("key"))
+        End If
+
+        Dim zone As xml_node = CreateNewZone("tempzone", station("key"))
+        zone("offset.position.x") = location.X
+        zone("offset.position.z") = location.Y
+        zone("parent") = sector
+        If sector("connections") Is Nothing Then sector.Nodes.Add(New xml_node("connections"))
+        If sector("connections.zones") Is Nothing Then sector("connections").Nodes.Add(New xml_node("zones"))
+        sector("connections.zones").Nodes.Add(zone, zone("id"))
+
+        ' The map caches a station's drawn position, which no longer holds.
+        station.RemoveSubNodes({"map"})
+        If station("offset") IsNot Nothing Then station.RemoveSubNodes({"offset"})
+        station("parent") = zone
+        zone("connections.stations").Nodes.Add(station, station("key"))
+
+        mMap.RelocatedStation = Nothing
+        mMap.Update()
+    End Sub
+
+#End Region
+
+End Class

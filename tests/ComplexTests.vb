@@ -1,0 +1,164 @@
+Public Class ComplexTests
+    Implements IClassFixture(Of StubGame)
+
+    ''' <summary>Station modules of stubs/game: energy cells, refined metals, a solid storage.</summary>
+    Private Const EnergyModule As String = "prod_gen_energycells_macro"
+    Private Const MetalModule As String = "prod_gen_refinedmetals_macro"
+    Private Const StorageModule As String = "storage_arg_m_solid_01_macro"
+
+    ''' <summary>Each test starts from an empty complex list.</summary>
+    Public Sub New()
+        module_complex.Complexes.Clear()
+    End Sub
+
+    ''' <summary>The complex list as Form_Main builds it, its filter hook open to the tests.</summary>
+    Private Class ComplexList : Inherits page_ComplexList
+        Public Sub New()
+            MyBase.New(Nothing, Nothing, Nothing)
+        End Sub
+        Public Sub SetFilter(mask As String)
+            Filtering(mask)
+        End Sub
+        ''' <summary>Keys of the listed complexes.</summary>
+        Public Function Listed() As List(Of String)
+            Dim result As New List(Of String)
+            For Each group As uiGROUP In mGroups
+                result.Add(group.Tag("key"))
+            Next
+            Return result
+        End Function
+    End Class
+
+    ''' <summary>The properties tab; its filter box renames the shown station or complex.</summary>
+    Private Class ComplexProperties : Inherits page_ComplexProperies
+        Public Sub New()
+            MyBase.New(Nothing, Nothing, Nothing)
+        End Sub
+        Public Sub Rename(name As String)
+            Filtering(name)
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' A new complex with one station (as "new complex", then "add station"), built with the
+    ''' given modules from the Build modules tab.
+    ''' </summary>
+    Private Shared Function NewComplex(ParamArray modules() As String) As xml_node
+        Dim complex As xml_node = module_complex.ComplexClone(module_complex.ComplexDefaults("complex"))
+        module_complex.Complexes.Add(complex, complex("key"))
+        Dim station As xml_node = module_complex.ComplexAddNewStation(complex)
+        For Each macro As String In modules
+            Assert.NotNull(module_Station.StationAddConnection(station, macro))
+        Next
+        Return complex
+    End Function
+
+    Private Shared Function ModuleMacros(complex As xml_node) As String()
+        Dim macros As New List(Of String)
+        For Each station As xml_node In module_complex.GetPlayerStations(complex)
+            If station("connections") Is Nothing Then Continue For
+            For Each connection As xml_node In station("connections").Nodes
+                macros.Add(connection("macro"))
+            Next
+        Next
+        macros.Sort()
+        Return macros.ToArray
+    End Function
+
+    <Fact>
+    Public Sub SavedComplexOpensWithItsModules()
+        Dim complex As xml_node = NewComplex(EnergyModule, EnergyModule, MetalModule, StorageModule)
+        Dim file As String = Path.Combine(Path.GetTempPath(), "complex_tests_" & complex("key") & "." & module_complex.ComplexFileExtension)
+        Try
+            Assert.Equal(main.OperationStatus.Successfully, module_complex.ComplexSave(complex, file))
+            Dim status As main.OperationStatus = main.OperationStatus.Undefined
+            Dim opened As xml_node = module_complex.ComplexLoad(status, file)
+            Assert.Equal(main.OperationStatus.Successfully, status)
+            Assert.Equal(ModuleMacros(complex), ModuleMacros(opened))
+            Assert.Equal(file, CStr(opened("save_file")))
+        Finally
+            IO.File.Delete(file)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ComplexBalanceSumsProductionAndConsumptionPerHour()
+        ' Two energy modules feed one metal module. Per hour (stub wares.xml): energy cells 100
+        ' per 60 s = 6000 a module; refined metals 88 per 150 s = 24 cycles = 2112, from 24 x 90
+        ' energy cells = 2160 and 24 x 240 ore = 5760.
+        Dim complex As xml_node = NewComplex(EnergyModule, EnergyModule, MetalModule)
+        Dim balance As Collection = module_complex.ComplexBalance(complex, ui_draw.uiSortMethods.None, 3600)
+        Dim energy As xml_node = balance("energycells")
+        Assert.Equal(12000.0, CDbl(energy("debit")))
+        Assert.Equal(-2160.0, CDbl(energy("credit")))
+        Assert.Equal(9840.0, CDbl(energy("amount")))
+        Assert.Equal(2112.0, CDbl(balance("refinedmetals")("amount")))
+        Assert.Equal(-5760.0, CDbl(balance("ore")("amount")))
+    End Sub
+
+    <Fact>
+    Public Sub BuildCostsSumTheWaresOfEveryModule()
+        ' As the Build costs tab reads them for a station. Module wares (stub wares.xml): energy
+        ' module 100 energy cells + 20 refined metals in 120 s, storage 40 + 20 in 60 s.
+        Dim complex As xml_node = NewComplex(EnergyModule, EnergyModule, StorageModule)
+        Dim build As xml_node = module_Station.GetStationBuildcost(module_complex.GetPlayerStations(complex)(1))
+        Assert.Equal(240.0, CDbl(build.Nodes("energycells")("amount")))
+        Assert.Equal(60.0, CDbl(build.Nodes("refinedmetals")("amount")))
+        Assert.Equal(300.0, CDbl(build("time")))
+    End Sub
+
+    <Fact>
+    Public Sub ExportedPlanImportsAsStationWithSameModules()
+        Dim complex As xml_node = NewComplex(EnergyModule, MetalModule, StorageModule)
+        Dim station As xml_node = module_complex.GetPlayerStations(complex)(1)
+        station("name") = "Plan test"
+        station("note") = "exported"
+        ' As button_plan_export saves it: the plan inside a "plans" root.
+        Dim plan As xml_node = module_Station.GetConstructionPlan(station)
+        Dim plans As New xml_node("plans")
+        plans.Nodes.Add(plan)
+        Dim file As String = Path.Combine(Path.GetTempPath(), "complex_tests_plan_" & complex("key") & ".xml")
+        Try
+            Assert.True(module_complex.NodeSave(plans, file, False, Nothing, Nothing, False))
+            Dim read As xml_node = Nothing
+            Assert.Equal(main.OperationStatus.Successfully, module_Station.ReadContructionPlans(file, read))
+            Dim target As xml_node = NewComplex()
+            Assert.Equal(main.OperationStatus.Successfully, module_Station.ImportConstructionPlans(read, target))
+            Dim imported As Collection = module_complex.GetPlayerStations(target)
+            Assert.Equal(2, imported.Count)
+            Dim importedStation As xml_node = imported(2)
+            Assert.Equal("Plan test", CStr(importedStation("name")))
+            Assert.Equal("exported", CStr(importedStation("note")))
+            Assert.Equal(ModuleMacros(complex), ModuleMacros(target))
+        Finally
+            IO.File.Delete(file)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub FilterListsOnlyComplexesWithAMatchingStation()
+        Dim alpha As xml_node = NewComplex(EnergyModule)
+        module_complex.GetPlayerStations(alpha)(1)("name") = "Alpha works"
+        Dim beta As xml_node = NewComplex(MetalModule)
+        module_complex.GetPlayerStations(beta)(1)("name") = "Beta yard"
+        Dim list As New ComplexList
+        list.SetFilter("Alpha")
+        Assert.Equal({CStr(alpha("key"))}, list.Listed)
+        ' An emptied filter lists every complex again.
+        list.SetFilter("")
+        Assert.Equal(2, list.Listed.Count)
+    End Sub
+
+    <Fact>
+    Public Sub PropertiesTabRenamesTheShownStation()
+        Dim station As xml_node = module_complex.GetPlayerStations(NewComplex(EnergyModule))(1)
+        Dim page As New ComplexProperties
+        Dim renamed As Object = Nothing
+        AddHandler page.NameChanged, Sub(item) renamed = item
+        page.Item = station
+        page.Rename("Gamma")
+        Assert.Equal("Gamma", CStr(station("name")))
+        Assert.Same(station, renamed)
+    End Sub
+
+End Class

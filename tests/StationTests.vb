@@ -1,0 +1,100 @@
+''' <summary>
+''' The station calculator on the stub game folder: a planned station's production balance,
+''' workforce and build cost, its recalculation when it changes, and its exclamation settings.
+''' </summary>
+Public Class StationTests
+    Implements IClassFixture(Of StubGame)
+
+    ''' <summary>
+    ''' A player station with a refined metals factory, an argon habitat and a solid storage, each
+    ''' added as the complex list adds modules (which updates the station).
+    ''' </summary>
+    Private Shared Function NewStation() As xml_node
+        Dim station As xml_node = module_Station.GetNewStation()
+        station("owner") = "player"
+        module_Station.StationAddConnection(station, "prod_gen_refinedmetals_macro")
+        module_Station.StationAddConnection(station, "hab_arg_s_01_macro")
+        module_Station.StationAddConnection(station, "storage_arg_m_solid_01_macro")
+        Return station
+    End Function
+
+    Private Shared Function Balance(station As xml_node, wareId As String) As Integer
+        Return CInt(CType(station("calculator.balance").Nodes(wareId), xml_node)("amount"))
+    End Function
+
+    <Fact>
+    Public Sub StationBalanceWorkforceAndBuildCost()
+        Dim station As xml_node = NewStation()
+
+        ' 90 workers needed by the factory, 250 housed; the station staffs what it needs.
+        Assert.Equal(90, CInt(station("calculator.workforces.need")))
+        Assert.Equal(250, CInt(station("calculator.workforces.max")))
+        Assert.Equal(90, CInt(station("workexist")))
+
+        ' One hour: 24 cycles of 150 s make 88 refined metals each from 240 ore and 90 energy
+        ' cells; 90 argon workers eat 25 food rations and 15 medical supplies per 500 work units.
+        Assert.Equal(2112, Balance(station, "refinedmetals"))
+        Assert.Equal(-5760, Balance(station, "ore"))
+        Assert.Equal(-2160, Balance(station, "energycells"))
+        Assert.Equal(-27, Balance(station, "foodrations"))
+        Assert.Equal(-17, Balance(station, "medicalsupplies"))
+
+        ' Build cost: the three modules' build resources summed.
+        Dim cost As Collection = station("calculator.buildbalance").Nodes
+        Assert.Equal(200, CInt(CType(cost("energycells"), xml_node)("amount")))
+        Assert.Equal(100, CInt(CType(cost("refinedmetals"), xml_node)("amount")))
+        Assert.Equal(10000, CInt(CType(station("calculator.storages").Nodes("solid"), xml_node)("capacity")))
+    End Sub
+
+    <Fact>
+    Public Sub WorkforceIsClampedToHousingAndScalesUpkeep()
+        Dim station As xml_node = NewStation()
+
+        station("workexist") = 5000
+        module_Station.StationUpdate(station, True, True, False)
+        Assert.Equal(250, CInt(station("workexist")))
+        Assert.Equal(1.0, CDbl(station("calculator.workforces.effect")))
+
+        ' Half the needed workers: half the efficiency, and about half the food.
+        station("workexist") = 45
+        module_Station.StationUpdate(station, True, True, False)
+        Assert.Equal(45, CInt(CType(station("calculator.workforces").Nodes("argon"), xml_node)("value")))
+        Assert.Equal(0.5, CDbl(station("calculator.workforces.effect")))
+        Assert.Equal(-14, Balance(station, "foodrations"))
+    End Sub
+
+    <Fact>
+    Public Sub UpdateDropsCachedResultsButKeepsTheLoadout()
+        Dim station As xml_node = NewStation()
+        Dim storages As xml_node = module_Station.Analyzer_Station_Storages(station)
+        Assert.NotNull(storages)
+        Assert.NotNull(station("analyzer.loadout"))
+
+        ' A module added without an update leaves the cached storages as they were.
+        module_Station.StationAddConnection(station, "storage_arg_m_solid_01_macro", -1, False)
+        Assert.Same(storages, module_Station.Analyzer_Station_Storages(station))
+
+        module_Station.StationUpdate(station, True, True, False)
+        Assert.Null(station("analyzer.storages"))
+        Assert.NotNull(station("analyzer.loadout"))
+        Assert.Equal(20000, CInt(CType(station("calculator.storages").Nodes("solid"), xml_node)("capacity")))
+        Assert.NotSame(storages, module_Station.Analyzer_Station_Storages(station))
+    End Sub
+
+    <Fact>
+    Public Sub ExclamationFlagsPadAndToggleOneFlag()
+        Dim station As New xml_node("station")
+        station("owner") = "player"
+        ' The stored flags replace the owner's default only when they have one digit per flag.
+        station("exclamations") = "1111111"
+        Assert.True(module_Station.GetExclamationTrigger(station, module_Station.exclamationParameter.Loadout))
+        module_Station.SetExclamationTrigger(station, module_Station.exclamationParameter.Loadout, False)
+        Assert.Equal("1111110", station("exclamations"))
+        Assert.False(module_Station.GetExclamationTrigger(station, module_Station.exclamationParameter.Loadout))
+        Assert.True(module_Station.GetExclamationTrigger(station, module_Station.exclamationParameter.Manager))
+        ' A short flag string is padded with flags that count as on.
+        Assert.Equal("1111110", module_Station.ChangeExclamationTrigger("11111", module_Station.exclamationParameter.Loadout, False))
+        Assert.Equal("11110", module_Station.ChangeExclamationTrigger("11111", module_Station.exclamationParameter.ProdWaitingForResources, False))
+    End Sub
+
+End Class
