@@ -412,11 +412,10 @@ Partial Public Class page_Map
 
             Dim brush As SolidBrush
             ' For a hatch pen, the fill uses the hatch background color; otherwise it uses the pen
-            ' color. Mono hands a hatch pen's brush back as a SolidBrush, and has no color for such
-            ' a pen, so there the fill is transparent (hatch pens draw highways, which are not filled).
+            ' color.
             If paintPen.PenType = PenType.HatchFill Then
-                Dim hBrush As HatchBrush = TryCast(paintPen.Brush, HatchBrush)
-                brush = New SolidBrush(If(hBrush IsNot Nothing, hBrush.BackgroundColor, Color.Transparent))
+                Dim hBrush As HatchBrush = CType(paintPen.Brush, HatchBrush)
+                brush = New SolidBrush(hBrush.BackgroundColor)
             Else
                 brush = New SolidBrush(paintPen.Color)
             End If

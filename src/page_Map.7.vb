@@ -441,7 +441,8 @@ Partial Public Class page_Map
                     Dim highwayPen As New Pen(highwayColor, highwayPenWidth)
                     ' Sector and zone highways use a hatch brush with Transparent as the hatch
                     ' colour and the route colour as the background, so the hatch lines show as
-                    ' gaps in the stroke. Jump links keep the solid pen colour.
+                    ' gaps in the stroke. Jump links keep the solid pen colour. The pen is made with its
+                    ' brush: Mono's pen keeps only a pointer to a brush set later, which dies with it.
                     If node.Name <> "jumphighway" Then
                         Dim last = controlPoints.Length - 1
                         ' And binds tighter than Or, so ForwardDiagonal is chosen when the end
@@ -449,9 +450,9 @@ Partial Public Class page_Map
                         ' BackwardDiagonal otherwise. Example: start (10, 5) and end (2, 20) give
                         ' ForwardDiagonal.
                         If controlPoints(0).X > controlPoints(last).X And controlPoints(0).Y < controlPoints(last).Y Or controlPoints(0).X < controlPoints(last).X And controlPoints(0).Y > controlPoints(last).Y Then
-                            highwayPen.Brush = New HatchBrush(HatchStyle.ForwardDiagonal, Color.Transparent, highwayColor)
+                            highwayPen = New Pen(New HatchBrush(HatchStyle.ForwardDiagonal, Color.Transparent, highwayColor), highwayPenWidth)
                         Else
-                            highwayPen.Brush = New HatchBrush(HatchStyle.BackwardDiagonal, Color.Transparent, highwayColor)
+                            highwayPen = New Pen(New HatchBrush(HatchStyle.BackwardDiagonal, Color.Transparent, highwayColor), highwayPenWidth)
                         End If
                     End If
                     highwayPen.StartCap = LineCap.Round
