@@ -139,8 +139,15 @@ Public Class Form_DropList
         Dim windowHandle As Integer = CInt(Me.Handle)
         ' Moves and resizes the window in one call, and ShowWindow then makes it visible without
         ' activation, so the owner control keeps keyboard focus.
-        SetWindowPos(Me.Handle, New IntPtr(0), x, y, mDropWidth, mDropHeight, SWP_NOACTIVATE Or SWP_NOZORDER)
-        ShowWindow(windowHandle, SW_SHOWNA)
+        Try
+            SetWindowPos(Me.Handle, New IntPtr(0), x, y, mDropWidth, mDropHeight, SWP_NOACTIVATE Or SWP_NOZORDER)
+            ShowWindow(windowHandle, SW_SHOWNA)
+        Catch ex As TypeLoadException
+            ' Without user32 (Mono on Linux) the form places and shows itself.
+            Me.Show()
+            Me.Location = New Point(x, y)
+            Me.ClientSize = New Size(mDropWidth, mDropHeight)
+        End Try
         Me.Refresh()
 
         Dim itemHeight As Integer = Me.Font.GetHeight + 4

@@ -4,13 +4,14 @@ Partial Public Class Form_Main
 	Inherits System.Windows.Forms.Form
 
 	Private Sub mComplexList_ItemClicked(item As Object) Handles mComplexList.ItemClicked, mComplexProperties.ItemClicked, mModulesList.ItemClicked, mBuildCosts.ItemClicked
-		If TypeOf item Is xml_node Then
+		If TypeOf item Is xml_node AndAlso item.Name = "ware" Then
+			' Ware rows of the complex pages show the ware on the wares tab.
+			mWareList.SetSelection(item("id"))
+			mWareProperties.Ware = item
+			Tab_Groups.SelectTab("tabWares")
+		ElseIf TypeOf item Is xml_node Then
 			Select Case item("class")
 				Case "complex" : SetActiveComplex(item, False, Nothing, True)
-				Case "ware"
-					mWareList.SetSelection(item("id"))
-					mWareProperties.Ware = item
-					Tab_Groups.SelectTab("tabWares")
 				Case "station"
 					Dim complexkey As xml_node = Nothing
 					' A string parent key takes precedence over the "complex" entry.

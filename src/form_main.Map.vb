@@ -35,10 +35,17 @@ Partial Public Class Form_Main
         If station Is Nothing Or sector Is Nothing Then Exit Sub
 
         If TypeOf station("parent") Is xml_node Then
-            Dim oldStations As xml_node = station("parent")("connections.stations")
-            If oldStations IsNot Nothing Then
-                For i As Integer = oldStations.Nodes.Count To 1 Step -1
-                    If oldStations.Nodes(i) Is station Then oldStations.Nodes.Remove(i)
+            Dim oldZone As xml_node = station("parent")
+            If oldZone("connections.stations") IsNot Nothing Then
+                For i As Integer = oldZone("connections.stations").Nodes.Count To 1 Step -1
+                    If oldZone("connections.stations").Nodes(i) Is station Then oldZone("connections.stations").Nodes.Remove(i)
+                Next
+            End If
+            ' A zone made by an earlier relocation goes once it is empty.
+            If oldZone("name") = "tempzone" AndAlso oldZone("connections.stations") IsNot Nothing AndAlso oldZone("connections.stations").Nodes.Count = 0 AndAlso TypeOf oldZone("parent") Is xml_node Then
+                Dim zones As xml_node = oldZone("parent")("connections.zones")
+                For i As Integer = zones.Nodes.Count To 1 Step -1
+                    If zones.Nodes(i) Is oldZone Then zones.Nodes.Remove(i)
                 Next
             End If
         ElseIf station("parent") IsNot Nothing AndAlso Complexes.Contains(station("parent")) Then

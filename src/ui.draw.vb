@@ -1676,6 +1676,9 @@ Public Module ui_draw
             ' The saved state is restored at the end, which also removes the clip and the
             ' transforms set below.
             Dim storeGraphicsState As Drawing2D.GraphicsState = g.Save()
+            ' Mono's libgdiplus maps the saved clip through the transform current at Restore, so
+            ' the transform is put back before Restore (g.VisibleClipBounds stays as it was).
+            Dim storeTransform As Drawing2D.Matrix = g.Transform
             g.CompositingQuality = svg.Quality
             g.SmoothingMode = svg.Smooth
 
@@ -1846,6 +1849,7 @@ Public Module ui_draw
             borderPen.Dispose()
             brush.Dispose()
 
+            g.Transform = storeTransform
             g.Restore(storeGraphicsState)
 
         End If
