@@ -521,26 +521,41 @@ Partial Public Class Form_Main
             mActiveScroll = Nothing
         End Try
     End Sub
+    ''' <summary>
+    ''' A clicked node with a ware attribute is treated as an equipment mod link: it is shown in the
+    ''' XML viewer, selected in the mods list, and the mods tab is opened.
+    ''' </summary>
     Private Sub mShipProperties_ItemClicked(item As Object) Handles mShipProperties.ItemClicked
-        If TypeOf item Is xml_node Then
-            If mXMLViewer IsNot Nothing Then mXMLViewer.Item = DirectCast(item, xml_node)
-            ' The mod is selected by the clicked node's "ware" attribute. The properties page then
-            ' shows whatever the list resolved, not the clicked node.
-            mEquipModsList.SetSelection(item("ware"))
-            mEquipModsProperties.EquipmentMod = mEquipModsList.EquipmentMod
-            Tab_Groups.SelectTab("TabEquipmentMods")
+        If TypeOf (item) Is xml_node Then
+            If item("ware") IsNot Nothing Then
+                If mXMLViewer IsNot Nothing Then mXMLViewer.Item = item
+
+                ' Selection comes first, and the detail page then reads the list's EquipmentMod,
+                ' so the two show the same mod.
+                mEquipModsList.SetSelection(CStr(item("ware")))
+                mEquipModsProperties.EquipmentMod = mEquipModsList.EquipmentMod
+                Tab_Groups.SelectTab("TabEquipmentMods")
+            End If
         End If
     End Sub
-    Private Sub mShipProperties_ButtonClicked(buttonId As String, item As Object, button As MouseButtons) Handles mShipProperties.ButtonClicked
-        If TypeOf item Is xml_node Then
-            ' The new key is written into the clicked node before cloning, so the comparison copy
-            ' and the node handed to AddComparisonShip carry the same key.
-            If buttonId = "button_add" Then item("key") = module_complex.GetNewKey
-            With DirectCast(item, xml_node)
-                mShipComparison.SetShip(.Clone(True, True))
-                mShipProperties.AddComparisonShip(item)
-            End With
-            ' Switches to the second page of the ship tab control.
+    ''' <summary>
+    ''' Adds a copy of the ship to the comparison. For "button_add", the source node gets a fresh
+    ''' key before cloning, so the clone carries that key; other button ids clone without a new key.
+    ''' </summary>
+    Private Sub mShipProperties_ButtonClicked(buttonId As String, item As Object, button As System.Windows.Forms.MouseButtons) Handles mShipProperties.ButtonClicked
+        If TypeOf (item) Is xml_node Then
+            Select Case buttonId
+                Case "button_add"
+                    item("key") = module_complex.GetNewKey()
+            End Select
+            ' A clone is passed, so comparison entries are separate nodes from the one on the
+            ' properties page.
+            Dim x As xml_node = item.clone
+            mShipComparison.SetShip(x)
+            mShipProperties.AddComparisonShip(x)
+            ' Set the source item of the clone
+            x("original") = item
+            ' Switches to the comparison sub-tab, index 1, so the added ship is shown.
             TabShipProps.SelectedIndex = 1
         End If
     End Sub

@@ -171,7 +171,7 @@ ende:
             ' Only stations whose id exists in both universes are updated.
             If SourcePlayerStations.Contains(targetStation("id")) Then
                 'Station gefunden
-                Dim sourceStation = CType(SourcePlayerStations(targetStation("id")), xml_node)
+                Dim sourceStation = CType(SourcePlayerStations(CStr(targetStation("id"))), xml_node)
                 If sourceStation("exclamations") IsNot Nothing Then
                     targetStation("exclamations") = sourceStation("exclamations")
                 End If

@@ -1064,8 +1064,8 @@ Module module_complex
                 Dim key_str As String = CStr(node("class") & ":" & node("name"))
 
 
-                ' HARD FIX Client DLC
-                If node("name") = "tempzone" Or node("name").Contains("_black_sector01_zone") Then
+                ' HARD FIX Client DLC; objects placed by god.xml have no name and are keyed by id too
+                If node("name") Is Nothing OrElse node("name") = "tempzone" OrElse node("name").Contains("_black_sector01_zone") Then
                     key_str &= ":" & node("id")
                 End If
 

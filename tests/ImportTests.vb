@@ -103,6 +103,22 @@ Public Class ImportTests
     End Sub
 
     <Fact>
+    Public Sub Reimport_CarriesThePlannedModulesIntoTheNewUniverse()
+        Dim file As String = Compressed(System.IO.File.ReadAllText(SaveXml))
+        Dim status As main.OperationStatus
+        Dim universe As xml_node = Import(file, status)
+        Dim station As xml_node = Assert.Single(module_complex.GetPlayersStationInUniverse(universe, False).Cast(Of xml_node))
+        module_Station.StationAddConnection(station, "prod_gen_energycells_macro")
+
+        ' As Form_Main's import (and auto import) does when the complex already holds a universe.
+        Dim newUniverse As xml_node = Import(file, status)
+        Assert.Equal(1, New GameImporter_Ships().TransferVirualModules(universe, newUniverse))
+        station = Assert.Single(module_complex.GetPlayersStationInUniverse(newUniverse, False).Cast(Of xml_node))
+        Assert.Equal(1, module_Station.HasVirtualModules(station, "prod_gen_energycells_macro"))
+        System.IO.File.Delete(file)
+    End Sub
+
+    <Fact>
     Public Sub ReadSaveGame_ReadsTheSameOnOneOrSeveralThreads()
         Dim file As String = Compressed(System.IO.File.ReadAllText(SaveXml))
         For Each threads As Integer In {0, 1, 4}
