@@ -54,7 +54,9 @@ Public Class Form_Extension
 
   End Sub
 
-  Private Sub Form_Extension_Paint(sender As Object, e As PaintEventArgs) Handles Me.Paint
+  ' Runs on the panel's own Paint, which comes after the form's and would cover what the form's
+  ' Paint drew there.
+  Private Sub Form_Extension_Paint(sender As Object, e As PaintEventArgs) Handles Panel_Info.Paint
     If mExtension Is Nothing Then Exit Sub
     ' рисуем информацию об игре
     Dim bufferedGraphic As BufferedGraphics

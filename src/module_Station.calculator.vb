@@ -8,12 +8,19 @@ Partial Module module_Station
     ''' analyzer drops the cached analyzer results (exclamations, storages, logistics, docked and
     ''' subordinated ships, map parameters), so they are built again from the changed station on
     ''' their next read; the loadout is kept. loadout builds the military loadout of the station and
-    ''' of its modules again. The complex that holds the station is updated by the caller.
+    ''' of its modules again. The complex that holds the station is updated by the caller; only its
+    ''' cached balance is dropped here.
     ''' </summary>
     Public Sub StationUpdate(station As xml_node, calculation As Boolean, analyzer As Boolean, loadout As Boolean)
         If station Is Nothing Then Exit Sub
 
-        If calculation Then SetStationCalculation(station)
+        If calculation Then
+            SetStationCalculation(station)
+            ' The balance of the station's complex sums those of its stations, so it is summed
+            ' again on its next read (module_complex.ComplexBalance).
+            Dim complexKey As Object = If(TypeOf station("parent") Is String, station("parent"), station("complex"))
+            If complexKey IsNot Nothing AndAlso module_complex.Complexes.Contains(complexKey) Then module_complex.Complexes(complexKey)("calculator.balance.time") = Nothing
+        End If
 
         If analyzer Then
             If station("analyzer") IsNot Nothing Then

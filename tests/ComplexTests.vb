@@ -1,3 +1,5 @@
+Imports System.Reflection
+
 Public Class ComplexTests
     Implements IClassFixture(Of StubGame)
 
@@ -68,6 +70,8 @@ Public Class ComplexTests
     <Fact>
     Public Sub SavedComplexOpensWithItsModules()
         Dim complex As xml_node = NewComplex(EnergyModule, EnergyModule, MetalModule, StorageModule)
+        ' Made active as the complex list does, which gives it its copy of the galaxy to save.
+        GetType(Form_Main).GetMethod("SetActiveComplex", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(StubGame.Window, {complex, False, Nothing, True})
         Dim file As String = Path.Combine(Path.GetTempPath(), "complex_tests_" & complex("key") & "." & module_complex.ComplexFileExtension)
         Try
             Assert.Equal(main.OperationStatus.Successfully, module_complex.ComplexSave(complex, file))
@@ -94,6 +98,14 @@ Public Class ComplexTests
         Assert.Equal(9840.0, CDbl(energy("amount")))
         Assert.Equal(2112.0, CDbl(balance("refinedmetals")("amount")))
         Assert.Equal(-5760.0, CDbl(balance("ore")("amount")))
+    End Sub
+
+    <Fact>
+    Public Sub ComplexBalanceFollowsAModuleAddedAfterItWasRead()
+        Dim complex As xml_node = NewComplex(EnergyModule)
+        Assert.Equal(6000.0, CDbl(module_complex.ComplexBalance(complex, ui_draw.uiSortMethods.None, 3600)("energycells")("amount")))
+        module_Station.StationAddConnection(module_complex.GetPlayerStations(complex)(1), EnergyModule)
+        Assert.Equal(12000.0, CDbl(module_complex.ComplexBalance(complex, ui_draw.uiSortMethods.None, 3600)("energycells")("amount")))
     End Sub
 
     <Fact>
