@@ -168,6 +168,34 @@ Public Class UiTests
     End Sub
 
     <Fact>
+    Public Sub CaptionButtonsLeaveTheVisibleAreaAsTheyFoundIt()
+        module_svg.Load_SVGImages()
+        ' Pages size and skip their rows by g.VisibleClipBounds after drawing each caption.
+        Using bmp As New Bitmap(400, 100), g As Graphics = Graphics.FromImage(bmp)
+            Dim before As RectangleF = g.VisibleClipBounds
+            ui_draw.uiDraw_GroupCaption(True, "caption", Nothing, False, g, New Rectangle(0, 0, 400, ui_draw.uiSIZE_GROUP_HEIGHT), ui_draw.uiF_BOLD,
+                                        Color.White, Color.Black, False, True, {"button_remove", "button_save", "button_open"})
+            Assert.Equal(before, g.VisibleClipBounds)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DropListOpensWithItsRowsAtThePointAsked()
+        Dim rows As New Collection
+        For n = 0 To 2
+            rows.Add(New Form_DropList.DropListItem With {.Name = "row " & n, .Index = n, .ForeColor = Color.Black})
+        Next
+        Using list As New Form_DropList
+            list.SetList(rows, 0, Nothing)
+            list.ShowDropList(200, 50, 60)
+            Assert.True(list.Visible)
+            Assert.Equal(New Point(50, 60), list.Location)
+            Assert.Equal(New Size(200, 3 * ui_draw.uiSIZE_CELL_HEIGHT + 2), list.ClientSize)
+            list.CloseList(False)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ShipPictureComesFromItsDdsTexture()
         ' The stub texture is 8 x 8, red on the left half and blue on the right.
         Using picture As Bitmap = module_dds.DDS_GetBitmap("ship_arg_s_fighter_01_a_macro")
