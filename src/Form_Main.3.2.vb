@@ -191,6 +191,7 @@ Partial Public Class Form_Main
                                     Complexes.Add(mActiveComplex, mActiveComplex("key"))
                                     mComplexBar.Complex = mActiveComplex
 
+                                    mComplexList.NeedUpdateGroups = True
                                     mComplexList.SelectedItemKey = mActiveComplex("key")
                                     mComplexProperties.Complex = mActiveComplex
                                     mComplexProperties.Item = mActiveComplex

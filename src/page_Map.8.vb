@@ -1434,7 +1434,7 @@ Partial Public Class page_Map
 												' checking the exclamation refresh flag, and use the
 												' ship id as the tooltip key.
 												If regionTrackedItem IsNot Nothing Then
-													SetStateTooltipCallback(regionTrackedItem, controlShip, controlShip("id"))
+													SetStateTooltipCallback(regionTrackedItem, controlShip, CStr(controlShip("id")))
 													mTrackedItems.Add(regionTrackedItem, , 1)
 												End If
 

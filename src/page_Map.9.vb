@@ -66,7 +66,7 @@ Partial Public Class page_Map
             If mFullUpdateExclamations And station("analyzer.exclamations") IsNot Nothing Then
                 station("analyzer").RemoveSubNodes(New String() {"exclamations"})
             End If
-            SetStateTooltipCallback(uiTI, station, station("id"))
+            SetStateTooltipCallback(uiTI, station, CStr(station("id")))
             ' Scales the SVG's tracked polygon into screen space by the ratio of the paint
             ' rectangle to the SVG size. This keeps the hover area matched to the drawn shape.
             uiTI.Polygon = ScalePolygon(mapObject.TrackedPolygon, rectPaint.Location, rectPaint.Width / mapObject.Width, rectPaint.Height / mapObject.Height)
