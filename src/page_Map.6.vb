@@ -310,10 +310,10 @@ Partial Public Class page_Map
         Dim rc As Integer = mRenderBuffer.Count
 
         Dim path_layerHighway As New RenderPaths
-        ' Highways are computed on a separate task while the sector loop below runs. It is
-        ' joined by t.Wait before its layer is stored.
+        ' Highways are computed on a separate task, started after the sector loop below: both
+        ' walk the same cluster, sector and zone collections, whose enumerators must not be
+        ' created on two threads at once. It is joined by t.Wait before its layer is stored.
         Dim t As System.Threading.Tasks.Task = New Threading.Tasks.Task(Sub() Paint_Highways(path_layerHighway, galaxy, dpd))
-        t.Start()
 
         Dim sw_dbg As New Stopwatch
         sw_dbg.Start()
@@ -554,6 +554,7 @@ Partial Public Class page_Map
 
 
         ' The highway task must finish before its layer is inserted after position rc.
+        t.Start()
         t.Wait()
         mRenderBuffer.Add(path_layerHighway, "highways_layer", , rc)
 
