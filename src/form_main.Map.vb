@@ -68,6 +68,8 @@ Partial Public Class Form_Main
 
         mMap.RelocatedStation = Nothing
         mMap.Update()
+        ' The complex list lists the station from its new zone, which also stamps its complex.
+        mComplexList.Update()
     End Sub
 
 #End Region
