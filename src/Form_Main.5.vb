@@ -161,7 +161,7 @@ Partial Public Class Form_Main
 	End Sub
 
 	Private Sub mModulesList_ButtonClicked(buttonId As String, item As Object, button As MouseButtons) Handles mModulesList.ButtonClicked
-		If buttonId = "button_add" AndAlso TypeOf item Is xml_node AndAlso mActiveComplex IsNot Nothing Then
+		If buttonId = "button_add" AndAlso TypeOf item Is xml_node AndAlso mActiveComplex IsNot Nothing AndAlso mActiveComplex("selected_station") IsNot Nothing Then
 			Dim station As xml_node = module_complex.GetPlayerStations(mActiveComplex)(mActiveComplex("selected_station"))
 			module_Station.StationAddConnection(station, item("name"), -1, True, True, True, CInt(item("add_amount")) + 1)
 			mComplexList.OpenStationGroup(station)

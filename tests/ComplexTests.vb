@@ -86,6 +86,23 @@ Public Class ComplexTests
     End Sub
 
     <Fact>
+    Public Sub BuildModulesAddButtonBuildsIntoTheSelectedStationOnly()
+        Dim complex As xml_node = NewComplex(EnergyModule)
+        GetType(Form_Main).GetMethod("SetActiveComplex", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(StubGame.Window, {complex, False, Nothing, True})
+        Dim add As MethodInfo = GetType(Form_Main).GetMethod("mModulesList_ButtonClicked", BindingFlags.Instance Or BindingFlags.NonPublic)
+        Dim item As New xml_node("module")
+        item("name") = MetalModule
+        item("add_amount") = 0
+        ' A new complex, or one whose own row was clicked, has no station selected: "+" adds nothing.
+        complex("selected_station") = Nothing
+        add.Invoke(StubGame.Window, {"button_add", item, MouseButtons.Left})
+        Assert.Equal({EnergyModule}, ModuleMacros(complex))
+        complex("selected_station") = module_complex.GetPlayerStations(complex)(1)("key")
+        add.Invoke(StubGame.Window, {"button_add", item, MouseButtons.Left})
+        Assert.Equal({EnergyModule, MetalModule}, ModuleMacros(complex))
+    End Sub
+
+    <Fact>
     Public Sub ComplexBalanceSumsProductionAndConsumptionPerHour()
         ' Two energy modules feed one metal module. Per hour (stub wares.xml): energy cells 100
         ' per 60 s = 6000 a module; refined metals 88 per 150 s = 24 cycles = 2112, from 24 x 90
