@@ -1,23 +1,9 @@
-Imports System.IO.Compression
-
 ''' <summary>
 ''' The savegame import (GameImporter_Ships) of the stand-in savegame stubs/savegame/save_001.xml,
 ''' gzip-compressed as the game writes it, over the stand-in game folder.
 ''' </summary>
 Public Class ImportTests
     Implements IClassFixture(Of StubGame)
-
-    Private Shared ReadOnly SaveXml As String = Path.GetFullPath(Path.Combine(StubGame.Folder, "..", "savegame", "save_001.xml"))
-
-    ''' <summary>The text of an XML file gzip-compressed into a new temporary file.</summary>
-    Private Shared Function Compressed(xml As String) As String
-        Dim file As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid.ToString & ".xml.gz")
-        Using stream As New GZipStream(System.IO.File.Create(file), CompressionMode.Compress)
-            Dim bytes As Byte() = System.Text.Encoding.UTF8.GetBytes(xml)
-            stream.Write(bytes, 0, bytes.Length)
-        End Using
-        Return file
-    End Function
 
     ''' <summary>ReadSaveGame on a file with the import switches set as given (then set back).</summary>
     Private Shared Function Import(file As String, ByRef status As main.OperationStatus, Optional threads As Integer = 4, Optional ships As Boolean = True, Optional equipments As Boolean = True) As xml_node
@@ -31,23 +17,6 @@ Public Class ImportTests
         End Try
     End Function
 
-    ''' <summary>The ships of all zones of a universe, keyed by id.</summary>
-    Private Shared Function Ships(universe As xml_node) As Dictionary(Of String, xml_node)
-        Dim result As New Dictionary(Of String, xml_node)
-        For Each cluster As xml_node In universe("connections.clusters").Nodes
-            For Each sector As xml_node In cluster("connections.sectors").Nodes
-                If sector("connections.zones") Is Nothing Then Continue For
-                For Each zone As xml_node In sector("connections.zones").Nodes
-                    If zone("connections.ships") Is Nothing Then Continue For
-                    For Each ship As xml_node In zone("connections.ships").Nodes
-                        result.Add(ship("id"), ship)
-                    Next
-                Next
-            Next
-        Next
-        Return result
-    End Function
-
     ''' <summary>The child nodes of a node.</summary>
     Private Shared Function Nodes(node As xml_node) As IEnumerable(Of xml_node)
         Return node.Nodes.Cast(Of xml_node)
@@ -56,7 +25,7 @@ Public Class ImportTests
     <Fact>
     Public Sub ImportIntoComplex_BringsStationModulesAndShips()
         Dim status As main.OperationStatus
-        Dim file As String = Compressed(System.IO.File.ReadAllText(SaveXml))
+        Dim file As String = StubGame.Compressed(System.IO.File.ReadAllText(StubGame.SaveXml))
         Dim universe As xml_node = Import(file, status)
         Assert.Equal(main.OperationStatus.Successfully, status)
 
@@ -93,18 +62,18 @@ Public Class ImportTests
         Assert.Equal(90, CInt(trader("offset.position.yaw")))
 
         ' The escort with its mounted parts and mods; the other faction's ship in its own zone.
-        Dim escort As xml_node = Ships(universe)("50")
+        Dim escort As xml_node = StubGame.Ships(universe)("50")
         Assert.Equal({"engine", "engine", "shieldgenerator", "weapon", "thruster"}, (From part In Nodes(escort("connections")) Select part.Name).ToArray)
         Assert.Equal("1", escort("connections").Nodes("54")("active"))
         Assert.Equal("mod_ship_mass_01_mk1", escort("modification.ship.ware"))
         Assert.Equal("mod_shield_capacity_01_mk1", escort("shields.shield.modification.ware"))
-        Assert.Equal("argon", Ships(universe)("60")("owner"))
+        Assert.Equal("argon", StubGame.Ships(universe)("60")("owner"))
         System.IO.File.Delete(file)
     End Sub
 
     <Fact>
     Public Sub Reimport_CarriesThePlannedModulesIntoTheNewUniverse()
-        Dim file As String = Compressed(System.IO.File.ReadAllText(SaveXml))
+        Dim file As String = StubGame.Compressed(System.IO.File.ReadAllText(StubGame.SaveXml))
         Dim status As main.OperationStatus
         Dim universe As xml_node = Import(file, status)
         Dim station As xml_node = Assert.Single(module_complex.GetPlayersStationInUniverse(universe, False).Cast(Of xml_node))
@@ -120,12 +89,12 @@ Public Class ImportTests
 
     <Fact>
     Public Sub ReadSaveGame_ReadsTheSameOnOneOrSeveralThreads()
-        Dim file As String = Compressed(System.IO.File.ReadAllText(SaveXml))
+        Dim file As String = StubGame.Compressed(System.IO.File.ReadAllText(StubGame.SaveXml))
         For Each threads As Integer In {0, 1, 4}
             Dim status As main.OperationStatus
             Dim universe As xml_node = Import(file, status, threads)
             Assert.Equal(main.OperationStatus.Successfully, status)
-            Assert.Equal(4, Ships(universe).Count)
+            Assert.Equal(4, StubGame.Ships(universe).Count)
             Dim station As xml_node = Assert.Single(module_complex.GetPlayersStationInUniverse(universe, False).Cast(Of xml_node))
             Assert.Equal(4, station("connections").Nodes.Count)
             Assert.NotNull(station("analyzer.loadout"))
@@ -135,17 +104,17 @@ Public Class ImportTests
 
     <Fact>
     Public Sub ImportSwitches_LeaveShipsOrEquipmentsOut()
-        Dim file As String = Compressed(System.IO.File.ReadAllText(SaveXml))
+        Dim file As String = StubGame.Compressed(System.IO.File.ReadAllText(StubGame.SaveXml))
         Dim status As main.OperationStatus
 
         Dim universe As xml_node = Import(file, status, ships:=False)
         Assert.Equal(main.OperationStatus.Successfully, status)
-        Assert.Empty(Ships(universe))
+        Assert.Empty(StubGame.Ships(universe))
         Assert.Single(module_complex.GetPlayersStationInUniverse(universe, False).Cast(Of xml_node))
 
         universe = Import(file, status, equipments:=False)
         Assert.Equal(main.OperationStatus.Successfully, status)
-        Dim escort As xml_node = Ships(universe)("50")
+        Dim escort As xml_node = StubGame.Ships(universe)("50")
         Assert.DoesNotContain(Nodes(escort("connections")), Function(part) part.Name <> "thruster")
         System.IO.File.Delete(file)
     End Sub
@@ -155,17 +124,17 @@ Public Class ImportTests
         Dim status As main.OperationStatus
 
         ' Not compressed.
-        Assert.Null(Import(SaveXml, status))
+        Assert.Null(Import(StubGame.SaveXml, status))
         Assert.Equal(main.OperationStatus.HasError, status)
 
         ' Compressed XML that is no savegame.
-        Dim file As String = Compressed("<macros><macro name=""x""/></macros>")
+        Dim file As String = StubGame.Compressed("<macros><macro name=""x""/></macros>")
         Assert.Null(Import(file, status))
         Assert.Equal(main.OperationStatus.HasError, status)
         System.IO.File.Delete(file)
 
         ' The savegame of another galaxy.
-        file = Compressed(System.IO.File.ReadAllText(SaveXml).Replace("XU_EP2_universe_macro", "other_universe_macro"))
+        file = StubGame.Compressed(System.IO.File.ReadAllText(StubGame.SaveXml).Replace("XU_EP2_universe_macro", "other_universe_macro"))
         Assert.Null(Import(file, status))
         Assert.Equal(main.OperationStatus.Incompatible, status)
         System.IO.File.Delete(file)

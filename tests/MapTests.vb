@@ -178,11 +178,7 @@ Public Class MapTests
     <Fact>
     Public Sub AnImportedShipIsHoveredAndClickedIntoTheInfoPanel()
         ' The stub savegame, gzip-compressed as the game writes it, imported into a complex.
-        Dim file As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid.ToString & ".xml.gz")
-        Using stream As New IO.Compression.GZipStream(IO.File.Create(file), IO.Compression.CompressionMode.Compress)
-            Dim bytes As Byte() = IO.File.ReadAllBytes(Path.Combine(StubGame.Folder, "..", "savegame", "save_001.xml"))
-            stream.Write(bytes, 0, bytes.Length)
-        End Using
+        Dim file As String = StubGame.Compressed(IO.File.ReadAllText(StubGame.SaveXml))
         Dim status As main.OperationStatus
         Dim universe As xml_node = New GameImporter_Ships().ReadSaveGame(file, status, 4)
         Dim complex As xml_node = module_complex.ComplexClone(module_complex.ComplexDefaults("complex"))
@@ -197,18 +193,7 @@ Public Class MapTests
                 page.Item = universe
                 ' The argon fighter in Alpha; its savegame id [0x60] holds only digits, which the
                 ' node reads back as a number.
-                Dim ship As xml_node = Nothing
-                For Each cluster As xml_node In universe("connections.clusters").Nodes
-                    For Each s As xml_node In cluster("connections.sectors").Nodes
-                        If s("connections.zones") Is Nothing Then Continue For
-                        For Each zone As xml_node In s("connections.zones").Nodes
-                            If zone("connections.ships") Is Nothing Then Continue For
-                            For Each z As xml_node In zone("connections.ships").Nodes
-                                If z("id") = 60 Then ship = z
-                            Next
-                        Next
-                    Next
-                Next
+                Dim ship As xml_node = StubGame.Ships(universe)("60")
                 page.ShowSector(ship("parent")("parent"), True)
 
                 ' Hovered, it has its tooltip; clicked, it fills the info panel, whose id line copies.

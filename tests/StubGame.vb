@@ -14,6 +14,9 @@ Public Class StubGame
     ''' <summary>The full path of stubs/game (packed by stubs/game/pack.sh).</summary>
     Public Shared ReadOnly Folder As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "stubs", "game"))
 
+    ''' <summary>The stand-in savegame stubs/savegame/save_001.xml, uncompressed.</summary>
+    Public Shared ReadOnly SaveXml As String = Path.GetFullPath(Path.Combine(Folder, "..", "savegame", "save_001.xml"))
+
     ''' <summary>The main window that loaded the folder.</summary>
     Public Shared Window As Form_Main = Nothing
 
@@ -32,5 +35,32 @@ Public Class StubGame
             Application.DoEvents()
         End SyncLock
     End Sub
+
+    ''' <summary>The text of an XML file gzip-compressed into a new temporary file.</summary>
+    Public Shared Function Compressed(xml As String) As String
+        Dim file As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid.ToString & ".xml.gz")
+        Using stream As New IO.Compression.GZipStream(System.IO.File.Create(file), IO.Compression.CompressionMode.Compress)
+            Dim bytes As Byte() = System.Text.Encoding.UTF8.GetBytes(xml)
+            stream.Write(bytes, 0, bytes.Length)
+        End Using
+        Return file
+    End Function
+
+    ''' <summary>The ships of all zones of a universe, keyed by id.</summary>
+    Public Shared Function Ships(universe As xml_node) As Dictionary(Of String, xml_node)
+        Dim result As New Dictionary(Of String, xml_node)
+        For Each cluster As xml_node In universe("connections.clusters").Nodes
+            For Each sector As xml_node In cluster("connections.sectors").Nodes
+                If sector("connections.zones") Is Nothing Then Continue For
+                For Each zone As xml_node In sector("connections.zones").Nodes
+                    If zone("connections.ships") Is Nothing Then Continue For
+                    For Each ship As xml_node In zone("connections.ships").Nodes
+                        result.Add(ship("id"), ship)
+                    Next
+                Next
+            Next
+        Next
+        Return result
+    End Function
 
 End Class
