@@ -112,17 +112,25 @@ Public Module data
     End Function
 
     ''' <summary>
+    ''' The bytes of a packed file: Size bytes at Offset of its catalog's .dat file.
+    ''' </summary>
+    Public Function data_GetBytes(ByVal file As data_File) As Byte()
+        Dim bytes(CInt(file.Size) - 1) As Byte
+        Using stream As New FileStream(file.Storage, FileMode.Open, FileAccess.Read, FileShare.Read)
+            stream.Seek(file.Offset, SeekOrigin.Begin)
+            stream.Read(bytes, 0, bytes.Length)
+        End Using
+        Return bytes
+    End Function
+
+    ''' <summary>
     ''' The text of a packed file: as UTF-8 (without its byte order mark) when utf8 is set, else in
     ''' the system's default encoding. Nothing when the file is Nothing or cannot be read.
     ''' </summary>
     Public Function data_GetData(ByVal file As data_File, Optional ByVal utf8 As Boolean = False) As String
         If file Is Nothing Then Return Nothing
         Try
-            Dim bytes(CInt(file.Size) - 1) As Byte
-            Using stream As New FileStream(file.Storage, FileMode.Open, FileAccess.Read, FileShare.Read)
-                stream.Seek(file.Offset, SeekOrigin.Begin)
-                stream.Read(bytes, 0, bytes.Length)
-            End Using
+            Dim bytes() As Byte = data_GetBytes(file)
             If Not utf8 Then Return Text.Encoding.Default.GetString(bytes)
             Dim start As Integer = If(bytes.Length >= 3 AndAlso bytes(0) = &HEF AndAlso bytes(1) = &HBB AndAlso bytes(2) = &HBF, 3, 0)
             Return Text.Encoding.UTF8.GetString(bytes, start, bytes.Length - start)
@@ -295,7 +303,10 @@ Public Module main
         ' The loaders' tasks call this at once, and a Collection keeps count of its enumerators.
         SyncLock index
             Dim exact As Boolean = index.Contains(name)
-            For Each entry As xml_node In index
+            ' Only the entry of that name can match then; the index is walked for patterns alone.
+            Dim entries As IEnumerable = index
+            If exact Then entries = {index(name)}
+            For Each entry As xml_node In entries
                 Dim entryName As String = LCase(entry("name"))
                 If exact AndAlso entryName <> name Then Continue For
                 If Not (entryName Like name Or name Like entryName) Then Continue For

@@ -538,6 +538,9 @@ Public Class translate_Class
             If value Is Nothing OrElse Not Existing.Contains(value) Then
                 value = If(Existing.Contains("44"), "44", If(Existing.Count > 0, CType(Existing(1), translate_Language).Id, Nothing))
             End If
+            ' The language that is loaded already is not read again (Form_Load selects the one
+            ' translate_Load set).
+            If value = mCurrent AndAlso mPages IsNot Nothing Then Exit Property
             mCurrent = value
             mPages = If(value Is Nothing, Nothing, translate_LoadLanguage(value))
         End Set
