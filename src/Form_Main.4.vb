@@ -490,14 +490,20 @@ Partial Public Class Form_Main
     ''' index, e.g. selectedIndex 3 picks Tag(2).
     ''' </summary>
     Private Sub mDropList_SelectedIndexChanged(ByVal Tag As Object, ByVal selectedIndex As Integer) Handles mDropList.SelectedIndexChanged
-        If mActiveComplex IsNot Nothing Then
-            Dim station As xml_node = module_complex.GetPlayerStations(mActiveComplex)(mActiveComplex("selected_station"))
+        If mActiveComplex IsNot Nothing Then AddToSelectedStation(Tag(selectedIndex - 1), 1)
+    End Sub
 
-            module_Station.StationAddConnection(station, Tag(selectedIndex - 1), -1, True, True, True, 1)
-            mComplexList.OpenStationGroup(station)
+    ''' <summary>
+    ''' Builds count modules of the macro into the station selected in the active complex, reopens
+    ''' that station's group and updates the complex.
+    ''' </summary>
+    Private Sub AddToSelectedStation(macro As String, count As Integer)
+        Dim station As xml_node = module_complex.GetPlayerStations(mActiveComplex)(mActiveComplex("selected_station"))
 
-            mActiveComplex.Update(Nothing)
-        End If
+        module_Station.StationAddConnection(station, macro, -1, True, True, True, count)
+        mComplexList.OpenStationGroup(station)
+
+        mActiveComplex.Update(Nothing)
     End Sub
 
 #End Region

@@ -3,7 +3,7 @@ Imports System.Drawing.Drawing2D
 Partial Public Class Form_Main
 	Inherits System.Windows.Forms.Form
 
-	Private Sub mComplexList_ItemClicked(item As Object) Handles mComplexList.ItemClicked, mComplexProperties.ItemClicked, mModulesList.ItemClicked, mBuildCosts.ItemClicked
+	Private Sub mComplexList_ItemClicked(item As Object) Handles mComplexList.ItemClicked, mComplexProperties.ItemClicked, mModulesList.ItemClicked, mBuildCosts.ItemClicked, mMap.ItemClicked
 		If TypeOf item Is xml_node AndAlso item.Name = "ware" Then
 			' Ware rows of the complex pages show the ware on the wares tab.
 			mWareList.SetSelection(item("id"))
@@ -162,10 +162,7 @@ Partial Public Class Form_Main
 
 	Private Sub mModulesList_ButtonClicked(buttonId As String, item As Object, button As MouseButtons) Handles mModulesList.ButtonClicked
 		If buttonId = "button_add" AndAlso TypeOf item Is xml_node AndAlso mActiveComplex IsNot Nothing AndAlso mActiveComplex("selected_station") IsNot Nothing Then
-			Dim station As xml_node = module_complex.GetPlayerStations(mActiveComplex)(mActiveComplex("selected_station"))
-			module_Station.StationAddConnection(station, item("name"), -1, True, True, True, CInt(item("add_amount")) + 1)
-			mComplexList.OpenStationGroup(station)
-			mActiveComplex.Update(Nothing)
+			AddToSelectedStation(item("name"), CInt(item("add_amount")) + 1)
 		End If
 	End Sub
 

@@ -297,26 +297,14 @@ Partial Class GameImporter_Ships
                                 If r1 = OperationStatus.HasError Then Return r1
 
                             Case "hull"
-                                Dim r1 As String = .GetAttribute("value")
-                                If r1 Is Nothing Then Exit Select
-                                ' Val reads the leading number of the text. "1500" gives 1500,
-                                ' "12abc" gives 12, and non-numeric text gives 0.
-                                ship("hull") = Val(r1)
+                                Dim r1 As OperationStatus = Helper_Read_Hull(reader, ship)
+                                If r1 = OperationStatus.HasError Then Return r1
 
                             Case "source", "original"
-
-                                Dim r1 As String = .GetAttribute("job")
-                                Dim class1 As String = .GetAttribute("class")
-                                Dim r2 As String = .GetAttribute("sector")
-                                ' Only job-class sources with a job attribute are kept. Both
-                                ' source and original map to a "source" node, so a ship with both
-                                ' gets two.
-                                If Not class1 = "job" OrElse r1 Is Nothing Then Exit Select
-
-                                Dim n As New xml_node("source")
-                                n("job") = r1
-                                If Not r2 Is Nothing Then n("sector") = Helper_Get_ID(r2)
-                                ship.Nodes.add(n)
+                                ' Both source and original map to a "source" node, so a ship with
+                                ' both gets two.
+                                Dim r1 As OperationStatus = Helper_Read_Source(reader, ship, False)
+                                If r1 = OperationStatus.HasError Then Return r1
 
                             Case "orders"
                                 Dim r1 As OperationStatus = Helper_Read_Ship_Orders(reader, ship)

@@ -24,12 +24,16 @@ Partial Class GameImporter_Ships
     Private Function Helper_Read_Source(reader As XmlTextReader, parent As xml_node, log As Boolean) As main.OperationStatus
         Try
             With reader
-                If .GetAttribute("class") = "job" AndAlso .GetAttribute("job") IsNot Nothing Then
-                    Dim source As New xml_node("source")
-                    source("job") = .GetAttribute("job")
-                    If .GetAttribute("sector") IsNot Nothing Then source("sector") = main.Helper_Get_ID(.GetAttribute("sector"))
-                    parent.Nodes.Add(source)
-                End If
+                Dim r1 As String = .GetAttribute("job")
+                Dim class1 As String = .GetAttribute("class")
+                Dim r2 As String = .GetAttribute("sector")
+                ' Only job-class sources with a job attribute are kept.
+                If Not class1 = "job" OrElse r1 Is Nothing Then Return main.OperationStatus.Successfully
+
+                Dim n As New xml_node("source")
+                n("job") = r1
+                If Not r2 Is Nothing Then n("sector") = Helper_Get_ID(r2)
+                parent.Nodes.add(n)
             End With
         Catch ex As Exception
             Return main.OperationStatus.HasError
@@ -42,7 +46,11 @@ Partial Class GameImporter_Ships
     ''' </summary>
     Private Function Helper_Read_Hull(reader As XmlTextReader, parent As xml_node) As main.OperationStatus
         Try
-            If reader.GetAttribute("value") IsNot Nothing Then parent("hull") = Val(reader.GetAttribute("value"))
+            Dim r1 As String = reader.GetAttribute("value")
+            If r1 Is Nothing Then Return main.OperationStatus.Successfully
+            ' Val reads the leading number of the text. "1500" gives 1500,
+            ' "12abc" gives 12, and non-numeric text gives 0.
+            parent("hull") = Val(r1)
         Catch ex As Exception
             Return main.OperationStatus.HasError
         End Try

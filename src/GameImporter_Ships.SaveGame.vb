@@ -170,12 +170,6 @@ Partial Class GameImporter_Ships
         Catch ex As Exception
             status = OperationStatus.HasError
         Finally
-            ' Ends a station updater that an exception left waiting for its count.
-            If mStationsUpdater IsNot Nothing AndAlso Not mStationsUpdater.IsCompleted Then
-                SyncLock mStationsPoolLock
-                    If mStationsUpdaterCount < 0 Then mStationsUpdaterCount = 0
-                End SyncLock
-            End If
             mClustersPool = Nothing
         End Try
 

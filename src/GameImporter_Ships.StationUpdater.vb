@@ -21,7 +21,6 @@ Partial Class GameImporter_Ships
     ''' the number of stations read is copied into it.
     ''' </summary>
     Private Sub StationUpdaterStart()
-        If mStationsPoolLock Is Nothing Then mStationsPoolLock = New Object
         SyncLock mStationsPoolLock
             mStationsPool = New Queue(Of xml_node)
             mStationsUpdaterCount = -1

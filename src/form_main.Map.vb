@@ -7,23 +7,8 @@ Partial Public Class Form_Main
     ''' Repaints the map search strip, so its button and text follow the map's search state; the
     ''' map calls it after it switched its abandoned-ships or agents search on by itself.
     ''' </summary>
-    Public Sub Panel_MapSearch_Update()
+    Public Sub Panel_MapSearch_Update() Handles mMap.FilterOrSearchDisabled
         Panel_MapSearch_Paint(Nothing, Nothing)
-    End Sub
-
-    ''' <summary>
-    ''' The map turned its search and filter off while showing a sector.
-    ''' </summary>
-    Private Sub mMap_FilterOrSearchDisabled() Handles mMap.FilterOrSearchDisabled
-        Panel_MapSearch_Update()
-    End Sub
-
-    ''' <summary>
-    ''' A ship or station clicked in the map's info panel is selected the way the complex pages
-    ''' select it.
-    ''' </summary>
-    Private Sub mMap_ItemClicked(item As Object) Handles mMap.ItemClicked
-        mComplexList_ItemClicked(item)
     End Sub
 
     ''' <summary>

@@ -23,12 +23,7 @@ Public Module module_dds
         For Each file As data_File In data.data_GetDataFiles(TexturesFolder)
             If LCase(file.Name) <> LCase(name) & ".dds" AndAlso LCase(file.Name) <> LCase(name) & ".gz" Then Continue For
 
-            ' The packed bytes: Size bytes at Offset of the catalog's data file.
-            Dim bytes(CInt(file.Size) - 1) As Byte
-            Using dat As New FileStream(file.Storage, FileMode.Open, FileAccess.Read, FileShare.Read)
-                dat.Seek(file.Offset, SeekOrigin.Begin)
-                dat.Read(bytes, 0, bytes.Length)
-            End Using
+            Dim bytes() As Byte = data.data_GetBytes(file)
 
             Dim stream As Stream = New MemoryStream(bytes)
             ' A gzip stream starts with 1F 8B.

@@ -264,15 +264,7 @@ Module module_diplomacy
         End If
         Dim nPrestige As xml_node = New xml_node("prestige")
         nPrestige("prestige") = prestige
-        ' The bands are 50 and above, 1 to 49, and everything at or below 0.
-        Select Case prestige
-            Case Is >= 50
-                nPrestige("level") = Languages.GetText("{1001,12942}") '"Очень высокая"
-            Case 1 To 49
-                nPrestige("level") = Languages.GetText("{1001,12941}") '"Средняя"
-            Case Else
-                nPrestige("level") = Languages.GetText("{1001,12940}") '"Очень низкая"
-        End Select
+        nPrestige("level") = GetPrestigeInfo(prestige)
         Dim bonus As Single = 0
         If shipDiplomacy IsNot Nothing AndAlso shipDiplomacy("curves.prestigecurve") IsNot Nothing Then
             With CType(shipDiplomacy("curves.prestigecurve"), xml_node)
@@ -619,6 +611,23 @@ Module module_diplomacy
                 result = Languages.GetText("{1046,5021}")
             Case Else
                 result = Languages.GetText("{1046,5011}")
+        End Select
+        Return result
+    End Function
+
+    ''' <summary>
+    ''' The level text of a ship's prestige.
+    ''' </summary>
+    Public Function GetPrestigeInfo(prestige As Integer) As String
+        Dim result As String = Nothing
+        ' The bands are 50 and above, 1 to 49, and everything at or below 0.
+        Select Case prestige
+            Case Is >= 50
+                result = Languages.GetText("{1001,12942}") '"Очень высокая"
+            Case 1 To 49
+                result = Languages.GetText("{1001,12941}") '"Средняя"
+            Case Else
+                result = Languages.GetText("{1001,12940}") '"Очень низкая"
         End Select
         Return result
     End Function

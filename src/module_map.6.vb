@@ -370,36 +370,8 @@ Partial Module module_map
     ''' </summary>
     Public Function GetGalaxyBalanceExclamations(ByVal galaxy As xml_node, ByVal checkRelation As Boolean, ByVal relations As Collection) As Collection
         If galaxy Is Nothing Then Return Nothing
-
-        Dim info As New ui_draw.ToolTipInfoString
-        Dim result As New Collection
         If checkRelation And relations Is Nothing Then checkRelation = False
-        Dim balances As Collection = GetGalaxyAnalyzerBalance(galaxy, checkRelation, relations)
-        If balances IsNot Nothing AndAlso balances.Count > 0 Then
-            result.Add(New ui_draw.ToolTipInfoString With {.IsGroupCaption = True, .Caption = Languages.GetText("{1001,2004}:"), .SignState = -1})
-            For Each child As xml_node In balances
-                If Not child("amount") = 0 Then
-                    info = New ui_draw.ToolTipInfoString With {.IsGroupCaption = False, .Caption = Space(4) + Languages.GetText(child("name")), .SignState = -1}
-                    info.Status = Format(Math.Abs(child("amount")), "### ### ### ##0").Trim
-                    If child("amount") > 0 Then
-                        info.StatusColor = Color.Green
-                        info.Status = "+" + info.Status
-                    Else
-                        info.StatusColor = Color.DarkRed
-                        info.Status = "-" + info.Status
-                    End If
-                    result.Add(info)
-                End If
-            Next
-        End If
-
-        If result.Count = 0 Then
-            result.Add(New ui_draw.ToolTipInfoString With {.IsGroupCaption = False, .Caption = Languages.GetText("{1001,39}"), .SignState = -1})
-        End If
-
-        result.Add(New ui_draw.ToolTipInfoString With {.IsGroupCaption = True, .Caption = Languages.GetText(galaxy("properties.identification.name")), .SignState = 19}, Before:=1)
-
-        Return result
+        Return GetBalanceExclamations(GetGalaxyAnalyzerBalance(galaxy, checkRelation, relations), Languages.GetText(galaxy("properties.identification.name")))
     End Function
 
 End Module

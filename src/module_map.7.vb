@@ -346,13 +346,20 @@ Partial Module module_map
 
         If sector Is Nothing Then Return Nothing
 
-        Dim info As New ui_draw.ToolTipInfoString
-        Dim result As New Collection
-        Dim balances As Collection = Nothing
         ' Same rule as in GetSectorExclamations: relation filtering is only kept when a relations
         ' collection is supplied.
         If checkRelation And relations Is Nothing Then checkRelation = False
-        balances = GetSectorAnalyzerBalance(sector, checkRelation, relations)
+        Return GetBalanceExclamations(GetSectorAnalyzerBalance(sector, checkRelation, relations), GetSectorName(sector))
+
+    End Function
+
+    ''' <summary>
+    ''' One row per ware whose balance is not zero, under the balance header, headed by title.
+    ''' </summary>
+    Public Function GetBalanceExclamations(ByVal balances As Collection, ByVal title As String) As Collection
+
+        Dim info As New ui_draw.ToolTipInfoString
+        Dim result As New Collection
         If balances IsNot Nothing AndAlso
             balances.Count > 0 Then
             info = New ui_draw.ToolTipInfoString
@@ -400,7 +407,6 @@ Partial Module module_map
 
         ' title
 
-        Dim title As String = GetSectorName(sector)
         info = New ui_draw.ToolTipInfoString
         info.IsGroupCaption = True
         info.Caption = title

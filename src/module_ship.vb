@@ -370,16 +370,7 @@ Module module_ship
         If ship Is Nothing OrElse ship("properties.ship.prestige") Is Nothing Then Return Nothing
         Dim prestige As Integer = CInt(ship("properties.ship.prestige"))
         Dim result As String = prestige.ToString
-        If withLevel Then
-            Select Case prestige
-                Case Is >= 50
-                    result &= " (" & Languages.GetText("{1001,12942}") & ")"
-                Case 1 To 49
-                    result &= " (" & Languages.GetText("{1001,12941}") & ")"
-                Case Else
-                    result &= " (" & Languages.GetText("{1001,12940}") & ")"
-            End Select
-        End If
+        If withLevel Then result &= " (" & module_diplomacy.GetPrestigeInfo(prestige) & ")"
         Return result
     End Function
 
@@ -997,20 +988,15 @@ Module module_ship
                 Dim kind As String = Nothing
                 If connection.Name = "thruster" Then
                     kind = "thruster"
-                ElseIf macro IsNot Nothing AndAlso connection("connection") IsNot Nothing AndAlso macro("connections").Nodes.Contains(connection("connection")) Then
-                    Dim slot As xml_node = macro("connections").Nodes(connection("connection"))
-                    Dim words As String() = Split(CStr(slot("tags")), " ")
-                    If words.Contains("turret") Then
-                        kind = "turret"
-                    ElseIf words.Contains("weapon") Then
-                        kind = "weapon"
-                    ElseIf words.Contains("shield") Then
-                        kind = "shield"
-                    ElseIf words.Contains("engine") Then
-                        kind = "engine"
-                    End If
-                    If macro("equipments.turrets") IsNot Nothing AndAlso macro("equipments.turrets").Nodes.Contains(connection("connection")) Then part("slot") = macro("equipments.turrets").Nodes(connection("connection"))
-                    If macro("equipments.shields") IsNot Nothing AndAlso macro("equipments.shields").Nodes.Contains(connection("connection")) Then part("slot") = macro("equipments.shields").Nodes(connection("connection"))
+                ElseIf macro IsNot Nothing AndAlso connection("connection") IsNot Nothing Then
+                    ' SetShipConnections filed each turret, weapon, shield and engine slot under "equipments".
+                    For Each slotKind As String In {"turret", "weapon", "shield", "engine"}
+                        Dim slots As xml_node = macro("equipments." & slotKind & "s")
+                        If Not slots.Nodes.Contains(connection("connection")) Then Continue For
+                        kind = slotKind
+                        part("slot") = slots.Nodes(connection("connection"))
+                        Exit For
+                    Next
                 End If
                 If kind Is Nothing Then Continue For
                 part("kind") = kind
@@ -1193,12 +1179,15 @@ Module module_ship
         info.Nodes.Add(GetPartsStatus(parts, "engines_status", {"engine"}, macro, "engines", foreColor))
         info.Nodes.Add(GetPartsStatus(parts, "thruster_status", {"thruster"}, Nothing, Nothing, foreColor))
         info.Nodes.Add(GetPartsStatus(parts, "shields_status", {"shield"}, macro, "shields", foreColor))
-        Dim military_status As xml_node = GetPartsStatus(parts, "military_status", {"weapon", "turret"}, Nothing, Nothing, foreColor)
-        military_status("amount") = military_status.Nodes.Count
+        Dim military_status As New xml_node("military_status")
+        military_status("sign") = uiSTYLES_STATE_ICON.NONE
+        military_status("amount") = 0
         military_status("max") = 0
-        military_status.Nodes.Clear()
         For Each kind As String() In {New String() {"weapons", "weapon"}, New String() {"turrets", "turret"}}
             Dim node As xml_node = GetPartsStatus(parts, kind(0), {kind(1)}, macro, kind(0), foreColor)
+            ' The worst part sign: Wrecked above NotWorking above NONE, as GetPartsStatus ranks them.
+            If node("sign") > military_status("sign") Then military_status("sign") = node("sign")
+            military_status("amount") += node.Nodes.Count
             military_status("max") += node("max")
             If node.Nodes.Count <> 0 Or node("max") <> 0 Then military_status.Nodes.Add(node)
         Next

@@ -310,10 +310,6 @@ Partial Public Class page_Map
         Dim rc As Integer = mRenderBuffer.Count
 
         Dim path_layerHighway As New RenderPaths
-        ' Highways are computed on a separate task, started after the sector loop below: both
-        ' walk the same cluster, sector and zone collections, whose enumerators must not be
-        ' created on two threads at once. It is joined by t.Wait before its layer is stored.
-        Dim t As System.Threading.Tasks.Task = New Threading.Tasks.Task(Sub() Paint_Highways(path_layerHighway, galaxy, dpd))
 
         Dim sw_dbg As New Stopwatch
         sw_dbg.Start()
@@ -553,9 +549,9 @@ Partial Public Class page_Map
         sw.Stop()
 
 
-        ' The highway task must finish before its layer is inserted after position rc.
-        t.Start()
-        t.Wait()
+        ' Highways are computed after the sector loop above, as both walk the same cluster,
+        ' sector and zone collections; their layer is inserted after position rc.
+        Paint_Highways(path_layerHighway, galaxy, dpd)
         mRenderBuffer.Add(path_layerHighway, "highways_layer", , rc)
 
     End Sub

@@ -121,7 +121,7 @@ Public Module ui_draw
         OfferMinusGray = 43
 
         '========= Tooltip captions ============
-        ICON_EXCLAMATION_1 = 44
+        ICON_EXCLAMATION_1 = Exclamation
         ' A neutral grey mark for a caption whose rows carry no sign.
         NCLASS = 45
     End Enum
@@ -1238,12 +1238,11 @@ Public Module ui_draw
                 g.DrawLine(borderPen, pos.X, pos.Y + 2, pos.X, pos.Y + 5)
 
             Case uiSTYLES_STATE_ICON.Exclamation,
-                 uiSTYLES_STATE_ICON.Warning,
-                 uiSTYLES_STATE_ICON.ICON_EXCLAMATION_1 'Восклицательный знак
+                 uiSTYLES_STATE_ICON.Warning 'Восклицательный знак
                 mouseOver = Not mouseOver
                 borderPen.Color = Color.Red
                 fillBrush1.Color = Color.Red
-                If state = uiSTYLES_STATE_ICON.Exclamation Or state = uiSTYLES_STATE_ICON.ICON_EXCLAMATION_1 Then
+                If state = uiSTYLES_STATE_ICON.Exclamation Then
                     borderPen.Color = Color.Orange
                     fillBrush1.Color = Color.Orange
                 End If
@@ -2486,9 +2485,9 @@ Public Module ui_draw
                 If sign = uiSTYLES_STATE_ICON.HasWrecked Or sign = uiSTYLES_STATE_ICON.ProductionExclamation Or sign = uiSTYLES_STATE_ICON.NotWorking Then
                     mainColor = Color.Orange
                 End If
-            Case uiSTYLES_STATE_ICON.Exclamation, uiSTYLES_STATE_ICON.Warning, uiSTYLES_STATE_ICON.ICON_EXCLAMATION_1
+            Case uiSTYLES_STATE_ICON.Exclamation, uiSTYLES_STATE_ICON.Warning
                 mainColor = Color.Red
-                If sign = uiSTYLES_STATE_ICON.Exclamation Or sign = uiSTYLES_STATE_ICON.ICON_EXCLAMATION_1 Then mainColor = Color.Orange
+                If sign = uiSTYLES_STATE_ICON.Exclamation Then mainColor = Color.Orange
             Case uiSTYLES_STATE_ICON.Info, uiSTYLES_STATE_ICON.NONE
                 mainColor = Color.Blue
             Case uiSTYLES_STATE_ICON.MilitaryNone, uiSTYLES_STATE_ICON.ShipNone

@@ -74,8 +74,8 @@
             _node.Nodes = New Collection
             If nodes Then
                 For Each item As Object In mNodes
-                    If TypeOf item Is xml_node AndAlso item.Name <> "analyzer" Then
-                        If item IsNot Nothing AndAlso TypeOf item Is xml_node Then
+                    If item IsNot Nothing AndAlso TypeOf item Is xml_node Then
+                        If item.Name <> "analyzer" Then
                             Dim fixedname As String = Nothing
                             If item("name") IsNot Nothing Then
                                 ' Connections and macros are keyed by their name; a component is
