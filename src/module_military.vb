@@ -245,8 +245,8 @@ Module module_military
 		If macro Is Nothing OrElse macro.Item("component.ref") Is Nothing Then Return Nothing
 		Dim params As xml_node = macro.Item("properties")
 		If params Is Nothing Then Return Nothing
-		' Removes the "hack" and "hull" subnodes of properties before any calculation reads them.
-		params.RemoveSubNodes(New String() {"hack", "hull"})
+		' Removes the "hack" subnode of properties before any calculation reads them.
+		params.RemoveSubNodes(New String() {"hack"})
 
 		'Load component
 		rules = New xml_rules("component")

@@ -201,7 +201,7 @@ Partial Public Class page_ShipProperties
                                 If itemMakerRace = "xenon" Or itemMakerRace = "khaak" Or itemMakerRace = Nothing And
                             Not getCompatible Then Continue For
                             End If
-                            If module_ship.IsEquipmentCompatible(connectionTags, itemTags, "platformcollision component", True) Then
+                            If module_ship.IsEquipmentCompatible(connectionTags, itemTags, "platformcollision component hittable unhittable", True) Then
                                 Select Case tag
                                     Case "engines"
                                         ' set selected engine

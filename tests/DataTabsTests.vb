@@ -194,6 +194,9 @@ Public Class DataTabsTests
         Dim list As New MilitaryList
         list.Update()
         Assert.Contains(weapon, list.Listed())
+        ' The launcher and its missile under their groups, which the columns editor fills from.
+        Assert.Contains("launchers_small/weapon_gen_s_dumbfire_01_mk1_macro", list.Listed())
+        Assert.Contains("missiles/missile_dumbfire_light_mk1_macro", list.Listed())
 
         list.SetFilter("no such weapon")
         Assert.Empty(list.Listed())

@@ -146,6 +146,8 @@ Public Class ModelTests
     Public Sub MilitaryGroupsWeaponsBySizeAndListsOnlyThoseThatFitASlot()
         Const weapon As String = "weapon_arg_s_pulse_01_mk1_macro"
         Assert.True(CType(module_military.Military("weapons_small"), xml_node).Nodes.Contains(weapon))
+        ' The Hull column's figure, from the macro's hull.
+        Assert.Equal(300, CInt(CType(module_military.Military("weapons_small"), xml_node).Nodes(weapon)("params.hull_max")))
 
         Dim fits = Function(tags As String, race As String) module_military.GetCompatibleMilitary(tags, race).Cast(Of xml_node).Select(Function(m) CStr(m("id"))).ToList
         Assert.Contains(weapon, fits("weapon small standard", Nothing))

@@ -1,6 +1,6 @@
 ''' <summary>
 ''' The Ships tab on the stub game folder: the ship list's filter and sort, a value of the ship
-''' properties page and an engine change made through its drop-down list.
+''' properties page, and an engine and a shield change made through their drop-down lists.
 ''' </summary>
 Public Class ShipTabsTests
     Implements IClassFixture(Of StubGame)
@@ -37,9 +37,10 @@ Public Class ShipTabsTests
         Public Sub New(panel As Panel)
             MyBase.New(panel, Nothing)
         End Sub
-        Public Function EngineList() As xml_node
+        ''' <summary>The node of the first drop list whose attribute has the value.</summary>
+        Public Function PartList(attribute As String, value As String) As xml_node
             For Each item As uiTRACKED_ITEM In mTrackedItems
-                If TypeOf item.Tag Is xml_node AndAlso item.Tag("tag") = "engines" Then Return item.Tag
+                If TypeOf item.Tag Is xml_node AndAlso item.Tag(attribute) = value Then Return item.Tag
             Next
             Return Nothing
         End Function
@@ -107,7 +108,7 @@ Public Class ShipTabsTests
         Using panel As New Panel With {.Size = New Size(600, 4000)}
             Dim page As New ShipProperties(panel)
             page.Ship = module_ship.Ships(Fighter)
-            Dim list As xml_node = page.EngineList()
+            Dim list As xml_node = page.PartList("tag", "engines")
             Assert.NotNull(list)
             Dim other As xml_node = page.Choices(list).Cast(Of xml_node).Single(Function(engine) engine("name") <> list("name"))
 
@@ -118,6 +119,31 @@ Public Class ShipTabsTests
             Next
             ' Speed is thrust over drag, so it follows the new engine's thrust.
             Assert.Equal(CInt(StubGame.FighterSpeed * CSng(other("properties.thrust.forward")) / CSng(list("properties.thrust.forward"))), Speed(page))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ShieldListOffersTheShieldsOfTheSlotAndFittingOneSetsTheShieldFigure()
+        Using panel As New Panel With {.Size = New Size(600, 4000)}
+            Dim page As New ShipProperties(panel)
+            page.Ship = module_ship.Ships(Fighter)
+            Dim fitted As Integer = CInt(page.Ship("statistics.shield"))
+            Assert.True(fitted > 0)
+            ' The list's kind, as the drop list's click writes it before asking for the items.
+            Dim list As xml_node = page.PartList("class", "shieldgenerator")
+            list("tag") = "shields"
+            Dim shields As Collection = page.Choices(list)
+            Assert.Equal({"shield_arg_s_standard_01_mk1_macro"}, shields.Cast(Of xml_node).Select(Function(s) CStr(s("name"))))
+
+            ' Emptied through the list's "Empty" row, then fitted again from the list.
+            Dim empty As New xml_node("macro")
+            empty("tag") = "shields"
+            empty("connection") = list("connection")
+            empty("class") = "empty"
+            page.Choose(empty)
+            Assert.Equal(0, CInt(page.Ship("statistics.shield")))
+            page.Choose(shields(1))
+            Assert.Equal(fitted, CInt(page.Ship("statistics.shield")))
         End Using
     End Sub
 
