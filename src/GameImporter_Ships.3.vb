@@ -335,7 +335,7 @@ Partial Class GameImporter_Ships
                     ' Production, storage and processing modules are read fully into their module
                     ' node; other classes go to Read_Class_Undefined along with the module node.
                     If macro_class = "production" OrElse macro_class = "storage" OrElse macro_class = "processingmodule" Then
-                        error_status = Read_Class(reader, node_child, log, Nothing, Nothing, connectedToId)
+                        error_status = Read_Class(reader, node_child, log, node_child, Nothing, connectedToId)
                         If error_status <> main.OperationStatus.Successfully Then Return error_status
                     Else
                         If parent("class") = "station" Then

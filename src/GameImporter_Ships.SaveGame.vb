@@ -163,6 +163,7 @@ Partial Class GameImporter_Ships
             Helper_Update_Imported_Galaxy(galaxy)
             Helper_Update_Docked_Ships()
             Helper_Update_Subordinated_Ships()
+            Helper_Update_Agents(galaxy)
             CalculateStationWithBuildmodules_By_Cargo_Log()
 
             status = OperationStatus.Successfully
@@ -419,6 +420,21 @@ Partial Class GameImporter_Ships
             link("id") = ship("id")
             commander("subordinates").Nodes(group(1)).Nodes.Add(link, ship("id"))
         Next
+    End Sub
+
+    ''' <summary>
+    ''' Hands each agent of the player's diplomacy on as its character component from mAgents,
+    ''' in place of the node with its id alone that Read_Class_Player made.
+    ''' </summary>
+    Private Sub Helper_Update_Agents(ByVal galaxy As xml_node)
+        Dim agents As xml_node = galaxy("player.diplomacy.agents")
+        If agents Is Nothing Then Return
+        Dim components As New Collection
+        For Each agent As xml_node In agents.Nodes
+            Dim id As String = agent("id")
+            components.Add(If(id IsNot Nothing AndAlso mAgents.Contains(id), mAgents(id), agent), id)
+        Next
+        agents.Nodes = components
     End Sub
 
 #End Region

@@ -48,6 +48,13 @@ Public Class ImportTests
         Assert.True(station("offers.buy").Nodes.Contains("ore"))
         Assert.Equal("Stub Manager", station("control").Nodes("manager").Nodes(1)("name"))
 
+        ' The refined-metals module's shield, held as a planned module's fitted military; the
+        ' agent of the player's diplomacy as its character, as the Diplomacy tab draws it.
+        Dim shield As xml_node = Assert.Single(Nodes(station("connections").Nodes(2)("connections")))
+        Assert.Equal({"shieldgenerator", "shield_arg_m_standard_01_mk1_macro", "con_shield_01"}, {shield.Name, shield("macro"), shield("connection")})
+        Dim agent As xml_node = Assert.Single(Nodes(universe("player.diplomacy.agents")))
+        Assert.Equal({"component", "Stub Agent", "250"}, {agent.Name, agent("name"), CStr(agent("diplomacy_exp_negotiation"))})
+
         ' The player's ships: the trader leads a fleet with the escort and carries the docked
         ' fighter, which stands alone.
         module_complex.Analyzer_Complex_Ships(complex, True)
