@@ -148,11 +148,13 @@ Partial Public Class Form_Main
 							ElseIf TypeOf station.item("parent") Is xml_node Then
 								Dim js As xml_node = station.item("parent") ' jumpgate
 								Dim sc As xml_node = js.item("parent")
-								If sc("connections.zones") IsNot Nothing AndAlso sc("connections.zones").Nodes.Contains(js.item("name")) Then
+								' A zone is keyed by its name, a tempzone (relocation, import, complex file) by its id.
+								Dim zoneKey As String = If(js.item("name") = "tempzone", js.item("id"), js.item("name"))
+								If sc("connections.zones") IsNot Nothing AndAlso sc("connections.zones").Nodes.Contains(zoneKey) Then
 									' The cached map search and analyzer data are dropped together
 									' with the zone they were built from.
 									If sc("map.search") IsNot Nothing Then sc("map").RemoveSubNodes({"search"})
-									sc("connections.zones").Nodes.Remove(js.item("name"))
+									sc("connections.zones").Nodes.Remove(zoneKey)
 									If sc("analyzer") IsNot Nothing Then sc.RemoveSubNodes({"analyzer"})
 									Dim sz As xml_node = sc.item("parent")("parent") ' solarsystem
 									If sz("analyzer.stations") IsNot Nothing Then sz("analyzer").RemoveSubNodes({"stations"})

@@ -19,8 +19,10 @@ Partial Public Class Form_Main
     Private Sub mMap_StatonRelocated(station As xml_node, sector As xml_node, location As PointF) Handles mMap.StatonRelocated
         If station Is Nothing Or sector Is Nothing Then Exit Sub
 
+        Dim oldSector As xml_node = Nothing
         If TypeOf station("parent") Is xml_node Then
             Dim oldZone As xml_node = station("parent")
+            If TypeOf oldZone("parent") Is xml_node Then oldSector = oldZone("parent")
             If oldZone("connections.stations") IsNot Nothing Then
                 For i As Integer = oldZone("connections.stations").Nodes.Count To 1 Step -1
                     If oldZone("connections.stations").Nodes(i) Is station Then oldZone("connections.stations").Nodes.Remove(i)
@@ -50,6 +52,16 @@ Partial Public Class Form_Main
         If station("offset") IsNot Nothing Then station.RemoveSubNodes({"offset"})
         station("parent") = zone
         zone("connections.stations").Nodes.Add(station, station("key"))
+
+        ' The map's cached search and analyzer data of the sectors left and joined, and the
+        ' galaxy's station list, are dropped as the remove path drops them.
+        For Each sc As xml_node In {oldSector, sector}
+            If sc Is Nothing Then Continue For
+            If sc("map.search") IsNot Nothing Then sc("map").RemoveSubNodes({"search"})
+            If sc("analyzer") IsNot Nothing Then sc.RemoveSubNodes({"analyzer"})
+        Next
+        Dim sz As xml_node = sector("parent")("parent") ' galaxy
+        If sz("analyzer.stations") IsNot Nothing Then sz("analyzer").RemoveSubNodes({"stations"})
 
         mMap.RelocatedStation = Nothing
         mMap.Update()

@@ -55,8 +55,8 @@ Public Class MapTests
         End Function
     End Class
 
-    Private Shared Function Sector(name As String) As xml_node
-        For Each cluster As xml_node In module_map.Galaxy("connections.clusters").Nodes
+    Private Shared Function Sector(name As String, Optional universe As xml_node = Nothing) As xml_node
+        For Each cluster As xml_node In If(universe, module_map.Galaxy)("connections.clusters").Nodes
             For Each s As xml_node In cluster("connections.sectors").Nodes
                 If module_map.GetSectorName(s) = name Then Return s
             Next
@@ -73,6 +73,18 @@ Public Class MapTests
             Next
         Next
         Return result
+    End Function
+
+    ''' <summary>The station counts the map's tooltips show for the sectors, then for the universe.</summary>
+    Private Shared Function StationCounts(universe As xml_node, ParamArray sectors() As xml_node) As Integer()
+        Dim result As New List(Of Integer)
+        For Each s As xml_node In sectors
+            module_map.GetSectorExclamations(s, False, Nothing)
+            result.Add(CInt(s("analyzer.stations.count")))
+        Next
+        module_map.GetGalaxyExclamations(universe, False, Nothing)
+        result.Add(CInt(universe("analyzer.stations.count")))
+        Return result.ToArray
     End Function
 
     Private Shared Function MapPoint(sector As xml_node) As Point
@@ -208,22 +220,23 @@ Public Class MapTests
 
     <Fact>
     Public Sub ClickingASectorPlacesTheRelocatedStationAtThatPoint()
-        ' The main window's own map, as the relocation button hands it a station.
+        ' A new complex's station, which its relocation button hands to the main window's own map.
         Dim window As Form_Main = StubGame.Window
-        window.Tab_Groups.SelectTab("tabMap")
+        Dim complex As xml_node = module_complex.ComplexClone(module_complex.ComplexDefaults("complex"))
+        module_complex.Complexes.Add(complex, complex("key"))
+        Dim station As xml_node = module_complex.ComplexAddNewStation(complex)
+        GetType(Form_Main).GetMethod("SetActiveComplex", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(window, {complex, False, Nothing, True})
+        Dim button As MethodInfo = GetType(Form_Main).GetMethod("mComplexList_ButtonClicked", BindingFlags.Instance Or BindingFlags.NonPublic)
         Dim map As page_Map = GetType(Form_Main).GetProperty("mMap", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(window)
-        map.Item = module_map.Galaxy
-        Dim alpha As xml_node = Sector("Alpha Sector")
-        map.ShowSector(alpha, True)
-
-        ' Only a planned (virtual) station can be relocated; this one is planned beside Alpha's
-        ' trading station.
-        Dim station As xml_node = Stations(alpha).Single.Clone(True, True)
-        station("id") = "planned_station"
-        map.RelocatedStation = station
+        Dim universe As xml_node = complex("universe")
+        Dim alpha As xml_node = Sector("Alpha Sector", universe), beta As xml_node = Sector("Beta Sector", universe)
+        ' Only a planned (virtual) station can be relocated, not Alpha's trading station.
+        map.RelocatedStation = Stations(alpha).Single
         Assert.Null(map.RelocatedStation)
-        station("connection") = "virtual"
-        map.RelocatedStation = station
+        ' The tooltips count Alpha's and Gamma's stations (Alpha, Beta, galaxy) and keep the counts.
+        Assert.Equal({1, 0, 2}, StationCounts(universe, alpha, beta))
+        button.Invoke(window, {"button_relocation", station, MouseButtons.Left})
+        map.ShowSector(alpha, True)
 
         Dim at As Point = MapPoint(alpha)
         at.Offset(40, -30)
@@ -235,27 +248,35 @@ Public Class MapTests
             Next
 
             ' The station now stands in a zone of its own in Alpha, at the clicked point in sector
-            ' units around the centre of the sector's box (z up the screen); the relocation ended.
+            ' units around the centre of the sector's box (z up the screen); the relocation ended,
+            ' and the map counts it in Alpha and in the galaxy.
             Dim zone As xml_node = station("parent")
             Assert.Same(alpha, zone("parent"))
             Assert.Contains(zone, CType(alpha("connections.zones"), xml_node).Nodes.Cast(Of xml_node))
             Assert.Equal(box.X + box.Width / 2 + 40 * unit, CSng(zone("offset.position.x")), 0)
             Assert.Equal(box.Y + box.Height / 2 + 30 * unit, CSng(zone("offset.position.z")), 0)
             Assert.Null(map.RelocatedStation)
+            Assert.Equal({2, 0, 3}, StationCounts(universe, alpha, beta))
 
-            ' Relocated once more, it leaves that zone, which goes with it.
-            map.RelocatedStation = station
+            ' Relocated once more, into Beta, it leaves that zone, which goes with it.
+            button.Invoke(window, {"button_relocation", station, MouseButtons.Left})
+            map.ShowSector(beta, True)
             For Each handler As String In {"OnMouseMove", "OnMouseDown", "OnMouseClick", "OnMouseUp"}
-                GetType(Control).GetMethod(handler, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(map.Container, {New MouseEventArgs(MouseButtons.Left, 1, at.X - 80, at.Y, 0)})
+                GetType(Control).GetMethod(handler, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(map.Container, {New MouseEventArgs(MouseButtons.Left, 1, MapPoint(beta).X, MapPoint(beta).Y, 0)})
             Next
-            Assert.NotSame(zone, station("parent"))
             Assert.DoesNotContain(zone, CType(alpha("connections.zones"), xml_node).Nodes.Cast(Of xml_node))
-            Assert.Equal(box.X + box.Width / 2 - 40 * unit, CSng(station("parent")("offset.position.x")), 0)
+            zone = station("parent")
+            Assert.Same(beta, zone("parent"))
+            Assert.Equal({1, 1, 3}, StationCounts(universe, alpha, beta))
+
+            ' Its remove button takes it, and its zone, out of Beta and the complex.
+            button.Invoke(window, {"button_remove", station, MouseButtons.Left})
+            Assert.DoesNotContain(zone, CType(beta("connections.zones"), xml_node).Nodes.Cast(Of xml_node))
+            Assert.Empty(module_complex.GetPlayerStations(complex))
+            Assert.Equal({1, 0, 2}, StationCounts(universe, alpha, beta))
         Finally
-            Dim zones As xml_node = alpha("connections.zones")
-            For i As Integer = zones.Nodes.Count To 1 Step -1
-                If zones.Nodes(i) Is station("parent") AndAlso zones.Nodes(i)("name") = "tempzone" Then zones.Nodes.Remove(i)
-            Next
+            module_complex.Complexes.Remove(complex("key"))
+            map.Item = module_map.Galaxy
         End Try
     End Sub
 
