@@ -97,6 +97,9 @@ Partial Public Class Form_Main
 	Private Sub mComplexList_ItemChanged(item As Object) Handles mComplexList.ItemChanged, mComplexProperties.ItemChanged
 		If TypeOf item Is xml_node Then
 			Select Case item("class")
+				Case "complex"
+					mComplexProperties.Update()
+
 				Case "station"
 					Dim complex = GetComplexByStationKey(item("key"))
 					SetComplexUpdate(complex, 3600)

@@ -67,7 +67,7 @@ Partial Public Class Form_Main
 
 					StationUpdate(targetStation, True, True, True)
 
-					mActiveComplex.Update(True)
+					GetComplexByStationKey(targetStation("key")).Update(True)
 					mComplexList.UpdateStationGroupsSigns(targetStation)
 					mComplexList.Update()
 					mComplexProperties.Update()
@@ -246,7 +246,7 @@ Partial Public Class Form_Main
 							station.item("workexist") = workDifference
 							StationUpdate(station, True, True, True)
 
-							mActiveComplex.Update(True)
+							complex.Update(True)
 
 							If mComplexProperties.Item IsNot Nothing Then
 								' If the properties panel shows the removed module, it moves to

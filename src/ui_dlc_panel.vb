@@ -294,6 +294,9 @@ Public Class ui_dlc_panel
                     ti.Tip = Languages.GetText("{1005,4}: {1001,3223}")
                     With ti
                         .ToolTip.Tag = "dlc_info"
+                        .ToolTip.OwnerDraw = True
+                        AddHandler .ToolTip.Popup, AddressOf DLC_ToolTip_Popup
+                        AddHandler .ToolTip.Draw, AddressOf DLC_ToolTip_Draw
                         .Tag = ext
                     End With
 
@@ -404,12 +407,18 @@ Public Class ui_dlc_panel
         mTrackedItems.Add(tiSVG)
     End Sub
 
+    ' The tip's Tag stays "dlc_info" for the page's hover filter; the shown extension takes its
+    ' place only while ext sizes and draws the tip.
     Private Sub DLC_ToolTip_Popup(ByVal sender As Object, ByVal e As PopupEventArgs)
+        sender.Tag = mExtensions(dlcIndex)
         ext.Extension_ToolTip_Popup(sender, e)
+        sender.Tag = "dlc_info"
     End Sub
 
     Private Sub DLC_ToolTip_Draw(ByVal sender As Object, ByVal e As DrawToolTipEventArgs)
+        sender.Tag = mExtensions(dlcIndex)
         ext.Extension_ToolTip_Draw(sender, e)
+        sender.Tag = "dlc_info"
     End Sub
 
 End Class

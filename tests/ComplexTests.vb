@@ -190,4 +190,16 @@ Public Class ComplexTests
         Assert.Same(station, renamed)
     End Sub
 
+    <Fact>
+    Public Sub ModuleRowRemoveUpdatesItsOwnComplexAfterTheActiveOneWasRemoved()
+        Dim kept As xml_node = NewComplex(EnergyModule, EnergyModule)
+        Dim removed As xml_node = NewComplex(MetalModule)
+        GetType(Form_Main).GetMethod("SetActiveComplex", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(StubGame.Window, {removed, False, Nothing, True})
+        ' The complex row's and then the module row's remove button of the complex list.
+        Dim click As MethodInfo = GetType(Form_Main).GetMethod("mComplexList_ButtonClicked", BindingFlags.Instance Or BindingFlags.NonPublic)
+        click.Invoke(StubGame.Window, {"button_remove", removed, MouseButtons.Left})
+        click.Invoke(StubGame.Window, {"button_remove", module_complex.GetPlayerStations(kept)(1)("connections").Nodes(1), MouseButtons.Left})
+        Assert.Equal({EnergyModule}, ModuleMacros(kept))
+    End Sub
+
 End Class
