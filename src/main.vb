@@ -368,11 +368,11 @@ Public Module main
 
     ''' <summary>
     ''' The turret and shield slots of a component, kept after the first call. Each slot group
-    ''' (the connections' "group", else the connection's name) is a child named by the group, with
-    ''' "type" (the size: extralarge, large, medium or small), "turrets_max" and "shields_max", and
-    ''' one child per slot ("turret" or "shield") with the "connection" name and its "tags" as an
-    ''' array. The child "statistics" counts the slots per size and kind: children named
-    ''' "SIZE.turret" or "SIZE.shield" with "name", "index", "max" and "tags".
+    ''' (the connections' "group", else the connection's name) is a child named and keyed by the
+    ''' group, with that "id", "type" (the size: extralarge, large, medium or small), "turrets_max"
+    ''' and "shields_max", and one child per slot ("turrets" or "shields") with the "connection"
+    ''' name and its "tags" as an array. The child "statistics" counts the slots per size and kind:
+    ''' children named "SIZE.turret" or "SIZE.shield" with "name", "index", "max" and "tags".
     ''' </summary>
     Public Function GetComponentMilitary(ByVal componentRef As String) As xml_node
         If componentRef Is Nothing Then Return Nothing
@@ -398,13 +398,14 @@ Public Module main
                     If groupName Is Nothing Then groupName = connection("name")
                     If Not military.Nodes.Contains(groupName) Then
                         Dim newGroup As New xml_node(groupName)
+                        newGroup("id") = groupName
                         newGroup("type") = size
                         newGroup("turrets_max") = 0
                         newGroup("shields_max") = 0
                         military.Nodes.Add(newGroup, groupName)
                     End If
                     Dim group As xml_node = military.Nodes(groupName)
-                    Dim slot As New xml_node(kind)
+                    Dim slot As New xml_node(kind & "s")
                     slot("connection") = connection("name")
                     slot("tags") = tags
                     group.Nodes.Add(slot)

@@ -100,6 +100,9 @@ Module module_ship
 
             Dim size As String = GetMountSize(tags)
             If group = "turrets" Or group = "shields" Then
+                ' The station's turret and shield lists look the part's ware up by its component.ref.
+                Dim ware As xml_node = module_ware.GetWareByRef(name)
+                If ware IsNot Nothing Then part("component.ref") = ware("id")
                 If size <> "special" AndAlso Not module_complex.Equipment(group & "." & size).Nodes.Contains(name) Then
                     module_complex.Equipment(group & "." & size).Nodes.Add(part, name)
                 End If

@@ -142,6 +142,10 @@ Public Class ComplexTests
         Dim station As xml_node = module_complex.GetPlayerStations(complex)(1)
         station("name") = "Plan test"
         station("note") = "exported"
+        ' The medium shield fitted as the Properties tab's station row applies it.
+        Dim shield As New xml_node("shieldgenerator")
+        shield("macro") = "shield_arg_m_standard_01_mk1_macro"
+        module_Station.SetStationLoadoutItem(station, shield, "shield.medium.standard")
         ' As button_plan_export saves it: the plan inside a "plans" root.
         Dim plan As xml_node = module_Station.GetConstructionPlan(station)
         Dim plans As New xml_node("plans")
@@ -159,6 +163,14 @@ Public Class ComplexTests
             Assert.Equal("Plan test", CStr(importedStation("name")))
             Assert.Equal("exported", CStr(importedStation("note")))
             Assert.Equal(ModuleMacros(complex), ModuleMacros(target))
+            Dim fitted As New List(Of String)
+            For Each connection As xml_node In importedStation("connections").Nodes
+                If connection("connections") Is Nothing Then Continue For
+                For Each part As xml_node In connection("connections").Nodes
+                    fitted.Add(part.Name & " " & part("macro") & " " & part("connection"))
+                Next
+            Next
+            Assert.Equal({"shieldgenerator shield_arg_m_standard_01_mk1_macro con_shield_01"}, fitted)
         Finally
             IO.File.Delete(file)
         End Try
