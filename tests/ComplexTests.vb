@@ -126,7 +126,7 @@ Public Class ComplexTests
     End Sub
 
     <Fact>
-    Public Sub BuildCostsSumTheWaresOfEveryModule()
+    Public Sub BuildCostsSumTheWaresOfEveryModuleAndItsFittedMilitary()
         ' As the Build costs tab reads them for a station. Module wares (stub wares.xml): energy
         ' module 100 energy cells + 20 refined metals in 120 s, storage 40 + 20 in 60 s.
         Dim complex As xml_node = NewComplex(EnergyModule, EnergyModule, StorageModule)
@@ -134,6 +134,15 @@ Public Class ComplexTests
         Assert.Equal(240.0, CDbl(build.Nodes("energycells")("amount")))
         Assert.Equal(60.0, CDbl(build.Nodes("refinedmetals")("amount")))
         Assert.Equal(300.0, CDbl(build("time")))
+
+        ' A fitted shield adds its ware's build cost: metal module 100 + 50, medium shield 30 + 10.
+        Dim station As xml_node = module_complex.GetPlayerStations(NewComplex(MetalModule))(1)
+        Dim shield As New xml_node("shieldgenerator")
+        shield("macro") = "shield_arg_m_standard_01_mk1_macro"
+        module_Station.SetStationLoadoutItem(station, shield, "shield.medium.standard")
+        build = module_Station.GetStationBuildcost(station)
+        Assert.Equal(130.0, CDbl(build.Nodes("energycells")("amount")))
+        Assert.Equal(60.0, CDbl(build.Nodes("refinedmetals")("amount")))
     End Sub
 
     <Fact>
