@@ -151,13 +151,10 @@ Partial Public Class Form_Main
 								' A zone is keyed by its name, a tempzone (relocation, import, complex file) by its id.
 								Dim zoneKey As String = If(js.item("name") = "tempzone", js.item("id"), js.item("name"))
 								If sc("connections.zones") IsNot Nothing AndAlso sc("connections.zones").Nodes.Contains(zoneKey) Then
+									sc("connections.zones").Nodes.Remove(zoneKey)
 									' The cached map search and analyzer data are dropped together
 									' with the zone they were built from.
-									If sc("map.search") IsNot Nothing Then sc("map").RemoveSubNodes({"search"})
-									sc("connections.zones").Nodes.Remove(zoneKey)
-									If sc("analyzer") IsNot Nothing Then sc.RemoveSubNodes({"analyzer"})
-									Dim sz As xml_node = sc.item("parent")("parent") ' solarsystem
-									If sz("analyzer.stations") IsNot Nothing Then sz("analyzer").RemoveSubNodes({"stations"})
+									DropSectorStationsCache(sc)
 									result = True
 								End If
 							End If

@@ -53,20 +53,25 @@ Partial Public Class Form_Main
         station("parent") = zone
         zone("connections.stations").Nodes.Add(station, station("key"))
 
-        ' The map's cached search and analyzer data of the sectors left and joined, and the
-        ' galaxy's station list, are dropped as the remove path drops them.
-        For Each sc As xml_node In {oldSector, sector}
-            If sc Is Nothing Then Continue For
-            If sc("map.search") IsNot Nothing Then sc("map").RemoveSubNodes({"search"})
-            If sc("analyzer") IsNot Nothing Then sc.RemoveSubNodes({"analyzer"})
-        Next
-        Dim sz As xml_node = sector("parent")("parent") ' galaxy
-        If sz("analyzer.stations") IsNot Nothing Then sz("analyzer").RemoveSubNodes({"stations"})
+        ' The map's cached data of the sectors left and joined are dropped as the remove path drops them.
+        If oldSector IsNot Nothing Then DropSectorStationsCache(oldSector)
+        DropSectorStationsCache(sector)
 
         mMap.RelocatedStation = Nothing
         mMap.Update()
         ' The complex list lists the station from its new zone, which also stamps its complex.
         mComplexList.Update()
+    End Sub
+
+    ''' <summary>
+    ''' Drops what the map built from a sector's stations: the sector's cached search and analyzer
+    ''' data and its galaxy's station list.
+    ''' </summary>
+    Private Sub DropSectorStationsCache(sc As xml_node)
+        If sc("map.search") IsNot Nothing Then sc("map").RemoveSubNodes({"search"})
+        If sc("analyzer") IsNot Nothing Then sc.RemoveSubNodes({"analyzer"})
+        Dim sz As xml_node = sc.item("parent")("parent") ' solarsystem
+        If sz("analyzer.stations") IsNot Nothing Then sz("analyzer").RemoveSubNodes({"stations"})
     End Sub
 
 #End Region
