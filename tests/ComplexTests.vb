@@ -67,6 +67,13 @@ Public Class ComplexTests
         Return macros.ToArray
     End Function
 
+    ''' <summary>The medium shield fitted as the Properties tab's station row applies it.</summary>
+    Private Shared Sub FitMediumShield(station As xml_node)
+        Dim shield As New xml_node("shieldgenerator")
+        shield("macro") = "shield_arg_m_standard_01_mk1_macro"
+        module_Station.SetStationLoadoutItem(station, shield, "shield.medium.standard")
+    End Sub
+
     <Fact>
     Public Sub SavedComplexOpensWithItsModules()
         Dim complex As xml_node = NewComplex(EnergyModule, EnergyModule, MetalModule, StorageModule)
@@ -137,9 +144,7 @@ Public Class ComplexTests
 
         ' A fitted shield adds its ware's build cost: metal module 100 + 50, medium shield 30 + 10.
         Dim station As xml_node = module_complex.GetPlayerStations(NewComplex(MetalModule))(1)
-        Dim shield As New xml_node("shieldgenerator")
-        shield("macro") = "shield_arg_m_standard_01_mk1_macro"
-        module_Station.SetStationLoadoutItem(station, shield, "shield.medium.standard")
+        FitMediumShield(station)
         build = module_Station.GetStationBuildcost(station)
         Assert.Equal(130.0, CDbl(build.Nodes("energycells")("amount")))
         Assert.Equal(60.0, CDbl(build.Nodes("refinedmetals")("amount")))
@@ -151,10 +156,7 @@ Public Class ComplexTests
         Dim station As xml_node = module_complex.GetPlayerStations(complex)(1)
         station("name") = "Plan test"
         station("note") = "exported"
-        ' The medium shield fitted as the Properties tab's station row applies it.
-        Dim shield As New xml_node("shieldgenerator")
-        shield("macro") = "shield_arg_m_standard_01_mk1_macro"
-        module_Station.SetStationLoadoutItem(station, shield, "shield.medium.standard")
+        FitMediumShield(station)
         ' As button_plan_export saves it: the plan inside a "plans" root.
         Dim plan As xml_node = module_Station.GetConstructionPlan(station)
         Dim plans As New xml_node("plans")
