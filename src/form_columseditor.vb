@@ -49,9 +49,7 @@ Public Class Form_ColumsEditor
     Private Sub SetColumnsGroups(source As xml_node)
         If source Is Nothing Then Return
 
-        If ColumnsGroups Is Nothing Then
-            ColumnsGroups = New xml_node("columns")
-        End If
+        ColumnsGroups = New xml_node("columns")
 
         ColumnsGroups("name") = source("name")
         ' A source without a name gets "My Columns".

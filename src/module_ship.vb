@@ -169,8 +169,10 @@ Module module_ship
     ''' <summary>
     ''' Sets properties.statistics.max of a catalogue ship, the best figures it can reach, which
     ''' the ship comparison scales its bars to: engine.forward (speed with the strongest fitting
-    ''' engines), acceleration, boost and travel; engine.yaw, pitch and roll with the strongest
-    ''' fitting thruster; capacity.crew, container, solid, liquid, condensate, ship_s and ship_m.
+    ''' engines), acceleration and boost, travel with the engines of the best travel speed;
+    ''' engine.yaw, pitch and roll with the strongest fitting thruster, in radians per second (the
+    ''' comparison turns them into degrees); capacity.crew (the capacity + 1 that it draws),
+    ''' container, solid, liquid, condensate, ship_s and ship_m.
     ''' </summary>
     Private Sub SetShipStatisticsMax(ship As xml_node)
         If ship("properties") Is Nothing Then Exit Sub
@@ -187,7 +189,8 @@ Module module_ship
                 engine("forward") = CInt(thrust / drag)
                 If Val(ship("properties.physics.mass")) <> 0 Then engine("acceleration") = CInt(thrust / Val(ship("properties.physics.mass")))
                 engine("boost") = CInt(thrust / drag * Val(best("properties.boost.thrust")))
-                engine("travel") = CInt(thrust / drag * Val(best("properties.travel.thrust")))
+                Dim fastest As xml_node = GetBestPart("engines", mount.Name, ship, "properties.thrust.forward", "properties.travel.thrust")
+                engine("travel") = CInt(Val(fastest("properties.thrust.forward")) * mount("count") / drag * Val(fastest("properties.travel.thrust")))
             End If
         End If
         If equipment("thrusters") IsNot Nothing Then
@@ -195,12 +198,12 @@ Module module_ship
             If best IsNot Nothing Then
                 For Each axis As String In {"yaw", "pitch", "roll"}
                     Dim drag As Single = Val(ship("properties.physics.drag." & axis))
-                    If drag <> 0 Then engine(axis) = Math.Round(Val(best("properties.thrust." & axis)) / drag, 2)
+                    If drag <> 0 Then engine(axis) = Val(best("properties.thrust." & axis)) / drag * Math.PI / 180
                 Next
             End If
         End If
 
-        capacity("crew") = CLng(Val(ship("properties.people.capacity")))
+        capacity("crew") = CLng(Val(ship("properties.people.capacity"))) + 1
         For Each category As String In {"cargo", "docks"}
             If equipment(category) Is Nothing Then Continue For
             For Each node As xml_node In equipment(category).Nodes
@@ -217,11 +220,12 @@ Module module_ship
     End Sub
 
     ''' <summary>
-    ''' The part of ShipResources(group.size) with the highest value that fits one of the ship's
-    ''' connections of that group, or Nothing.
+    ''' The part of ShipResources(group.size) with the highest value (times factor, when given) that
+    ''' fits one of the ship's connections of that group, or Nothing.
     ''' </summary>
-    Private Function GetBestPart(group As String, size As String, ship As xml_node, value As String) As xml_node
+    Private Function GetBestPart(group As String, size As String, ship As xml_node, value As String, Optional factor As String = Nothing) As xml_node
         If ShipResources(group & "." & size) Is Nothing Then Return Nothing
+        Dim figure = Function(part As xml_node) Val(part(value)) * If(factor Is Nothing, 1, Val(part(factor)))
         Dim kind As String = Left(group, group.Length - 1)
         Dim best As xml_node = Nothing
         For Each part As xml_node In ShipResources(group & "." & size).Nodes
@@ -229,7 +233,7 @@ Module module_ship
                 Dim tags As String = connection("tags")
                 If Not Split(tags, " ").Contains(kind) Then Continue For
                 If Not IsEquipmentCompatible(tags, part("component.tags"), "platformcollision component hittable unhittable venture", True) Then Continue For
-                If best Is Nothing OrElse Val(part(value)) > Val(best(value)) Then best = part
+                If best Is Nothing OrElse figure(part) > figure(best) Then best = part
                 Exit For
             Next
         Next

@@ -58,6 +58,12 @@ Public Class ShipTests
         ' The comparison scale: the best engine of its size on both engine slots.
         Assert.Equal(StubGame.FighterSpeed, CInt(ship("properties.statistics.max.engine.forward")))
         Assert.Equal(200, CInt(ship("properties.statistics.max.capacity.container")))
+        ' In the form the comparison draws the ship's figures: travel with two travel engines
+        ' (2 x 1500 x 20 / drag 10), yaw in radians that it turns into 40 / 2 degrees a second,
+        ' crew the capacity + 1.
+        Assert.Equal(6000, CInt(ship("properties.statistics.max.engine.travel")))
+        Assert.Equal(20.0, CDbl(ship("properties.statistics.max.engine.yaw")) * 180 / Math.PI, 3)
+        Assert.Equal(2, CInt(ship("properties.statistics.max.capacity.crew")))
     End Sub
 
     <Fact>
