@@ -1060,8 +1060,8 @@ Module module_ship
                 If Not ship("control").Nodes.Contains(post(0)) Then Continue For
                 Dim person As xml_node = ship("control").Nodes(post(0))
                 Dim personName As String = person("component")
-                If universe IsNot Nothing AndAlso universe("analyzer.targets") IsNot Nothing AndAlso universe("analyzer.targets").Nodes.Contains(person("component")) Then
-                    Dim npc As xml_node = universe("analyzer.targets").Nodes(person("component"))
+                If person.Nodes.Contains(personName) Then
+                    Dim npc As xml_node = person.Nodes(personName)
                     If npc("name") IsNot Nothing Then personName = Languages.GetText(npc("name"))
                 End If
                 properties(post(1) & "Name") = personName

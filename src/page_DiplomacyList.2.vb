@@ -281,7 +281,7 @@ Class page_DiplomacyList : Inherits ui_Page_Template
         Dim columns As uiGROUP_COLUMN() = {cl_num}
 
         ' Selection is matched by the id string.
-        Dim selected As Boolean = (Me.mSelectedItem = item("id"))
+        Dim selected As Boolean = (Me.mSelectedItem = CStr(item("id")))
 
         Dim bc As Color = mBackColor
 
@@ -336,7 +336,7 @@ Class page_DiplomacyList : Inherits ui_Page_Template
         Dim r As Rectangle = uiGetRectangle(dx, dy, 1, uiSIZE_GROUP_HEIGHT)
 
         Dim bc As Color = mBackColor
-        Dim selected As Boolean = (Me.mSelectedItem = item("id"))
+        Dim selected As Boolean = (Me.mSelectedItem = CStr(item("id")))
 
         If mItemForSearch IsNot Nothing AndAlso mItemForSearch.Id = item("id") Then
             mItemForSearch.Position = dy
@@ -376,7 +376,7 @@ Class page_DiplomacyList : Inherits ui_Page_Template
         Dim bc As Color = mBackColor
 
         Dim agent As xml_node = GetAgentAnalyzer(item, mComplex("universe"))
-        Dim selected As Boolean = (Me.mSelectedItem = item("id"))
+        Dim selected As Boolean = (Me.mSelectedItem = CStr(item("id")))
 
         If mItemForSearch IsNot Nothing AndAlso mItemForSearch.Id = item("id") Then
             mItemForSearch.Position = dy

@@ -17,6 +17,20 @@ Public Class ImportTests
         End Try
     End Function
 
+    ''' <summary>The Diplomacy list on a panel with its groups open; the ids of its drawn rows, a selected one marked *.</summary>
+    Private Class DiplomacyList : Inherits page_DiplomacyList
+        Public Sub New(panel As Panel, complex As xml_node)
+            MyBase.New(panel, Nothing, Nothing)
+            Me.Complex = complex
+            For Each group As uiGROUP In mGroups
+                group.Collapsed = False
+            Next
+        End Sub
+        Public Function Rows() As List(Of String)
+            Return mTrackedItems.Cast(Of uiTRACKED_ITEM).Where(Function(t) t.Style = uiSTYLES_TRACKED_ITEM.Ware).Select(Function(t) CStr(t.Tag("id")) & If(t.Selected, "*", "")).ToList
+        End Function
+    End Class
+
     ''' <summary>The child nodes of a node.</summary>
     Private Shared Function Nodes(node As xml_node) As IEnumerable(Of xml_node)
         Return node.Nodes.Cast(Of xml_node)
@@ -54,6 +68,14 @@ Public Class ImportTests
         Assert.Equal({"shieldgenerator", "shield_arg_m_standard_01_mk1_macro", "con_shield_01"}, {shield.Name, shield("macro"), shield("connection")})
         Dim agent As xml_node = Assert.Single(Nodes(universe("player.diplomacy.agents")))
         Assert.Equal({"component", "Stub Agent", "250"}, {agent.Name, agent("name"), CStr(agent("diplomacy_exp_negotiation"))})
+        Using panel As New Panel With {.Width = 400, .Height = 600}
+            ' An action selected as Form_Main's click does, drawn with the agent's group open.
+            Dim list As New DiplomacyList(panel, complex)
+            Dim action As String = module_diplomacy.Diplomacy("actions").Nodes(1)("id")
+            list.SelectedItemId = action
+            Assert.Contains(CStr(agent("id")), list.Rows)
+            Assert.Contains(action & "*", list.Rows)
+        End Using
 
         ' The player's ships: the trader leads a fleet with the escort and carries the docked
         ' fighter, which stands alone.
