@@ -92,9 +92,12 @@ Public Class DataTests
     <Fact>
     Public Sub TextsResolveInTheCurrentLanguage()
         Dim saved As String = Languages.Current
+        ' A class caption of the ware list and a transport name, from the built-in wares defaults.
+        Dim wareNames As Func(Of String) = Function() Languages.GetText(module_ware.GetWareGroups(module_ware.Wares)("1_economy").Tag("name")) & "/" & Languages.GetText(ui_draw.ui_WareTransportName("solid"))
         Try
             Languages.Current = "44"
             Assert.Equal("Energy Cells", Languages.GetText("{20201,101}"))
+            Assert.Equal("Economy/Solid", wareNames())
             Assert.Equal("Scale Plate Syndicate", Languages.GetText("{20299,101}"))
             Assert.Equal("{1001,99999}: Ore", Languages.GetText("{1001,99999}: {20201,201}"))
             ' A part in parentheses is a comment; escaped parentheses stay.
@@ -104,10 +107,12 @@ Public Class DataTests
             Languages.Current = "49"
             Assert.Equal("Energiezellen", Languages.GetText("{20201,101}"))
             Assert.Equal("Schuppenplatten-Syndikat", Languages.GetText("{20299,101}"))
+            Assert.Equal("Wirtschaft/Feststoffe", wareNames())
 
             ' A language that the folder lacks selects English.
             Languages.Current = "7"
             Assert.Equal("44", Languages.Current)
+            Assert.Equal("Economy/Solid", wareNames())
             Assert.Equal({"44", "49"}, Languages.Existing.Cast(Of translate_Language).Select(Function(l) l.Id))
         Finally
             Languages.Current = saved
