@@ -1457,7 +1457,7 @@ Public Class page_ModulesList : Inherits ui_Page_Template
                 Dim positionCount As Integer = 0
 
                 For Each citem As xml_node In n.Nodes
-                    If citem("tags").Contains(c) Then
+                    If CType(citem("tags"), String()).Contains(c) Then
                         positionCount += 1
                         '...Add item to group
                         Dim connectionid As String = citem("connection")
@@ -1495,7 +1495,7 @@ Public Class page_ModulesList : Inherits ui_Page_Template
                 Dim positionCount As Integer = 0
 
                 For Each citem As xml_node In n.Nodes
-                    If citem("tags").Contains(c) Then
+                    If CType(citem("tags"), String()).Contains(c) Then
                         positionCount += 1
                         '...remove item from group
                         Dim connectionid As String = citem("connection")

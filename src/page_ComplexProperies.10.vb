@@ -290,7 +290,7 @@ Partial Public Class page_ComplexProperies
                     ' For example, a count of 2 makes the first three matching slots connected,
                     ' while existing entries keep their macro.
                     For Each slot As xml_node In gg.Nodes
-                        If slot.Item("tags").Contains(place) Then
+                        If CType(slot.Item("tags"), String()).Contains(place) Then
                             counter += 1
                             Dim connection As String = CType(slot.Item("connection"), String)
                             If counter <= req Then
@@ -340,7 +340,7 @@ Partial Public Class page_ComplexProperies
 
                     Dim counter As Integer = 0
                     For Each slot As xml_node In gg.Nodes
-                        If slot.Item("tags").Contains(place) Then
+                        If CType(slot.Item("tags"), String()).Contains(place) Then
                             counter += 1
                             Dim connection As String = CType(slot.Item("connection"), String)
                             If counter > req Then
