@@ -110,6 +110,25 @@ Public Class ComplexTests
     End Sub
 
     <Fact>
+    Public Sub BuildModulesAddButtonBuildsEachModuleWithTheRowsFittings()
+        ' A list row of two metal modules fitted with the medium shield.
+        Dim fitted As xml_node = module_complex.GetPlayerStations(NewComplex(MetalModule))(1)
+        FitMediumShield(fitted)
+        Dim item As New xml_node("module")
+        item("name") = MetalModule
+        item("add_amount") = 1
+        item.Nodes.Add(fitted("connections").Nodes(1)("connections"))
+        Dim complex As xml_node = NewComplex()
+        GetType(Form_Main).GetMethod("SetActiveComplex", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(StubGame.Window, {complex, False, Nothing, True})
+        complex("selected_station") = module_complex.GetPlayerStations(complex)(1)("key")
+        GetType(Form_Main).GetMethod("mModulesList_ButtonClicked", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(StubGame.Window, {"button_add", item, MouseButtons.Left})
+        ' Build costs: twice metal module 100 + 50 and medium shield 30 + 10.
+        Dim build As xml_node = module_Station.GetStationBuildcost(module_complex.GetPlayerStations(complex)(1))
+        Assert.Equal(260.0, CDbl(build.Nodes("energycells")("amount")))
+        Assert.Equal(120.0, CDbl(build.Nodes("refinedmetals")("amount")))
+    End Sub
+
+    <Fact>
     Public Sub ComplexBalanceSumsProductionAndConsumptionPerHour()
         ' Two energy modules feed one metal module. Per hour (stub wares.xml): energy cells 100
         ' per 60 s = 6000 a module; refined metals 88 per 150 s = 24 cycles = 2112, from 24 x 90
