@@ -61,6 +61,13 @@ Partial Public Class Form_Main
         mMap.Update()
         ' The complex list lists the station from its new zone, which also stamps its complex.
         mComplexList.Update()
+        ' The sector's sunlight changes the station's figures: it and its complex are recalculated
+        ' and their pages redrawn as the module add/remove path does.
+        StationUpdate(station, True, True, True)
+        GetComplexByStationKey(station("key")).Update(True)
+        mComplexList.UpdateStationGroupsSigns(station)
+        mComplexProperties.Update()
+        mBuildCosts.Update()
     End Sub
 
     ''' <summary>

@@ -225,6 +225,7 @@ Public Class MapTests
         Dim complex As xml_node = module_complex.ComplexClone(module_complex.ComplexDefaults("complex"))
         module_complex.Complexes.Add(complex, complex("key"))
         Dim station As xml_node = module_complex.ComplexAddNewStation(complex)
+        module_Station.StationAddConnection(station, "prod_gen_energycells_macro")
         GetType(Form_Main).GetMethod("SetActiveComplex", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(window, {complex, False, Nothing, True})
         Dim button As MethodInfo = GetType(Form_Main).GetMethod("mComplexList_ButtonClicked", BindingFlags.Instance Or BindingFlags.NonPublic)
         Dim map As page_Map = GetType(Form_Main).GetProperty("mMap", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(window)
@@ -257,6 +258,8 @@ Public Class MapTests
             Assert.Equal(box.Y + box.Height / 2 + 30 * unit, CSng(zone("offset.position.z")), 0)
             Assert.Null(map.RelocatedStation)
             Assert.Equal({2, 0, 3}, StationCounts(universe, alpha, beta))
+            ' Its energy cells module makes 6000 an hour at full sunlight, Alpha's 120% gives 7200.
+            Assert.Equal(7200.0, CDbl(module_complex.ComplexBalance(complex, ui_draw.uiSortMethods.None, 3600)("energycells")("amount")))
 
             ' Relocated once more, into Beta, it leaves that zone, which goes with it.
             button.Invoke(window, {"button_relocation", station, MouseButtons.Left})
@@ -268,6 +271,7 @@ Public Class MapTests
             zone = station("parent")
             Assert.Same(beta, zone("parent"))
             Assert.Equal({1, 1, 3}, StationCounts(universe, alpha, beta))
+            Assert.Equal(5400.0, CDbl(module_complex.ComplexBalance(complex, ui_draw.uiSortMethods.None, 3600)("energycells")("amount")))
 
             ' Its remove button takes it, and its zone, out of Beta and the complex.
             button.Invoke(window, {"button_remove", station, MouseButtons.Left})
