@@ -165,18 +165,11 @@ Partial Public Class Form_Main
 
 	Private Sub mModulesList_ButtonClicked(buttonId As String, item As Object, button As MouseButtons) Handles mModulesList.ButtonClicked
 		If buttonId = "button_add" AndAlso TypeOf item Is xml_node AndAlso mActiveComplex IsNot Nothing AndAlso mActiveComplex("selected_station") IsNot Nothing Then
-			' Each module added takes a clone of each of the row's fittings, without state, hull and mode.
+			' Each module added takes a clone of the row's fittings.
 			Dim station As xml_node = module_complex.GetPlayerStations(mActiveComplex)(mActiveComplex("selected_station"))
 			For i As Integer = 1 To CInt(item("add_amount")) + 1
 				Dim targetModule As xml_node = StationAddConnection(station, item("name"), -1, True, True, True, 1)
-				If item("connections") IsNot Nothing Then
-					targetModule.Nodes.Add(New xml_node("connections"))
-					For Each tmp As xml_node In item("connections").Nodes
-						Dim tmpSocketConnection As xml_node = tmp.Clone(True, True)
-						tmpSocketConnection.RemoveAttributes({"state", "hull", "mode"})
-						targetModule("connections").Nodes.Add(tmpSocketConnection, tmpSocketConnection.item("connection"))
-					Next
-				End If
+				If item("connections") IsNot Nothing Then targetModule.Nodes.Add(CloneFittings(item("connections")))
 			Next
 			StationUpdate(station, True, True, True)
 			mComplexList.OpenStationGroup(station)

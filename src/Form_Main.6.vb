@@ -24,17 +24,7 @@ Partial Public Class Form_Main
 						For Each channel As xml_node In sourceStation.item("connections").Nodes
 							Dim childNode As xml_node = StationAddConnection(targetStation, channel.item("macro"), -1, False, True, True, 1)
 							Dim childNodeS As xml_node = channel.item("connections")
-							If childNodeS IsNot Nothing Then
-								Dim newSocketConnection As New xml_node("connections")
-								For Each socket As xml_node In childNodeS.Nodes
-									Dim newSocket As xml_node = socket.Clone(True, True)
-									' The copied sockets keep their layout but not the source's
-									' state, hull and mode values.
-									newSocket.RemoveAttributes({"state", "hull", "mode"})
-									newSocketConnection.Nodes.Add(newSocket, newSocket.item("connection"))
-								Next
-								childNode.Nodes.Add(newSocketConnection)
-							End If
+							If childNodeS IsNot Nothing Then childNode.Nodes.Add(CloneFittings(childNodeS))
 						Next
 					End If
 					' The copy starts with the same existing-workforce value as its source.
@@ -55,15 +45,7 @@ Partial Public Class Form_Main
 					If targetStation Is Nothing Then Exit Select
 					Dim targetModule As xml_node = StationAddConnection(targetStation, sourceModule.item("macro"), -1, True, True, True, 1)
 					Dim tmpNodeS As xml_node = sourceModule.item("connections")
-					If tmpNodeS IsNot Nothing Then
-						Dim tmpNodeT As xml_node = New xml_node("connections")
-						For Each tmp As xml_node In tmpNodeS.Nodes
-							Dim tmpSocketConnection As xml_node = tmp.Clone(True, True)
-							tmpSocketConnection.RemoveAttributes({"state", "hull", "mode"})
-							tmpNodeT.Nodes.Add(tmpSocketConnection, tmpSocketConnection.item("connection"))
-						Next
-						targetModule.Nodes.Add(tmpNodeT)
-					End If
+					If tmpNodeS IsNot Nothing Then targetModule.Nodes.Add(CloneFittings(tmpNodeS))
 
 					StationUpdate(targetStation, True, True, True)
 
@@ -460,5 +442,19 @@ Partial Public Class Form_Main
 		GC.Collect()
 
 	End Sub
+
+	''' <summary>
+	''' A new "connections" node holding a clone of each of a module's fittings, keyed by its
+	''' connection: the copies keep their layout but not the source's state, hull and mode values.
+	''' </summary>
+	Private Function CloneFittings(connections As xml_node) As xml_node
+		Dim result As New xml_node("connections")
+		For Each socket As xml_node In connections.Nodes
+			Dim newSocket As xml_node = socket.Clone(True, True)
+			newSocket.RemoveAttributes({"state", "hull", "mode"})
+			result.Nodes.Add(newSocket, newSocket.item("connection"))
+		Next
+		Return result
+	End Function
 
 End Class
