@@ -98,6 +98,7 @@ Public Class MapTests
         Assert.Same(alpha("parent"), beta("parent"))
         Assert.NotSame(alpha("parent"), gamma("parent"))
         Assert.Equal(5, module_map.map_Defaults.Count)
+        Assert.Equal(1.2F, CType(module_map.map_Defaults("Cluster_01_Sector001_macro"), map_Default).Sunlight)
 
         ' The jump gate pair joins Alpha and Gamma both ways (gate > zone > sector).
         Dim gate As xml_node = Nothing
