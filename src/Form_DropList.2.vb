@@ -84,7 +84,8 @@ Partial Public Class Form_DropList
 
 		'* point to the first item in list
 		Cursor.Position = New System.Drawing.Point(x + 10, Me.Top + 10)
-		Dim args As New MouseEventArgs(Nothing, Nothing, Cursor.Position.X, Cursor.Position.Y, Nothing)
+		Dim clientPos As System.Drawing.Point = Me.PointToClient(Cursor.Position)
+		Dim args As New MouseEventArgs(Nothing, Nothing, clientPos.X, clientPos.Y, Nothing)
 		Me_MouseMove(Me, args)
 
 	End Sub
@@ -195,7 +196,7 @@ Partial Public Class Form_DropList
 
 			If (mScrollerBottom Is Nothing) = False Then
 
-				If e.Button = Windows.Forms.MouseButtons.Right Then
+				If e.Button = Windows.Forms.MouseButtons.Right AndAlso Debugger.IsAttached Then
 					Debugger.Break()
 				End If
 
@@ -248,7 +249,7 @@ Partial Public Class Form_DropList
 				If i.TrackRect.Contains(e.X, e.Y) And i.Focused Then
 
 					If i.ToolTip Is Nothing = False Then
-						i.ToolTip.Hide(Me.Container)
+						i.ToolTip.Hide(Me)
 					End If
 
 					Select Case i.Style
@@ -344,13 +345,16 @@ Partial Public Class Form_DropList
 
 		Dim myG2 As BufferedGraphics
 		Dim myG As Graphics
+		Dim target As Graphics = Nothing
 
 		Try
 			' If allocation fails, nothing is drawn. InitTrackedItems has already cleared the
 			' tracked items, so hover and click find no item until the next successful paint.
-			myG2 = BufferedGraphicsManager.Current.Allocate(Me.CreateGraphics, Me.DisplayRectangle)
+			target = Me.CreateGraphics
+			myG2 = BufferedGraphicsManager.Current.Allocate(target, Me.DisplayRectangle)
 			myG = myG2.Graphics
 		Catch ex As Exception
+			If target IsNot Nothing Then target.Dispose()
 			Exit Sub
 		End Try
 
@@ -374,11 +378,12 @@ Partial Public Class Form_DropList
 		Dim rect As New Rectangle(0, 0, Me.Width - 1, Me.Height - 1)
 		myG.DrawRectangle(p, rect)
 
-		myG2.Render(Me.CreateGraphics)
+		myG2.Render(target)
 		p.Dispose()
 
 		myG.Dispose()
 		myG2.Dispose()
+		target.Dispose()
 	End Sub
 
 	'*********************************************************************************
@@ -462,7 +467,7 @@ Partial Public Class Form_DropList
 		If mTrackedItems Is Nothing = False Then
 			For Each item In mTrackedItems
 				If item.ToolTip Is Nothing = False Then
-					If item.ToolTip.Active Then item.ToolTip.Hide(Me.Container)
+					If item.ToolTip.Active Then item.ToolTip.Hide(Me)
 					item.ToolTip.Dispose()
 				End If
 			Next
