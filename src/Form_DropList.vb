@@ -159,7 +159,8 @@ Public Class Form_DropList
 
         ' Runs the hover pass once with the new pointer position, so the arrows and border are
         ' drawn before the user moves the mouse.
-        e = New MouseEventArgs(MouseButtons.None, 0, Cursor.Position.X, Cursor.Position.Y, 0)
+        Dim clientPos As Point = Me.PointToClient(Cursor.Position)
+        e = New MouseEventArgs(MouseButtons.None, 0, clientPos.X, clientPos.Y, 0)
         Me_MouseMove(Me, e)
     End Sub
 
@@ -382,15 +383,18 @@ Public Class Form_DropList
 
         Dim bGraphics As BufferedGraphics
         Dim g As Graphics
+        Dim targetGraphics As Graphics = Nothing
 
         ' If the buffer cannot be allocated, nothing is drawn and the tracked items stay empty, so
         ' clicks do nothing until the next successful paint.
         Try
             '   From this point we are in an error capture zone.
-            bGraphics = BufferedGraphicsManager.Current.Allocate(Me.CreateGraphics(), Me.DisplayRectangle)
+            targetGraphics = Me.CreateGraphics()
+            bGraphics = BufferedGraphicsManager.Current.Allocate(targetGraphics, Me.DisplayRectangle)
             g = bGraphics.Graphics
         Catch ex As Exception
             '   If an error occurs, then just exit.
+            If targetGraphics Is Nothing = False Then targetGraphics.Dispose()
             Exit Sub
         End Try
 
@@ -419,11 +423,12 @@ Public Class Form_DropList
         Dim rect As New Rectangle(0, 0, Me.Width - 1, Me.Height - 1)
         g.DrawRectangle(Pen, rect)
 
-        bGraphics.Render(Me.CreateGraphics())
+        bGraphics.Render()
 
         Pen.Dispose()
         g.Dispose()
         bGraphics.Dispose()
+        targetGraphics.Dispose()
     End Sub
 
     ''' <summary>
