@@ -48,8 +48,8 @@ Public Class Form_Extension
       Dim screenBounds As Drawing.Rectangle = Screen.GetBounds(My.Forms.Form_Main)
       ' "/" yields a Double, which is rounded on assignment. A 1920-wide screen and a 420-wide
       ' form give a Left of 750.
-      Me.Left = (screenBounds.Width - Me.Width) / 2
-      Me.Top = (screenBounds.Height - Me.Height) / 2
+      Me.Left = screenBounds.X + (screenBounds.Width - Me.Width) / 2
+      Me.Top = screenBounds.Y + (screenBounds.Height - Me.Height) / 2
     End If
 
   End Sub
@@ -61,14 +61,17 @@ Public Class Form_Extension
     ' рисуем информацию об игре
     Dim bufferedGraphic As BufferedGraphics
     Dim gr As Graphics
+    Dim panelGr As Graphics = Nothing
     Dim rect As Rectangle
     Dim brh As SolidBrush
     Try
       ' Drawing goes into an off-screen buffer made from the panel's own Graphics, not e.Graphics.
       ' If allocation fails, the paint is skipped silently.
-      bufferedGraphic = BufferedGraphicsManager.Current.Allocate(Panel_Info.CreateGraphics, Panel_Info.DisplayRectangle)
+      panelGr = Panel_Info.CreateGraphics
+      bufferedGraphic = BufferedGraphicsManager.Current.Allocate(panelGr, Panel_Info.DisplayRectangle)
       gr = bufferedGraphic.Graphics
     Catch ex As Exception
+      If panelGr IsNot Nothing Then panelGr.Dispose()
       Exit Sub
     End Try
     gr.CompositingQuality = CompositingQuality.HighQuality
@@ -118,8 +121,9 @@ Public Class Form_Extension
     rect.Y += rect.Height
     gr.DrawString(Languages.GetText("{1001,3800}: ") & CInt(mExtension.Data("terraforming")), uiF_NORMAL, brh, rect, uiSF_LEFT)
     ' Render!
-    bufferedGraphic.Render(Panel_Info.CreateGraphics)
+    bufferedGraphic.Render(panelGr)
     bufferedGraphic.Dispose()
+    panelGr.Dispose()
     brh.Dispose()
     gr.Dispose()
 
