@@ -497,7 +497,7 @@ Partial Public Class Form_Main
                                 ' Same back-reference as in SetActiveComplex, so the map
                                 ' recognises this universe as belonging to the complex.
                                 newComplexUniv("complex") = toComplex("key")
-                                toComplex.Nodes.Add(newComplexUniv, "universe", toComplex.Nodes.Count)
+                                toComplex.Nodes.Add(newComplexUniv, "universe", , toComplex.Nodes.Count)
 
                                 SetOperationInfo(languages.GetText("{1001,405}:"), Replace(languages.GetText("{1001,7230}"), "...", " 1/3"), True)
                                 'update global map
