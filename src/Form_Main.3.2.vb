@@ -633,11 +633,14 @@ Partial Public Class Form_Main
     Private Sub Panel_Top_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Panel_Top.Paint
         Dim bufGraph As BufferedGraphics
         Dim mainGraph As Graphics
+        Dim panelGraph As Graphics = Nothing
         Try
             ' If the buffer cannot be allocated, nothing is drawn and no error is shown.
-            bufGraph = BufferedGraphicsManager.Current.Allocate(Panel_Top.CreateGraphics(), Panel_Top.DisplayRectangle)
+            panelGraph = Panel_Top.CreateGraphics()
+            bufGraph = BufferedGraphicsManager.Current.Allocate(panelGraph, Panel_Top.DisplayRectangle)
             mainGraph = bufGraph.Graphics
         Catch ex As Exception
+            If panelGraph IsNot Nothing Then panelGraph.Dispose()
             Return
         End Try
         mainGraph.Clear(Panel_Top.BackColor)
@@ -653,10 +656,11 @@ Partial Public Class Form_Main
         '------------------------------------------------------------------------------------------------------
         mainGraph.DrawImage(My.Resources.builder_caption_back, dxRectBackground)
 
-        bufGraph.Render(Panel_Top.CreateGraphics())
+        bufGraph.Render(panelGraph)
         dxBrushBgd.Dispose()
         mainGraph.Dispose()
         bufGraph.Dispose()
+        panelGraph.Dispose()
     End Sub
 
     Private Sub Panel_Top_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Panel_Top.MouseMove
