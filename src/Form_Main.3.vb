@@ -30,6 +30,9 @@ Partial Public Class Form_Main
         If mMap_SearchTrackedItems Is Nothing Then mMap_SearchTrackedItems = New Collection
         ' Clearing first keeps hit-testing from matching buttons from an earlier paint, because
         ' the list is refilled below.
+        For Each OldItem As uiTRACKED_ITEM In mMap_SearchTrackedItems
+            If OldItem.ToolTip IsNot Nothing Then OldItem.ToolTip.Dispose()
+        Next
         mMap_SearchTrackedItems.Clear()
 
         Dim TrackRect As Rectangle
@@ -45,13 +48,16 @@ Partial Public Class Form_Main
 
         Dim mBufferedGraphic As BufferedGraphics
         Dim b As Graphics
+        Dim TargetGraphic As Graphics = Nothing
 
         Try
             ' If a buffer cannot be allocated, for example while the panel has no usable handle,
             ' the paint is skipped and the tracked list stays empty until the next paint.
-            mBufferedGraphic = BufferedGraphicsManager.Current.Allocate(Panel_MapSearch.CreateGraphics, r)
+            TargetGraphic = Panel_MapSearch.CreateGraphics
+            mBufferedGraphic = BufferedGraphicsManager.Current.Allocate(TargetGraphic, r)
             b = mBufferedGraphic.Graphics
         Catch ex As Exception
+            If TargetGraphic IsNot Nothing Then TargetGraphic.Dispose()
             Return
         End Try
 
@@ -99,9 +105,10 @@ Partial Public Class Form_Main
         End If
 
         '----------------------------------------------------------------------------
-        mBufferedGraphic.Render(Me.Panel_MapSearch.CreateGraphics)
+        mBufferedGraphic.Render(TargetGraphic)
         b.Dispose()
         mBufferedGraphic.Dispose()
+        TargetGraphic.Dispose()
         mBufferedGraphic = Nothing
 
         Return
