@@ -296,7 +296,7 @@ Partial Public Class Form_Main
                         If current_galaxy IsNot Nothing Then complex.Nodes.Remove("universe")
 
                         file_galaxy("complex") = complex("key")
-                        complex.Nodes.Add(file_galaxy, "universe", complex.Nodes.Count)
+                        complex.Nodes.Add(file_galaxy, "universe", Nothing, complex.Nodes.Count)
 
                         SetOperationInfo(Languages.GetText("{1001,405}:"), Replace(Languages.GetText("{1001,7230}"), "...", " 1/3"), True)
                         module_map.GalaxyUpdateSearchParams(file_galaxy, "")
