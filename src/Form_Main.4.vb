@@ -647,22 +647,25 @@ Partial Public Class Form_Main
 
     Private Sub Panel_Animation_Paint(sender As Object, e As PaintEventArgs) Handles Panel_Animation.Paint
 
-        ' Called from worker tasks; Invoke runs the paint on the UI thread and blocks the worker
-        ' until the frame is drawn, which keeps the frame rate tied to the sleeps.
+        ' Called from worker tasks; BeginInvoke queues the paint on the UI thread without blocking
+        ' the worker, so the frame rate follows the sleeps.
         If InvokeRequired Then
-            Invoke(New AnimatorDelegate(AddressOf Panel_Animation_Paint), New Object() {Nothing, Nothing})
+            BeginInvoke(New AnimatorDelegate(AddressOf Panel_Animation_Paint), New Object() {Nothing, Nothing})
             Return
         End If
 
         'Create the BufferedGraphics instance.
         Dim myBuffer As BufferedGraphics
         Dim g As Graphics
+        Dim panelGraphics As Graphics = Nothing
         ' If the buffer cannot be allocated for the panel, the frame is skipped without drawing.
         Try
-            myBuffer = BufferedGraphicsManager.Current.Allocate(Panel_Animation.CreateGraphics(),
+            panelGraphics = Panel_Animation.CreateGraphics()
+            myBuffer = BufferedGraphicsManager.Current.Allocate(panelGraphics,
                                                                            Panel_Animation.DisplayRectangle)
             g = myBuffer.Graphics
         Catch ex As Exception
+            If panelGraphics IsNot Nothing Then panelGraphics.Dispose()
             Return
         End Try
         g.Clear(Panel_Animation.BackColor)
@@ -677,10 +680,11 @@ Partial Public Class Form_Main
 
         ' The frame is first drawn off-screen and then copied in one step, so the panel is not
         ' seen half-cleared.
-        myBuffer.Render(Panel_Animation.CreateGraphics)
+        myBuffer.Render(panelGraphics)
 
         g.Dispose()
         myBuffer.Dispose()
+        panelGraphics.Dispose()
     End Sub
 
     Private Sub AnimatorTokenCancel()
