@@ -62,19 +62,25 @@ Partial Public Class Form_Main
         ' last drawn. If the buffer allocation below fails, the list stays empty and the icon
         ' ignores the mouse until the next successful paint.
         If mMap_SearchTrackedItems Is Nothing Then mMap_SearchTrackedItems = New Collection
+        For Each oldTracked As ui_draw.uiTRACKED_ITEM In mMap_SearchTrackedItems
+            If oldTracked.ToolTip IsNot Nothing Then oldTracked.ToolTip.Dispose()
+        Next
         mMap_SearchTrackedItems.Clear()
         Dim padLeft As Integer = Panel_MapSearch.Padding.Left
         Dim buffer As BufferedGraphics
         Dim gfx As Graphics
+        Dim target As Graphics = Nothing
         Dim tracked As ui_draw.uiTRACKED_ITEM = Nothing
         Dim clientRect As Rectangle = Panel_MapSearch.ClientRectangle
         clientRect.Height = Panel_MapSearch.Height
         Dim iconRect As Rectangle
         Dim iconColor As Color
         Try
-            buffer = BufferedGraphicsManager.Current.Allocate(Panel_MapSearch.CreateGraphics(), clientRect)
+            target = Panel_MapSearch.CreateGraphics()
+            buffer = BufferedGraphicsManager.Current.Allocate(target, clientRect)
             gfx = buffer.Graphics
         Catch ex As Exception
+            If target IsNot Nothing Then target.Dispose()
             Exit Sub
         End Try
         gfx.CompositingQuality = System.Drawing.Drawing2D.CompositingQuality.HighQuality
@@ -106,9 +112,10 @@ Partial Public Class Form_Main
         End If
         ' Drawing goes through a fresh Graphics of the panel, not e.Graphics, because this handler
         ' is also called directly with both arguments Nothing after every toggle.
-        buffer.Render(Panel_MapSearch.CreateGraphics())
+        buffer.Render(target)
         gfx.Dispose()
         buffer.Dispose()
+        target.Dispose()
     End Sub
     ''' <summary>
     ''' The Focused flag makes the highlight redraw and the tooltip happen once on entering or
