@@ -296,7 +296,7 @@ Partial Public Class Form_Main
     End Sub
     ''' <summary>
     ''' Runs on both the UI thread and the animator task. Calls from the task are marshalled back
-    ''' through Invoke, which blocks the task until the frame is painted, so every drawing call
+    ''' through BeginInvoke, which queues the frame without blocking the task, so every drawing call
     ''' below runs on the UI thread.
     ''' </summary>
     Private Sub Panel_Animation_Paint(sender As Object, e As PaintEventArgs) Handles Panel_Animation.Paint
@@ -304,15 +304,18 @@ Partial Public Class Form_Main
             Dim mgcManager As BufferedGraphicsContext = BufferedGraphicsManager.Current
             Dim mgcBuffer As BufferedGraphics
             Dim gfxbuffer As System.Drawing.Graphics
+            Dim gfxTarget As System.Drawing.Graphics = Nothing
 
             ' create buffer canvas and allocate graphics memory
             Try
                 ' Draws into an off-screen buffer and copies it to the panel in one step to avoid
                 ' flicker. If the buffer cannot be allocated, the frame is skipped without drawing
                 ' anything.
-                mgcBuffer = mgcManager.Allocate(Panel_Animation.CreateGraphics, Panel_Animation.DisplayRectangle)
+                gfxTarget = Panel_Animation.CreateGraphics
+                mgcBuffer = mgcManager.Allocate(gfxTarget, Panel_Animation.DisplayRectangle)
                 gfxbuffer = mgcBuffer.Graphics
             Catch ex As Exception
+                If Not gfxTarget Is Nothing Then gfxTarget.Dispose()
                 Exit Sub
             End Try
             gfxbuffer.Clear(Panel_Animation.BackColor)
@@ -322,11 +325,12 @@ Partial Public Class Form_Main
                 Dim r As Rectangle = uiGetRectangle((Panel_Animation.Width - 16) / 2, (Panel_Animation.Height - 16) / 2, 16, 16)
                 uiDraw_UpdateButton(gfxbuffer, r, mAnimatorAngle, Panel_Animation.BackColor, Panel_Animation.ForeColor, False, mAnimatorIcon)
             End If
-            mgcBuffer.Render(Panel_Animation.CreateGraphics)
+            mgcBuffer.Render(gfxTarget)
             gfxbuffer.Dispose()
             mgcBuffer.Dispose()
+            gfxTarget.Dispose()
         Else
-            Invoke(New AnimatorDelegate(AddressOf Panel_Animation_Paint), New Object() {Nothing, Nothing})
+            BeginInvoke(New AnimatorDelegate(AddressOf Panel_Animation_Paint), New Object() {Nothing, Nothing})
         End If
     End Sub
     Private Sub AnimatorTokenCancel()
