@@ -544,8 +544,10 @@ Partial Public Class Form_Main
         mWareProperties.Update()
         mFactionList.Update()
         mFactionProperties.Update()
-        mDiplomacyList.Update()
-        mDiplomacyProperties.Update()
+        If DiplomacyEnabled Then
+            mDiplomacyList.Update()
+            mDiplomacyProperties.Update()
+        End If
         mShipList.Update()
         mShipProperties.Update()
         mShipComparison.Update()
@@ -600,14 +602,17 @@ Partial Public Class Form_Main
     Private Sub Panel_Top_Paint(sender As Object, e As System.Windows.Forms.PaintEventArgs)
         Dim mBufferedGraphics As BufferedGraphics
         Dim mGraphics As Graphics
+        Dim panelGraphics As Graphics = Nothing
 
         Try
             Dim bufferGraphicsManager As BufferedGraphicsContext = BufferedGraphicsManager.Current
             Dim bufferRect As Rectangle = Panel_Top.DisplayRectangle
             bufferRect.Width = Me.Width
-            mBufferedGraphics = bufferGraphicsManager.Allocate(Panel_Top.CreateGraphics, bufferRect)
+            panelGraphics = Panel_Top.CreateGraphics
+            mBufferedGraphics = bufferGraphicsManager.Allocate(panelGraphics, bufferRect)
             mGraphics = mBufferedGraphics.Graphics
         Catch ex As Exception
+            If panelGraphics IsNot Nothing Then panelGraphics.Dispose()
             Exit Sub
         End Try
 
@@ -623,8 +628,8 @@ Partial Public Class Form_Main
         Dim rect As Rectangle = uiGetRectangle(0, 0, My.Resources.builder_caption_back.Width, My.Resources.builder_caption_back.Height)
         mGraphics.DrawImage(My.Resources.builder_caption_back, rect)
 
-        mBufferedGraphics.Render(Panel_Top.CreateGraphics)
-        mBrushBar.Dispose() : mGraphics.Dispose() : mBufferedGraphics.Dispose()
+        mBufferedGraphics.Render(panelGraphics)
+        mBrushBar.Dispose() : mGraphics.Dispose() : mBufferedGraphics.Dispose() : panelGraphics.Dispose()
     End Sub
 
     ''' <summary>
