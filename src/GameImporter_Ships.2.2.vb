@@ -112,8 +112,10 @@ Partial Friend Class GameImporter_Ships
             If hasBuildmodules Then
                 ' Both collections are keyed by station id. A second station with the same id
                 ' makes Add throw, which gives HasError.
-                mStationWithBuildmodules.Add(station, station("id"))
-                mStationWithBuildmodulesRefs.Add(station("owner"), station("id"))
+                SyncLock mSyncLock
+                    mStationWithBuildmodules.Add(station, station("id"))
+                    mStationWithBuildmodulesRefs.Add(station("owner"), station("id"))
+                End SyncLock
             End If
             'remove the connections sequence at once it is no longer proper (later on the connections index will change). Used IDs (pre/post update) will be used for connected modules/constructions
             station.RemoveSubNodes("sequence")
@@ -290,9 +292,8 @@ Partial Friend Class GameImporter_Ships
         'look for a node with same macro
         xnode = Nothing
         For Each node As xml_node In parent("units").Nodes
-            ' Contains matches substrings, so an existing macro that contains the given one is
-            ' also reused. The first match wins.
-            If node("macro").Contains(macro) Then
+            ' Only an existing item with the same macro is reused. The first match wins.
+            If node("macro") = macro Then
                 xnode = node
                 Exit For
             End If
@@ -508,7 +509,7 @@ Partial Friend Class GameImporter_Ships
                     Loop Until .Name = "subordinates" And Not .IsStartElement
 
                     'add this station to temporary collection of station with subordinates plans which are not currently in the target list
-                    If Not parent("subordinates").Nodes.Count = 0 Then
+                    If parent("subordinates") IsNot Nothing AndAlso Not parent("subordinates").Nodes.Count = 0 Then
                         ' The shared collection is keyed by parent id and is written under the
                         ' lock, because importers may run on several threads.
                         SyncLock mSyncLock
