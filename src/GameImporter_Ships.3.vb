@@ -260,6 +260,9 @@ Partial Class GameImporter_Ships
                                     If Not .IsEmptyElement Then
                                         .Skip()
                                         Continue Do
+                                    Else
+                                        .Read()
+                                        Continue Do
                                     End If
                             End Select
                         End If 'is startelement
