@@ -469,7 +469,7 @@ Partial Class GameImporter_Ships
                                                         End If
 
                                                     Else
-                                                        System.Diagnostics.Debugger.Break()
+                                                        If .NodeType = XmlNodeType.Element AndAlso System.Diagnostics.Debugger.IsAttached Then System.Diagnostics.Debugger.Break()
                                                     End If
 
                                                     If Not .Name = "entry" Then .Read()
