@@ -234,6 +234,11 @@ Partial Class GameImporter_Ships
 
             With reader
 
+                ' A self-closing component has no children, and the reader stays on it.
+                If .IsEmptyElement Then
+                    Return OperationStatus.Successfully
+                End If
+
                 ' Steps off the component start tag to its first child.
                 .Read()
 
@@ -444,8 +449,9 @@ Partial Class GameImporter_Ships
                                                             n.Nodes.Add(w, wid)
                                                         End If
 
-                                                    Else
-                                                        Stop
+                                                    ElseIf .NodeType = XmlNodeType.Element AndAlso Not .IsEmptyElement Then
+                                                        .Skip()
+                                                        Continue Do
                                                     End If
 
                                                     ' Stopping on the entry end tag lets the outer
