@@ -120,12 +120,15 @@ Public Class page_BuildCosts
 
         Dim g As Graphics
         Dim dbuff As BufferedGraphics
+        Dim allocGraphics As Graphics = Nothing
         Try
             ' Everything is drawn into an off-screen buffer and then copied to the panel in one
             ' step. If the buffer cannot be allocated, Painting leaves without drawing anything.
-            dbuff = BufferedGraphicsManager.Current.Allocate(Container.CreateGraphics, Container.DisplayRectangle)
+            allocGraphics = Container.CreateGraphics
+            dbuff = BufferedGraphicsManager.Current.Allocate(allocGraphics, Container.DisplayRectangle)
             g = dbuff.Graphics
         Catch ex As Exception
+            If allocGraphics IsNot Nothing Then allocGraphics.Dispose()
             Exit Sub
         End Try
 
@@ -142,10 +145,13 @@ Public Class page_BuildCosts
 
         ' The finished buffer is rendered onto a fresh Graphics of the panel, and after that the
         ' drawing objects are disposed.
-        dbuff.Render(Container.CreateGraphics)
+        Using targetGraphics As Graphics = Container.CreateGraphics
+            dbuff.Render(targetGraphics)
+        End Using
         pen.Dispose()
         g.Dispose()
         dbuff.Dispose()
+        allocGraphics.Dispose()
 
         If Not mEventEnabled Then Exit Sub
 
