@@ -158,6 +158,7 @@ Class page_DiplomacyList
         Dim Y As Integer
         Dim BG As BufferedGraphics
         Dim G As Graphics
+        Dim screenG As Graphics = Nothing
         Dim pen As Pen
         Dim obj As Object
 
@@ -180,9 +181,11 @@ Class page_DiplomacyList
         Try
             ' Any exception while allocating the buffer abandons the whole pass silently, before
             ' anything is drawn or the scroll range is updated.
-            BG = BufferedGraphicsManager.Current.Allocate(Container.CreateGraphics(), Container.DisplayRectangle)
+            screenG = Container.CreateGraphics()
+            BG = BufferedGraphicsManager.Current.Allocate(screenG, Container.DisplayRectangle)
             G = BG.Graphics
         Catch ex As Exception
+            If Not screenG Is Nothing Then screenG.Dispose()
             Return
         End Try
 
@@ -210,11 +213,12 @@ Class page_DiplomacyList
         End If
 
         '--- îòîáðàæàåì íà ýêðàíå íîâîå èçîáðàæåíèå ïàíåëè
-        BG.Render(Container.CreateGraphics())
+        BG.Render(screenG)
 
         pen.Dispose()
         G.Dispose()
         BG.Dispose()
+        screenG.Dispose()
 
         '--- âûâîäèì èíôîðìàöèþ î îáùåé âûñîòå ïàíåëè
         If mEventEnabled Then
