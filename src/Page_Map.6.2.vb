@@ -436,8 +436,10 @@ Partial Public Class page_Map
 
                     Dim drawPen As New Pen(highwayColor, highwayDrawingPenWidth)
 
-                    ' Gate links keep a solid pen. Other highways get a hatch brush over a
-                    ' transparent background, so they draw as stripes.
+                    ' Gate links keep a solid pen. Other highways get a hatch brush with transparent
+                    ' hatch lines over the highway colour, so the lines show as gaps in the stroke.
+                    ' The pen is made with the brush: Mono's pen keeps only a pointer to a brush set
+                    ' later, and disposing that brush leaves the pen pointing at freed memory.
                     If Not highway.Name = "jumphighway" Then
                         Dim plen As Integer = pathPoints.Length - 1
                         ' On screen this path runs down-left or up-right, since y grows downward.
@@ -445,9 +447,15 @@ Partial Public Class page_Map
                         ' and BackwardDiagonal does the same for every other direction.
                         If pathPoints(0).X > pathPoints(plen).X And pathPoints(0).Y < pathPoints(plen).Y Or pathPoints(0).X < pathPoints(plen).X And pathPoints(0).Y > pathPoints(plen).Y Then
 
-                            drawPen.Brush = New HatchBrush(HatchStyle.ForwardDiagonal, Color.Transparent, highwayColor)
+                            Using hatch As New HatchBrush(HatchStyle.ForwardDiagonal, Color.Transparent, highwayColor)
+                                drawPen.Dispose()
+                                drawPen = New Pen(hatch, highwayDrawingPenWidth)
+                            End Using
                         Else
-                            drawPen.Brush = New HatchBrush(HatchStyle.BackwardDiagonal, Color.Transparent, highwayColor)
+                            Using hatch As New HatchBrush(HatchStyle.BackwardDiagonal, Color.Transparent, highwayColor)
+                                drawPen.Dispose()
+                                drawPen = New Pen(hatch, highwayDrawingPenWidth)
+                            End Using
                         End If
                     End If
 
