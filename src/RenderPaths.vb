@@ -416,6 +416,7 @@ Partial Public Class page_Map
             If paintPen.PenType = PenType.HatchFill Then
                 Dim hBrush As HatchBrush = CType(paintPen.Brush, HatchBrush)
                 brush = New SolidBrush(hBrush.BackgroundColor)
+                hBrush.Dispose()
             Else
                 brush = New SolidBrush(paintPen.Color)
             End If
