@@ -86,12 +86,15 @@ Public Class bar_Complex
                 'enable double buffering to reduce image flickering
                 Dim myBuffer As BufferedGraphics
                 Dim gfx As Graphics
+                Dim myTargetGfx As Graphics = Nothing
                 Try
                     ' If the buffer cannot be allocated (for example, on a zero-size panel), the
                     ' bar is left undrawn until the next repaint.
-                    myBuffer = BufferedGraphicsManager.Current.Allocate(MyBase.Container.CreateGraphics(), DirectCast(Me.Container, ScrollableControl).DisplayRectangle)
+                    myTargetGfx = MyBase.Container.CreateGraphics()
+                    myBuffer = BufferedGraphicsManager.Current.Allocate(myTargetGfx, DirectCast(Me.Container, ScrollableControl).DisplayRectangle)
                     gfx = myBuffer.Graphics
                 Catch ex As Exception
+                    If myTargetGfx IsNot Nothing Then myTargetGfx.Dispose()
                     Exit Sub
                 End Try
 
@@ -110,7 +113,9 @@ Public Class bar_Complex
                 'end of actual drawing
 
                 'render buffer
-                myBuffer.Render(MyBase.Container.CreateGraphics())
+                Dim myRenderGfx As Graphics = MyBase.Container.CreateGraphics()
+                myBuffer.Render(myRenderGfx)
+                myRenderGfx.Dispose()
 
                 'release pen
                 myGridPen.Dispose()
@@ -118,6 +123,7 @@ Public Class bar_Complex
                 'release drawing buffer
                 gfx.Dispose()
                 myBuffer.Dispose()
+                myTargetGfx.Dispose()
             Else
                 'recall this sub on proper thread
                 MyBase.Container.Invoke(New PaintDelegate(AddressOf Painting))
