@@ -72,9 +72,8 @@ Module ext
 
     If Not IO.Directory.Exists(extension_data_path) Then Return False
 
-    ' Packs are ordered by their date attribute. A second pack with the same date makes Add throw.
-    ' The outer Catch then returns False, and Extensions stays empty because the copy below has
-    ' not run yet.
+    ' Packs are ordered by their date attribute. A second pack with the same date is placed
+    ' after the first one.
     Dim sortedExtensions As New SortedList(Of String, Extension)
 
     Try
@@ -155,7 +154,11 @@ Module ext
             dlc.Data = content_xml
             dlc.Image = dlcImage
 
-            sortedExtensions.Add(content_xml("date"), dlc)
+            Dim dateKey As String = content_xml("date")
+            Do While sortedExtensions.ContainsKey(dateKey)
+              dateKey &= " "
+            Loop
+            sortedExtensions.Add(dateKey, dlc)
           End If
 
         End If
@@ -543,9 +546,9 @@ Module ext
     Dim dlc As Extension = CType(sender, ToolTip).Tag
 
     Dim g As Graphics = e.Graphics
-    ' The layout uses the clip bounds, whose size comes from the Popup handler.
-    Dim wndWidth As Integer = g.VisibleClipBounds.Width
-    Dim wndheight As Integer = g.VisibleClipBounds.Height
+    ' The layout uses the tooltip bounds, whose size comes from the Popup handler.
+    Dim wndWidth As Integer = e.Bounds.Width
+    Dim wndheight As Integer = e.Bounds.Height
 
     Dim p_border As New Pen(Color.BlueViolet)
     Dim c_back As Color = SystemColors.Window
