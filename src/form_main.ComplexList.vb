@@ -99,10 +99,11 @@ Partial Public Class Form_Main
                         contentBase.Nodes.Add(conNode)
                     End If
 
-                    ' The station is recalculated before the active complex, because the complex
-                    ' Update works from the station's results.
+                    ' The station is recalculated before its complex, because the complex Update
+                    ' works from the station's results.
                     StationUpdate(station, True, True, True)
-                    mActiveComplex.Update(True)
+                    Dim ownerComplex As xml_node = GetComplexByStationKey(station("key"))
+                    If ownerComplex IsNot Nothing Then ownerComplex.Update(True)
 
                     ' Refreshes the group signs for this station and redraws the list, properties
                     ' and build costs without changing their selected items.
@@ -151,7 +152,7 @@ Partial Public Class Form_Main
                             ' When properties show the complex itself, both Complex and Item are
                             ' cleared. Otherwise only an Item whose key matches the complex is
                             ' cleared.
-                            If mComplexProperties.Complex("key") = item("key") Then
+                            If mComplexProperties.Complex IsNot Nothing AndAlso mComplexProperties.Complex("key") = item("key") Then
                                 mComplexProperties.Complex = Nothing
                                 mComplexProperties.Item = Nothing
                             ElseIf mComplexProperties.Item IsNot Nothing AndAlso mComplexProperties.Item("key") = item("key") Then
@@ -355,7 +356,7 @@ Partial Public Class Form_Main
                                 StationUpdate(parentStation, True, True, True)
 
                                 'обновление комплекса
-                                mActiveComplex.Update(True)
+                                parentComplex.Update(True)
 
                                 ' Properties or a list selection on the removed module move to its
                                 ' parent station.
