@@ -24,10 +24,10 @@ Partial Class GameImporter_Ships
 
         Try
             With reader
-                ' Steps off the control start tag onto its first child, so the loop begins with
-                ' the posts themselves.
-                .Read()
                 If has_ctrl Then
+                    ' Steps off the control start tag onto its first child, so the loop begins with
+                    ' the posts themselves.
+                    .Read()
                     Do
 
                         If .IsStartElement() Then
@@ -68,9 +68,14 @@ SkipCtrlPost:
                         .Read()
                     Loop While Not (.Name = "control" And Not .IsStartElement())
                 Else
-                    ' Non-crewed classes have the control subtree skipped. An empty element is
-                    ' left where it is, and the caller's next read moves past it.
-                    If Not .IsEmptyElement Then .Skip()
+                    ' Non-crewed classes have the control subtree passed over up to its end tag,
+                    ' as the crewed loop above ends. An empty element is left where it is, and
+                    ' the caller's next read moves past it.
+                    If Not .IsEmptyElement Then
+                        Do
+                            .Read()
+                        Loop Until .Name = "control" And Not .IsStartElement()
+                    End If
                 End If
             End With
         Catch ex As Exception
