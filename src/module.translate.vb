@@ -218,6 +218,7 @@ errorHandler:
                                     ' its id, so a duplicate id within one page throws and the
                                     ' load returns Nothing.
                                     Page.Text.Add(.ReadElementString(), id_Text)
+                                    Continue While
                                 End If
                                 '-------------------------------------------------------------------------
                             Case Else
