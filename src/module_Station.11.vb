@@ -322,7 +322,7 @@ Partial Module module_Station
                         wareNode("limit") += wareNode("exist")
                     Next
                 Next
-            ElseIf station("trade") IsNot Nothing AndAlso Not StationHasProductions(station, True) Then
+            ElseIf station("trade.wares") IsNot Nothing AndAlso Not StationHasProductions(station, True) Then
                 Dim wareIds() As String = station("trade.wares").split(" ")
                 Dim buyGroupCount As Integer = 0
                 For Each cargo As xml_node In builder.Nodes
