@@ -314,6 +314,7 @@ Partial Module module_Station
             If nodeResource("factories") IsNot Nothing Then
                 Dim wareExpending As xml_node = Nothing
                 Dim subWareId As String = resourceProduition("ware")
+                Dim isNewWare As Boolean = Not resources.Nodes.Contains(subWareId)
                 If Not resources.Nodes.Contains(subWareId) Then
                     wareExpending = New xml_node("ware")
                     wareExpending("id") = subWareId
@@ -333,7 +334,7 @@ Partial Module module_Station
                     resources.Nodes.Add(wareExpending, subWareId)
                 End If
                 wareExpending = resources.Nodes(subWareId)
-                ExpandingWareResources(expandings, resources, wareExpending, method, neededStorages, ref)
+                If isNewWare AndAlso wareExpending("enabled") Then ExpandingWareResources(expandings, resources, wareExpending, method, neededStorages, ref)
             End If
         Next
     End Sub
