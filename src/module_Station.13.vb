@@ -424,6 +424,7 @@ Partial Module module_Station
         If modules.Contains("storages") Then
             For Each x_storage As xml_node In modules("storages")
                 Dim methods As Collection = GetStorages(x_storage("race"), x_storage("id"))
+                If methods Is Nothing Then methods = GetStorages("other", x_storage("id"))
                 Dim capacity As Integer = x_storage("capacity")
 
                 'apply capacity
