@@ -129,6 +129,7 @@ Partial Module module_Station
 
                     Dim elemName As String = Languages.GetText(child("properties.identification.name"))
                     Dim elemGroup = GetMilitaryGroupByConnnection(essentialsComponent, connectionNode("connection"))
+                    If elemGroup Is Nothing Then Continue For
                     Dim elemKey As String = elemType + "." & elemGroup("type")
 
                     For Each statistic As xml_node In statistics.Nodes
