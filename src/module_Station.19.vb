@@ -149,7 +149,7 @@ Partial Module module_Station
             ' each are placed one level below the list being walked. Supply wares enter logistics
             ' only as such inputs.
             For Each list In {demand, produce}
-                If list.Count = 0 Then Exit For
+                If list.Count = 0 Then Continue For
 
                 For Each node As xml_node In list
                     Dim otherId As String = node("id")
@@ -310,7 +310,11 @@ Partial Module module_Station
             init("id") = 0
             ' Level 0 is inserted before all other levels. It holds the build modules and the
             ' workforce.
-            logistics.Nodes.Add(init, "level_0", 1)
+            If logistics.Nodes.Count > 0 Then
+                logistics.Nodes.Add(init, "level_0", 1)
+            Else
+                logistics.Nodes.Add(init, "level_0")
+            End If
 
             If buildmodules.Count > 0 Then
                 init.Nodes = buildmodules
@@ -323,7 +327,11 @@ Partial Module module_Station
                 workforce("methods") = workforceRaces
                 ' The workforce entry goes first within level 0, ahead of the build modules. Its
                 ' methods list the races.
-                init.Nodes.Add(workforce, "workforce", 1)
+                If init.Nodes.Count > 0 Then
+                    init.Nodes.Add(workforce, "workforce", 1)
+                Else
+                    init.Nodes.Add(workforce, "workforce")
+                End If
             End If
 
         End If
