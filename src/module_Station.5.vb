@@ -63,6 +63,7 @@ Partial Module module_Station
                 ' other type is skipped.
                 If moduleNode!class = "production" Then
                     Dim macro As xml_node = GetMacro(moduleNode!macro)
+                    If macro Is Nothing Then Continue For
                     Select Case macro("properties.identification.type")
                         Case "moduletypes_production" : moduleClass = moduleNode!class
                         Case "moduletypes_processing" : moduleClass = macro("properties.identification.type")
@@ -180,11 +181,12 @@ Partial Module module_Station
     ''' </summary>
     Public Function Analyzer_Station_Buildprocessors(station As xml_node, Optional withDisabledModules As Boolean = False, Optional player As xml_node = Nothing) As Collection
         If station Is Nothing OrElse station!class <> "station" OrElse station!connections Is Nothing Then Return Nothing
-        If station("analyzer.buildprocessors") Is Nothing OrElse station("analyzer.buildprocessors.withDisabledModules") <> withDisabledModules Then
+        If station("analyzer.buildprocessors") Is Nothing OrElse station("analyzer.buildprocessors.withDisabledModules") <> withDisabledModules OrElse station("analyzer.buildprocessors.withPlayer") <> (player IsNot Nothing) Then
             If station!analyzer Is Nothing Then station.Nodes.Add(New xml_node("analyzer"))
             If station("analyzer.buildprocessors") Is Nothing Then station!analyzer.Nodes.Add(New xml_node("buildprocessors"))
             station("analyzer.buildprocessors").Nodes.Clear()
             station("analyzer.buildprocessors.withDisabledModules") = withDisabledModules
+            station("analyzer.buildprocessors.withPlayer") = (player IsNot Nothing)
             Dim buildProcessors As Collection = station("analyzer.buildprocessors").Nodes
             Dim buildProcessor As xml_node = Nothing
             Dim processorClasses As New Collection
