@@ -21,8 +21,8 @@ Partial Module module_Station
                     ware("id") = w_id
                     ware("name") = Wares(w_id)("name")
 
-                    If station("trade.buy.wares") IsNot Nothing AndAlso station("trade.buy.wares").Contains(w_id) Then ware("buy") = True
-                    If station("trade.sell.wares") IsNot Nothing AndAlso station("trade.sell.wares").Contains(w_id) Then ware("sell") = True
+                    If station("trade.buy.wares") IsNot Nothing AndAlso (" " & station("trade.buy.wares") & " ").Contains(" " & w_id & " ") Then ware("buy") = True
+                    If station("trade.sell.wares") IsNot Nothing AndAlso (" " & station("trade.sell.wares") & " ").Contains(" " & w_id & " ") Then ware("sell") = True
 
                     tradewares.Add(ware, w_id)
                 End If
@@ -175,10 +175,10 @@ Partial Module module_Station
                     info("account") = money
 
                     Dim macro As xml_node = GetMacro(buildStorage("macro"))
-                    info("name") = macro("properties.identification.name")
+                    If macro IsNot Nothing Then info("name") = macro("properties.identification.name")
 
                     Dim connS As xml_node = Nothing
-                    If macro("connections") IsNot Nothing Then
+                    If macro IsNot Nothing AndAlso macro("connections") IsNot Nothing Then
                         ' Exit For leaves only the inner loop, so a storage found in a later
                         ' connection replaces one found earlier.
                         For Each c As xml_node In macro("connections").Nodes
