@@ -208,6 +208,9 @@ Module module_complex
         ' Ensure complex.calculator.balance
         If complex("calculator.balance") Is Nothing Then complex("calculator").Nodes.add(New xml_node("balance"))
 
+        ' Stations are fetched first, because this can run a nested update of the balance.
+        Dim playerStations As Collection = GetPlayerStations(complex)
+
         ' The time is stored before rebuilding, so ComplexBalance sees a match and does not
         ' recompute again.
         complex("calculator.balance.time") = time
@@ -215,7 +218,7 @@ Module module_complex
         ' Update complex.calculator.balance
         Dim balance As Collection = CType(complex("calculator.balance").Nodes, Collection)
         balance.Clear()
-        For Each station As xml_node In GetPlayerStations(complex)
+        For Each station As xml_node In playerStations
             If station("class") = "station" Then
                 If station("enabled") <> False Then
                     Dim stationBalance As Collection = GetStationBalance(station, ui_draw.uiSortMethods.None, time, Nothing)
@@ -751,12 +754,12 @@ Module module_complex
                 ElseIf att.Name.Contains("localExclamation") Then
                     Continue For
                 ElseIf TypeOf att.Value Is xml_node Then
-                    ' The "class:name" form, plus ":id" for a tempzone, matches the key that
+                    ' The "class:name" form, plus ":id" for a tempzone or black sector zone, matches the key that
                     ' ComplexReadNode gives galaxy objects, so the reference resolves back to the
                     ' node on load. Example: a zone named "tempzone" with id 7 is written as
                     ' "zone:tempzone:7".
                     Dim value As String = CStr(att.Value("class") & ":" & att.Value("name"))
-                    If att.Value("class") = "zone" And att.Value("name") = "tempzone" And att.Value("id") IsNot Nothing Then value &= ":" & att.Value("id")
+                    If att.Value("class") = "zone" And (att.Value("name") = "tempzone" Or InStr(CStr(att.Value("name")), "_black_sector01_zone") > 0) And att.Value("id") IsNot Nothing Then value &= ":" & att.Value("id")
                     .WriteAttributeString(att.Name, value)
                 ElseIf TypeOf att.Value Is Collection Then
                 ElseIf TypeOf att.Value Is Color Then
@@ -1037,9 +1040,9 @@ Module module_complex
                 textValue = reader.Value
                 If IsNumeric(textValue) Then
                     ' Numeric text written with a decimal comma is normalised first, so "1,5" is
-                    ' parsed from "1.5".
+                    ' parsed from "1.5". Val reads the point whatever the culture.
                     If textValue.ToString.Contains(",") Then textValue = Replace(CStr(textValue), ",", ".")
-                    textValue = CDbl(textValue)
+                    textValue = Val(textValue)
                 End If
                 ' The lookup uses the raw attribute text, not the converted number. A value equal
                 ' to the key of an already-read object becomes a reference to that node.
