@@ -93,10 +93,11 @@ Module module_diplomacy
             End If
 
         Catch ex As Exception
-            ' Any failure while loading or merging leaves Diplomacy as Nothing, but
-            ' DiplomacyEnabled is still set and True is returned, so callers must test Diplomacy
-            ' itself before reading rules.
+            ' Any failure while loading or merging leaves Diplomacy as Nothing, clears
+            ' DiplomacyEnabled and returns False.
             Diplomacy = Nothing
+            DiplomacyEnabled = False
+            Return False
         End Try
         DiplomacyEnabled = True
         Return True
@@ -294,7 +295,7 @@ Module module_diplomacy
             nSpeed("speed") = speed
             'Bonus
             bonus = 0
-            If shipDiplomacy("curves.speedcurve") IsNot Nothing Then
+            If shipDiplomacy IsNot Nothing AndAlso shipDiplomacy("curves.speedcurve") IsNot Nothing Then
                 With CType(shipDiplomacy("curves.speedcurve"), xml_node)
                     For Each n As xml_node In .Nodes
                         If speed >= n("position") Then
@@ -312,7 +313,7 @@ Module module_diplomacy
             nDps("dps") = dps
             'Bonus
             bonus = 0
-            If shipDiplomacy("curves.dpscurve") IsNot Nothing Then
+            If shipDiplomacy IsNot Nothing AndAlso shipDiplomacy("curves.dpscurve") IsNot Nothing Then
                 With CType(shipDiplomacy("curves.dpscurve"), xml_node)
                     For Each n As xml_node In .Nodes
                         If dps >= n("position") Then
@@ -433,9 +434,11 @@ Module module_diplomacy
             nAnalyzer.Nodes.Add(esplvl)
 
             'diapasone
-            Dim ranklevel As xml_node = rankParams(1).Clone
-            ranklevel.Name = "rank_level"
-            nAnalyzer.Nodes.Add(ranklevel)
+            If rankParams(1) IsNot Nothing Then
+                Dim ranklevel As xml_node = rankParams(1).Clone
+                ranklevel.Name = "rank_level"
+                nAnalyzer.Nodes.Add(ranklevel)
+            End If
 
             'actions
             'founded actions
@@ -446,7 +449,7 @@ Module module_diplomacy
             If player_diplomacy IsNot Nothing Then
                 'agent actions
                 '---------------------------SEARCH ACTIVE & ARCHIVE----------------------
-                Dim agentActivity As New SortedList(Of Double, xml_node)
+                Dim agentActivity As New List(Of KeyValuePair(Of Double, xml_node))
 
                 '-----------------------------------ACTIONS-------------------------
                 Dim actionParent As xml_node = player_diplomacy("actions")
@@ -472,10 +475,9 @@ Module module_diplomacy
                             ' Archived actions are matched by agent name, while active actions and
                             ' events are matched by agent id.
                             If agent("name") = sl("agent.name") Then
-                                ' agentActivity is keyed by endtime, so a second archived entry
-                                ' with the same endtime raises an exception and aborts the
-                                ' analysis.
-                                agentActivity.Add(sl("endtime"), sl)
+                                ' agentActivity pairs each entry with its endtime; entries with
+                                ' equal endtimes are all kept.
+                                agentActivity.Add(New KeyValuePair(Of Double, xml_node)(sl("endtime"), sl))
                                 ' Archived action ids are kept so that archived events can be tied
                                 ' to this agent through their source below.
                                 agentSlots.Add(sl, CStr(sl("id")))
@@ -511,7 +513,7 @@ Module module_diplomacy
                             ' An archived event is listed only when its source is one of this
                             ' agent's archived actions.
                             If agentSlots.Contains(event_source) Then
-                                agentActivity.Add(sl("endtime"), sl)
+                                agentActivity.Add(New KeyValuePair(Of Double, xml_node)(sl("endtime"), sl))
                             End If
                         Next
                     End If
@@ -519,9 +521,9 @@ Module module_diplomacy
 
                 'add events & actions to archive
                 If agentActivity.Count > 0 Then
-                    ' SortedList keeps keys ascending, so the archive lists actions and events
-                    ' oldest first by endtime.
-                    For Each kvp As KeyValuePair(Of Double, xml_node) In agentActivity
+                    ' Entries are ordered by ascending endtime, so the archive lists actions and
+                    ' events oldest first by endtime.
+                    For Each kvp As KeyValuePair(Of Double, xml_node) In agentActivity.OrderBy(Function(k) k.Key)
                         nAnalyzer("actions.archive").Nodes.Add(kvp.Value)
                     Next
                 End If
