@@ -299,7 +299,7 @@ Module module_equipment_mods
         ' For ordinary effects the value is a multiplier around 1: 1.15 is shown as a 15% rise and
         ' 0.8 as a 20% drop. An absolute value is shown as is, and a noncalc value is already the
         ' fraction, so 0.05 shows as 5%.
-        If value >= 1 Then
+        If value > 1 OrElse (value = 1 AndAlso (absolute OrElse noncalc)) Then
 
             ' Если формула абсолютная значит меняем значение на абсолютное
             If absolute Then
@@ -339,7 +339,7 @@ Module module_equipment_mods
 
             ' Если формула абсолютная значит меняем значение на абсолютное
             If absolute Then
-                res = "+" + value.ToString()
+                res = If(value < 0, "", "+") + value.ToString()
 
                 ' Если значение в процентах - значит присваиваем абсолютное
             ElseIf noncalc Then
