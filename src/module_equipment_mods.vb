@@ -235,6 +235,7 @@ Module module_equipment_mods
         If id Is Nothing OrElse id.Length = 0 Then Return Nothing
 
         SyncLock mEquipmentsLock
+            If EquipmentMods Is Nothing Then Return Nothing
             For Each equipGroup As xml_node In EquipmentMods.Nodes
                 For Each equip As xml_node In equipGroup.Nodes
                     If equip("ware") = id Then Return equip
