@@ -13,6 +13,7 @@ Module module_faction
 
         Races.Clear()
         Factions.Clear()
+        Coalitions.Clear()
 
         ' Return Nothing in a Boolean function yields False, so any failed step stops the load.
         If Not load_Races() Then Return Nothing
@@ -304,7 +305,7 @@ Module module_faction
                                     Next
 
                                 Case Else
-                                    System.Diagnostics.Debugger.Break()
+                                    If System.Diagnostics.Debugger.IsAttached Then System.Diagnostics.Debugger.Break()
 
                             End Select
 
@@ -332,7 +333,7 @@ Module module_faction
             For Each x As xml_node In Wares
                 Dim illegalFactions As String = GetWareIllegalFactions(x)
                 If illegalFactions IsNot Nothing Then
-                    If illegalFactions.Contains(factionId) Then
+                    If illegalFactions.Split({" "c}, StringSplitOptions.RemoveEmptyEntries).Contains(factionId) Then
                         If result.Length > 0 Then result &= " "
                         result &= x("id")
                     End If
