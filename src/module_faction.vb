@@ -32,10 +32,11 @@ Module module_faction
         If Factions Is Nothing Then Factions = New Collection
         If Coalitions Is Nothing Then Coalitions = New Collection
 
-        ' Races and Factions are emptied so that reloading does not hit duplicate keys in
+        ' Races, Factions and Coalitions are emptied so that reloading does not hit duplicate keys in
         ' Collection.Add.
         Races.Clear()
         Factions.Clear()
+        Coalitions.Clear()
 
         ' Order matters: races, then factions, then coalitions. The first loader that returns
         ' False stops the rest, and the whole load then reports failure.
@@ -211,7 +212,10 @@ Module module_faction
                                             ' Unknown non-empty elements are skipped together with
                                             ' their whole subtree, so nested data is never read as
                                             ' coalition content.
-                                            If Not .IsEmptyElement Then .Skip()
+                                            If Not .IsEmptyElement Then
+                                                .Skip()
+                                                Continue While
+                                            End If
                                     End Select
 
                                 Else
