@@ -57,7 +57,7 @@ Partial Module module_map
         item.Caption = Languages.GetText("{1001,9210}:") 'Resources
         item.SignState = 17
         ' Added last but inserted at position 1, so the caption comes before the sorted wares.
-        result.Add(item, , 1)
+        If result.Count = 0 Then result.Add(item) Else result.Add(item, , 1)
 
         Return result
     End Function
@@ -129,6 +129,9 @@ Partial Module module_map
                         End If
                     Next
                 Next
+                For Each f As Region In regionPath
+                    f.Dispose()
+                Next
                 If Not regionVisible Then
                     ' Ресурсы за границами сектора учитываются
                     For Each resWare As xml_node In node("resources").Nodes
@@ -181,7 +184,7 @@ Partial Module module_map
         item.Caption = Languages.GetText("{1001,8616}:") 'Resources
         item.SignState = 17
         ' Inserted at position 1 so the caption heads the name-sorted list.
-        result.Add(item, , 1)
+        If result.Count = 0 Then result.Add(item) Else result.Add(item, , 1)
 
         Return result
     End Function
@@ -244,7 +247,9 @@ Partial Module module_map
                     graphicPath.AddCurve(points)
                     ' Widening turns the open curve into a band of the tube thickness so the
                     ' region has area. The pen colour has no effect.
-                    graphicPath.Widen(New Pen(Color.Red, thickness))
+                    Using widenPen As New Pen(Color.Red, thickness)
+                        graphicPath.Widen(widenPen)
+                    End Using
             End Select
             ' The region keeps its own copy of the shape, so the path can be disposed straight
             ' after.
