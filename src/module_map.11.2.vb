@@ -198,18 +198,21 @@ Partial Module module_map
                 ' side.
                 externalPath.AddCurve(pointsXZ)
                 regionRectXZ = externalPath.GetBounds()
+                externalPath.Dispose()
                 regionRectXZ.Inflate(r, r)
 
                 Dim internalPath As Drawing2D.GraphicsPath
                 internalPath = New Drawing2D.GraphicsPath
                 internalPath.AddCurve(pointsXY)
                 regionRectXY = internalPath.GetBounds()
+                internalPath.Dispose()
                 regionRectXY.Inflate(r, r)
 
                 Dim internalPath2 As Drawing2D.GraphicsPath
                 internalPath2 = New Drawing2D.GraphicsPath
                 internalPath2.AddCurve(pointsYZ)
                 regionRectYZ = internalPath2.GetBounds()
+                internalPath2.Dispose()
                 regionRectYZ.Inflate(r, r)
         End Select
 
