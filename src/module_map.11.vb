@@ -209,6 +209,7 @@ Partial Module module_map
                 tempTodo("id") = tempId
                 tempTodo("name") = module_ware.Wares(tempId)("name")
                 tempTodo("yield") = yieldvalue
+                tempTodo("value") = region("value")
                 tempNodes.Add(tempTodo, tempId)
             End If
         Next
