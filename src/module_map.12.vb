@@ -68,6 +68,9 @@ Partial Module module_map
                         End If
                     Next
                 Next
+                For Each path As Region In regionPaths
+                    path.Dispose()
+                Next
                 ' Fallback when no area square added a ware: the yields come from the region's own
                 ' resource list, as in the branch without resource areas.
                 If yieldFound = False Then
@@ -148,7 +151,11 @@ Partial Module module_map
         entry.SignState = 19
         ' Inserting before position 1 puts the caption first, above the ware lines that were added
         ' before it.
-        result.Add(entry, Nothing, 1)
+        If result.Count = 0 Then
+            result.Add(entry)
+        Else
+            result.Add(entry, Nothing, 1)
+        End If
 
         Return result
 
@@ -228,7 +235,9 @@ Partial Module module_map
                     ' Widen turns the curve into a band as wide as the tube diameter, so IsVisible
                     ' tests against the tube's area and not only its centre line; the pen colour
                     ' has no effect on the shape.
-                    result_path.Widen(New Pen(Color.Red, pathWidth))
+                    Using widenPen As New Pen(Color.Red, pathWidth)
+                        result_path.Widen(widenPen)
+                    End Using
             End Select
             '...append object path to list
             result.Add(New Region(result_path))
