@@ -157,6 +157,7 @@ Partial Module module_map
         ' Extension plans are matched by "id".
         rules.EntryNode = "plan"
         ext.Extensions_Add_Data(plans.Nodes, "libraries\constructionplans", rules, True, Nothing, Nothing, "id", 4, Nothing)
+        GalaxyDefaults.Nodes.Clear()
         GalaxyDefaults.Nodes.Add(plans, "plans")
 
         rules = New xml_rules("groups")
@@ -264,6 +265,7 @@ Partial Module module_map
 
         mDefaults.Clear()
         mRegions.Clear()
+        RegionYields.Clear()
         mZonehighways.Clear()
         mSechighways.Clear()
         mZones.Clear()
