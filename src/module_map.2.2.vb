@@ -154,14 +154,16 @@ Partial Module module_map
                                                         Dim connection_ref As String = hub_connection("macro.connection")
                                                         Dim sector_Hub As xml_node = cluster("connections.sectors").Nodes(path(0))("connections.zones").Nodes(path(1))
                                                         highway_Hub(connection_Type)("destination") = sector_Hub
-                                                        Dim sechighway_hub_ref As xml_node = MapGlobal.Sechighways(highway_Hub("name"))
-                                                        ' This walks zone to sector to cluster through the
-                                                        ' "parent" links, so a sector's parent has to be the
-                                                        ' cluster.
-                                                        sechighway_hub_ref("cluster") = sector_Hub("parent")("parent")("name")
-                                                        sechighway_hub_ref("sector") = sector_Hub("parent")("name")
-                                                        sechighway_hub_ref("zone") = sector_Hub("name")
-                                                        sechighway_hub_ref("name") = highway_Hub("name")
+                                                        If MapGlobal.Sechighways.Contains(highway_Hub("name")) Then
+                                                            Dim sechighway_hub_ref As xml_node = MapGlobal.Sechighways(highway_Hub("name"))
+                                                            ' This walks zone to sector to cluster through the
+                                                            ' "parent" links, so a sector's parent has to be the
+                                                            ' cluster.
+                                                            sechighway_hub_ref("cluster") = sector_Hub("parent")("parent")("name")
+                                                            sechighway_hub_ref("sector") = sector_Hub("parent")("name")
+                                                            sechighway_hub_ref("zone") = sector_Hub("name")
+                                                            sechighway_hub_ref("name") = highway_Hub("name")
+                                                        End If
 
                                                     Case "exitpoint"
 
@@ -170,11 +172,13 @@ Partial Module module_map
                                                         Dim connection_ref As String = hub_connection("macro.connection")
                                                         Dim sector_Hub As xml_node = cluster("connections.sectors").Nodes(path(0))("connections.zones").Nodes(path(1))
                                                         highway_Hub(connection_Type)("destination") = sector_Hub
-                                                        Dim sechighway_hub_ref As xml_node = MapGlobal.Sechighways(highway_Hub("name"))
-                                                        sechighway_hub_ref("cluster") = sector_Hub("parent")("parent")("name")
-                                                        sechighway_hub_ref("sector") = sector_Hub("parent")("name")
-                                                        sechighway_hub_ref("zone") = sector_Hub("name")
-                                                        sechighway_hub_ref("name") = highway_Hub("name")
+                                                        If MapGlobal.Sechighways.Contains(highway_Hub("name")) Then
+                                                            Dim sechighway_hub_ref As xml_node = MapGlobal.Sechighways(highway_Hub("name"))
+                                                            sechighway_hub_ref("cluster") = sector_Hub("parent")("parent")("name")
+                                                            sechighway_hub_ref("sector") = sector_Hub("parent")("name")
+                                                            sechighway_hub_ref("zone") = sector_Hub("name")
+                                                            sechighway_hub_ref("name") = highway_Hub("name")
+                                                        End If
 
                                                 End Select
 
