@@ -12,10 +12,10 @@ Partial Module module_map
     Dim id As String
     Dim conNode As xml_node
 
-    For Each con In Galaxy("connections").Nodes
+    For subIdx = 1 To 2
       ' Pass 1 attaches clusters and pass 2 links gates, so every cluster is present before gate
       ' paths are looked up under connections.clusters.
-      For subIdx = 1 To 2
+      For Each con In Galaxy("connections").Nodes
         Select Case con.Name
           ' These are the grouping nodes this loop creates, not connection entries.
           Case "clusters", "destination"
