@@ -6,11 +6,11 @@ Partial Module module_map
         Dim sectors As New Collection
         Dim nms As New Collection
 
-        For Each n As xml_node In Galaxy("connections").Nodes
+        For i% = 1 To 2
             ' Pass 1 accepts only ref clusters and pass 2 only ref destination, so each entry is
             ' handled at most once; the clusters and destination containers themselves are
             ' skipped.
-            For i% = 1 To 2
+            For Each n As xml_node In Galaxy("connections").Nodes
                 Select Case n.Name
                     Case "clusters", "destination" : Continue For
                 End Select
