@@ -99,6 +99,7 @@ Partial Module module_map
                         If sector Is Nothing Then Continue For
                         zone = sector.Item("connections.zones").Nodes(1)
                 End Select
+                If zone Is Nothing Then Continue For
                 Dim faction As String = station_node.Item("station.select.faction")
                 If faction Is Nothing Then faction = station_node.Item("owner")
                 Dim tag As String = Nothing
@@ -114,8 +115,8 @@ Partial Module module_map
                     newStation("tag") = tag
                     ' This overwrites the owner that GetMapStation copied from the raw node, so a
                     ' station's select faction takes precedence over its listed owner.
+                    If faction = "faction.player" Then faction = "player"
                     newStation("owner") = faction
-                    If faction = "faction.player" Then newStation("owner") = "player"
                     If zone.Item("connections") Is Nothing Then zone.Nodes.Add(New xml_node("connections"))
                     If zone.Item("connections.stations") Is Nothing Then zone.Item("connections").Nodes.Add(New xml_node("stations"))
                     newStation("parent") = zone
