@@ -159,6 +159,8 @@ Partial Module module_map
                         Continue For
                     End If
                     mapStat = CType(z("connections.zones").Nodes(1), xml_node)
+                Case Else
+                    Continue For
             End Select
 
             ' check station preset or corp/tag selector
@@ -375,6 +377,7 @@ Partial Module module_map
                         If ps Is Nothing Then
                             ' A zone that has no "stations" node gets an empty one, so every zone
                             ' in the copy has the same structure.
+                            If zs("connections") Is Nothing Then zs.Nodes.Add(New xml_node("connections"))
                             zs("connections").Nodes.Add(New xml_node("stations"))
                             ps = CType(zs("connections.stations"), xml_node)
                         End If
