@@ -200,7 +200,11 @@ Partial Module module_map
         toolTipString.SignState = 17
         ' Before index 1 inserts the caption ahead of the object type line, so the caption is
         ' shown first even though it is added last.
-        exclamations.Add(toolTipString, Nothing, 1)
+        If exclamations.Count > 0 Then
+            exclamations.Add(toolTipString, Nothing, 1)
+        Else
+            exclamations.Add(toolTipString)
+        End If
 
         'return exclamations
         Return exclamations
