@@ -249,7 +249,7 @@ Partial Module module_map
             tooltip.SignState = 17
             ' Before:=1 inserts the total row at the front, so it heads the list above the match
             ' rows.
-            result.Add(tooltip,, 1)
+            If result.Count = 0 Then result.Add(tooltip) Else result.Add(tooltip,, 1)
             ' The result collection itself becomes the cache. Later calls return this same object,
             ' so a caller that changes it also changes the cache.
             sector("map.search").Nodes = result
