@@ -268,7 +268,7 @@ Partial Module module_map
             exclInfo.SignState = 19
             ' Passing 1 as the Before argument inserts the header at the front of the list, ahead
             ' of the match rows.
-            exclList.Add(exclInfo, , 1)
+            If exclList.Count = 0 Then exclList.Add(exclInfo) Else exclList.Add(exclInfo, , 1)
 
             ' The finished list becomes the sector's cached search result, which the Else branch
             ' hands back on the next call with the same mask and language.
