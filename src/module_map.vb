@@ -7,8 +7,8 @@ Partial Module module_map
 	Public Galaxy As xml_node
 	''' <summary>
 	''' Filled by load_GalaxyDefaults under the keys "plans", "groups", "stations_defaults",
-	''' "objects", "stations", "hiddenStations" and "products". It is created once here and never
-	''' cleared in this module.
+	''' "objects", "stations", "hiddenStations" and "products". It is created once here and
+	''' cleared at the start of load_GalaxyDefaults.
 	''' </summary>
 	Public GalaxyDefaults As xml_node = New xml_node("defaults")
 
@@ -259,6 +259,8 @@ Partial Module module_map
 
 		load_GalaxyDefaults = False
 
+		GalaxyDefaults.Nodes.Clear()
+
 		Dim rules As xml_rules
 
 		rules = New xml_rules("plans")
@@ -435,6 +437,7 @@ Partial Module module_map
 		' Clearing avoids duplicate-key failures on Add when an earlier run aborted with entries
 		' still present.
 		mDefaults.Clear()
+		mRegionObjGroups.Clear()
 		mRegions.Clear()
 		mZonehighways.Clear()
 		mSechighways.Clear()
@@ -754,6 +757,8 @@ Partial Module module_map
 			End With
 			nodes = parse_xml_data(data, rules, Nothing)
 		End If
+
+		RegionYields.Clear()
 
 		For Each node As xml_node In nodes
 
