@@ -29,10 +29,10 @@ Module module_military
 
             ' Collection is 1-based, so ID is raised before indexing and runs from 1 to Count.
             While ID < main.Macros.Count
-                Dim i As Integer = Task.WaitAny(threads.ToArray()) : threads(i).Dispose() : threads.Remove(threads(i))
                 ID += 1
                 Dim macro As xml_node = main.Macros(ID)
                 If macro("name") IsNot Nothing Then
+                    Dim i As Integer = Task.WaitAny(threads.ToArray()) : threads(i).Dispose() : threads.Remove(threads(i))
                     Dim t As New Task(Sub(params)
                                           Dim item As xml_node = params(0)
                                           If InStr(macro("name"), "weapon_") = 1 Or InStr(item("name"), "turret_") = 1 Then
@@ -120,7 +120,7 @@ Module module_military
 
         ' Alias macros are not listed themselves. The name is recorded as a key mapping to the
         ' alias, which GetMilitaryById resolves when called by id.
-        If macro("alias") IsNot Nothing Then WeaponAliases.Add(macro("alias"), macro("name")) : Return Nothing
+        If macro("alias") IsNot Nothing Then SyncLock mSyncLock : WeaponAliases.Add(macro("alias"), macro("name")) : End SyncLock : Return Nothing
 
         If props("identification.name") Is Nothing Then Return Nothing
 
@@ -267,7 +267,7 @@ Module module_military
         macroClearAndComplete(macro)
 
         ' Keyed by the macro id, which launchers look up through their bullet class.
-        Missiles.Add(macro, macroId)
+        SyncLock mSyncLock : Missiles.Add(macro, macroId) : End SyncLock
         Return macro
     End Function
     Private Function load_Mines(ByVal macroId As String) As xml_node
@@ -935,7 +935,7 @@ Module module_military
         If tags.Contains("missile") Then ret &= ".missile"
         If tags.Contains("unhittable") Then ret &= ".unhittable" Else If tags.Contains("hittable") Then ret &= ".hittable"
         For Each t In tags
-            class_size = "medium"
+            If class_size Is Nothing Then class_size = "medium"
             If t = "turret" Or t = "shield" Then Continue For
             If t = "missile" Then Continue For
             If t = class_size Then Continue For
