@@ -257,7 +257,9 @@ Module module_military
 		' An aliased macro is only recorded in WeaponAliases and never enters the catalogue
 		' itself.
 		If macro.Item("alias") IsNot Nothing Then
-			WeaponAliases.Add(macro.Item("alias"), macro.Item("name"))
+			SyncLock mSyncLock
+				WeaponAliases.Add(macro.Item("alias"), macro.Item("name"))
+			End SyncLock
 			Return Nothing
 		End If
 
@@ -461,7 +463,9 @@ Module module_military
 		' The rename to id must happen before the node is stored, because later lookups compare
 		' the "id" attribute.
 		macroClearAndComplete(macro)
-		Missiles.Add(macro, macroId)
+		SyncLock mSyncLock
+			Missiles.Add(macro, macroId)
+		End SyncLock
 
 		Return macro
 
@@ -1096,7 +1100,7 @@ Module module_military
 			If heatTime > 0 Then reloadRateModifier = heatTime / (heatTime + coolingTime)
 		ElseIf overheat_initial > 0 AndAlso reload_time > 0 Then
 			Dim overheat_bullets_per_volley As Single = overheat_overheat / (overheat_value / reload_time * volleyRate * amount)
-			Dim overheat_bullets_per_restore As Single = overheat_overheat / (overheat_cooling_rate + overheat_cooling_delay)
+			Dim overheat_bullets_per_restore As Single = overheat_overheat / overheat_cooling_rate + overheat_cooling_delay
 			reloadRateModifier = overheat_bullets_per_volley / (overheat_bullets_per_volley + overheat_bullets_per_restore)
 		End If
 
