@@ -339,11 +339,13 @@ Module module_modules
                         For Each ware_id As String In CType(fileSection.Data("properties.production.wares").Split(" "), String())
                             Dim wareXNode As xml_node = CType(Wares(ware_id), xml_node)
                             If wareXNode Is Nothing Then Continue For
-                            If wareXNode.Data("factories") Is Nothing Then
-                                wareXNode.Data("factories") = fileSection.Data("name")
-                            Else
-                                wareXNode.Data("factories") &= " " & fileSection.Data("name")
-                            End If
+                            SyncLock mSyncLock
+                                If wareXNode.Data("factories") Is Nothing Then
+                                    wareXNode.Data("factories") = fileSection.Data("name")
+                                Else
+                                    wareXNode.Data("factories") &= " " & fileSection.Data("name")
+                                End If
+                            End SyncLock
                         Next
 
                         '--- production options
@@ -423,13 +425,15 @@ Module module_modules
                     ' For also skips Buildmodules and Macros for it. A missing capacity reads as
                     ' 0.
                     If habCapacity = 0 Then Continue For
-                    If Not habGroup.Contains(habRace) Then habGroup.Add(New Collection, habRace)
-                    Dim habBuildGroup As Collection = CType(habGroup(habRace), Collection)
-                    Dim habBuildModule As New xml_node("habitation")
-                    habBuildModule.Data("id") = fileSection.Data("name")
-                    habBuildModule.Data("race") = habRace
-                    habBuildModule.Data("capacity") = habCapacity
-                    habBuildGroup.Add(habBuildModule)
+                    SyncLock mSyncLock
+                        If Not habGroup.Contains(habRace) Then habGroup.Add(New Collection, habRace)
+                        Dim habBuildGroup As Collection = CType(habGroup(habRace), Collection)
+                        Dim habBuildModule As New xml_node("habitation")
+                        habBuildModule.Data("id") = fileSection.Data("name")
+                        habBuildModule.Data("race") = habRace
+                        habBuildModule.Data("capacity") = habCapacity
+                        habBuildGroup.Add(habBuildModule)
+                    End SyncLock
 
                     '--- storage modules
                 Case "storage"
@@ -451,21 +455,23 @@ Module module_modules
                     ' Storages without a maker race are grouped under "other".
                     If storageRace Is Nothing Then storageRace = "other"
 
-                    If Not storageGroup.Contains(storageRace) Then storageGroup.Add(New Collection, storageRace)
-                    ' storages_group keeps each race once, keyed by the race itself.
-                    If Not storageGroupGroup.Contains(storageRace) Then storageGroupGroup.Add(storageRace, storageRace)
+                    SyncLock mSyncLock
+                        If Not storageGroup.Contains(storageRace) Then storageGroup.Add(New Collection, storageRace)
+                        ' storages_group keeps each race once, keyed by the race itself.
+                        If Not storageGroupGroup.Contains(storageRace) Then storageGroupGroup.Add(storageRace, storageRace)
 
-                    Dim storageEntryGroup As Collection = CType(storageGroup.Item(storageRace), Collection)
-                    ' Storages nest race, then cargo tags string, then modules, so GetStorages
-                    ' needs the exact tags string.
-                    If Not storageEntryGroup.Contains(storageTransport) Then storageEntryGroup.Add(New Collection, storageTransport)
-                    Dim storageEntry As Collection = CType(storageEntryGroup.Item(storageTransport), Collection)
-                    Dim storageBuildModule As New xml_node("storage")
-                    storageBuildModule.Data("id") = fileSection.Data("name")
-                    storageBuildModule.Data("race") = storageRace
-                    storageBuildModule.Data("capacity") = storageCapacity
-                    storageBuildModule.Data("transport") = storageTransport
-                    storageEntry.Add(storageBuildModule)
+                        Dim storageEntryGroup As Collection = CType(storageGroup.Item(storageRace), Collection)
+                        ' Storages nest race, then cargo tags string, then modules, so GetStorages
+                        ' needs the exact tags string.
+                        If Not storageEntryGroup.Contains(storageTransport) Then storageEntryGroup.Add(New Collection, storageTransport)
+                        Dim storageEntry As Collection = CType(storageEntryGroup.Item(storageTransport), Collection)
+                        Dim storageBuildModule As New xml_node("storage")
+                        storageBuildModule.Data("id") = fileSection.Data("name")
+                        storageBuildModule.Data("race") = storageRace
+                        storageBuildModule.Data("capacity") = storageCapacity
+                        storageBuildModule.Data("transport") = storageTransport
+                        storageEntry.Add(storageBuildModule)
+                    End SyncLock
 
                     '--- all other modules
                 Case Else
@@ -694,6 +700,7 @@ Module module_modules
         If fabric.Data("properties.production") Is Nothing Then
             If fabric.Data("macro") Is Nothing Then Return Nothing
             fabric = GetMacro(CStr(fabric.Data("macro")))
+            If fabric Is Nothing Then Return Nothing
         End If
 
         '--- load production wares
