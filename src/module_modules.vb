@@ -118,6 +118,7 @@ Module module_modules
                 ' The array and the list share the same order, so the index also addresses the
                 ' list.
                 Dim taskId As Integer = Task.WaitAny(tasklist.ToArray)
+                If tasklist(taskId).IsFaulted Then Throw tasklist(taskId).Exception
                 tasklist(taskId).Dispose()
                 tasklist.Remove(tasklist(taskId))
 
@@ -352,6 +353,7 @@ Module module_modules
                         ' For example, wares "energycells silicon" appends this module's name,
                         ' after a space, to the factories of both wares. Ids missing from Wares
                         ' are skipped.
+                        SyncLock mSyncLock
                         For Each wareid As String In wareids.Split(" "c)
                             Dim ufoWare As xml_node = Wares(wareid)
                             If ufoWare IsNot Nothing Then
@@ -424,6 +426,7 @@ Module module_modules
                                 End If
                             Next
                         End If
+                        End SyncLock
                     End If
 
                 Case "defencemodule"
@@ -436,7 +439,7 @@ Module module_modules
                 Case "habitation"
 
                     ' Creating the group under the lock keeps two tasks from both adding the
-                    ' "habitations" key. The per-race lists below are changed without it.
+                    ' "habitations" key.
                     Dim habitationGroup As Collection
                     SyncLock mSyncLock
                         If BuildGroups.Contains("habitations") = False Then BuildGroups.Add(New Collection, "habitations")
@@ -457,6 +460,7 @@ Module module_modules
 
                     ' VB Collection keys are case-insensitive, so races differing only in case
                     ' share one list.
+                    SyncLock mSyncLock
                     If habitationGroup.Contains(habitationRace) = False Then
                         habitationGroup.Add(New Collection, habitationRace)
                     End If
@@ -469,6 +473,7 @@ Module module_modules
                     ' Unkeyed add, so several modules with the same capacity can coexist here.
                     ' GetHabitations keeps only the first one per capacity.
                     habitation.Add(hab)
+                    End SyncLock
 
 
                 ' Storages are grouped first by maker race, then by the cargo tags string, such as
@@ -503,6 +508,7 @@ Module module_modules
                     ' callers must pass to GetStorages for them.
                     If storageRace Is Nothing Then storageRace = "other"
 
+                    SyncLock mSyncLock
                     If storageGroup.Contains(storageRace) = False Then
                         storageGroup.Add(New Collection, storageRace)
                     End If
@@ -524,6 +530,7 @@ Module module_modules
                     store("capacity") = storagemKapacity
                     store("transport") = storageCargoType
                     storage_unit.Add(store)
+                    End SyncLock
 
                 Case Else
                     SetDefenceParts(buildmodule)
