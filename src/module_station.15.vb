@@ -75,10 +75,10 @@ Partial Module module_Station
                         allExclamations.Add(tooltipInfo)
                     Next
 
-                    loadoutInfo("exclamations") = allExclamations
-
                     loadoutInfo.Nodes.Add(exclamationNode)
                 End If
+
+                If allExclamations.Count > 0 Then loadoutInfo("exclamations") = allExclamations
 
             End If
 
