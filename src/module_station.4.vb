@@ -191,6 +191,11 @@ Partial Module module_Station
                         End If
                     Next
 
+                    If dominantGroup Is Nothing Then
+                        station("map.params") = {"factory", "factory"}
+                        Return {"factory", "factory"}
+                    End If
+
                     station("map.params") = {"factory", dominantGroup("icon").ToString}
                     Return {"factory", dominantGroup("icon").ToString}
                 End If
