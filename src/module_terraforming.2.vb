@@ -218,12 +218,15 @@ End Module
             InitTrackedItems()
             Dim buffered As BufferedGraphics
             Dim gfx As Graphics
+            Dim containerGfx As Graphics = Nothing
             Try
-                buffered = BufferedGraphicsManager.Current.Allocate(Container.CreateGraphics, Container.DisplayRectangle)
+                containerGfx = Container.CreateGraphics
+                buffered = BufferedGraphicsManager.Current.Allocate(containerGfx, Container.DisplayRectangle)
                 gfx = buffered.Graphics
             Catch ex As Exception
                 ' If no buffer can be allocated, nothing is drawn and the scroll range is left
                 ' unchanged.
+                If Not containerGfx Is Nothing Then containerGfx.Dispose()
                 Return
             End Try
             Dim linePen As New Pen(Color.LightGray, 1)
@@ -239,10 +242,11 @@ End Module
                     End If
                 Next
             End If
-            buffered.Render(Container.CreateGraphics)
+            buffered.Render(containerGfx)
             linePen.Dispose()
             gfx.Dispose()
             buffered.Dispose()
+            containerGfx.Dispose()
             ' The scroll range is only recalculated while mEventEnabled is True.
             If Not mEventEnabled Then Return
             UpdateScroll(dy, ay)
