@@ -728,6 +728,7 @@ Module module_ware
                     ' this method.
                     If Not productions.Contains(method) AndAlso productions.Contains("default") Then method = "default"
                     If disabled Then
+                        If Not productions.Contains(method) Then Continue For
                         Dim pproduction As xml_node = productions(method)
                         'EMERGENCY CODE: DUE TO SALVAGED WARES HAVING NO PRODUCTION NODES...
                         If pproduction("primary") Is Nothing Then Continue For
