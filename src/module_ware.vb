@@ -913,6 +913,8 @@ Module module_ware
                         If productions.Contains(m) = False Then
                             If productions.Contains("default") Then
                                 m = "default"
+                            Else
+                                Continue For
                             End If
                         End If
 
