@@ -22,7 +22,7 @@ Module module_xml
             End If
         ElseIf LCase(value) = "true" Or LCase(value) = "false" Then
             Return ValueTypes.BooleanValue
-        ElseIf value.Length > 3 AndAlso value(0) = "[" AndAlso value(value.Length - 1) = "]" Then
+        ElseIf value.Length >= 3 AndAlso value(0) = "[" AndAlso value(value.Length - 1) = "]" Then
             Return ValueTypes.ArrayValue
         Else
             Return ValueTypes.StringValue
@@ -60,8 +60,8 @@ Module module_xml
                 Case module_xml.ValueTypes.IntegerValue
                     Return CLng(value)
                 Case module_xml.ValueTypes.DoubleValue
-                    ' Val only accepts a period as the decimal separator.
-                    Return Val(value)
+                    ' CDbl follows the current culture, like the check in StringValueType.
+                    Return CDbl(value)
                 Case module_xml.ValueTypes.ArrayValue
                     Return module_xml.StringToArray(value)
                 Case Else
@@ -91,17 +91,13 @@ Module module_xml
 
             Dim fn_temp As String = My.Computer.FileSystem.SpecialDirectories.Temp + "\temp.xml"
 
-            FileOpen(1, fn_temp, OpenMode.Binary, OpenAccess.Write, OpenShare.LockReadWrite)
-            FilePut(1, data)
-            FileClose(1)
+            IO.File.WriteAllText(fn_temp, data, System.Text.Encoding.UTF8)
 
             ' Create a buffer for our string.
             Dim sBuffer As String = New String(" "c, CInt(New IO.FileInfo(fn_temp).Length))
 
-            ' Read the Binary Data
-            FileOpen(1, fn_temp, OpenMode.Binary, OpenAccess.Read, OpenShare.LockWrite)
-            FileGet(1, sBuffer, 1)
-            FileClose(1)
+            ' Read the data back
+            sBuffer = IO.File.ReadAllText(fn_temp, System.Text.Encoding.UTF8)
 
             ' Keep all data except the first character (the BOM).
             data = Mid(sBuffer, 2, sBuffer.Length - 1)
@@ -273,6 +269,7 @@ Module module_xml
                     If skipChild Then
                         .Skip()
                     Else
+                        Dim startDepth As Integer = .Depth
                         Do
                             .Read()
                             If .IsStartElement Then
@@ -290,7 +287,7 @@ Module module_xml
 
                                 End If
                             End If
-                        Loop Until .Name = xmlN.Name
+                        Loop Until .NodeType = XmlNodeType.EndElement AndAlso .Depth = startDepth
                     End If
                 End If
             End With
