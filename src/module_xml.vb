@@ -97,7 +97,7 @@ Module module_xml
             Select Case StringValueType(value)
                 Case ValueTypes.BooleanValue : Return CBool(value)
                 Case ValueTypes.IntegerValue : Return CLng(value)
-                Case ValueTypes.DoubleValue : Return Val(value)
+                Case ValueTypes.DoubleValue : Return CDbl(value)
                 Case ValueTypes.ArrayValue : Return StringToArray(value)
                 Case Else : Return value
             End Select
@@ -125,18 +125,13 @@ Module module_xml
             reader = XmlReader.Create(New IO.StringReader(data), set1)
             reader.MoveToContent()
         Catch ex As Exception
-            ' If the first read fails, the data is written to a temp file and the same number of
-            ' bytes is read back. The first character is dropped and parsing is tried once more;
+            ' If the first read fails, the data is written to a temp file and the text is read
+            ' back. The first character is dropped and parsing is tried once more;
             ' an error here is not caught.
             reader.Close()
-            Dim temp_file As String = My.Computer.FileSystem.SpecialDirectories.Temp & "\temp.xml"
-            FileOpen(1, temp_file, OpenMode.Binary, OpenAccess.Write, OpenShare.LockReadWrite)
-            FilePut(1, data)
-            FileClose(1)
-            Dim str As String = New String(" ", New System.IO.FileInfo(temp_file).Length)
-            FileOpen(1, temp_file, OpenMode.Binary, OpenAccess.Read, OpenShare.LockWrite)
-            FileGet(1, str, 1)
-            FileClose(1)
+            Dim temp_file As String = System.IO.Path.GetTempFileName()
+            System.IO.File.WriteAllText(temp_file, data, System.Text.Encoding.UTF8)
+            Dim str As String = System.IO.File.ReadAllText(temp_file, System.Text.Encoding.UTF8)
             data = Mid(str, 2, str.Length - 1)
             System.IO.File.Delete(temp_file)
             str = Nothing
