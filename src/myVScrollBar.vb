@@ -103,9 +103,9 @@ Public Class myVScrollBar
                 Dim height As Integer = Me.Height - 10 - mSliderHeight
                 Dim valueRange As Long = mMax - mMin
                 ' Pointer Y is mapped back to a value with the slider height from the last draw.
-                ' With Height 100 and slider 42 the track is 48, so Y 45 in range 100 gives (45 -
-                ' 21) * 100 / 48 = 50.
-                mValue = (e.Y - mSliderHeight / 2) * valueRange / height
+                ' With Height 100 and slider 42 the track is 48, so Y 50 in range 100 gives (50 -
+                ' 5 - 21) * 100 / 48 = 50.
+                mValue = (e.Y - 5 - mSliderHeight / 2) * valueRange / height
                 If mValue < mMin Then
                     mValue = mMin
                 End If
@@ -158,14 +158,17 @@ Public Class myVScrollBar
 
         Dim bufGraphics As BufferedGraphics
         Dim graphics As Graphics
+        Dim screenGraphics As Graphics = Nothing
 
         ' Get access to the drawing surfaces.
         Try
             ' If allocation fails, nothing is drawn and the slider rectangle keeps its previous
             ' value.
-            bufGraphics = BufferedGraphicsManager.Current.Allocate(Me.CreateGraphics(), Me.DisplayRectangle)
+            screenGraphics = Me.CreateGraphics()
+            bufGraphics = BufferedGraphicsManager.Current.Allocate(screenGraphics, Me.DisplayRectangle)
             graphics = bufGraphics.Graphics
         Catch ex As Exception
+            If screenGraphics IsNot Nothing Then screenGraphics.Dispose()
             Return
         End Try
 
@@ -183,6 +186,7 @@ Public Class myVScrollBar
 
         ' On a black background the fill is opaque ForeColor, which replaces the hover tint.
         If Me.BackColor = Color.Black Then
+            backBrush.Dispose()
             backBrush = New SolidBrush(Me.ForeColor)
             backBrush.Color = Me.ForeColor
         End If
@@ -225,11 +229,12 @@ Public Class myVScrollBar
 
         ' Send the contents of the BufferedGraphics object to
         ' the display.
-        bufGraphics.Render(Me.CreateGraphics())
+        bufGraphics.Render(screenGraphics)
 
         ' Clean up.
         graphics.Dispose()
         bufGraphics.Dispose()
+        screenGraphics.Dispose()
         backBrush.Dispose()
         pen.Dispose()
         sliderGraphicPath.Dispose()
