@@ -154,13 +154,16 @@ Public Class page_FactionList : Inherits ui_Page_Template
 
             Dim BufferedGraphics As BufferedGraphics
             Dim GraphicsBuffered As Graphics
+            Dim containerGraphics As Graphics = Nothing
 
             Try
                 ' If the buffer cannot be allocated, this paint is skipped entirely, leaving
                 ' tracked items empty and the scroll range unchanged.
-                BufferedGraphics = BufferedGraphicsManager.Current.Allocate(Container.CreateGraphics, DirectCast(Container, ScrollableControl).DisplayRectangle)
+                containerGraphics = Container.CreateGraphics
+                BufferedGraphics = BufferedGraphicsManager.Current.Allocate(containerGraphics, DirectCast(Container, ScrollableControl).DisplayRectangle)
                 GraphicsBuffered = BufferedGraphics.Graphics
             Catch ex As Exception
+                If containerGraphics IsNot Nothing Then containerGraphics.Dispose()
                 Return
             End Try
 
@@ -184,11 +187,12 @@ Public Class page_FactionList : Inherits ui_Page_Template
                 Next
             End If
 
-            BufferedGraphics.Render(Container.CreateGraphics)
+            BufferedGraphics.Render(containerGraphics)
 
             gridPen.Dispose()
             GraphicsBuffered.Dispose()
             BufferedGraphics.Dispose()
+            containerGraphics.Dispose()
 
             ' The final dy covers every row, including hidden and off-screen ones, so the scroll
             ' range follows the full content height.
@@ -376,8 +380,8 @@ Public Class page_FactionList : Inherits ui_Page_Template
 
                     Dim text As String = module_translate.Languages.GetText(item("name"))
 
-                    If mPlayerCoalition IsNot Nothing AndAlso (mPlayerCoalition = item("id")) Then text = text & " (" & module_translate.Languages.GetText("{20203,101}") & ")"
                     If text Is Nothing Then text = item("id")
+                    If mPlayerCoalition IsNot Nothing AndAlso (mPlayerCoalition = item("id")) Then text = text & " (" & module_translate.Languages.GetText("{20203,101}") & ")"
 
                     Dim textColor As Color = ui_draw.uiGetCoalitionColor(item("id"), mPlayerCoalition)
                     Dim arr = ui_draw.uiDraw_GroupItem(True, text, Nothing, g, rect, ui_draw.uiF_NORMAL, BACK_COLOR, textColor, False, False, False, selected, Nothing, Nothing, ui_draw.uiSTYLES_STATE_ICON.NONE, Nothing, Nothing, True)
@@ -613,7 +617,7 @@ Public Class page_FactionList : Inherits ui_Page_Template
                 ' order: c, b, a inserted at the front gives a, b, c.
                 For Each item In sorted.Reverse
                     Dim xnode As xml_node = item.Value
-                    mGroups.Add(xnode, xnode("id"), 1)
+                    If mGroups.Count = 0 Then mGroups.Add(xnode, xnode("id")) Else mGroups.Add(xnode, xnode("id"), 1)
                 Next
 
             End If
