@@ -90,12 +90,15 @@ Public Class page_ModulesList : Inherits ui_Page_Template
 
             Dim buffer As BufferedGraphics
             Dim g As Graphics
+            Dim target As Graphics = Nothing
             Try
                 ' Everything is drawn into an off-screen buffer and shown with one Render, so the
                 ' list does not flicker. If no buffer can be allocated, the frame is skipped.
-                buffer = BufferedGraphicsManager.Current.Allocate(Container.CreateGraphics, Container.DisplayRectangle)
+                target = Container.CreateGraphics
+                buffer = BufferedGraphicsManager.Current.Allocate(target, Container.DisplayRectangle)
                 g = buffer.Graphics
             Catch e As Exception
+                If Not target Is Nothing Then target.Dispose()
                 Exit Sub
             End Try
             Dim linepen As New Pen(Color.LightGray, 1)
@@ -122,12 +125,13 @@ Public Class page_ModulesList : Inherits ui_Page_Template
             End If
 
             '...Darstellung aktualisieren
-            buffer.Render(Container.CreateGraphics())
+            buffer.Render(target)
 
             '...Objekte freigeben
             linepen.Dispose()
             g.Dispose()
             buffer.Dispose()
+            target.Dispose()
 
             If mEventEnabled Then
                 ' dy now equals the padding minus the scroll offset plus the full content height,
@@ -1280,10 +1284,10 @@ Public Class page_ModulesList : Inherits ui_Page_Template
 
                     rect = uiGetRectangle(dx + uiSIZE_GROUP_HEIGHT, dy, g.VisibleClipBounds.Width - dx - 5 - uiSIZE_GROUP_HEIGHT, uiSIZE_GROUP_HEIGHT)
 
+                    ' SortingMilitary sets index to 0, and it counts up per size for every
+                    ' heading, drawn or not. This gives the running number put into the heading text.
+                    groupstypes(groupitem("type"))("index") += 1
                     If Not RectangleF.Intersect(g.VisibleClipBounds, rect).IsEmpty Then
-                        ' SortingMilitary sets index to 0, and it counts up per size as headings
-                        ' are drawn. This gives the running number put into the heading text.
-                        groupstypes(groupitem("type"))("index") += 1
                         Dim prefix As String = Replace(Languages.GetText("{1001,8398}"), "%s", groupitem("prefix") & groupstypes(groupitem("type"))("index").ToString)
 
                         Call uiDraw_GroupItem(True, prefix, Nothing, g, rect, uiF_BOLD, mEvenBackColor, mForeColor, , , , , Nothing, Nothing, uiSTYLES_STATE_ICON.NONE, Nothing, Nothing, True)
@@ -1705,8 +1709,8 @@ Public Class page_ModulesList : Inherits ui_Page_Template
             If Not waretags Is Nothing AndAlso (waretags.Contains("noblueprint") Or waretags.Contains("noplayerblueprint")) Then Continue For
 
             If IsEquipmentCompatible(collectioid, componenttags, "platformcollision component combat", False) Then
-                ' i counts positions in macrogroup, including skipped entries.
-                If macroitem("name") = grouptag Then selectedIndex = i 'Get selected Index
+                ' The index is the position in mDropListItems, which holds only offered entries.
+                If Languages.GetText(macroitem("properties.identification.name")) = grouptag Then selectedIndex = mDropListItems.Count + 1 'Get selected Index
                 macroitem("tag") = type
                 macroitem("connection") = connection
                 mDropListItems.Add(macroitem)
@@ -2069,7 +2073,7 @@ Public Class page_ModulesList : Inherits ui_Page_Template
     ''' </summary>
     Private Function SelectSettingsFile() As IO.FileInfo
         Dim filename As IO.FileInfo = Nothing
-        Dim scheme As New OpenFileDialog()
+        Using scheme As New OpenFileDialog()
         Dim filter As String = "Xml File|*.xml"
         With scheme
             .Title = Languages.GetText("{1001,8966}: {1001,2679}").Trim
@@ -2081,6 +2085,7 @@ Public Class page_ModulesList : Inherits ui_Page_Template
             .RestoreDirectory = True
             If .ShowDialog() = Windows.Forms.DialogResult.OK Then filename = New IO.FileInfo(.FileName)
         End With
+        End Using
 
         Return filename
     End Function
@@ -2256,7 +2261,7 @@ Public Class page_ModulesList : Inherits ui_Page_Template
             selectedItem = _newequipment
         Loop Until selectedItem IsNot Nothing Or attempt > count
         If selectedItem Is Nothing Then
-            Stop
+            Return Nothing
         End If
 
         Return selectedItem
@@ -2323,7 +2328,7 @@ Public Class page_ModulesList : Inherits ui_Page_Template
             If CheckFilterMask(mask, item, name) Then
                 groupstate = True
                 If mGroupsState.Contains(id) Then groupstate = CBool(mGroupsState(id).state)
-                Dim gi As New uiGROUP(id, True, item)
+                Dim gi As New uiGROUP(id, groupstate, item)
                 g.Items.Add(gi, id)
                 ' A group enters the list only when its first matching module is added, so classes
                 ' with no match under the filter disappear.
