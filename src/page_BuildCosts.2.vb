@@ -95,12 +95,15 @@ Public Class page_BuildCosts
 
                 Dim gBuff As BufferedGraphics
                 Dim g As Graphics
+                Dim gTarget As Graphics = Nothing
                 Try
-                    gBuff = BufferedGraphicsManager.Current.Allocate(Me.Container.CreateGraphics, Me.Container.DisplayRectangle)
+                    gTarget = Me.Container.CreateGraphics
+                    gBuff = BufferedGraphicsManager.Current.Allocate(gTarget, Me.Container.DisplayRectangle)
                     g = gBuff.Graphics
                 Catch ex As Exception
                     'In some cases, the control is no longer valid, checking visibility
                     'will throw an exception.
+                    If gTarget IsNot Nothing Then gTarget.Dispose()
                     Exit Sub
                 End Try
 
@@ -115,11 +118,12 @@ Public Class page_BuildCosts
                     Me.Paint_BuildCosts(g, dX, dY, Me.Item)
                 End If
 
-                gBuff.Render(Me.Container.CreateGraphics)
+                gBuff.Render(gTarget)
 
                 gp.Dispose()
                 g.Dispose()
                 gBuff.Dispose()
+                gTarget.Dispose()
 
                 'No event can be handled before the form is draw, as graphics might be disposed.
                 If Not mEventEnabled Then
