@@ -122,12 +122,15 @@ Partial Public Class page_ComplexList : Inherits ui_Page_Template
 
                 Dim b As BufferedGraphics = Nothing
                 Dim g As Graphics = Nothing
+                Dim cg As Graphics = Nothing
                 Try
                     ' If allocation fails, the method exits without drawing and without touching
                     ' the scroll bar.
-                    b = BufferedGraphicsManager.Current.Allocate(Me.Container.CreateGraphics, CType(Me.Container, System.Windows.Forms.ScrollableControl).DisplayRectangle)
+                    cg = Me.Container.CreateGraphics
+                    b = BufferedGraphicsManager.Current.Allocate(cg, CType(Me.Container, System.Windows.Forms.ScrollableControl).DisplayRectangle)
                     g = b.Graphics
                 Catch ex As Exception
+                    If (cg IsNot Nothing) Then cg.Dispose()
                     Exit Sub
                 End Try
                 Dim p As Pen = New Pen(Color.LightGray, 1)
@@ -149,10 +152,11 @@ Partial Public Class page_ComplexList : Inherits ui_Page_Template
                 End If
 
                 ' The whole frame is drawn off-screen and then copied in one step.
-                b.Render(Me.Container.CreateGraphics)
+                b.Render(cg)
                 p.Dispose()
                 g.Dispose()
                 b.Dispose()
+                cg.Dispose()
 
                 If (Me.mEventEnabled) Then
                     ' dy has now moved past the last drawn row, so it marks where the content ends
