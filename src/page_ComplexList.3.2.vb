@@ -266,10 +266,11 @@ noPaint:
 
         rectItem = uiGetRectangle(dx, dy, g.VisibleClipBounds.Width - dx - 5, uiSIZE_GROUP_HEIGHT)
 
+        ' With no station, or with no account node and account.own not equal to 1, this leaves
+        ' without advancing dy and without the build-storage row.
+        If station Is Nothing OrElse (station("account") Is Nothing AndAlso Not station("account.own") = 1) Then GoTo noPaint
+
         If System.Drawing.RectangleF.Intersect(g.VisibleClipBounds, rectItem).IsEmpty = False Then
-            ' With no station, or with no account node and account.own not equal to 1, this leaves
-            ' without advancing dy and without the build-storage row.
-            If station Is Nothing OrElse (station("account") Is Nothing AndAlso Not station("account.own") = 1) Then GoTo noPaint
 
             caption = Languages.GetText("{1001,9437}")
 
