@@ -10,7 +10,7 @@ Partial Public Class page_ComplexList
     ''' </summary>
     Private Sub Paint_Production(ByVal g As Graphics, ByVal dx As Integer, ByRef dy As Integer, ByVal connection As xml_node, ByVal stationEffect As Single, ByVal station As xml_node)
         Dim r As Rectangle = uiGetRectangle(dx, dy, g.VisibleClipBounds.Width - dx - 5, uiSIZE_GROUP_HEIGHT)
-        ' Counts the ware sub-rows drawn. It stays 0 when the row lies outside the visible clip.
+        ' Counts the ware sub-rows. Outside the visible clip it is counted without drawing.
         Dim count As Integer = 0
         If Not RectangleF.Intersect(g.VisibleClipBounds, r).IsEmpty Then
             '== item background color ==
@@ -25,7 +25,7 @@ Partial Public Class page_ComplexList
             ' Fix(75) + 1 = 76 per column.
             Dim width As Integer = Fix(uiSIZE_CELL_WIDTH * 1.5 / 2) + 1
             Dim ware As New uiGROUP_COLUMN("", uiF_BOLD,
-                                           uiSF_RIGHT, mBackColor, Color.Green,
+                                           uiSF_RIGHT, bc, Color.Green,
                                            width, uiSTYLES_STATE_ICON.NONE, Nothing, Nothing)
             Dim efficiency As New uiGROUP_COLUMN("", uiF_BOLD,
                                            uiSF_RIGHT, mBackColor, Color.Green,
@@ -225,6 +225,16 @@ Partial Public Class page_ComplexList
                         End If
                 End Select
             Next trackItem
+        Else
+            Dim macro As xml_node = GetMacro(connection("macro"))
+            If macro Is Nothing Then Exit Sub
+            Dim wareCollection As Collection = GetFabricWares(macro)
+            If Not wareCollection Is Nothing Then
+                count = wareCollection.Count
+                If count > 0 AndAlso Not connection("state") = "producing" Then count = 1
+            ElseIf connection("macro") = "landmarks_player_hq_01_research_macro" Then
+                count = 1
+            End If
         End If
         ' Moves down by one row height per sub-row plus 1 pixel between sub-rows. For example,
         ' height 20 with 3 wares gives 3*20 + 2 = 62.
