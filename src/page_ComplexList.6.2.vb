@@ -294,7 +294,7 @@ Partial Public Class page_ComplexList
                             ttcaption = Languages.GetText("{1001,3249}: ") & Languages.GetText(station2("name"))
                             If station2("code") IsNot Nothing Then ttcaption &= " (" & station2("code") & ")"
 
-                            If CType(Factions(station2("owner")), xml_node)("shortname") IsNot Nothing Then ttcaption = Languages.GetText(station2("shortname")) & " " & ttcaption
+                            If CType(Factions(station2("owner")), xml_node)("shortname") IsNot Nothing Then ttcaption = Languages.GetText(CType(Factions(station2("owner")), xml_node)("shortname")) & " " & ttcaption
 
                             If station2("owner") IsNot Nothing Then
                                 columnParam.ForeColor = uiGetFactionColor(station2("owner"), True)
