@@ -225,8 +225,9 @@ Partial Public Class page_ComplexList
                 ' names that start with letters.
                 If group_item.Item("owner") = "player" Then key = "0_" & key
 
-                ' SortedList.Add throws an ArgumentException when two tasks produce the same key,
-                ' such as the same name and code.
+                ' When two tasks produce the same key, such as the same name and code, the later
+                ' one also gets its 1-based input position so SortedList.Add accepts it.
+                If groupItems.ContainsKey(key) Then key &= "_" & i.ToString
                 groupItems.Add(key, group_item)
             Next
 
@@ -399,7 +400,7 @@ Partial Public Class page_ComplexList
                                 SetStateTooltipCallback(tr, station, cl.Item("exclamations"))
 
                                 tr.Style = uiSTYLES_TRACKED_ITEM.StationMilitary
-                                tr.ToolTip.Active = True
+                                If tr.ToolTip IsNot Nothing Then tr.ToolTip.Active = True
                                 Me.mTrackedItems.Add(tr)
                         End Select
                     Next
@@ -445,7 +446,7 @@ Partial Public Class page_ComplexList
                                         SetStateTooltipCallback(tr, station, item.Item("exclamations"))
 
                                         tr.Style = uiSTYLES_TRACKED_ITEM.StationMilitary
-                                        tr.ToolTip.Active = True
+                                        If tr.ToolTip IsNot Nothing Then tr.ToolTip.Active = True
                                         Me.mTrackedItems.Add(tr)
                                 End Select
                             Next
