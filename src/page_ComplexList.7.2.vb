@@ -282,7 +282,10 @@ Partial Public Class page_ComplexList
                         ' plus 10 pixels, and warnings whose trigger is off are greyed.
                         For i As Integer = 0 To module_Station.stationExclamationsText.Length - 1
                             Dim text As String = module_translate.Languages.GetText(module_Station.stationExclamationsText(i))
-                            Dim widthtext As SizeF = Container.CreateGraphics.MeasureString(text, ui_draw.uiF_NORMAL)
+                            Dim widthtext As SizeF
+                            Using gr As Graphics = Container.CreateGraphics
+                                widthtext = gr.MeasureString(text, ui_draw.uiF_NORMAL)
+                            End Using
                             Dim len As Single = widthtext.Width + 10
                             If len > maxtextlen Then maxtextlen = len
                             Dim item As New Form_DropList.DropListItem
@@ -295,7 +298,10 @@ Partial Public Class page_ComplexList
                         Dim item1 As New Form_DropList.DropListItem
                         With item1
                             .Name = module_translate.Languages.GetText("\({1026,8001}\)")
-                            Dim widthtext As SizeF = Container.CreateGraphics.MeasureString(.Name, ui_draw.uiF_NORMAL)
+                            Dim widthtext As SizeF
+                            Using gr As Graphics = Container.CreateGraphics
+                                widthtext = gr.MeasureString(.Name, ui_draw.uiF_NORMAL)
+                            End Using
                             Dim len As Single = widthtext.Width + 10
                             If len > maxtextlen Then maxtextlen = len
                             ' The extra entry gets the index one past the last warning, which sets
@@ -374,15 +380,15 @@ Partial Public Class page_ComplexList
             Dim ware As String = ptr.Split(" ")(1)
 
             If Not n.Item("calculator.workforces") Is Nothing Then
-                Dim existworker As Long = n.Item(ptr)
+                Dim existworker As Long = n.Item("calculator.workforces").Nodes(ware)("value")
                 Dim maxworker As Long = n.Item("calculator.workforces").Nodes(ware)("amount")
                 Select Case buttonId
                     Case "button_increase"
+                        n.Item("workexist") += maxworker - existworker
                         existworker = maxworker
-                        n.Item("workexist") += maxworker
                     Case "button_decrease"
+                        n.Item("workexist") -= existworker
                         existworker = 0
-                        n.Item("workexist") -= maxworker
                 End Select
                 n.Item("calculator.workforces").Nodes(ware)("value") = existworker
                 'решено заменить updatelight() на наиболее простое обновление с пересчётом, так как
