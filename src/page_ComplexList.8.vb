@@ -408,9 +408,10 @@ Partial Public Class page_ComplexList
                             ' There is one entry per trigger text, indexed by its position. The
                             ' list width follows the widest measured name plus 10 pixels. Triggers
                             ' that GetExclamationTrigger reports as off are drawn in gray.
+                            Dim mg As Graphics = Me.Container.CreateGraphics
                             For pi As Integer = 0 To stationExclamationsText.Length - 1
                                 Dim sname As String = Languages.GetText(stationExclamationsText(pi))
-                                Dim ww As Single = Me.Container.CreateGraphics.MeasureString(sname, uiF_NORMAL).Width + 10
+                                Dim ww As Single = mg.MeasureString(sname, uiF_NORMAL).Width + 10
                                 If ww > w Then w = ww
                                 item = New Form_DropList.DropListItem With {.Name = sname, .Index = pi, .ForeColor = mForeColor}
                                 If Not GetExclamationTrigger(connection, pi) Then item.ForeColor = Color.Gray
@@ -422,7 +423,8 @@ Partial Public Class page_ComplexList
                             item = New Form_DropList.DropListItem
                             With item
                                 .Name = Languages.GetText("\({1026,8001}\)")
-                                Dim ww As Single = Me.Container.CreateGraphics.MeasureString(.Name, uiF_NORMAL).Width + 10
+                                Dim ww As Single = mg.MeasureString(.Name, uiF_NORMAL).Width + 10
+                                mg.Dispose()
                                 If ww > w Then w = ww
                                 .Index = stationExclamationsText.Length
                                 .ForeColor = mForeColor
@@ -491,18 +493,18 @@ Partial Public Class page_ComplexList
 
                 If connection("calculator.workforces") IsNot Nothing Then
 
-                    ' Increase sets the key's value to its full amount and adds that whole amount
-                    ' to workexist. Decrease sets the value to 0 and subtracts the whole amount.
-                    ' Neither step looks at the previous value.
-                    Dim amount As Long = connection(tag)
+                    ' Increase sets the key's value to its full amount and adds the difference
+                    ' to workexist. Decrease sets the value to 0 and subtracts the previous value.
+                    ' Both steps keep workexist in line with the per-key values.
+                    Dim amount As Long = connection("calculator.workforces").Nodes(key)("value")
                     Dim amaxount_max As Long = connection("calculator.workforces").Nodes(key)("amount")
 
                     If buttonId = "button_increase" Then
+                        connection("workexist") += amaxount_max - amount
                         amount = amaxount_max
-                        connection("workexist") += amaxount_max
                     ElseIf buttonId = "button_decrease" Then
+                        connection("workexist") -= amount
                         amount = 0
-                        connection("workexist") -= amaxount_max
                     End If
                     connection("calculator.workforces").Nodes(key)("value") = amount
 
