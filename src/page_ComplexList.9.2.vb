@@ -230,12 +230,15 @@ Partial Public Class page_ComplexList
                                 End If
 
                                 If item.Item("class") = "station" Then
-                                    item.Item("analyzer.subordinates.group_" & sub_group.Item("index")) = group
+                                    item.Item("analyzer.subordinates.group_" & sub_group.Item("index")) = subGroup
                                     item.Item("analyzer.subordinates.group_" & sub_group.Item("index") & "_mask") = mask
                                     item.Item("analyzer.subordinates.language") = Languages.Current
                                 End If
                             Else
-                                group = item.Item("analyzer.subordinates.group_" & sub_group.Item("index"))
+                                Dim cachedSubGroup As ui_draw.uiGROUP = item.Item("analyzer.subordinates.group_" & sub_group.Item("index"))
+                                If cachedSubGroup.Items.Count > 0 Then
+                                    group.Items.Add(cachedSubGroup, groupName + "_" & sub_group.Item("index"))
+                                End If
                             End If
                         End If
                     Next
