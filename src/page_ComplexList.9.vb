@@ -283,12 +283,13 @@ Partial Public Class page_ComplexList
 
                             ' As with docked ships, only stations write the subordinate cache.
                             If Not item("class") = "station" Then Continue For
-                            item("analyzer.subordinates.group_" & ship("index")) = cGroup
+                            item("analyzer.subordinates.group_" & ship("index")) = cGroup1
                             item("analyzer.subordinates.group_" & ship("index") & "_mask") = mask
                             item("analyzer.subordinates.language") = Languages.Current
 
                         Else
-                            cGroup = item("analyzer.subordinates.group_" & ship("index"))
+                            Dim cGroup1 As ui_draw.uiGROUP = item("analyzer.subordinates.group_" & ship("index"))
+                            If cGroup1.Items.Count > 0 Then cGroup.Items.Add(cGroup1, cGroup1.Id, Nothing, Nothing)
                         End If
 
                     Next
