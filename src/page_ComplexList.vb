@@ -155,13 +155,16 @@ Partial Public Class page_ComplexList
             Dim graphicsContext As BufferedGraphicsContext = BufferedGraphicsManager.Current
             Dim bufGraphics As BufferedGraphics
             Dim DrawArea As Graphics
+            Dim containerGraphics As Graphics = Nothing
             ' If the buffer cannot be allocated, the pass ends without drawing or updating the
             ' scroll bar; leaving the SyncLock block through Exit Sub still releases the lock.
             Try
-                bufGraphics = graphicsContext.Allocate(Me.Container.CreateGraphics(), Me.Container.DisplayRectangle)
+                containerGraphics = Me.Container.CreateGraphics()
+                bufGraphics = graphicsContext.Allocate(containerGraphics, Me.Container.DisplayRectangle)
                 DrawArea = bufGraphics.Graphics
             Catch ex As Exception
                 'weird fix
+                If containerGraphics IsNot Nothing Then containerGraphics.Dispose()
                 Exit Sub
             End Try
 
@@ -185,13 +188,14 @@ Partial Public Class page_ComplexList
             End If
 
             'end of draw
-            bufGraphics.Render(Me.Container.CreateGraphics())
+            bufGraphics.Render(containerGraphics)
             'dispose
             mPen.Dispose()
             ' The buffer and its Graphics are disposed after every render, and a new one is
             ' allocated on the next paint.
             DrawArea.Dispose()
             bufGraphics.Dispose()
+            containerGraphics.Dispose()
 
             ' After the loop, y lies just below the last laid-out row, so together with the
             ' starting scroll value it gives the content height.
