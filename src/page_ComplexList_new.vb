@@ -9,8 +9,7 @@ Partial Public Class page_ComplexList
         ' The row spans from dx to 5 pixels short of the visible width, and intersecting it with
         ' the clip bounds lets off-screen rows skip all drawing and tooltip setup.
         Dim r As Rectangle = uiGetRectangle(dx, dy, g.VisibleClipBounds.Width - dx - 5, uiSIZE_GROUP_HEIGHT)
-        ' Counts the sub-rows drawn (one per produced ware), which sets how far dy advances at the
-        ' end.
+        ' Counts the sub-rows (one per produced ware), which sets how far dy advances at the end.
         Dim items As Integer = 0
         Dim bounds As RectangleF = RectangleF.Intersect(g.VisibleClipBounds, r)
         If Not bounds.IsEmpty Then
@@ -25,7 +24,7 @@ Partial Public Class page_ComplexList
                 ' Each of the two value columns is half of one and a half cells, plus one pixel;
                 ' for a cell width of 100 that is Fix(75) + 1 = 76.
                 Dim labelWidth As Integer = Fix(uiSIZE_CELL_WIDTH * 1.5 / 2) + 1
-                Dim moduleCapacity As New uiGROUP_COLUMN("", uiF_BOLD, uiSF_RIGHT, Me.mBackColor, Color.Green, labelWidth, uiSTYLES_STATE_ICON.NONE)
+                Dim moduleCapacity As New uiGROUP_COLUMN("", uiF_BOLD, uiSF_RIGHT, backColor, Color.Green, labelWidth, uiSTYLES_STATE_ICON.NONE)
                 Dim capacity As New uiGROUP_COLUMN("", uiF_BOLD, uiSF_RIGHT, Me.mBackColor, Color.Green, labelWidth, uiSTYLES_STATE_ICON.NONE)
                 Dim cols As Array() = Nothing
                 Dim exclamation As ToolTipInfoString = GetModuleExclamation(connection)
@@ -244,9 +243,19 @@ Partial Public Class page_ComplexList
             Else
                 Exit Sub
             End If
+        Else
+            ' Off screen the sub-rows are counted as a drawn row has them.
+            Dim macro As xml_node = GetMacro(connection("macro"))
+            If macro Is Nothing Then Exit Sub
+            Dim fabrics As Collection = GetFabricWares(macro)
+            If fabrics IsNot Nothing Then
+                items = fabrics.Count
+                If items > 0 AndAlso connection("state") <> "producing" Then items = 1
+            End If
         End If
         ' dy moves one row height per sub-row plus one pixel between sub-rows; 3 wares at height
         ' 24 give 24 × 3 + 2 = 74.
+        If items = 0 Then items = 1
         dy += (r.Height * items) + (1 * (items - 1))
 End Sub
 
