@@ -191,13 +191,16 @@ Partial Public Class page_ComplexProperies
             '
             Dim virtualBitMap As BufferedGraphics
             Dim g As Graphics
+            Dim targetGraphics As Graphics = Nothing
             Try
                 ' If the buffer cannot be allocated, the page is left undrawn and the scroll range
                 ' is not updated.
-                virtualBitMap = BufferedGraphicsManager.Current.Allocate(Container.CreateGraphics(), Container.DisplayRectangle)
+                targetGraphics = Container.CreateGraphics()
+                virtualBitMap = BufferedGraphicsManager.Current.Allocate(targetGraphics, Container.DisplayRectangle)
                 g = virtualBitMap.Graphics
 
             Catch ex As Exception
+                If Not targetGraphics Is Nothing Then targetGraphics.Dispose()
                 Exit Sub
             End Try
 
@@ -229,11 +232,12 @@ Partial Public Class page_ComplexProperies
                 End Select
             End If
 
-            virtualBitMap.Render(Container.CreateGraphics())
+            virtualBitMap.Render(targetGraphics)
 
             pn.Dispose()
             g.Dispose()
             virtualBitMap.Dispose()
+            targetGraphics.Dispose()
             If Not mEventEnabled Then Exit Sub
 
             ' The final dy from the painting pass sizes the scroll range. It is skipped while
