@@ -403,8 +403,8 @@ Partial Public Class page_ComplexProperies
             End If
 
             Dim fontColor As Color = Color.Gray
-            If CInt(total_value) = total_value Then
-                columnAmount.Text = Format(CInt(Math.Abs(total_value)), "### ### ##0").Trim
+            If CLng(total_value) = total_value Then
+                columnAmount.Text = Format(Math.Abs(total_value), "### ### ##0").Trim
             Else
                 columnAmount.Text = Format(Math.Round(Math.Abs(total_value), 1), "### ### ##0.0").Trim
             End If
