@@ -86,10 +86,14 @@ Partial Public Class page_ComplexProperies
         '  Sort wares list by name
         Dim _itemsSorted As New SortedList(Of String, xml_node)
         For Each _itemNode As xml_node In _balanceNode.Nodes
-            ' Keys must be unique: SortedList.Add throws on a duplicate key, so two wares with the
-            ' same translated name would stop this paint. The list orders rows by translated name
+            ' Keys must be unique, so a translated name already in the list gets trailing spaces
+            ' until it is free. The list orders rows by translated name
             ' using the default string comparer, so the order follows the current culture.
-            _itemsSorted.Add(Languages.GetText(Wares(_itemNode("ware"))("name")), _itemNode)
+            Dim _key As String = Languages.GetText(Wares(_itemNode("ware"))("name"))
+            Do While _itemsSorted.ContainsKey(_key)
+                _key &= " "
+            Loop
+            _itemsSorted.Add(_key, _itemNode)
         Next
 
         Dim _nodes As New Collection
