@@ -85,10 +85,9 @@ Partial Public Class page_ComplexProperies
 
                                     ' #### GROUP
                                     dRect = ui_draw.uiGetRectangle(dx + ui_draw.uiSIZE_GROUP_HEIGHT, dy, g.VisibleClipBounds.Width - dx - 5 - ui_draw.uiSIZE_GROUP_HEIGHT, ui_draw.uiSIZE_GROUP_HEIGHT)
+                                    ' Increase Index:
+                                    mByType(mitem("type"))("index") += 1
                                     If Not RectangleF.Intersect(g.VisibleClipBounds, dRect).IsEmpty Then
-
-                                        ' Increase Index:
-                                        mByType(mitem("type"))("index") += 1
 
                                         ' The label replaces %s with the prefix plus the per-type
                                         ' counter just incremented. For example, prefix "M" and
@@ -154,7 +153,7 @@ Partial Public Class page_ComplexProperies
                                                 If mitem("shields_max") = 0 Then Continue For
 
                                                 k1 = "shield." & mitem("type")
-                                                k2 = "shields_max"
+                                                k2 = "shields_amount"
 
                                                 Dim amount = 0
                                                 If mitem("shields_amount") IsNot Nothing Then
