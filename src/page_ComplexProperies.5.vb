@@ -87,11 +87,11 @@ Partial Public Class page_ComplexProperies
                 End If
 
                 r = uiGetRectangle(dx + uiSIZE_GROUP_HEIGHT, dy, g.VisibleClipBounds.Width - dx - 5.0F - uiSIZE_GROUP_HEIGHT, uiSIZE_GROUP_HEIGHT)
+                c_count(tNode("type"))("index") += 1
                 If Not RectangleF.Intersect(g.VisibleClipBounds, r).IsEmpty Then
                     ' Numbers slots per type. The first "index" bump for a type gives 1, the
                     ' next gives 2, and so on. The caption replaces %s with prefix plus index,
                     ' so prefix "M" and index 3 gives "M3".
-                    c_count(tNode("type"))("index") += 1
                     Dim caption As String = Replace(Languages.GetText("{1001,8398}"), "%s", tNode("prefix") & c_count(tNode("type"))("index").ToString())
                     Call uiDraw_GroupItem(True, caption, Nothing, g, r, uiF_BOLD, mEvenBackColor, mForeColor, False, False, False, False, Nothing, Nothing, uiSTYLES_STATE_ICON.NONE, Nothing, Nothing, True)
                 End If
@@ -125,7 +125,7 @@ Partial Public Class page_ComplexProperies
                         Case 2
                             If tNode("shields_max") Is Nothing OrElse tNode("shields_max") = 0 Then Continue For
                             limitKey = "shield." & tNode("type")
-                            fillKey = "shields_max"
+                            fillKey = "shields_amount"
                             Dim TFill As Integer = 0
                             If tNode("shields_amount") IsNot Nothing Then TFill = CInt(tNode("shields_amount"))
                             limitMax = "shields_max"
