@@ -215,13 +215,16 @@ Partial Public Class page_ComplexProperies
 
         Dim tBufferGraphics As BufferedGraphics
         Dim tGraphics As Graphics
+        Dim tContainerGraphics As Graphics = Nothing
         Try
             ' Everything is drawn into an off-screen buffer the size of the display rectangle and
             ' rendered in one step to avoid flicker. If the buffer cannot be allocated, nothing is
             ' drawn and the scroll range is left as it was.
-            tBufferGraphics = BufferedGraphicsManager.Current.Allocate(Me.Container.CreateGraphics(), CType(Me.Container, ScrollableControl).DisplayRectangle)
+            tContainerGraphics = Me.Container.CreateGraphics()
+            tBufferGraphics = BufferedGraphicsManager.Current.Allocate(tContainerGraphics, CType(Me.Container, ScrollableControl).DisplayRectangle)
             tGraphics = tBufferGraphics.Graphics
         Catch ex As Exception
+            If tContainerGraphics IsNot Nothing Then tContainerGraphics.Dispose()
             Exit Sub
         End Try
 
@@ -252,10 +255,11 @@ Partial Public Class page_ComplexProperies
 
         End If
 
-        tBufferGraphics.Render(Me.Container.CreateGraphics())
+        tBufferGraphics.Render(tContainerGraphics)
         pen.Dispose()
         tGraphics.Dispose()
         tBufferGraphics.Dispose()
+        tContainerGraphics.Dispose()
 
         ' Skipped while the Item setter is filling the filter. Otherwise the final dx, which is
         ' the total content height offset, sets the scroll range.
@@ -382,9 +386,8 @@ Partial Public Class page_ComplexProperies
             End If
             text = analyzer("name")
             If text Is Nothing Then
-                'Name not found, currently add a break to find out why that happens and what could help developing
-                Stop
-                Exit Sub
+                'Name not found, the group caption is drawn without a name
+                text = ""
             Else
                 text = Languages.GetText(text)
             End If
