@@ -75,12 +75,15 @@ Public Class page_ConstructionPlan
 			'try to create buffered graphics
 			Dim bufferedGraphicSpace As BufferedGraphics
 			Dim g As Graphics
+			Dim targetGraphics As Graphics = Nothing
 			Try
-				bufferedGraphicSpace = BufferedGraphicsManager.Current.Allocate(Me.Container.CreateGraphics(), Me.Container.DisplayRectangle)
+				targetGraphics = Me.Container.CreateGraphics()
+				bufferedGraphicSpace = BufferedGraphicsManager.Current.Allocate(targetGraphics, Me.Container.DisplayRectangle)
 				g = bufferedGraphicSpace.Graphics
 			Catch e As Exception
 				' If allocation fails nothing is drawn and the scroll range is left unchanged,
 				' although the tracked items were already reset.
+				If targetGraphics IsNot Nothing Then targetGraphics.Dispose()
 				Exit Sub
 			End Try
 			'create pens
@@ -90,12 +93,13 @@ Public Class page_ConstructionPlan
 			'1) plan entries
 			Paint_Plan(g, dx, dy)
 			' Render bitmap 
-			bufferedGraphicSpace.Render(Me.Container.CreateGraphics)
+			bufferedGraphicSpace.Render(targetGraphics)
 			'dispose objects
 			pen1.Dispose()
 			g.Dispose()
 			'and overlay buffer
 			bufferedGraphicSpace.Dispose()
+			targetGraphics.Dispose()
 			If mEventEnabled Then
 				'and update scroll properties
 				UpdateScroll(scrollValue, dy)
@@ -124,9 +128,11 @@ Public Class page_ConstructionPlan
 						'step to next item
 					Else
 						Dim analyzer As xml_node = entry("analyzer")
-						' A visible entry without an analyzer also skips the height step and the
-						' colour toggle below.
+						' A visible entry without an analyzer is not drawn but still advances dy
+						' and the row parity.
 						If analyzer Is Nothing Then
+							dy += rectItem.Height
+							mNextItemIsOdd = Not mNextItemIsOdd
 							'next item
 							Continue For
 						End If
