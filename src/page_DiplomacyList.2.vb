@@ -130,10 +130,13 @@ Class page_DiplomacyList : Inherits ui_Page_Template
 
         Dim BufferG As BufferedGraphics
         Dim g As Graphics
+        Dim cg As Graphics = Nothing
         Try
-            BufferG = BufferedGraphicsManager.Current.Allocate(Container.CreateGraphics, Container.DisplayRectangle)
+            cg = Container.CreateGraphics
+            BufferG = BufferedGraphicsManager.Current.Allocate(cg, Container.DisplayRectangle)
             g = BufferG.Graphics
         Catch ex As Exception
+            If cg IsNot Nothing Then cg.Dispose()
             ' If the buffer cannot be allocated, the whole paint is skipped, including the scroll
             ' range update.
             Exit Sub
@@ -156,11 +159,14 @@ Class page_DiplomacyList : Inherits ui_Page_Template
             Next
         End If
 
-        BufferG.Render(Container.CreateGraphics)
+        Using rg As Graphics = Container.CreateGraphics
+            BufferG.Render(rg)
+        End Using
 
         pn.Dispose()
         g.Dispose()
         BufferG.Dispose()
+        cg.Dispose()
 
         ' After painting, dy has advanced past every row, visible or not, so it marks the content
         ' bottom used for the scroll range.
