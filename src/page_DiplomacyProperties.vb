@@ -145,12 +145,15 @@ Class page_DiplomacyProperties : Inherits ui_Page_Template
 
         Dim buffer As BufferedGraphics
         Dim g As Graphics
+        Dim targetGraphics As Graphics = Nothing
         Try
             ' If buffer allocation throws, this paint is skipped silently and the scroll range
             ' keeps its previous value.
-            buffer = BufferedGraphicsManager.Current.Allocate(Container.CreateGraphics, Container.DisplayRectangle)
+            targetGraphics = Container.CreateGraphics
+            buffer = BufferedGraphicsManager.Current.Allocate(targetGraphics, Container.DisplayRectangle)
             g = buffer.Graphics
         Catch ex As Exception
+            If Not (targetGraphics Is Nothing) Then targetGraphics.Dispose()
             Exit Sub
         End Try
 
@@ -168,11 +171,12 @@ Class page_DiplomacyProperties : Inherits ui_Page_Template
 
         ' -----------------------------------------------------------
 
-        buffer.Render(Container.CreateGraphics)
+        buffer.Render(targetGraphics)
         ' The frame has been rendered to the panel, so the drawing objects are released here.
         pen.Dispose()
         g.Dispose()
         buffer.Dispose()
+        targetGraphics.Dispose()
 
         ' UpdateScroll receives the offset used for this paint and the bottom edge of the content.
         If mEventEnabled Then UpdateScroll(scroll_value, dy)
@@ -289,6 +293,7 @@ Class page_DiplomacyProperties : Inherits ui_Page_Template
             caption_f.BackColor = mBackColor
             caption_f.Format = uiSF_LEFT
             caption_f.Text = ""
+            caption_cols = {caption_f}
 
             ' Three fixed rows: 0 is rank, 1 is negotiation, 2 is espionage. Each row shows the
             ' level's text followed by the number in brackets. For example, negotiation experience
@@ -405,6 +410,14 @@ Class page_DiplomacyProperties : Inherits ui_Page_Template
                     Dim itemColor As Color = mBackColor
                     If mNextItemIsOdd Then itemColor = mEvenBackColor
 
+                    If n = 2 Then
+                        caption_l.Width = CInt(uiSIZE_CELL_WIDTH / 1.5)
+                        ' Makes room for the bonus column: the value column shrinks by
+                        ' that column's width plus a 2-pixel gap.
+                        caption_f.Width -= (caption_l.Width + 2)
+                        caption_cols = {caption_f, caption_l}
+                    End If
+
                     If RectangleF.Intersect(g.VisibleClipBounds, rectItem).IsEmpty = False Then
                         caption_f.BackColor = itemColor
                         caption_l.BackColor = itemColor
@@ -430,13 +443,8 @@ Class page_DiplomacyProperties : Inherits ui_Page_Template
                                 prestigeBonus += p("bonus")
 
                                 title = Languages.GetText("{1001,12920}")
-                                caption_l.Width = CInt(uiSIZE_CELL_WIDTH / 1.5)
-                                ' Makes room for the bonus column: the value column shrinks by
-                                ' that column's width plus a 2-pixel gap.
-                                caption_f.Width -= (caption_l.Width + 2)
                                 caption_f.Text = p("level") & " (" & p("prestige") & ")"
                                 caption_l.Text = Format(p("bonus"), "##0%")
-                                caption_cols = {caption_f, caption_l}
                                 scales = Nothing
 
                             Case 3
@@ -562,12 +570,12 @@ Class page_DiplomacyProperties : Inherits ui_Page_Template
                                 Case "diplomacy_event"
                                     If Diplomacy("events").Nodes.Contains(xn("event")) Then
                                         actionEvent = Diplomacy("events").Nodes(xn("event"))
+                                        ' Event rows get one more cell of indent, so they sit nested
+                                        ' under the preceding action. The entry removes that
+                                        ' indent again at its end.
+                                        rectItem.X += uiSIZE_CELL_HEIGHT
+                                        rectItem.Width -= uiSIZE_CELL_HEIGHT
                                     End If
-                                    ' Event rows get one more cell of indent, so they sit nested
-                                    ' under the preceding action. The drawn row removes that
-                                    ' indent again at its end.
-                                    rectItem.X += uiSIZE_CELL_HEIGHT
-                                    rectItem.Width -= uiSIZE_CELL_HEIGHT
                             End Select
                             If actionEvent Is Nothing Then Continue For
 
@@ -649,12 +657,14 @@ Class page_DiplomacyProperties : Inherits ui_Page_Template
                                         uiDraw_GroupItem(True, action_text, caption_cols, g, rectItem, uiF_NORMAL, itemColor, mForeColor, False, False, False, False, Nothing, Nothing, uiSTYLES_STATE_ICON.NONE, Nothing, Nothing, True)
                                     End If
 
-                                ElseIf CBool(xn("class") = "diplomacy_event") Then
-                                    ' Removes the extra event indent added when the entry was
-                                    ' classified.
-                                    rectItem.X -= uiSIZE_CELL_HEIGHT
-                                    rectItem.Width += uiSIZE_CELL_HEIGHT
                                 End If
+                            End If
+
+                            If CBool(xn("class") = "diplomacy_event") Then
+                                ' Removes the extra event indent added when the entry was
+                                ' classified.
+                                rectItem.X -= uiSIZE_CELL_HEIGHT
+                                rectItem.Width += uiSIZE_CELL_HEIGHT
                             End If
 
 
@@ -1233,6 +1243,7 @@ Class page_DiplomacyProperties : Inherits ui_Page_Template
                 If Not mGroups(group_Id).Collapsed Then
                     caption_f.ForeColor = mForeColor
                     caption_f.Format = uiSF_RIGHT
+                    caption_cols = {caption_f}
 
                     ' agent risk
                     ' influence cost
