@@ -49,8 +49,8 @@ Public Class page_EquipModsList
   End Sub
 
   ''' <summary>
-  ''' Ignored while mEventEnabled is False, so SetSelection can clear the filter box without this
-  ''' saving or restoring group states.
+  ''' Ignored while mEventEnabled is False, so SetSelection can clear the filter box and then call
+  ''' this once itself.
   ''' </summary>
   Protected Overrides Sub Filtering(mask As String)
     If mEventEnabled = False Then Return
@@ -115,11 +115,14 @@ Public Class page_EquipModsList
 
     Dim buffCtrl As BufferedGraphics
     Dim g As Graphics
+    Dim targetG As Graphics = Nothing
     Try
-      buffCtrl = BufferedGraphicsManager.Current.Allocate(Container.CreateGraphics(), Container.DisplayRectangle)
+      targetG = Container.CreateGraphics()
+      buffCtrl = BufferedGraphicsManager.Current.Allocate(targetG, Container.DisplayRectangle)
       g = buffCtrl.Graphics
     Catch ex As Exception
       ' If the buffer cannot be allocated, this frame is skipped.
+      If targetG IsNot Nothing Then targetG.Dispose()
       Exit Sub
     End Try
 
@@ -139,10 +142,11 @@ Public Class page_EquipModsList
       Next
     End If
 
-    buffCtrl.Render(Container.CreateGraphics())
+    buffCtrl.Render(targetG)
     gridPen.Dispose()
     g.Dispose()
     buffCtrl.Dispose()
+    targetG.Dispose()
 
     ' UpdateScroll sets the scroll range that SetSelection clamps against, so it must run before
     ' that clamp.
@@ -254,6 +258,7 @@ Public Class page_EquipModsList
     If Me.Filter IsNot Nothing Then
       mEventEnabled = False : Me.Filter.Text = ""
       mEventEnabled = True
+      Filtering("")
     End If
 
     ' Loads the unfiltered list so the target row exists, whatever filter was active.
