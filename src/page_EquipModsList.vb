@@ -137,11 +137,14 @@ Public Class page_EquipModsList : Inherits ui_Page_Template
 
 			Dim bg As BufferedGraphics
 			Dim g As Graphics
+			Dim cg As Graphics = Nothing
 			Try
 				'get graphics
-				bg = BufferedGraphicsManager.Current.Allocate(Me.Container.CreateGraphics, Me.Container.DisplayRectangle)
+				cg = Me.Container.CreateGraphics
+				bg = BufferedGraphicsManager.Current.Allocate(cg, Me.Container.DisplayRectangle)
 				g = bg.Graphics
 			Catch ex As Exception
+				If cg IsNot Nothing Then cg.Dispose
 				Exit Sub
 			End Try
 
@@ -160,11 +163,12 @@ Public Class page_EquipModsList : Inherits ui_Page_Template
 			End If
 
 			'to container
-			bg.Render(Me.Container.CreateGraphics)
+			bg.Render(cg)
 			'free
 			gridPen.Dispose
 			g.Dispose
 			bg.Dispose
+			cg.Dispose
 			'make scroll
 			If (mEventEnabled) Then UpdateScroll(mScrollValue, dy)
 		End If
@@ -281,7 +285,8 @@ Public Class page_EquipModsList : Inherits ui_Page_Template
 	End Function
 
 	''' <summary>
-	''' Clears the filter with events off so that Filtering does not run. It then rebuilds the
+	''' Clears the filter with events off, then runs Filtering once with empty text to drop the mask
+	''' and restore saved group states. It then rebuilds the
 	''' unfiltered list, expands the group holding Id and paints once to learn the row position.
 	''' Finally it scrolls so that the row sits near the middle of the view.
 	''' </summary>
@@ -290,6 +295,7 @@ Public Class page_EquipModsList : Inherits ui_Page_Template
 			mEventEnabled = False
 			Filter.Text = ""
 			mEventEnabled = True
+			Filtering("")
 		End If
 
 		mGroups = module_equipment_mods.GetEquipmentModsList(Nothing, mGroupsState)
