@@ -101,13 +101,16 @@ Public Class page_EquipModsProperties
 
             Dim buffer As BufferedGraphics
             Dim g As Graphics
+            Dim container_g As Graphics = Nothing
 
             Try
                 ' If the buffer cannot be allocated, the paint is abandoned and the scroll
                 ' range is left unchanged.
-                buffer = BufferedGraphicsManager.Current.Allocate(Me.Container.CreateGraphics, Me.Container.DisplayRectangle)
+                container_g = Me.Container.CreateGraphics
+                buffer = BufferedGraphicsManager.Current.Allocate(container_g, Me.Container.DisplayRectangle)
                 g = buffer.Graphics
             Catch ex As Exception
+                If container_g IsNot Nothing Then container_g.Dispose()
                 Exit Sub
             End Try
 
@@ -118,12 +121,13 @@ Public Class page_EquipModsProperties
 
             If mEquipMod IsNot Nothing Then Paint_EquipmentMod(g, dx, dy, mEquipMod)
 
-            buffer.Render(Me.Container.CreateGraphics)
+            buffer.Render(container_g)
 
             pen.Dispose()
 
             g.Dispose()
             buffer.Dispose()
+            container_g.Dispose()
 
             ' The starting scroll value and the final dy (content bottom) give the scroll
             ' range.
