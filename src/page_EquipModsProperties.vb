@@ -128,6 +128,7 @@ Public Class page_EquipModsProperties : Inherits ui_Page_Template
     Protected Overrides Sub Painting()
 
         Dim drawingSurface As Graphics
+        Dim containerGraphics As Graphics = Nothing
         Dim backBuffer As BufferedGraphics
         Dim backpen As Pen
         Dim dy, dx As Integer
@@ -164,11 +165,13 @@ Public Class page_EquipModsProperties : Inherits ui_Page_Template
         ' If the buffer cannot be allocated, the paint is abandoned without drawing and
         ' without updating the scroll bar.
         Try
+            containerGraphics = Container.CreateGraphics
             backBuffer = BufferedGraphicsManager.Current.
-                            Allocate(Container.CreateGraphics, Container.DisplayRectangle)
+                            Allocate(containerGraphics, Container.DisplayRectangle)
             drawingSurface = backBuffer.Graphics
 
         Catch ex As Exception
+            If containerGraphics IsNot Nothing Then containerGraphics.Dispose()
             Return
 
         End Try
@@ -189,13 +192,14 @@ Public Class page_EquipModsProperties : Inherits ui_Page_Template
         ' -----------------------------------------------------------------------------------------------
         ' (3) render to device
         ' -----------------------------------------------------------------------------------------------
-        backBuffer.Render(Container.CreateGraphics)
+        backBuffer.Render(containerGraphics)
 
         ' The pen, the buffer graphics and the buffer are released on every paint. They are
         ' allocated again on the next one.
         backpen.Dispose()
         drawingSurface.Dispose()
         backBuffer.Dispose()
+        containerGraphics.Dispose()
 
         ' check for update tracking items if not suspended
         If mEventEnabled Then Call UpdateScroll(Scr_value, dy)
