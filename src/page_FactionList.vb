@@ -169,6 +169,7 @@ Public Class page_FactionList : Inherits ui_Page_Template
             Dim dxString As Int32 = Container.Padding.Left
             Dim MyBufferGraphics As BufferedGraphics
             Dim MyGraphics As Graphics
+            Dim XTargetGraphics As Graphics = Nothing
             Dim XPen As Pen
             '
             InitTrackedItems()
@@ -176,9 +177,11 @@ Public Class page_FactionList : Inherits ui_Page_Template
             Try
                 ' If the buffer cannot be allocated, for example because the panel has no handle
                 ' yet, nothing is drawn.
-                MyBufferGraphics = BufferedGraphicsManager.Current.Allocate(Container.CreateGraphics(), DirectCast(Container, ScrollableControl).DisplayRectangle)
+                XTargetGraphics = Container.CreateGraphics()
+                MyBufferGraphics = BufferedGraphicsManager.Current.Allocate(XTargetGraphics, DirectCast(Container, ScrollableControl).DisplayRectangle)
                 MyGraphics = MyBufferGraphics.Graphics
             Catch ex As Exception
+                If XTargetGraphics IsNot Nothing Then XTargetGraphics.Dispose()
                 Exit Sub
             End Try
             '
@@ -203,10 +206,13 @@ Public Class page_FactionList : Inherits ui_Page_Template
                 Next
             End If
             '
-            MyBufferGraphics.Render(Container.CreateGraphics())
+            Using XRenderGraphics As Graphics = Container.CreateGraphics()
+                MyBufferGraphics.Render(XRenderGraphics)
+            End Using
             XPen.Dispose()
             MyGraphics.Dispose()
             MyBufferGraphics.Dispose()
+            XTargetGraphics.Dispose()
             '\___________________________________________________________
             '
             If mEventEnabled Then UpdateScroll(XScrollPos, dx)
@@ -263,7 +269,7 @@ Public Class page_FactionList : Inherits ui_Page_Template
         '\___________________________________________________________
         '
         If Not mItemForSearch Is Nothing AndAlso mItemForSearch.Id = faction.Item("id") Then
-            mItemForSearch.Position = dy
+            mItemForSearch.Position = dy + If(Scroll Is Nothing, 0, Scroll.Value)
             mItemForSearch.Founded = True
         End If
         '\___________________________________________________________
@@ -361,8 +367,8 @@ Public Class page_FactionList : Inherits ui_Page_Template
 
                 Dim XTitle As String = Languages.GetText(EnumerationItem.Item("name"))
                 ' The player's own alliance gets a suffix added to its name.
-                If Not mPlayerCoalition Is Nothing AndAlso mPlayerCoalition = EnumerationItem.Item("id") Then XTitle = XTitle & " (" & Languages.GetText("{20203,101}") & ")"
                 If XTitle Is Nothing Then XTitle = EnumerationItem.Item("id")
+                If Not mPlayerCoalition Is Nothing AndAlso mPlayerCoalition = EnumerationItem.Item("id") Then XTitle = XTitle & " (" & Languages.GetText("{20203,101}") & ")"
                 ' The colour depends on how this alliance relates to the player's coalition.
                 Dim XTextColor As Color = uiGetCoalitionColor(EnumerationItem.Item("id"), mPlayerCoalition)
                 '
@@ -564,7 +570,11 @@ Public Class page_FactionList : Inherits ui_Page_Template
             ' then a gives a, b, c, ahead of the race groups.
             For Each yItem In yXGroup.Reverse()
                 Dim Faction As xml_node = yItem.Value
-                mGroups.Add(Faction, Faction.Item("id"), 1) 'Relaese 1.37 (Restore All race and other factions)
+                If mGroups.Count = 0 Then
+                    mGroups.Add(Faction, Faction.Item("id"))
+                Else
+                    mGroups.Add(Faction, Faction.Item("id"), 1) 'Relaese 1.37 (Restore All race and other factions)
+                End If
             Next
         End If
         '\___________________________________________________________
