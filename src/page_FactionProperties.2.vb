@@ -123,12 +123,13 @@ Public Class page_FactionProperties
             mComplex = value
 
             mPlayerFaction = Nothing
+            mPlayerCoalition = Nothing
             If mComplex IsNot Nothing AndAlso mComplex("universe.factions") IsNot Nothing Then
                 For Each n As xml_node In mComplex("universe.factions").Nodes
                     If n("id") = "player" Then
                         mPlayerFaction = n
-                        ' mPlayerCoalition is only overwritten when the player node has a
-                        ' coalition. Otherwise the value from an earlier complex stays.
+                        ' mPlayerCoalition is only set when the player node has a
+                        ' coalition. Otherwise it stays empty for this complex.
                         If n("coalition") IsNot Nothing Then
                             mPlayerCoalition = n("coalition")
                         End If
@@ -171,15 +172,18 @@ Public Class page_FactionProperties
                 '
                 Dim g As Graphics
                 Dim Buffer As BufferedGraphics
+                Dim SourceGraphics As Graphics = Nothing
 
                 ' If no buffer can be allocated, nothing is drawn and the scroll bar is left as it
                 ' was.
                 Try
-                    Buffer = BufferedGraphicsManager.Current.Allocate(Container.CreateGraphics, Container.DisplayRectangle)
+                    SourceGraphics = Container.CreateGraphics
+                    Buffer = BufferedGraphicsManager.Current.Allocate(SourceGraphics, Container.DisplayRectangle)
                     g = Buffer.Graphics
                 Catch ex As Exception
                     ' BufferedGraphicsManager doesn't work in design mode
                     '
+                    If SourceGraphics IsNot Nothing Then SourceGraphics.Dispose()
                     Exit Sub
 
                 End Try
@@ -197,10 +201,13 @@ Public Class page_FactionProperties
 
                 ' dispose graphic buffer
                 '
-                Buffer.Render(Container.CreateGraphics)
+                Using TargetGraphics As Graphics = Container.CreateGraphics
+                    Buffer.Render(TargetGraphics)
+                End Using
                 BarPen.Dispose()
                 g.Dispose()
                 Buffer.Dispose()
+                SourceGraphics.Dispose()
 
                 ' Skipped while the Faction setter is resetting the scroll position.
                 If Not mEventEnabled Then Exit Sub
@@ -566,7 +573,7 @@ Public Class page_FactionProperties
         Dim RowRect As Rectangle = Nothing
         Dim relations As xml_node = GetFactionRelations(faction)
 
-        If relations IsNot Nothing AndAlso Not faction("relations").Nodes.Count = 0 Then
+        If relations IsNot Nothing AndAlso faction("relations") IsNot Nothing AndAlso Not faction("relations").Nodes.Count = 0 Then
 
             ' data columns
             '
@@ -807,7 +814,7 @@ Public Class page_FactionProperties
 
                         ' Rows sort by translated ware name. Two wares with the same name would
                         ' make SortedList.Add throw.
-                        d.Add(name, ware)
+                        If name IsNot Nothing Then d.Add(name, ware)
                     End If
                 Next
 
@@ -967,8 +974,8 @@ Public Class page_FactionProperties
                 If n("coalition") IsNot Nothing AndAlso n("coalition") = coalition("id") Then
                     Dim relation_name As String = Nothing
 
-                    ' Each member needs a name text, the id "player" or a visitor value. A Nothing
-                    ' key or a repeated name makes SortedList.Add throw.
+                    ' Members without a name text, the id "player" or a visitor value are skipped.
+                    ' A repeated name makes SortedList.Add throw.
                     If n("name") IsNot Nothing Then
                         relation_name = Languages.GetText(n("name"))
 
@@ -978,7 +985,7 @@ Public Class page_FactionProperties
                     ElseIf n("visitor") IsNot Nothing Then
                         relation_name = n("visitor")
                     End If
-                    relations.Add(relation_name, n)
+                    If relation_name IsNot Nothing Then relations.Add(relation_name, n)
                 End If
             Next
 
@@ -1209,6 +1216,7 @@ Public Class page_FactionProperties
                                 w("faction") = faction_id
                                 w("relation") = r("relation")
                                 If n("relations.locked") Or sourceFaction("relations.locked") Then w("locked") = 1
+                                If sourceRelations.Nodes.Contains(faction_id) Then sourceRelations.Nodes.Remove(faction_id)
                                 sourceRelations.Nodes.Add(w, faction_id)
                                 faction_processed = True
                             End If
