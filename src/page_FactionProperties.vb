@@ -126,6 +126,7 @@ Public Class page_FactionProperties
 
             'Reset player settings
             Me.mPlayerFaction = Nothing
+            Me.mPlayerCoalition = Nothing
 
             'Initialize values
             If Me.mComplex IsNot Nothing AndAlso Me.mComplex("universe.factions") IsNot Nothing Then
@@ -136,8 +137,8 @@ Public Class page_FactionProperties
                         'Get player coalition
                         If faction("coalition") IsNot Nothing Then
                             ' mPlayerCoalition is overwritten only when the player entry has a
-                            ' coalition. If there is no player entry, or it has no coalition, the
-                            ' earlier value stays.
+                            ' coalition. If there is no player entry, or it has no coalition, it
+                            ' stays Nothing.
                             Me.mPlayerCoalition = faction("coalition")
                         End If
                         Exit For
@@ -187,14 +188,17 @@ Public Class page_FactionProperties
             'Get graphics
             Dim vBuffer As System.Drawing.BufferedGraphics
             Dim vGraphics As System.Drawing.Graphics
+            Dim vContainerGraphics As System.Drawing.Graphics = Nothing
             Try
+                vContainerGraphics = Me.Container.CreateGraphics
                 ' The buffer covers the container's DisplayRectangle. Its VisibleClipBounds are
                 ' what every row is tested against to decide whether it is drawn and tracked.
-                vBuffer = Drawing.BufferedGraphicsManager.Current.Allocate(Me.Container.CreateGraphics, Me.Container.DisplayRectangle)
+                vBuffer = Drawing.BufferedGraphicsManager.Current.Allocate(vContainerGraphics, Me.Container.DisplayRectangle)
                 vGraphics = vBuffer.Graphics
             Catch ex As Exception 'Just in case anything happens with the graphics
                 ' If the buffer cannot be allocated, the panel keeps its previous image and the
                 ' scroll range is not recalculated.
+                If vContainerGraphics IsNot Nothing Then vContainerGraphics.Dispose()
                 Exit Sub
             End Try
 
@@ -208,12 +212,13 @@ Public Class page_FactionProperties
             If mCoalition IsNot Nothing Then Paint_Coalition(vGraphics, vDX, vDY, mCoalition)
 
             'Flush graphics
-            vBuffer.Render(Me.Container.CreateGraphics)
+            vBuffer.Render(vContainerGraphics)
 
             'Cleanup
             vPen.Dispose()
             vGraphics.Dispose()
             vBuffer.Dispose()
+            vContainerGraphics.Dispose()
 
             'Update scroll
             If Me.mEventEnabled = True Then UpdateScroll(vScroll, vDY)
@@ -522,7 +527,7 @@ Public Class page_FactionProperties
         Dim vFactionRelations As xml_node = GetFactionRelations(faction)
         ' The group appears only when the given faction node itself has relation children; the
         ' merged result alone does not make it appear.
-        If vFactionRelations Is Nothing OrElse faction("relations").Nodes.Count = 0 Then Exit Sub
+        If vFactionRelations Is Nothing OrElse faction("relations") Is Nothing OrElse faction("relations").Nodes.Count = 0 Then Exit Sub
 
         'Draw caption
         vRectDraw = uiGetRectangle(dx, dy, g.VisibleClipBounds.Width - dx - 5, uiSIZE_GROUP_HEIGHT)
