@@ -52,7 +52,7 @@ Partial Public Class page_Map
                                         Dim intersectRegion = SectorIntersectRegion(sector, xmlRegion)
 
                                         If rect.IsEmpty And intersectRegion Then
-                                            Stop
+                                            Debug.WriteLine("Region intersects the sector but its projection is empty.")
                                         End If
 
                                         If Not rect.IsEmpty Then
@@ -288,7 +288,7 @@ Partial Public Class page_Map
         Dim rScale As Single = GetSectorScale(sector)
 
         SyncLock mSectorsFullViewScaleSyncLock
-            If sector("map.rk") Is Nothing Or Not sector("map.rk_withResourceAreas") = mSettingsShowResourceAreas Then
+            If sector("map.rk") Is Nothing Or Not sector("map.rk_withResourceAreas") = mSettingsShowResourceAreas Or Not sector("map.rk_withShips") = mSettingsShowShips Or Not Object.Equals(sector("map.rk_rectPaint"), sector("map.rectPaint")) Then
                 Dim sectorSize As Size = CType(sector("map.size"), Size)
                 Dim sectorRectPaint As Rectangle = CType(sector("map.rectPaint"), Rectangle)
                 Dim rk As Single = 1.6F
@@ -307,6 +307,8 @@ Partial Public Class page_Map
 
                 sector("map.rk") = rk
                 sector("map.rk_withResourceAreas") = mSettingsShowResourceAreas
+                sector("map.rk_withShips") = mSettingsShowShips
+                sector("map.rk_rectPaint") = sectorRectPaint
             End If
 
             ' The combined scale is recomputed on every call, and so are the draw offsets, which
