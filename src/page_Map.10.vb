@@ -18,17 +18,17 @@ Partial Public Class page_Map
         ' Anything that is not a sector gives an empty collection rather than an error.
         If sector Is Nothing OrElse Not sector("class") = "sector" Then Return res
 
-        Dim zones As New SortedList(Of String, xml_node)
+        Dim zones As New SortedList(Of Tuple(Of Integer, String), xml_node)
         For Each zone As xml_node In sector("connections.zones").Nodes
             Dim poz As String = "0"
             If Not zone("offset.position.y") Is Nothing Then poz = zone("offset.position.y")
             ' The key starts with the height and adds id and name, so zones at the same height
-            ' still get separate keys; SortedList compares these keys as text, and Add throws if
-            ' two keys are identical.
-            zones.Add(CInt(poz) & "_" & zone("id") & "_" & zone("name"), zone)
+            ' still get separate keys; SortedList compares the height as a number first and then
+            ' the text, and Add throws if two keys are identical.
+            zones.Add(New Tuple(Of Integer, String)(CInt(poz), CInt(poz) & "_" & zone("id") & "_" & zone("name")), zone)
         Next
 
-        For Each zone As KeyValuePair(Of String, xml_node) In zones
+        For Each zone As KeyValuePair(Of Tuple(Of Integer, String), xml_node) In zones
             res.Add(zone.Value)
         Next
 
@@ -41,16 +41,16 @@ Partial Public Class page_Map
         ' The class must occur inside the text "zone virtualzone" for the zone to be accepted.
         If zone Is Nothing OrElse Not ("zone virtualzone".Contains(zone("class"))) Then Return res
 
-        Dim stations As New SortedList(Of String, xml_node)
+        Dim stations As New SortedList(Of Tuple(Of Integer, String), xml_node)
         For Each station As xml_node In zone("connections.stations").Nodes
             Dim poz As String = "0"
             If Not station("offset.position.y") Is Nothing Then poz = station("offset.position.y")
             ' Stations are keyed by height and id only; a zone with no stations node is not
             ' guarded here.
-            stations.Add(CInt(poz) & "_" & station("id"), station)
+            stations.Add(New Tuple(Of Integer, String)(CInt(poz), CInt(poz) & "_" & station("id")), station)
         Next
 
-        For Each station As KeyValuePair(Of String, xml_node) In stations
+        For Each station As KeyValuePair(Of Tuple(Of Integer, String), xml_node) In stations
             res.Add(station.Value)
         Next
 
