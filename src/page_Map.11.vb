@@ -20,7 +20,8 @@ Partial Public Class page_Map
             ' or when the setting flags recorded with the cached size no longer match the current
             ' settings; otherwise the stored map.scale is returned unchanged.
             If mMapMoved Or sector("map.size") Is Nothing Or sector("map.sizeRect") Is Nothing Or sector("map.scale") Is Nothing Or
-               Not (sector("map.size_withResourceAreas") = mSettingsShowResourceAreas) Or
+               Not (sector("map.size_withMiningRegion") = mSettingsShowResourceAreas) Or
+               Not (sector("map.size_withResourceAreas") = mSettingsShowImportedAreas) Or
                Not (sector("map.size_withShips") = mSettingsShowShips) Then
                 Dim params As xml_node = sector("map.sizeParams")
                 Dim minX As Single = 0
@@ -63,7 +64,7 @@ Partial Public Class page_Map
                                             ' own offset before both corners are added.
                                             Dim fragment As RectangleF = module_map.RegionToSectorProjection(sector, rgRegion)
                                             Dim isIntresect As Boolean = module_map.SectorIntersectRegion(sector, rgRegion)
-                                            If fragment.IsEmpty And isIntresect Then
+                                            If fragment.IsEmpty And isIntresect AndAlso Debugger.IsAttached Then
                                                 Debugger.Break()
                                             End If
                                             If Not fragment.IsEmpty Then
