@@ -327,6 +327,7 @@ Partial Public Class page_Map
         Dim time As Stopwatch = New Stopwatch()
         time.Start()
         g.FillRectangle(wbr, rc)
+        wbr.Dispose()
         Paint_Station(g, pdx, pdy, mObjectInfo)
         time.Stop()
         ' Returns the y just past the last painted panel, in the same scrolled coordinates it
