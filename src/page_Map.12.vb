@@ -115,6 +115,7 @@ Partial Public Class page_Map
             ' bitmap is added under the same key.
             If mRenderBuffer IsNot Nothing Then
                 If mRenderBuffer.Contains("info_panel_layer") Then
+                    CType(mRenderBuffer("info_panel_layer"), Image).Dispose()
                     mRenderBuffer.Remove("info_panel_layer")
                 End If
                 mRenderBuffer.Add(fullpanel, "info_panel_layer")
@@ -211,6 +212,7 @@ Partial Public Class page_Map
         Dim sw = New Stopwatch
         sw.Start()
         g.FillRectangle(brush, rect)
+        brush.Dispose()
         Paint_Ship(g, dx, dy, mObjectInfo)
         sw.Stop()
 
