@@ -132,7 +132,7 @@ Partial Public Class page_Map
         ' The station's grandparent node is used as the sector. When it is missing, the value
         ' stays empty in white.
         If station("parent")("parent") IsNot Nothing Then
-            GetSectorColor(station("parent")("parent"))
+            tempColor = GetSectorColor(station("parent")("parent"))
             tempString2 = Languages.GetText(CStr(station("parent")("parent")("properties.identification.name")))
             If station("parent")("parent")("owner") IsNot Nothing Then
                 tempColor = GetFactionColor(CStr(station("parent")("parent")("owner")))
@@ -358,6 +358,7 @@ Partial Public Class page_Map
                                             Dim tempStringDetailFirst As String = Languages.GetText(tempSplittedValue(0))
                                             Dim tempValueDetail As Single = tempSplittedValue(1)
                                             If tempValueDetail > 0 Then
+                                                tempColorStyleSecond = Color.LimeGreen
                                                 tempStringSecond = "+" & Format(tempValueDetail, "### ### ### ###").Trim
                                             Else
                                                 tempColorStyleSecond = Color.WhiteSmoke
@@ -366,6 +367,8 @@ Partial Public Class page_Map
                                             Paint_String(g, dx + uiSIZE_CELL_HEIGHT, dy, tempStringDetailFirst, tempColorStyleFirst, uiF_NORMAL, tempStringSecond, tempColorStyleSecond, uiF_NORMAL, Nothing, Nothing)
                                         Next
                                 End Select
+                            Else
+                                Paint_String(g, dx, dy, tempStringFirst, tempColorStyleFirst, uiF_NORMAL, tempStringSecond, tempColorStyleSecond, uiF_NORMAL, Nothing, Nothing)
                             End If
                         Case "choosingitem"
                             tempColorStyleSecond = Color.Orange
