@@ -393,6 +393,7 @@ Partial Public Class page_Map
         sw.Start()
 
         g.FillRectangle(br, rect)
+        br.Dispose()
 
         'draw the station
         Paint_Station(g, dx, dy, mObjectInfo)
