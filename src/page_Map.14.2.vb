@@ -128,6 +128,7 @@ Partial Public Class page_Map
             Dim waresUtilized As New SortedList(Of String, xml_node)
             Dim waresConsumed As New SortedList(Of String, xml_node)
             Dim waresSupplied As New SortedList(Of String, xml_node)
+            Dim wareCount As Integer = 0
             For Each storageNode As xml_node In storages.Nodes
                 Dim groupStorage As String = Languages.GetText("{1001,1402}") & " (" & Languages.GetText(storageNode("name")) & ")"
                 Dim groupFilling As String = Format(storageNode("filling"), "### ### ### ##0").Trim & " / " & Format(storageNode("capacity"), "### ### ### ##0").Trim & Languages.GetText(" {1001,110}")
@@ -137,6 +138,8 @@ Partial Public Class page_Map
                 Dim noProduction As Boolean = Not module_Station.StationHasProductions(station, True)
                 For Each waresNode As xml_node In storageNode.Nodes
                     Dim wareName As String = Languages.GetText(waresNode("name"))
+                    wareCount += 1
+                    Dim wareKey As String = wareName & " #" & wareCount.ToString
                     ' With productions, a produced ware that is never consumed and never added
                     ' counts as produced. A produced ware that is also consumed or added counts as
                     ' utilized. Anything not produced counts as consumed. Without productions,
@@ -144,22 +147,22 @@ Partial Public Class page_Map
                     If Not noProduction Then
                         If waresNode("production") > 0 Then
                             If waresNode("consumption") = 0 And waresNode("added") = 0 Then
-                                ' SortedList.Add throws on a duplicate key, and the keys are
-                                ' localized names, so two wares with the same display name across
-                                ' storages stop the panel from drawing. The lists come out sorted
-                                ' alphabetically by that name.
-                                waresProduced.Add(wareName, waresNode)
+                                ' The keys are localized names followed by a running number, so
+                                ' two wares with the same display name across storages keep
+                                ' distinct keys. The lists come out sorted alphabetically by that
+                                ' name.
+                                waresProduced.Add(wareKey, waresNode)
                             Else
-                                waresUtilized.Add(wareName, waresNode)
+                                waresUtilized.Add(wareKey, waresNode)
                             End If
                         Else
-                            waresConsumed.Add(wareName, waresNode)
+                            waresConsumed.Add(wareKey, waresNode)
                         End If
                     Else
                         If waresNode("added") = 0 Then
-                            waresSupplied.Add(wareName, waresNode)
+                            waresSupplied.Add(wareKey, waresNode)
                         Else
-                            waresConsumed.Add(wareName, waresNode)
+                            waresConsumed.Add(wareKey, waresNode)
                         End If
                     End If
                 Next
@@ -229,6 +232,9 @@ Partial Public Class page_Map
             ' Each child node's Name is also its key in the collection, so the buy or sell list is
             ' looked up by that name.
             For Each subnode As xml_node In offersNode
+                groupId = "station_offers_" & subnode.Name
+                state = True
+                If mGroupsState.Contains(groupId) Then state = mGroupsState.Item(groupId).state
                 rectDraw = ui_draw.uiGetRectangle(dx, dy + 2, 100, ui_draw.uiSIZE_CELL_HEIGHT - 4)
                 If Not RectangleF.Intersect(g.VisibleClipBounds, rectDraw).IsEmpty Then
                     Select Case subnode.Name
@@ -237,9 +243,6 @@ Partial Public Class page_Map
                         Case "sell"
                             groupName = "{1001,2955} \(" & offersNode(subnode.Name).Nodes.Count.ToString & "\):"
                     End Select
-                    groupId = "station_offers_" & subnode.Name
-                    state = True
-                    If mGroupsState.Contains(groupId) Then state = mGroupsState.Item(groupId).state
                     SetGroup(groupId, state, False)
                     Paint_Group(g, dx, dy, groupId, groupName, state)
                 Else
@@ -285,7 +288,7 @@ Partial Public Class page_Map
                                 wareAmount &= " x " & warePrice & " (" & wareDiscountStr & ")"
                                 Paint_String(g, dx + 14, dy, Languages.GetText(offerEntry("name")), Color.WhiteSmoke, ui_draw.uiF_NORMAL, wareAmount, standardColor, ui_draw.uiF_NORMAL)
                             End If
-                        Else
+                        ElseIf Not offerEntry("amount") = 0 Then
                             dy += ui_draw.uiSIZE_CELL_HEIGHT
                         End If
                     Next
