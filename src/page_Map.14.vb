@@ -334,6 +334,7 @@ Partial Public Class page_Map
                                             Dim item_text As String = Languages.GetText(arr(0))
                                             Dim item_value As Single = arr(1)
                                             If item_value > 0 Then
+                                                color2 = Color.LimeGreen
                                                 text2 = "+" & Format(item_value, "### ### ### ###").Trim
                                             Else
                                                 color2 = Color.WhiteSmoke
