@@ -54,7 +54,10 @@ Partial Public Class page_Map
                 Dim itemName As String = module_translate.Languages.GetText(Convert.ToString(itemShip("name")))
                 If itemShip("code") IsNot Nothing AndAlso itemShip("code").Length > 0 Then itemName = itemName & " (" & itemShip("code") & ")"
                 ' SortedList.Add throws ArgumentException on a duplicate key. Two ships with the
-                ' same name and code would stop the paint.
+                ' same name and code get a suffix on the key, which is not drawn.
+                Do While sortedList.ContainsKey(itemName)
+                    itemName = itemName & "_"
+                Loop
                 sortedList.Add(itemName, itemShip)
             Next
             ' Only the last ship's value matters. If the last row was a plain string, no separator
@@ -93,6 +96,9 @@ Partial Public Class page_Map
             ' Paint_Ship, so sort order matches the shown text.
             Dim name As String = module_translate.Languages.GetText(CStr(module_ship.GetShipNameParams(CType(itemShip("ship"), xml_node), True)(0)))
             If itemShip("code") IsNot Nothing AndAlso itemShip("code").Length > 0 Then name = name & " (" & itemShip("code") & ")"
+            Do While sortedList.ContainsKey(name)
+                name = name & "_"
+            Loop
             sortedList.Add(name, itemShip)
         Next
         Dim separated As Boolean = False
@@ -141,7 +147,7 @@ Partial Public Class page_Map
             Dim node As xml_node = kvp.Value
             Dim nameColor As Color = node("nameColor")
             Dim text As String = module_translate.Languages.GetText(Convert.ToString(node("name")))
-            If node("code") IsNot Nothing Then text = text & " (" & node("code") & ")"
+            If node("code") IsNot Nothing AndAlso node("code").Length > 0 Then text = text & " (" & node("code") & ")"
             Call Paint_String(g, dx, dy, text, nameColor, uiF_NORMAL, Nothing, Me.mForeColor, uiF_NORMAL, Nothing, New Object() {node("icon"), nameColor})
         Next
         Call Paint_Separator(g, dx, dy)
@@ -260,7 +266,7 @@ Partial Public Class page_Map
     'group
     Private Overloads Sub Paint_Group(ByVal g As Graphics, ByVal dx As Integer, ByRef dy As Integer, ByVal group_Id As String, ByVal groupName As String, ByVal collapsed As Boolean, Optional ByVal captionParams As Object = Nothing, Optional ByVal infoParams As Object = Nothing, Optional ByVal svgParams As Object = Nothing)
         Dim width As Integer = mStationInfoWidth - Me.Scroll.Width - dx
-        Dim rect As Rectangle = ui_draw.uiGetRectangle(dx, 0, mStationInfoWidth, ui_draw.uiSIZE_CELL_HEIGHT)
+        Dim rect As Rectangle = ui_draw.uiGetRectangle(dx, dy, mStationInfoWidth, ui_draw.uiSIZE_CELL_HEIGHT)
         Dim track As ui_draw.uiTRACKED_ITEM = Nothing
         Dim progressDrowed As Boolean = False
         If RectangleF.Intersect(g.VisibleClipBounds, rect).IsEmpty = False Then
