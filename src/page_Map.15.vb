@@ -406,6 +406,13 @@ Partial Public Class page_Map
             ' init
             rect = ui_draw.uiGetRectangle(dx, dy + 2, 100, ui_draw.uiSIZE_CELL_HEIGHT - 4)
 
+            ' statex
+            group = "station_offers_" & group_info.Name
+            ' Each sub-group reloads its own state and defaults to collapsed. A collapsed
+            ' sub-group skips both its rows and its trailing separator.
+            state = True
+            If mGroupsState.Contains(group) Then state = CBool(mGroupsState.Item(group).state)
+
             ' info box
             If RectangleF.Intersect(g.VisibleClipBounds, rect).IsEmpty = False Then
 
@@ -418,13 +425,6 @@ Partial Public Class page_Map
                         s = "{1001,2955} \(" & analyzer.Item(group_info.Name).Nodes.Count.ToString & "\):"
 
                 End Select
-
-                ' statex
-                group = "station_offers_" & group_info.Name
-                ' Each sub-group reloads its own state and defaults to collapsed. A collapsed
-                ' sub-group skips both its rows and its trailing separator.
-                state = True
-                If mGroupsState.Contains(group) Then state = CBool(mGroupsState.Item(group).state)
 
                 ' visible
                 SetGroup(group, state, False)
