@@ -773,6 +773,7 @@ Partial Public Class page_Map
 
                 Dim l_HatchBrush As HatchBrush = l_Pen.Brush
                 l_Brush = New SolidBrush(l_HatchBrush.BackgroundColor)
+                l_HatchBrush.Dispose()
 
             Else
 
