@@ -68,7 +68,13 @@ Partial Public Class page_Map
                             If subo("code") IsNot Nothing AndAlso subo("code").Length > 0 Then
                                 itxt = itxt & " (" & subo("code") & ")"
                             End If
-                            subos.Add(itxt, subo)
+                            Dim subKey As String = itxt
+                            Dim n As Integer = 1
+                            While subos.ContainsKey(subKey)
+                                n += 1
+                                subKey = itxt & "_" & n
+                            End While
+                            subos.Add(subKey, subo)
                         Next
 
                         ' Paint_Ship sets this to True when the last ship it drew was a group,
@@ -136,7 +142,13 @@ Partial Public Class page_Map
                 If docked_ship("code") IsNot Nothing AndAlso docked_ship("code").Length > 0 Then
                     itxt = itxt & " (" & docked_ship("code") & ")"
                 End If
-                dockeds.Add(itxt, docked_ship)
+                Dim dockKey As String = itxt
+                Dim n As Integer = 1
+                While dockeds.ContainsKey(dockKey)
+                    n += 1
+                    dockKey = itxt & "_" & n
+                End While
+                dockeds.Add(dockKey, docked_ship)
             Next
 
             Dim separated As Boolean = False
@@ -210,7 +222,7 @@ Partial Public Class page_Map
                 Dim bcolor As Color = build("nameColor")
                 ' The visible text is rebuilt from name and code, so the index suffix and player
                 ' prefix never appear. The task icon is tinted with the task's own name colour.
-                Paint_String(g, dx, dy, Languages.GetText(build("name")) & If(build("code") Is Nothing, "", " (" & build("code") & ")"), bcolor, ui_draw.uiF_NORMAL, Nothing, mForeColor, ui_draw.uiF_NORMAL, Nothing, {build("icon"), bcolor})
+                Paint_String(g, dx, dy, Languages.GetText(build("name")) & If(build("code") Is Nothing OrElse build("code").Length = 0, "", " (" & build("code") & ")"), bcolor, ui_draw.uiF_NORMAL, Nothing, mForeColor, ui_draw.uiF_NORMAL, Nothing, {build("icon"), bcolor})
             Next
 
             ' Always closes the list with a separator, because build rows are never groups.
@@ -375,7 +387,7 @@ Partial Public Class page_Map
     ''' </summary>
     Private Sub Paint_Group(g As Graphics, dx As Integer, ByRef dy As Integer, group_Id As String, groupName As String, collapsed As Boolean, Optional captionParams As Object = Nothing, Optional infoParams As Object = Nothing, Optional svgParams As Object = Nothing)
         Dim w As Integer = mStationInfoWidth - Scroll.Width - dx
-        Dim r As Rectangle = ui_draw.uiGetRectangle(dx, 0, mStationInfoWidth, ui_draw.uiSIZE_CELL_HEIGHT)
+        Dim r As Rectangle = ui_draw.uiGetRectangle(dx, dy, mStationInfoWidth, ui_draw.uiSIZE_CELL_HEIGHT)
 
         Dim trackedItem As ui_draw.uiTRACKED_ITEM = Nothing
         Dim progressUsed As Boolean = False
@@ -474,6 +486,7 @@ Partial Public Class page_Map
 
         Dim r As Rectangle = ui_draw.uiGetRectangle(0, 0, mStationInfoWidth, Container.ClientRectangle.Height)
         g.FillRectangle(br, r)
+        br.Dispose()
 
         ' Each option passes the name of its backing field as a string next to its current value;
         ' the strings match the field names exactly.
