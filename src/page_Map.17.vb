@@ -254,7 +254,7 @@ Partial Public Class page_Map
                 End If
             End If
             rect.X += uiSIZE_CELL_HEIGHT
-            rect.Width = mStationInfoWidth - uiSIZE_CELL_HEIGHT - 4
+            rect.Width = mStationInfoWidth - rect.X
 
             uiDRAW_Text(Languages.GetText(exclamationsCaption),
                         g, rect,
@@ -304,7 +304,7 @@ Partial Public Class page_Map
                     ' The label runs from its own X to the panel width.
                     rect.Width = mStationInfoWidth - rect.X
 
-                    uiDRAW_Text(Languages.GetText(text),
+                    uiDRAW_Text(text,
                         g, rect,
                         mForeColor, mBackColor,
                         uiF_NORMAL,
