@@ -603,6 +603,7 @@ Partial Public Class page_Map
             ' If no Graphics object can be created, this paint pass ends here.
             exceptionGraphic = Container.CreateGraphics
         Catch ex As Exception
+            mMapDrawing = False
             Exit Sub
         End Try
 
