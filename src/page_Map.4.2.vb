@@ -25,10 +25,14 @@ Partial Public Class page_Map
 
         Dim g As Graphics
         Dim buf As BufferedGraphics
+        Dim targetG As Graphics = Nothing
         Try
-            buf = BufferedGraphicsManager.Current.Allocate(Container.CreateGraphics(), container_rectangle)
+            targetG = Container.CreateGraphics()
+            buf = BufferedGraphicsManager.Current.Allocate(targetG, container_rectangle)
             g = buf.Graphics
         Catch ex As Exception
+            If targetG IsNot Nothing Then targetG.Dispose()
+            mMapDrawing = False
             Exit Sub
         End Try
 
@@ -93,11 +97,12 @@ Partial Public Class page_Map
 
         ' The composed frame is copied to the control in one step, which avoids flicker from
         ' partial drawing.
-        buf.Render(Container.CreateGraphics())
+        buf.Render(targetG)
 
 
         g.Dispose()
         buf.Dispose()
+        targetG.Dispose()
 
         mMapDrawing = False
 
@@ -345,9 +350,9 @@ Partial Public Class page_Map
                             cSector1("map.rectPaint") = r1
                         End If
                     ' Only clusters with one to three sectors are laid out; any other count
-                    ' reaches Stop.
+                    ' skips the cluster.
                     Case Else
-                        Stop
+                        Continue For
                 End Select
             End If
 
