@@ -760,6 +760,7 @@ Partial Public Class page_Map
             Try
                 g = Container.CreateGraphics
             Catch ex As Exception
+                mMapDrawing = False
                 Return
             End Try
 
