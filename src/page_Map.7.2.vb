@@ -38,8 +38,7 @@ Partial Public Class page_Map
         Dim pathzonefill As New SolidBrush(Color.Gray)
 
         ' The whole body runs only for a visible sector, and then only in full view or with
-        ' analysis mode off. In sector view with analysis on, nothing is drawn and the pens below
-        ' are not disposed here.
+        ' analysis mode off. In sector view with analysis on, nothing is drawn.
         If track_sectorview AndAlso Not (Not track_galaxyview And mSettingsAnalize) Then
 
             If sector.Item("connections.zones") IsNot Nothing Then
@@ -279,8 +278,8 @@ Partial Public Class page_Map
 
                                                     End Select
                                                     If pathzone_pen.Width > penWidth Then penWidth = pathzone_pen.Width
-                                                    regionRect.Inflate(penWidth / 2, penWidth / 2)
-                                                    mRenderBuffer.Add(New RenderPath(pathzone_pen, regionPath, region.Item("name"), "region", regionRect))
+                                                    Dim hoverRect As Rectangle = Rectangle.Inflate(regionRect, penWidth / 2, penWidth / 2)
+                                                    mRenderBuffer.Add(New RenderPath(pathzone_pen, regionPath, region.Item("name"), "region", hoverRect))
 
                                                     regionPath.Dispose()
 
@@ -294,7 +293,7 @@ Partial Public Class page_Map
                                                         regionNode.Nodes.Add(region)
                                                         sign = New ui_draw.uiTRACKED_ITEM
                                                         sign.Style = ui_draw.uiSTYLES_TRACKED_ITEM.MapSecondaryObject
-                                                        sign.TrackRect = regionRect
+                                                        sign.TrackRect = hoverRect
                                                         sign.Tag = regionNode
                                                         mTrackedItems.Add(sign)
                                                     End If
@@ -1260,12 +1259,13 @@ Partial Public Class page_Map
 
             End If
 
-            ' dispose gui drawing pens
-            pathJump_pen.Dispose()
-            pathzonefill.Dispose()
-            pathzone_pen.Dispose()
-            pathzonebrush.Dispose()
         End If
+
+        ' dispose gui drawing pens
+        pathJump_pen.Dispose()
+        pathzonefill.Dispose()
+        pathzone_pen.Dispose()
+        pathzonebrush.Dispose()
 
     End Sub
 
