@@ -535,6 +535,8 @@ Partial Public Class page_Map
 
             Painting()
         End If
+
+        graph.Dispose()
     End Sub
 
     ''' <summary>
