@@ -16,7 +16,7 @@ Partial Public Class page_Map
             End If
             ' The key must be unique because SortedList.Add throws on a duplicate, so id and name
             ' are appended to the position.
-            lSortList.Add(CInt(lPositionY) & "_" & lZone("id") & "_" & lZone("name"), lZone)
+            lSortList.Add((CLng(CInt(lPositionY)) - Integer.MinValue).ToString("D10") & "_" & lZone("id") & "_" & lZone("name"), lZone)
         Next
 
         For Each lPair As KeyValuePair(Of String, xml_node) In lSortList
@@ -39,7 +39,7 @@ Partial Public Class page_Map
             If lStation("offset.position.y") IsNot Nothing Then
                 lPositionY = lStation("offset.position.y")
             End If
-            lSortList.Add(CInt(lPositionY) & "_" & lStation("id"), lStation)
+            lSortList.Add((CLng(CInt(lPositionY)) - Integer.MinValue).ToString("D10") & "_" & lStation("id"), lStation)
         Next
 
         For Each lPair As KeyValuePair(Of String, xml_node) In lSortList
@@ -153,7 +153,7 @@ Partial Public Class page_Map
             lWid = lUnknownSizeMapObject.Height / 100.0F * lOff
 
             mapScale = mapGalaxyHeight / (Container.ClientRectangle.Height - lWid)
-        Else
+        ElseIf lScaleWidth > 0 Then
             mapScale = lScaleWidth
 
             Dim lBorder As Single
@@ -169,8 +169,8 @@ Partial Public Class page_Map
         End If
 
         ' Centers the galaxy. Y is lifted a further 2 px.
-        mapOffsetX = (Container.ClientRectangle.Width - mapGalaxyWidth / mapScale) / 2.0F
-        mapOffsetY = (Container.ClientRectangle.Height - mapGalaxyHeight / mapScale) / 2.0F - 2.0F
+        mapOffsetX = (Container.ClientRectangle.Width - If(mapScale > 0.0F, mapGalaxyWidth / mapScale, 0.0F)) / 2.0F
+        mapOffsetY = (Container.ClientRectangle.Height - If(mapScale > 0.0F, mapGalaxyHeight / mapScale, 0.0F)) / 2.0F - 2.0F
     End Sub
 
     Private Function GetClusterColor(cluster As xml_node) As Color
