@@ -359,6 +359,7 @@ Partial Public Class page_Map
             mUpdateExcalamations = True
             Painting()
         End If
+        g.Dispose()
     End Sub
 
     ''' <summary>
