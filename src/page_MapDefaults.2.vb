@@ -49,11 +49,14 @@ Public Class page_MapDefaults
             'Out mGraphics object
             Dim buffer As BufferedGraphics
             Dim gPanel As Graphics
+            Dim gTarget As Graphics = Nothing
             ' If the buffer cannot be allocated, the paint is skipped silently.
             Try
-                buffer = BufferedGraphicsManager.Current.Allocate(Me.Container.CreateGraphics(), Me.Container.DisplayRectangle)
+                gTarget = Me.Container.CreateGraphics()
+                buffer = BufferedGraphicsManager.Current.Allocate(gTarget, Me.Container.DisplayRectangle)
                 gPanel = buffer.Graphics
             Catch ex As Exception
+                If gTarget IsNot Nothing Then gTarget.Dispose()
                 Return
             End Try
             Dim grayPen As New Pen(Color.LightGray, 1)
@@ -132,12 +135,13 @@ Public Class page_MapDefaults
             End If
 
             'Render
-            buffer.Render(Me.Container.CreateGraphics())
+            buffer.Render(gTarget)
 
             'Housekeeping
             grayPen.Dispose()
             gPanel.Dispose()
             buffer.Dispose()
+            gTarget.Dispose()
 
             'Update maximum scroll value if any layouts changed
             If Me.mEventEnabled Then UpdateScroll(istartpos, istarty)
