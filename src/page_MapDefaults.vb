@@ -150,8 +150,8 @@ Partial Module module_map
 				regionRectXZ = New RectangleF(regionX - radius, regionZ - radius, radius * 2, radius * 2)
 				' In the side views, the cylinder's length is centred on the region's y
 				' coordinate.
-				regionRectXY = New RectangleF(regionX - radius, regionY - length / 2, radius, length)
-				regionRectYZ = New RectangleF(regionY - length / 2, regionZ - radius, length, radius)
+				regionRectXY = New RectangleF(regionX - radius, regionY - length / 2, radius * 2, length)
+				regionRectYZ = New RectangleF(regionY - length / 2, regionZ - radius, length, radius * 2)
 			Case "box"
 				' Box sizes act as half extents: sx = 100 at x = 0 spans -100 to 100.
 				Dim sx As Long = CLng(boundary("size.x") * regionRotation)
@@ -174,16 +174,19 @@ Partial Module module_map
 				pathXZ.AddCurve(pointsXZ)
 				regionRectXZ = pathXZ.GetBounds()
 				regionRectXZ.Inflate(r, r)
+				pathXZ.Dispose()
 
 				Dim pathXY = New Drawing2D.GraphicsPath()
 				pathXY.AddCurve(pointsXY)
 				regionRectXY = pathXY.GetBounds()
 				regionRectXY.Inflate(r, r)
+				pathXY.Dispose()
 
 				Dim pathYZ = New Drawing2D.GraphicsPath()
 				pathYZ.AddCurve(pointsYZ)
 				regionRectYZ = pathYZ.GetBounds()
 				regionRectYZ.Inflate(r, r)
+				pathYZ.Dispose()
 		End Select
 	End Sub
 	''' <summary>
@@ -272,13 +275,16 @@ Public Class page_MapDefaults
 
 		Dim bufferedGraphics As Drawing.BufferedGraphics
 		Dim g As Drawing.Graphics
+		Dim targetGraphics As Drawing.Graphics = Nothing
 
 		' If the buffer cannot be allocated, the whole paint is skipped without an error.
 		Try
-			bufferedGraphics = BufferedGraphicsManager.Current.Allocate(Me.Container.CreateGraphics(), Me.Container.DisplayRectangle)
+			targetGraphics = Me.Container.CreateGraphics()
+			bufferedGraphics = BufferedGraphicsManager.Current.Allocate(targetGraphics, Me.Container.DisplayRectangle)
 
 			g = bufferedGraphics.Graphics
 		Catch ex As Exception
+			If targetGraphics IsNot Nothing Then targetGraphics.Dispose()
 			Exit Sub
 		End Try
 		Dim p As New Pen(Color.LightGray, 1)
@@ -354,11 +360,12 @@ Public Class page_MapDefaults
 
 
 		' The buffer is copied to the screen before the drawing objects are disposed.
-		bufferedGraphics.Render(Me.Container.CreateGraphics())
+		bufferedGraphics.Render()
 
 		p.Dispose()
 		g.Dispose()
 		bufferedGraphics.Dispose()
+		targetGraphics.Dispose()
 
 
 		' The scroll bar is resized from the final y only while mEventEnabled is set.
