@@ -77,12 +77,15 @@ Public Class page_Military
         'Get graphic object
         Dim bg As BufferedGraphics
         Dim g As Graphics
+        Dim cg As Graphics = Nothing
         Try
             ' If the buffer cannot be allocated, the frame is skipped and the scroll range stays
             ' as it was.
-            bg = BufferedGraphicsManager.Current.Allocate(Container.CreateGraphics, Container.DisplayRectangle)
+            cg = Container.CreateGraphics
+            bg = BufferedGraphicsManager.Current.Allocate(cg, Container.DisplayRectangle)
             g = bg.Graphics
         Catch ex As Exception
+            If cg IsNot Nothing Then cg.Dispose()
             Exit Sub
         End Try
         g.Clear(mBackColor)
@@ -95,9 +98,10 @@ Public Class page_Military
         End If
 
         'Draw end
-        bg.Render(Container.CreateGraphics)
+        bg.Render(cg)
         g.Dispose()
         bg.Dispose()
+        cg.Dispose()
 
         'Update Scroll
         If mEventEnabled Then UpdateScroll(yOffset, drawY)
@@ -897,7 +901,8 @@ Public Class page_Military
                 For Each kvItem As KeyValuePair(Of String, xml_node) In groupItems.Reverse
                     filterGroup.Items.Add(kvItem.Value, kvItem.Value("id"))
                 Next
-            Else
+            End If
+            If groupItemsNumeric.Count > 0 Then
                 'Reverse numeric list
                 For Each kvItem As KeyValuePair(Of Double, xml_node) In groupItemsNumeric.Reverse
                     filterGroup.Items.Add(kvItem.Value, kvItem.Value("id"))
@@ -910,7 +915,8 @@ Public Class page_Military
                 For Each kvItem As KeyValuePair(Of String, xml_node) In groupItems
                     filterGroup.Items.Add(kvItem.Value, kvItem.Value("id"))
                 Next
-            Else
+            End If
+            If groupItemsNumeric.Count > 0 Then
                 For Each kvItem As KeyValuePair(Of Double, xml_node) In groupItemsNumeric
                     filterGroup.Items.Add(kvItem.Value, kvItem.Value("id"))
                 Next
@@ -969,6 +975,7 @@ Public Class page_Military
                 Dim selectedIndex As Integer = 0
                 Dim dropListWidth As Integer = 0
                 Dim dropListIndex As Integer = 1
+                Dim measureGraphics As Graphics = Container.CreateGraphics
                 For Each item As xml_node In obj(0)
                     ' Only columns not marked default are offered, numbered from 1 in the order
                     ' they appear.
@@ -977,7 +984,7 @@ Public Class page_Military
                         'Get name
                         Dim dropListItemName As String = Languages.GetText(item("name"))
                         ' The drop list is as wide as the widest name plus 10 px.
-                        Dim dropListItemWidth As Single = Container.CreateGraphics.MeasureString(dropListItemName, uiF_NORMAL).Width + 10
+                        Dim dropListItemWidth As Single = measureGraphics.MeasureString(dropListItemName, uiF_NORMAL).Width + 10
                         If dropListItemWidth > dropListWidth Then dropListWidth = dropListItemWidth
 
                         'Create item and add
@@ -993,6 +1000,8 @@ Public Class page_Military
                         dropListIndex += 1
                     End If
                 Next
+
+                measureGraphics.Dispose()
 
                 'Create droplist
                 mDropList = New Form_DropList
