@@ -810,6 +810,7 @@ Module module_modules
         ' from the macro.
         If fabric("properties.production") Is Nothing AndAlso fabric("macro") IsNot Nothing Then
             fabric = GetMacro(fabric("macro"))
+            If fabric Is Nothing Then Return Nothing
         End If
         Dim ware As New Collection
 
