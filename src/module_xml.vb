@@ -35,9 +35,8 @@ Module module_xml
             Return ValueTypes.BooleanValue
         End If
 
-        ' The value must be longer than three characters, so "[a]" stays a StringValue while
-        ' "[a,b]" becomes an array.
-        If value.Length > 3 Then
+        ' The value must be at least three characters long, so "[a]" and "[a,b]" become arrays.
+        If value.Length >= 3 Then
             If value(0) = "[" AndAlso value(value.Length - 1) = "]" Then
                 Return ValueTypes.ArrayValue
             End If
@@ -362,6 +361,7 @@ Module module_xml
 
                     Else
 
+                        Dim startDepth As Integer = .Depth
                         Do
 
                             .Read()
@@ -386,7 +386,7 @@ Module module_xml
 
                             End If
 
-                        Loop Until .Name = currentNode.Name
+                        Loop Until .NodeType = XmlNodeType.EndElement AndAlso .Depth = startDepth
 
                     End If
                 End If
