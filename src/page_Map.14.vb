@@ -122,10 +122,10 @@ Partial Public Class page_Map
         text1 = Languages.GetText("{1001,2943}")
         text2 = Nothing
         color2 = Color.WhiteSmoke
-        ' The sector is the station's grandparent node, and its text color comes from the sector
-        ' owner's faction color when an owner is set.
+        ' The sector is the station's grandparent node; its text color is the sector's color, or the
+        ' sector owner's faction color when an owner is set.
         If station("parent")("parent") IsNot Nothing Then
-            Dim factionsector = GetSectorColor(station("parent")("parent"))
+            color2 = GetSectorColor(station("parent")("parent"))
             text2 = Languages.GetText(CStr(station("parent")("parent")("properties.identification.name")))
             If station("parent")("parent")("owner") IsNot Nothing Then color2 = (GetFactionColor(station("parent")("parent")("owner")))
         End If
@@ -346,6 +346,8 @@ Partial Public Class page_Map
                                             Paint_String(g, dx + ui_draw.uiSIZE_CELL_HEIGHT, dy, item_text, color1, ui_draw.uiF_NORMAL, text2, color2, ui_draw.uiF_NORMAL)
                                         Next
                                 End Select
+                            Else
+                                Paint_String(g, dx, dy, text1, color1, ui_draw.uiF_NORMAL, text2, color2, ui_draw.uiF_NORMAL)
                             End If
                         Case "choosingitem"
                             color2 = Color.Orange
