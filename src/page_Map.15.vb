@@ -452,7 +452,7 @@ Partial Public Class page_Map
                     ' check
                     If item("amount") <> 0 Then
 
-                        ' Offers with amount 0 are neither drawn nor given a row while visible.
+                        ' Offers with amount 0 are neither drawn nor given a row.
                         Dim name As String = Format(item("amount"), "### ### ### ###").Trim
                         Dim price As String = Format(item("price"), "### ### ##0.#0").Trim & " " & Languages.GetText("{1001,101}").Trim
                         Dim discount As Single = CSng(item("discount"))
@@ -485,7 +485,7 @@ Partial Public Class page_Map
                         Paint_String(g, dx + 14, dy, Languages.GetText(CStr(item("name"))), Color.WhiteSmoke, ui_draw.uiF_NORMAL, name, discount_color, ui_draw.uiF_NORMAL, Nothing, Nothing)
                     End If
 
-                Else
+                ElseIf item("amount") <> 0 Then
 
                     ' skip
                     dy = dy + ui_draw.uiSIZE_CELL_HEIGHT
