@@ -981,6 +981,7 @@ Class page_DiplomacyProperties : Inherits ui_Page_Template
 
         dy += rectItem.Height
         If Not mGroups(group_Id).Collapsed Then
+            caption_cols = {caption_f}
 
             ' cost.influence
             ' cost.money
