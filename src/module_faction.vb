@@ -361,7 +361,7 @@ Module module_faction
             For Each w As xml_node In Wares
                 Dim l As String = GetWareIllegalFactions(w)
                 If l IsNot Nothing Then
-                    If l.Contains(f_id) Then
+                    If l.Split(" "c).Contains(f_id) Then
                         If str.Length > 0 Then str &= " "
                         str &= w.Value("id")
                     End If
