@@ -179,7 +179,10 @@ Module module_faction
                                             End If
 
                                         Case Else
-                                            If Not .IsEmptyElement Then .Skip()
+                                            If Not .IsEmptyElement Then
+                                                .Skip()
+                                                Continue While
+                                            End If
                                     End Select
 
                                 Else
