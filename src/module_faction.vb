@@ -332,7 +332,7 @@ Module module_faction
                                             sub_node.Nodes.Add(n)
                                         Next
                                     Case Else
-                                        Stop
+                                        If Debugger.IsAttached Then Stop
                                 End Select
 
                             End If
