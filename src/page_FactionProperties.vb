@@ -689,6 +689,7 @@ Public Class page_FactionProperties
             If Wares.Contains(item) Then
                 Dim licence As xml_node = Wares(item)
                 Dim vSortKey As String = Languages.GetText(licence("name"))
+                If vSortKey Is Nothing Then Continue For
                 vFles.Add(vSortKey, licence)
             End If
         Next
@@ -815,8 +816,7 @@ Public Class page_FactionProperties
                 Dim presentName As String = Nothing
                 ' The display name comes from the localized name, then the player faction name for
                 ' id "player", then the visitor value. It is the sort key, so a member with none
-                ' of these gives a Nothing key, which SortedList.Add rejects with an exception.
-                ' Two members with the same name also throw.
+                ' of these is skipped. Two members with the same name throw.
                 If present("name") IsNot Nothing Then
                     presentName = Languages.GetText(present("name"))
                 ElseIf present("id") = "player" Then
@@ -825,6 +825,7 @@ Public Class page_FactionProperties
                     presentName = present("visitor")
                 End If
                 'Add to list
+                If presentName Is Nothing Then Continue For
                 vCoalitionCommends.Add(presentName, present)
             Next
             'Draw it?
@@ -1021,6 +1022,7 @@ Public Class page_FactionProperties
                             dstRelation("faction") = vFactionName
                             dstRelation("relation") = relation("relation")
                             If faction("relations.locked") Or sourceFaction("relations.locked") Then dstRelation("locked") = 1
+                            If vResult.Nodes.Contains(vFactionName) Then vResult.Nodes.Remove(vFactionName)
                             vResult.Nodes.Add(dstRelation, vFactionName)
                             vFactionAdded = True
                         End If
