@@ -173,6 +173,42 @@ Public Class DataTabsTests
     End Sub
 
     <Fact>
+    Public Sub FactionListCentresTheSelectedFactionWhateverTheScroll()
+        Using panel As New Panel With {.Width = 300, .Height = uiSIZE_GROUP_HEIGHT * 3}
+            Dim scroll As New myVScrollBar
+            Dim list As New page_FactionList(panel, scroll, Nothing)
+            list.SetSelection("alliance")
+            Dim centred As Integer = scroll.Value
+            Assert.InRange(centred, 1, scroll.Maximum - 1)
+            ' Selected again from the bottom of the list, as a click on a relation does.
+            scroll.Value = scroll.Maximum
+            list.SetSelection("alliance")
+            Assert.Equal(centred, scroll.Value)
+        End Using
+    End Sub
+
+    ''' <summary>The faction page on a panel, with the ids it draws open to the tests.</summary>
+    Private Class FactionProperties : Inherits page_FactionProperties
+        Public Sub New(panel As Panel)
+            MyBase.New(panel, Nothing)
+        End Sub
+        Public Function Shown() As List(Of String)
+            Return mTrackedItems.Cast(Of uiTRACKED_ITEM).Where(Function(t) t.Style = uiSTYLES_TRACKED_ITEM.ClipboardText).Select(Function(t) CStr(t.Tag)).ToList
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub FactionPageShowsAFactionWithoutRelations()
+        Dim faction As New xml_node("faction")
+        faction("id") = "ownerless"
+        Using panel As New Panel With {.Width = 600, .Height = 1000}
+            Dim page As New FactionProperties(panel)
+            page.Faction = faction
+            Assert.Contains("ownerless", page.Shown())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub FilteringOpensTheGroupsAndAnEmptyFilterClosesThemAgain()
         Using panel As New Panel With {.Width = 400, .Height = 600}
             Dim list As New TerraformingList(panel)

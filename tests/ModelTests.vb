@@ -197,6 +197,29 @@ Public Class ModelTests
     End Sub
 
     <Fact>
+    Public Sub AgentAnalyzerListsArchivedActionsThatEndedTogetherOldestFirst()
+        Dim archive As New xml_node("archive")
+        For Each entry In {({"a1", "200"}), ({"a2", "100"}), ({"a3", "200"})}
+            Dim action As New xml_node("action")
+            action("id") = entry(0)
+            action("endtime") = entry(1)
+            action.Nodes.Add(New xml_node("agent"))
+            action("agent.name") = "Ada"
+            archive.Nodes.Add(action)
+        Next
+        Dim universe As New xml_node("universe")
+        universe.Nodes.Add(New xml_node("player"))
+        universe("player").Nodes.Add(New xml_node("diplomacy"))
+        universe("player.diplomacy").Nodes.Add(New xml_node("actions"))
+        universe("player.diplomacy.actions").Nodes.Add(archive)
+        Dim agent As New xml_node("agent")
+        agent("name") = "Ada"
+
+        Dim analyzer As xml_node = module_diplomacy.GetAgentAnalyzer(agent, universe)
+        Assert.Equal({"a2", "a1", "a3"}, Listed(CType(analyzer("actions.archive"), xml_node).Nodes, AddressOf Id))
+    End Sub
+
+    <Fact>
     Public Sub CrewPostShowsTheSkillsOfItsPostWithThePersonsValues()
         Dim post As New xml_node("post")
         post("id") = "manager"
