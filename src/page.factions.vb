@@ -264,7 +264,7 @@ Public Class page_FactionList : Inherits ui_Page_Template
         ' The searched faction's position is recorded before the visibility test, so SetSelection
         ' gets a position even when the row is off-screen.
         If mItemForSearch IsNot Nothing AndAlso mItemForSearch.Id = faction("id") Then
-            mItemForSearch.Position = dy
+            mItemForSearch.Position = dy + If(Scroll Is Nothing, 0, Scroll.Value)
             mItemForSearch.Founded = True
         End If
 
