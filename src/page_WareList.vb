@@ -261,7 +261,7 @@ Public Class page_WareList
         ' --- if searching for a ware, check if it is the current ware
         If mItemForSearch IsNot Nothing Then
             If mItemForSearch.Id = ware("id") Then
-                mItemForSearch.Position = dy
+                mItemForSearch.Position = dy + If(Scroll Is Nothing, 0, Scroll.Value)
                 mItemForSearch.Founded = True
             End If
         End If
