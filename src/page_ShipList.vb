@@ -184,7 +184,7 @@ Public Class page_ShipList : Inherits ui_Page_Template
         ' The searched ship's y is recorded even when it is off screen, so SetSelection can scroll
         ' to it.
         If mItemForSearch IsNot Nothing AndAlso mItemForSearch.Id = ship!name Then
-            mItemForSearch.Position = dy
+            mItemForSearch.Position = dy + If(Scroll Is Nothing, 0, Scroll.Value)
             mItemForSearch.Founded = True
         End If
 
