@@ -978,6 +978,7 @@ Public Class ui_Page_Template
                                     Case ui_draw.uiSTYLES_TRACKED_ITEM.Coalition
                                         Dim coalition As xml_node = trackItem.Tag
                                         Dim colitem As String = Languages.GetText(coalition("name"))
+                                        If colitem Is Nothing Then colitem = coalition("id")
                                         If mPlayerCoalition IsNot Nothing AndAlso mPlayerCoalition = coalition("id") Then
                                             ' get commander text
                                             colitem &= " (" & Languages.GetText("{20203,101}") & ")"
@@ -1431,6 +1432,7 @@ Public Class ui_Page_Template
                                 Case ui_draw.uiSTYLES_TRACKED_ITEM.Coalition
                                     Dim coalition As xml_node = trackItem.Tag
                                     Dim colitem As String = Languages.GetText(coalition("name"))
+                                    If colitem Is Nothing Then colitem = coalition("id")
                                     If mPlayerCoalition IsNot Nothing AndAlso mPlayerCoalition = coalition("id") Then
                                         ' get commander text
                                         colitem &= " (" & Languages.GetText("{20203,101}") & ")"
@@ -1741,6 +1743,7 @@ Public Class ui_Page_Template
                                 Case ui_draw.uiSTYLES_TRACKED_ITEM.Coalition
                                     Dim coalition As xml_node = trackItem.Tag
                                     Dim colitem As String = Languages.GetText(coalition("name"))
+                                    If colitem Is Nothing Then colitem = coalition("id")
                                     If mPlayerCoalition IsNot Nothing AndAlso mPlayerCoalition = coalition("id") Then
                                         ' get commander text
                                         colitem &= " (" & Languages.GetText("{20203,101}") & ")"
