@@ -194,6 +194,7 @@ Public Class ui_Page_Template
                                 Case ui_draw.uiSTYLES_TRACKED_ITEM.Coalition
                                     Dim xml_coalition As xml_node = item.Tag
                                     Dim coalitionName As String = module_translate.Languages.GetText(xml_coalition("name"))
+                                    If coalitionName Is Nothing Then coalitionName = xml_coalition("id")
                                     If mPlayerCoalition IsNot Nothing Then
                                         ' The player's coalition gets a translated suffix, and
                                         ' only when mPlayerCoalition is set.
@@ -465,6 +466,7 @@ Public Class ui_Page_Template
                             Case ui_draw.uiSTYLES_TRACKED_ITEM.Coalition
                                 Dim xml_coalition As xml_node = item.Tag
                                 Dim coalitionName As String = module_translate.Languages.GetText(xml_coalition("name"))
+                                If coalitionName Is Nothing Then coalitionName = xml_coalition("id")
                                 If mPlayerCoalition IsNot Nothing Then
                                     If mPlayerCoalition = xml_coalition("id") Then coalitionName = coalitionName & " (" & module_translate.Languages.GetText("{20203,101}") & ")"
                                 End If
@@ -628,6 +630,7 @@ Public Class ui_Page_Template
                             Case ui_draw.uiSTYLES_TRACKED_ITEM.Coalition
                                 Dim xml_coalition As xml_node = item.Tag
                                 Dim coalitionName As String = module_translate.Languages.GetText(xml_coalition("name"))
+                                If coalitionName Is Nothing Then coalitionName = xml_coalition("id")
                                 If mPlayerCoalition IsNot Nothing Then
                                     If mPlayerCoalition = xml_coalition("id") Then coalitionName = coalitionName & " (" & module_translate.Languages.GetText("{20203,101}") & ")"
                                 End If
