@@ -316,7 +316,7 @@ Class page_DiplomacyProperties : Inherits ui_Page_Template
                             ' take theirs from the agent's own experience counters.
                             Dim x As xml_node = agent_analyzer("rank_level")
                             title = Languages.GetText("{1001,12819}")
-                            caption_f.Text = Languages.GetText(CStr(x("name"))) & " (" & agent_analyzer("rank") & ")"
+                            If x IsNot Nothing Then caption_f.Text = Languages.GetText(CStr(x("name"))) & " (" & agent_analyzer("rank") & ")"
 
                         Case 1
                             Dim x As xml_node = agent_analyzer("negotiation_level")
