@@ -284,10 +284,10 @@ Partial Public Class page_Map
                             fd("map.rectPaint") = rect
 
                         End If
-                    ' A cluster with zero or more than three sectors reaches the debugger
-                    ' break and gets no cached sector layout.
+                    ' A cluster with zero or more than three sectors is skipped and gets no
+                    ' cached sector layout.
                     Case Else
-                        Debugger.Break()
+                        Continue For
                 End Select
             End If
 
