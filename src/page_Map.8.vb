@@ -354,12 +354,11 @@ Partial Public Class page_Map
 														' extend button bounding box by polyline size
 														If whiteBorder.Width > objectSize Then objectSize = whiteBorder.Width
 
-														' resourceRect is inflated on every boundary pass. A
-														' region with several boundaries therefore grows the
-														' hover box once per boundary.
-														resourceRect.Inflate(objectSize / 2, objectSize / 2)
+														' The hover box is resourceRect grown by half the widest
+														' stroke so far, once, however many boundaries there are.
+														Dim hoverRect As Rectangle = Rectangle.Inflate(resourceRect, objectSize / 2, objectSize / 2)
 
-														mRenderBuffer.Add(New RenderPath(whiteBorder, objectRect, sectorObject("name"), "region", resourceRect))
+														mRenderBuffer.Add(New RenderPath(whiteBorder, objectRect, sectorObject("name"), "region", hoverRect))
 														objectRect.Dispose()
 
 														' Hover items are built only when exclamations are
@@ -367,7 +366,7 @@ Partial Public Class page_Map
 														' The tooltip tag wraps the region node.
 														If mUpdateExcalamations And mRelocatedStation Is Nothing Then
 															regionObject.Nodes.Add(sectorObject)
-															regionTrackedItem = New uiTRACKED_ITEM With {.Style = uiSTYLES_TRACKED_ITEM.MapSecondaryObject, .TrackRect = resourceRect, .Tag = regionObject}
+															regionTrackedItem = New uiTRACKED_ITEM With {.Style = uiSTYLES_TRACKED_ITEM.MapSecondaryObject, .TrackRect = hoverRect, .Tag = regionObject}
 															mTrackedItems.Add(regionTrackedItem)
 														End If
 
