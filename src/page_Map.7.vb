@@ -450,9 +450,13 @@ Partial Public Class page_Map
                         ' BackwardDiagonal otherwise. Example: start (10, 5) and end (2, 20) give
                         ' ForwardDiagonal.
                         If controlPoints(0).X > controlPoints(last).X And controlPoints(0).Y < controlPoints(last).Y Or controlPoints(0).X < controlPoints(last).X And controlPoints(0).Y > controlPoints(last).Y Then
-                            highwayPen = New Pen(New HatchBrush(HatchStyle.ForwardDiagonal, Color.Transparent, highwayColor), highwayPenWidth)
+                            Using hatch As New HatchBrush(HatchStyle.ForwardDiagonal, Color.Transparent, highwayColor)
+                                highwayPen = New Pen(hatch, highwayPenWidth)
+                            End Using
                         Else
-                            highwayPen = New Pen(New HatchBrush(HatchStyle.BackwardDiagonal, Color.Transparent, highwayColor), highwayPenWidth)
+                            Using hatch As New HatchBrush(HatchStyle.BackwardDiagonal, Color.Transparent, highwayColor)
+                                highwayPen = New Pen(hatch, highwayPenWidth)
+                            End Using
                         End If
                     End If
                     highwayPen.StartCap = LineCap.Round
