@@ -340,9 +340,10 @@ Partial Public Class page_Map
         Dim scale As Single = GetSectorScale(sector)
 
         SyncLock mSectorsFullViewScaleSyncLock
-            ' The factor in map.rk is cached and rebuilt only when it is missing or either area
-            ' setting has changed since it was stored.
-            If sector("map.rk") Is Nothing Or Not (sector("map.rk_withResourceAreas") = mSettingsShowResourceAreas) Or Not (sector("map.rk_withImportedAreas") = mSettingsShowImportedAreas) Then
+            ' The factor in map.rk is cached and rebuilt only when it is missing, or either area
+            ' setting, the ship setting or the paint rectangle has changed since it was stored.
+            If sector("map.rk") Is Nothing Or Not (sector("map.rk_withResourceAreas") = mSettingsShowResourceAreas) Or Not (sector("map.rk_withImportedAreas") = mSettingsShowImportedAreas) Or
+               Not (sector("map.rk_withShips") = mSettingsShowShips) Or Not Object.Equals(sector("map.rk_rectPaint"), sector("map.rectPaint")) Then
                 Dim s As Size = CType(sector("map.size"), Size)
                 Dim r As Rectangle = CType(sector("map.rectPaint"), Rectangle)
                 Dim findRk As Single = 1.6
@@ -361,6 +362,8 @@ Partial Public Class page_Map
 
                 sector("map.rk_withResourceAreas") = mSettingsShowResourceAreas
                 sector("map.rk_withImportedAreas") = mSettingsShowImportedAreas
+                sector("map.rk_withShips") = mSettingsShowShips
+                sector("map.rk_rectPaint") = r
             End If
 
             ' Multiplying by map.rk gives the returned scale, and its reciprocal turns the unit
