@@ -144,16 +144,16 @@ Partial Public Class page_Map
             Dim pix_h As Integer = clusterImg.Height / 100 * sec_h
             mapScale = mapGalaxyHeight / (Container.ClientRectangle.Height - pix_h)
 
-        Else
+        ElseIf r1 > 0 Then
             mapScale = r1
             Dim sec_w As Single = 340000 / mapScale
             Dim pix_w As Integer = clusterImg.Width / 100 * sec_w
             mapScale = mapGalaxyWidth / (Container.ClientRectangle.Width - pix_w)
         End If
 
-        mapOffsetX = (Container.ClientRectangle.Width - mapGalaxyWidth / mapScale) / 2
+        mapOffsetX = (Container.ClientRectangle.Width - If(mapScale > 0, mapGalaxyWidth / mapScale, 0)) / 2
 
-        mapOffsetY = (Container.ClientRectangle.Height - mapGalaxyHeight / mapScale) / 2 - 2
+        mapOffsetY = (Container.ClientRectangle.Height - If(mapScale > 0, mapGalaxyHeight / mapScale, 0)) / 2 - 2
 
     End Sub
 
