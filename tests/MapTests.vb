@@ -166,6 +166,28 @@ Public Class MapTests
     End Sub
 
     <Fact>
+    Public Sub TheMapDrawsAgainAfterItsPanelHadNoHeightAndAGalaxyOfOneClusterOpens()
+        ' A minimised window leaves the panel no height, so no frame can be buffered; once it is
+        ' back, a drag still moves the map.
+        Using panel As New MapPanel
+            Dim page As New MapPage(panel)
+            Dim gamma As xml_node = Sector("Gamma Sector")
+            panel.Height = 0
+            panel.Drag(New Point(500, 350), New Point(530, 330))
+            panel.Height = 700
+            Dim before As Point = MapPoint(gamma)
+            panel.Drag(New Point(500, 350), New Point(530, 330))
+            Assert.Equal(New Point(before.X + 30, before.Y - 20), MapPoint(gamma))
+
+            ' A galaxy of a single cluster has no extent to fit; it opens all the same.
+            Dim universe As xml_node = module_map.CloneGalaxy(module_map.Galaxy)
+            universe.RemoveSubNodes({"map"})
+            universe("connections.clusters").Nodes.Remove(2)
+            page.Item = universe
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub HoverShowsASectorsInfoAndAClickedStationFillsTheInfoPanel()
         Using panel As New MapPanel
             Dim page As New MapPage(panel)
