@@ -292,6 +292,7 @@ errorHandler:
                                     If Page IsNot Nothing Then
                                         Dim id_Text As String = .GetAttribute("id")
                                         Page.Text.Add(.ReadElementString(), id_Text)
+                                        Continue While
                                     End If
                                     '-------------------------------------------------------------------------
                                 Case Else
@@ -358,6 +359,7 @@ errorHandler:
                                                 If Page IsNot Nothing Then
                                                     Dim id_Text As String = .GetAttribute("id")
                                                     Page.Text.Add(.ReadElementString(), id_Text)
+                                                    Continue While
                                                 End If
                                                 '-------------------------------------------------------------------------
                                             Case Else
