@@ -157,6 +157,7 @@ Module module_translate
                                     ' off the element, after which GetAttribute would no longer
                                     ' see its attributes.
                                     Page.Text.Add(.ReadElementString, Key)
+                                    Continue While
 
                                 End If
                             Case Else
@@ -216,6 +217,7 @@ Module module_translate
 
                                         Dim Key As String = .GetAttribute("id")
                                         Page.Text.Add(.ReadElementString, Key)
+                                        Continue While
 
                                     End If
                                 Case Else
@@ -281,6 +283,7 @@ Module module_translate
 
                                                     Dim Key As String = .GetAttribute("id")
                                                     Page.Text.Add(.ReadElementString, Key)
+                                                    Continue While
 
                                                 End If
                                             Case Else
