@@ -120,6 +120,21 @@ Public Class DataTests
     End Sub
 
     <Fact>
+    Public Sub TextsWithoutSpaceBetweenThemAreAllRead()
+        ' The optional file t\0002-L044.xml beside the catalogs adds pages to the English texts.
+        Dim local As String = Path.Combine(StubGame.Folder, "t", "0002-L044.xml")
+        Directory.CreateDirectory(Path.GetDirectoryName(local))
+        Try
+            File.WriteAllText(local, "<language id=""44""><page id=""99001""><t id=""1"">one</t><t id=""2"">two</t><t id=""3"">three</t></page></language>")
+            Dim page As translate_Page = module_translate.translate_LoadLanguage("44")("99001")
+            Assert.Equal({"one", "two", "three"}, page.Text.Cast(Of String))
+        Finally
+            File.Delete(local)
+            Directory.Delete(Path.GetDirectoryName(local))
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub LanguageSwitchTranslatesControlsFromTheirOriginalCaptions()
         Dim saved As String = Languages.Current
         Using panel As New Panel With {.Name = "Panel_Test"}, tips As New ToolTip
@@ -166,6 +181,23 @@ Public Class DataTests
         Assert.NotNull(module_map.Galaxy)
         Assert.True(module_complex.ComplexDefaults.Contains("complex"))
         Assert.True(module_svg.SVGImages.Count > 0)
+    End Sub
+
+    <Fact>
+    Public Sub ExtensionsOfTheSameDateAreAllLoaded()
+        Dim saved As Collection = ext.Extensions
+        Dim game As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid.ToString)
+        Try
+            For Each id In {"ego_dlc_pirate", "ego_dlc_boron"}
+                Directory.CreateDirectory(Path.Combine(game, "extensions", id))
+                File.WriteAllText(Path.Combine(game, "extensions", id, "content.xml"), "<content id=""" & id & """ name=""" & id & """ date=""2024-01-01"" enabled=""1""/>")
+            Next
+            Assert.True(ext.Extensions_Init(game))
+            Assert.Equal(2, ext.Extensions.Count)
+        Finally
+            ext.Extensions = saved
+            Directory.Delete(game, True)
+        End Try
     End Sub
 
 End Class
