@@ -132,6 +132,21 @@ Public Class ImportTests
     End Sub
 
     <Fact>
+    Public Sub ReadSaveGame_TakesAGroupWithoutAssignmentAndAnEmptyComponentInACharacter()
+        Dim xml As String = System.IO.File.ReadAllText(StubGame.SaveXml).Replace("<group index=""1"" assignmment=""defence""/>", "<group index=""1""/>")
+        Dim file As String = StubGame.Compressed(xml.Replace("<entity type=""pilot""", "<component class=""npc"" id=""[0x39]""/><entity type=""pilot"""))
+        Dim status As main.OperationStatus
+        Dim universe As xml_node = Nothing
+        ' A read that never ends fails here instead of holding the tests.
+        Assert.True(Threading.Tasks.Task.Run(Sub() universe = Import(file, status)).Wait(60000))
+        Assert.Equal(main.OperationStatus.Successfully, status)
+        Dim trader As xml_node = StubGame.Ships(universe)("30")
+        Assert.Null(trader("subordinates"))
+        Assert.Equal("Stub Pilot", trader("control").Nodes("aipilot").Nodes(1)("name"))
+        System.IO.File.Delete(file)
+    End Sub
+
+    <Fact>
     Public Sub ImportSwitches_LeaveShipsOrEquipmentsOut()
         Dim file As String = StubGame.Compressed(System.IO.File.ReadAllText(StubGame.SaveXml))
         Dim status As main.OperationStatus
