@@ -642,7 +642,8 @@ Partial Public Class Form_Main
         mAnimatorIcon = ui_draw.uiSTYLES_STATE_ICON.NONE
         Panel_Animation_Paint(Nothing, Nothing)
 
-        SetOperationInfo(Nothing, Nothing, False)
+        ' Queued like the frames, so a stop waiting for this task on the UI thread cannot block it.
+        BeginInvoke(New Action(Sub() SetOperationInfo(Nothing, Nothing, False)))
     End Sub
 
     Private Sub Panel_Animation_Paint(sender As Object, e As PaintEventArgs) Handles Panel_Animation.Paint
