@@ -291,7 +291,8 @@ Partial Public Class Form_Main
             Next
             mAnimatorIcon = uiSTYLES_STATE_ICON.NONE
             Panel_Animation_Paint(Nothing, Nothing)
-            SetOperationInfo(Nothing, Nothing, False)
+            ' Queued like the frames, so a stop waiting for this task on the UI thread cannot block it.
+            BeginInvoke(New Action(Sub() SetOperationInfo(Nothing, Nothing, False)))
         End If
     End Sub
     ''' <summary>
