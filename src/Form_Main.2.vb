@@ -309,8 +309,11 @@ Partial Public Class Form_Main
                 ' The ware list gets the "player" node inside this complex's universe, not the
                 ' complex.
                 mWareList.Player = complex("universe.player")
-                mDiplomacyList.Complex = complex
-                mDiplomacyProperties.Complex = complex
+                ' The diplomacy pages stand only where the game folder has diplomacy.
+                If mDiplomacyList IsNot Nothing Then
+                    mDiplomacyList.Complex = complex
+                    mDiplomacyProperties.Complex = complex
+                End If
 
                 Cursor = Cursors.Default
             End If
