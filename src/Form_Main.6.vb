@@ -98,16 +98,16 @@ Partial Public Class Form_Main
 								mFactionList.Complex = Nothing
 							End If
 
-							If mDiplomacyProperties.Complex IsNot Nothing AndAlso mDiplomacyProperties.Complex("key") = k Then
+							If mDiplomacyProperties IsNot Nothing AndAlso mDiplomacyProperties.Complex IsNot Nothing AndAlso mDiplomacyProperties.Complex("key") = k Then
 								mDiplomacyProperties.Complex = Nothing
 							End If
 
 							' Any npc diplomacy item is cleared, whichever complex it belongs to.
-							If mDiplomacyProperties.DiplomacyItem IsNot Nothing AndAlso mDiplomacyProperties.DiplomacyItem("class") = "npc" Then
+							If mDiplomacyProperties IsNot Nothing AndAlso mDiplomacyProperties.DiplomacyItem IsNot Nothing AndAlso mDiplomacyProperties.DiplomacyItem("class") = "npc" Then
 								mDiplomacyProperties.DiplomacyItem = Nothing
 							End If
 
-							If mDiplomacyList.Complex IsNot Nothing AndAlso mDiplomacyList.Complex("key") = k Then
+							If mDiplomacyList IsNot Nothing AndAlso mDiplomacyList.Complex IsNot Nothing AndAlso mDiplomacyList.Complex("key") = k Then
 								mDiplomacyList.Complex = Nothing
 							End If
 
