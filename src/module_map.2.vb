@@ -119,7 +119,7 @@ Partial Module module_map
                                         key_node("properties").RemoveSubNodes({"boundaries"})
 
                                         'saves boundaries for later use
-                                        If (core_node("properties.boundaries") IsNot Nothing) Then MapGlobal.Sechighways.Add(core_node("properties.boundaries"), key_node("name"))
+                                        If (core_node("properties.boundaries") IsNot Nothing) AndAlso Not MapGlobal.Sechighways.Contains(key_node("name")) Then MapGlobal.Sechighways.Add(core_node("properties.boundaries"), key_node("name"))
 
                                         'macro connection
                                         For Each entry As xml_node In CType(connection("macro.connections.connection"), Collection)
