@@ -145,15 +145,16 @@ Partial Module module_map
                                                     key_node(point_type)("destination") = child_node
 
                                                     'updates sechighway.
-                                                    Dim node2v1 As xml_node = MapGlobal.Sechighways(key_node("name"))
-                                                    ' The zone's parent is its sector and the sector's
-                                                    ' parent is the cluster, so the boundaries entry
-                                                    ' learns where this end of the highway lies. This
-                                                    ' needs a boundaries entry for the highway name.
-                                                    node2v1("cluster") = child_node("parent")("parent")("name")
-                                                    node2v1("sector") = child_node("parent")("name")
-                                                    node2v1("zone") = child_node("name")
-                                                    node2v1("name") = key_node("name")
+                                                    If MapGlobal.Sechighways.Contains(key_node("name")) Then
+                                                        Dim node2v1 As xml_node = MapGlobal.Sechighways(key_node("name"))
+                                                        ' The zone's parent is its sector and the sector's
+                                                        ' parent is the cluster, so the boundaries entry
+                                                        ' learns where this end of the highway lies.
+                                                        node2v1("cluster") = child_node("parent")("parent")("name")
+                                                        node2v1("sector") = child_node("parent")("name")
+                                                        node2v1("zone") = child_node("name")
+                                                        node2v1("name") = key_node("name")
+                                                    End If
 
                                                 ' Same resolution as the entry point, applied to the
                                                 ' exit end.
@@ -169,11 +170,13 @@ Partial Module module_map
                                                     key_node(point_type)("destination") = child_node
 
                                                     'updates sechighway.
-                                                    Dim node2v2 As xml_node = MapGlobal.Sechighways(key_node("name"))
-                                                    node2v2("cluster") = child_node("parent")("parent")("name")
-                                                    node2v2("sector") = child_node("parent")("name")
-                                                    node2v2("zone") = child_node("name")
-                                                    node2v2("name") = key_node("name")
+                                                    If MapGlobal.Sechighways.Contains(key_node("name")) Then
+                                                        Dim node2v2 As xml_node = MapGlobal.Sechighways(key_node("name"))
+                                                        node2v2("cluster") = child_node("parent")("parent")("name")
+                                                        node2v2("sector") = child_node("parent")("name")
+                                                        node2v2("zone") = child_node("name")
+                                                        node2v2("name") = key_node("name")
+                                                    End If
                                             End Select
                                         Next
 
