@@ -132,7 +132,7 @@ Partial Module module_map
                                             highway_Hub("properties").RemoveSubNodes("boundaries")
 
                                             'assign path values
-                                            If add_Hub("properties.boundaries") IsNot Nothing Then
+                                            If add_Hub("properties.boundaries") IsNot Nothing AndAlso Not MapGlobal.Sechighways.Contains(highway_Hub("name")) Then
                                                 'register sechighway access for cluster links and pings
                                                 MapGlobal.Sechighways.Add(add_Hub("properties.boundaries"), highway_Hub("name"))
                                             End If
