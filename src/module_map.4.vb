@@ -186,9 +186,9 @@ Partial Module module_map
                 ' station can be found by its definition id.
                 n("id") = stStat("id")
                 n("tag") = tag
-                n("owner") = faction
                 ' The faction value "faction.player" is stored as the owner "player".
-                If faction = "faction.player" Then n("owner") = "player"
+                If faction = "faction.player" Then faction = "player"
+                n("owner") = faction
                 If mapStat("connections") Is Nothing Then mapStat.Nodes.Add(New xml_node("connections")) ' E3 fix
                 If mapStat("connections.stations") Is Nothing Then mapStat("connections").Nodes.Add(New xml_node("stations"))
                 ' The station gets a back link to its zone, following the same "parent" convention
