@@ -232,7 +232,7 @@ Partial Module module_map
         node.IsGroupCaption = True
         node.Caption = module_translate.Languages.GetText("{1001,9210}:")
         node.SignState = 19
-        nodes.Add(node, Before:=1)
+        If nodes.Count = 0 Then nodes.Add(node) Else nodes.Add(node, Before:=1)
 
         Return nodes
 
@@ -313,7 +313,7 @@ Partial Module module_map
         node.Caption = module_translate.Languages.GetText("{1001,9210}:")
         node.SignState = 19
         node.Tag = "resourceareas"
-        nodes.Add(node, Before:=1)
+        If nodes.Count = 0 Then nodes.Add(node) Else nodes.Add(node, Before:=1)
 
         Return nodes
 
