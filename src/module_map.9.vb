@@ -351,7 +351,7 @@ Partial Module module_map
         exclInfo.Status = Format(total, "### ### ### ### ##0").Trim
         exclInfo.StatusColor = Color.Black
         exclInfo.SignState = 19
-        exclList.Add(exclInfo, , 1)
+        If exclList.Count = 0 Then exclList.Add(exclInfo) Else exclList.Add(exclInfo, , 1)
 
         Return exclList
     End Function
