@@ -268,7 +268,7 @@ Partial Module module_map
         ttis.Caption = Languages.GetText(caption)
         ttis.SignState = 19
         ' Adding before index 1 puts the caption entry ahead of the value entry added above.
-        getMapObjectExclamations.Add(ttis, , 1)
+        If getMapObjectExclamations.Count = 0 Then getMapObjectExclamations.Add(ttis) Else getMapObjectExclamations.Add(ttis, , 1)
 
     End Function
 
