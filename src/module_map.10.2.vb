@@ -35,6 +35,7 @@ Partial Module module_map
                 ware("id") = n
                 ware("name") = Wares(n)("name")
                 ware("yield") = y
+                ware("value") = node("value")
                 ' Keyed by ware id so Contains and lookup by id work.
                 foundWares.Add(ware, n)
             End If
