@@ -129,6 +129,22 @@ Public Class MapTests
     End Sub
 
     <Fact>
+    Public Sub ACylinderRegionAtASectorsEdgeTouchesItAndAnEmptyZoneIsCloned()
+        ' A cylinder of radius 100 km centred 60 km west of the sector's edge (at x -1040 km)
+        ' reaches 40 km into the sector in the top and the side views alike.
+        Dim sector As xml_node = parse_xml_data("<sector><offset><position x=""0"" y=""0"" z=""0""/></offset></sector>", New xml_rules("sector"))(1)
+        Dim region As xml_node = parse_xml_data("<region><offset><position x=""-1100000"" y=""0"" z=""0""/></offset>" &
+                                                "<boundary class=""cylinder""><size r=""100000"" linear=""50000""/></boundary></region>", New xml_rules("region"))(1)
+        Assert.True(module_map.SectorIntersectRegion(sector, region))
+
+        ' A zone that holds nothing has no connections; its copy gets an empty stations list.
+        Dim universe As xml_node = parse_xml_data("<galaxy><connections><clusters><cluster><connections><sectors><sector><connections><zones><zone/>" &
+                                                  "</zones></connections></sector></sectors></connections></cluster></clusters></connections></galaxy>", New xml_rules("galaxy"))(1)
+        Dim copy As xml_node = module_map.CloneGalaxy(universe, 0, False)
+        Assert.Empty(copy("connections.clusters.cluster.connections.sectors.sector.connections.zones.zone.connections.stations").Nodes)
+    End Sub
+
+    <Fact>
     Public Sub PlacesSectorsAndZoomsAndPans()
         Using panel As New MapPanel
             Dim page As New MapPage(panel)
