@@ -82,7 +82,8 @@ Partial Module module_map
 
                                         Dim params = GetAgentRankParams(node)
                                         exclInfo.IsGroupCaption = True
-                                        exclInfo.Caption = Languages.GetText(node("name")) & " (" & Languages.GetText(params(1)("name")) & ")"
+                                        exclInfo.Caption = Languages.GetText(node("name"))
+                                        If params(1) IsNot Nothing Then exclInfo.Caption &= " (" & Languages.GetText(params(1)("name")) & ")"
                                         exclInfo.CaptionColor = uiGetFactionColor(node("owner"), True)
                                         exclInfo.SvgParams = {params(2), exclInfo.CaptionColor}
                                         exclInfo.SignState = -1
