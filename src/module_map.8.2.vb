@@ -63,7 +63,8 @@ Partial Module module_map
                                         tooltip = New ToolTipInfoString
                                         Dim agentParams As Object() = GetAgentRankParams(agent)
                                         tooltip.IsGroupCaption = True
-                                        tooltip.Caption = Languages.GetText(CStr(agent("name"))) & " (" & Languages.GetText(agentParams(1)("name")) & ")"
+                                        tooltip.Caption = Languages.GetText(CStr(agent("name")))
+                                        If agentParams(1) IsNot Nothing Then tooltip.Caption &= " (" & Languages.GetText(agentParams(1)("name")) & ")"
                                         tooltip.CaptionColor = uiGetFactionColor(agent("owner"), True)
                                         tooltip.SvgParams = {agentParams(2), tooltip.CaptionColor}
                                         tooltip.SignState = -1
