@@ -220,7 +220,7 @@ Public Class page_EquipModsList : Inherits ui_Page_Template
 		'check searching
 		Dim r As Rectangle = ui_draw.uiGetRectangle(dx, dy, 1, ui_draw.uiSIZE_GROUP_HEIGHT)
 		If mItemForSearch IsNot Nothing AndAlso mItemForSearch.Id = equipMod("ware") Then
-			mItemForSearch.Position = dy
+			mItemForSearch.Position = dy + If(Scroll Is Nothing, 0, Scroll.Value)
 			mItemForSearch.Founded = True
 		End If
 
