@@ -196,7 +196,7 @@ Public Class page_EquipModsList
 
     ' Recorded before the visibility test, because the target row may lie off-screen.
     If mItemForSearch IsNot Nothing AndAlso mItemForSearch.Id = equipMod("ware") Then
-      mItemForSearch.Position = dy : mItemForSearch.Founded = True
+      mItemForSearch.Position = dy + If(Scroll Is Nothing, 0, Scroll.Value) : mItemForSearch.Founded = True
     End If
 
     If RectangleF.Intersect(g.VisibleClipBounds, bounds).IsEmpty = False Then
