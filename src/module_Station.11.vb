@@ -272,7 +272,7 @@ Partial Module module_Station
                         If station("trade.wares") Is Nothing Then
                             buyCount += 1
                             Exit For
-                        ElseIf station("trade.wares").Contains(primaryResource) Then
+                        ElseIf (" " & station("trade.wares") & " ").Contains(" " & primaryResource & " ") Then
                             buyCount += 1
                             Exit For
                         End If
