@@ -576,7 +576,7 @@ Partial Module module_Station
                                 End If
                             Next
 
-                            stationName = dominantGroup("factoryname")
+                            If dominantGroup IsNot Nothing Then stationName = dominantGroup("factoryname")
                         End If
                     End If
 
