@@ -93,6 +93,28 @@ Public Class ComplexTests
     End Sub
 
     <Fact>
+    Public Sub SavedComplexKeepsFractionsWhereTheDecimalSeparatorIsAComma()
+        Dim complex As xml_node = NewComplex(EnergyModule)
+        GetType(Form_Main).GetMethod("SetActiveComplex", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(StubGame.Window, {complex, False, Nothing, True})
+        module_complex.GetPlayerStations(complex)(1)("connections").Nodes(1)("hull") = 0.5
+        Dim file As String = Path.Combine(Path.GetTempPath(), "complex_tests_" & complex("key") & "." & module_complex.ComplexFileExtension)
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Try
+            ' Saved as "0.5" (the save thread's culture) and as "0,5", both opened in German.
+            For Each saveCulture As String In {"en-US", "de-DE"}
+                Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.GetCultureInfo(saveCulture)
+                Assert.Equal(main.OperationStatus.Successfully, module_complex.ComplexSave(complex, file))
+                Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.GetCultureInfo("de-DE")
+                Dim opened As xml_node = module_complex.ComplexLoad(main.OperationStatus.Undefined, file)
+                Assert.Equal(0.5, CDbl(module_complex.GetPlayerStations(opened)(1)("connections").Nodes(1)("hull")))
+            Next
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+            IO.File.Delete(file)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub BuildModulesAddButtonBuildsIntoTheSelectedStationOnly()
         Dim complex As xml_node = NewComplex(EnergyModule)
         GetType(Form_Main).GetMethod("SetActiveComplex", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(StubGame.Window, {complex, False, Nothing, True})
@@ -149,6 +171,27 @@ Public Class ComplexTests
         Assert.Equal(6000.0, CDbl(module_complex.ComplexBalance(complex, ui_draw.uiSortMethods.None, 3600)("energycells")("amount")))
         module_Station.StationAddConnection(module_complex.GetPlayerStations(complex)(1), EnergyModule)
         Assert.Equal(12000.0, CDbl(module_complex.ComplexBalance(complex, ui_draw.uiSortMethods.None, 3600)("energycells")("amount")))
+    End Sub
+
+    <Fact>
+    Public Sub ComplexBalanceCountsAUniverseStationOnceWhenItIsFirstCalculated()
+        ' A player station found in the universe, not yet calculated (as after an import).
+        Dim complex As xml_node = NewComplex(EnergyModule)
+        Dim station As xml_node = module_complex.GetPlayerStations(complex)(1)
+        complex("connections.stations").Nodes.Remove(station("key"))
+        station.RemoveSubNodes("calculator")
+        Dim parent As New xml_node("universe")
+        For Each level As String In {"cluster", "sector", "zone", "station"}
+            Dim connections As New xml_node("connections"), list As New xml_node(level & "s"), child As New xml_node(level)
+            If level = "station" Then child = station
+            parent.Nodes.Add(connections)
+            connections.Nodes.Add(list)
+            list.Nodes.Add(child)
+            If level = "cluster" Then complex.Nodes.Add(parent)
+            parent = child
+        Next
+        module_complex.SetComplexUpdate(complex)
+        Assert.Equal(6000.0, CDbl(complex("calculator.balance").Nodes("energycells")("amount")))
     End Sub
 
     <Fact>
