@@ -82,6 +82,15 @@ Public Class StationTests
     End Sub
 
     <Fact>
+    Public Sub CargosOfAStorageStationWhoseTradeElementListsNoWares()
+        ' As the savegame import reads a trade element without a wares attribute.
+        Dim station As xml_node = module_Station.GetNewStation()
+        module_Station.StationAddConnection(station, "storage_arg_m_solid_01_macro")
+        station.Nodes.Add(New xml_node("trade"))
+        Assert.Equal(10000.0, CDbl(module_Station.GetStationCargos(station)("capacity")))
+    End Sub
+
+    <Fact>
     Public Sub ExclamationFlagsPadAndToggleOneFlag()
         Dim station As New xml_node("station")
         station("owner") = "player"
