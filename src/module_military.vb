@@ -88,15 +88,15 @@ Module module_military
 			While index < main.Macros.Count
 
 				Dim macro2 As xml_node
-				' Blocks until a task finishes. ToArray keeps the list order, so the returned
-				' position also addresses the same task in the threads list.
-				Dim threadIndex As Integer = Task.WaitAny(threads.ToArray())
-				threads(threadIndex).Dispose()
-				threads.Remove(threads(threadIndex))
 				index += 1
 				macro2 = CType(main.Macros.Item(index), xml_node)
 
 				If macro2.Item("name") IsNot Nothing Then
+					' Blocks until a task finishes. ToArray keeps the list order, so the returned
+					' position also addresses the same task in the threads list.
+					Dim threadIndex As Integer = Task.WaitAny(threads.ToArray())
+					threads(threadIndex).Dispose()
+					threads.Remove(threads(threadIndex))
 					' Chooses a loader from the name prefix. weapon_, turret_ and spacesuit_gen_
 					' names go to load_Mines if they contain "_mine_" and to load_WeaponOrTurret
 					' otherwise. missile_ names go to load_Missile, and bomb_ names go to
