@@ -1878,11 +1878,11 @@ Module module_military
 			result &= ".hittable"
 		End If
 
-		' The loop skips turret, shield, missile, "medium" and any tag containing "hittable", and
-		' appends all other tags.
+		' The loop skips turret, shield, missile, the size found above ("medium" when none) and any
+		' tag containing "hittable", and appends all other tags.
 		For Each tag In tags
 
-			componentSize = "medium"
+			If componentSize Is Nothing Then componentSize = "medium"
 			If tag = "turret" Or tag = "shield" Then Continue For
 			If tag = "missile" Then Continue For
 			If tag = componentSize Then Continue For
