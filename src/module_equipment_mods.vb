@@ -282,7 +282,7 @@ Module module_equipment_mods
         Dim effect As xml_node = GetEquipmentModEffect(effectId)
 
         ' These flags come from the effect definition's attributes. Absolute prints the raw value
-        ' after a plus sign. Noncalc prints the value itself as a percent, signed by its own sign.
+        ' after its sign. Noncalc prints the value itself as a percent, signed by its own sign.
         Dim negative As Boolean = effect("negative")
         Dim absolute As Boolean = effect("absolute")
         Dim noncalc As Boolean = effect("noncalc")
@@ -291,8 +291,8 @@ Module module_equipment_mods
         Dim fcolor As Color = Color.Green
         If uiColors = False Then fcolor = Color.LimeGreen
 
-        'greater or equal 1
-        If value >= 1 Then
+        'greater than 1 (1 itself only for absolute and noncalc)
+        If value > 1 OrElse (value = 1 AndAlso (absolute OrElse noncalc)) Then
             If absolute Then
                 fvalue = "+" & value.ToString
             Else
@@ -327,7 +327,7 @@ Module module_equipment_mods
             'less 1
         ElseIf value < 1 Then
             If absolute Then
-                fvalue = "+" & value.ToString
+                fvalue = If(value < 0, "", "+") & value.ToString
             Else
                 If noncalc Then
                     If value < 0 Then
@@ -354,7 +354,7 @@ Module module_equipment_mods
                     If uiColors = False Then fcolor = Color.LimeGreen
                 End If
             End If
-            'not a number
+            'no change or not a number
         Else
             fcolor = Color.Black
             If uiColors = False Then fcolor = Color.WhiteSmoke
