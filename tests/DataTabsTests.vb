@@ -53,6 +53,19 @@ Public Class DataTabsTests
         End Function
     End Class
 
+    ''' <summary>The equipment mods list on a filter box, with its filter hook and its groups.</summary>
+    Private Class EquipModsList : Inherits page_EquipModsList
+        Public Sub New(filter As TextBox)
+            MyBase.New(Nothing, Nothing, filter)
+        End Sub
+        Public Sub SetFilter(mask As String)
+            Filtering(mask)
+        End Sub
+        Public Function Groups() As Collection
+            Return mGroups
+        End Function
+    End Class
+
     ''' <summary>The military list, with its filter hook and the ids it lists per group.</summary>
     Private Class MilitaryList : Inherits page_Military
         Public Sub New()
@@ -242,6 +255,17 @@ Public Class DataTabsTests
 
         list.SetFilter("")
         Assert.Contains(weapon, list.Listed())
+    End Sub
+
+    <Fact>
+    Public Sub EquipModsListDropsItsFilterWhenAModIsSelected()
+        Using box As New TextBox
+            Dim list As New EquipModsList(box)
+            list.SetFilter("no such modification")
+            list.SetSelection("mod_weapon_damage_01_mk1")
+            list.Update()
+            Assert.NotNull(list.Groups())
+        End Using
     End Sub
 
     <Fact>

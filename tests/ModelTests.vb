@@ -174,6 +174,12 @@ Public Class ModelTests
     End Sub
 
     <Fact>
+    Public Sub EquipmentModEffectShowsNoChangeAsZeroAndANegativeAmountWithOneSign()
+        Assert.Equal("0", module_equipment_mods.GetEquipmentModEffectParams("damage", 1)(0))
+        Assert.Equal("-2", module_equipment_mods.GetEquipmentModEffectParams("missilecapacity", -2)(0))
+    End Sub
+
+    <Fact>
     Public Sub TerraformingListSortsProjectsAndDropsTheGroupsTheMaskEmpties()
         AssertSortsByNameOrId(Function() module_terraforming.GetTerraformingList(Nothing, Nothing))
 
