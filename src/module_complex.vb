@@ -855,7 +855,7 @@ Module module_complex
                 ' marked virtual and parented to the station.
                 universe.Name = "universe"
                 universe("complex") = complex("key")
-                complex.Nodes.Add(universe, "universe", complex.Nodes.Count)
+                complex.Nodes.Add(universe, "universe", , complex.Nodes.Count)
 
                 ' Get & Update all Player Stations of this Complex 
                 For Each station As xml_node In complex("connections.stations").Nodes
