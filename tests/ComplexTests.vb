@@ -33,12 +33,15 @@ Public Class ComplexTests
 
     ''' <summary>The properties tab; its filter box renames the shown station or complex.</summary>
     Private Class ComplexProperties : Inherits page_ComplexProperies
-        Public Sub New()
-            MyBase.New(Nothing, Nothing, Nothing)
+        Public Sub New(Optional panel As Panel = Nothing)
+            MyBase.New(panel, Nothing, Nothing)
         End Sub
         Public Sub Rename(name As String)
             Filtering(name)
         End Sub
+        Public Function HasGroup(id As String) As Boolean
+            Return mGroups.Contains(id)
+        End Function
     End Class
 
     ''' <summary>
@@ -273,6 +276,19 @@ Public Class ComplexTests
         page.Rename("Gamma")
         Assert.Equal("Gamma", CStr(station("name")))
         Assert.Same(station, renamed)
+    End Sub
+
+    <Fact>
+    Public Sub PropertiesTabDrawsABuildStorageNotFoundInTheUniverse()
+        ' The station names a build storage, but no universe holds it, so its analysis has no name.
+        Dim station As xml_node = module_complex.GetPlayerStations(NewComplex(EnergyModule))(1)
+        station.Nodes.Add(New xml_node("buildstorage"))
+        Using panel As New Panel With {.Width = 400, .Height = 600}
+            Dim page As New ComplexProperties(panel)
+            page.Item = station
+            ' The group's rows follow its caption.
+            Assert.True(page.HasGroup("buildstorage_storage"))
+        End Using
     End Sub
 
     <Fact>
