@@ -293,12 +293,10 @@ Partial Public Class page_ComplexList
         columns = Nothing
 
         rcLocation = uiGetRectangle(dx, dy, g.VisibleClipBounds.Width - dx - 5, uiSIZE_GROUP_HEIGHT)
+        ' Returning here leaves dy unchanged and skips the build storage row. It returns when there
+        ' is no station, or when there is no account node and account.own is not 1.
+        If station Is Nothing OrElse (station("account") Is Nothing AndAlso Not station("account.own") = 1) Then Return
         If Not RectangleF.Intersect(g.VisibleClipBounds, rcLocation).IsEmpty Then
-
-            ' This check runs only when the row is visible. Returning here leaves dy unchanged and
-            ' skips the build storage row. It returns when there is no station, or when there is
-            ' no account node and account.own is not 1.
-            If station Is Nothing OrElse (station("account") Is Nothing AndAlso Not station("account.own") = 1) Then Return
 
             title = Languages.GetText("{1001,9437}")
             Dim state As uiSTYLES_STATE_ICON = uiSTYLES_STATE_ICON.NONE
