@@ -357,8 +357,8 @@ Partial Public Class page_ComplexProperies
       Dim backColor As Color = mBackColor
       If Me.mNextItemIsOdd = False Then backColor = mEvenBackColor
       Dim uiColor As Color = Color.Gray
-      If CInt(balanceTotalPrice) = balanceTotalPrice Then
-        groupColumn1.Text = Format$(CInt(Math.Abs(balanceTotalPrice)), "### ### ##0").Trim
+      If CLng(balanceTotalPrice) = balanceTotalPrice Then
+        groupColumn1.Text = Format$(Math.Abs(balanceTotalPrice), "### ### ##0").Trim
       Else
         groupColumn1.Text = Format$(Math.Round(Math.Abs(balanceTotalPrice), 1), "### ### ##0.0").Trim
       End If
