@@ -97,9 +97,13 @@ Partial Public Class page_ComplexProperies
         Dim tWareList As New SortedList(Of String, xml_node)
         For Each tWare As xml_node In tWares.Nodes
             ' Wares are keyed by their localized name, so the rows come out in alphabetical order
-            ' for the current language. Two cargo entries whose wares share a localized name would
-            ' make Add throw.
-            tWareList.Add(Languages.GetText(Wares(tWare("ware"))("name")), tWare)
+            ' for the current language. A name already in the list gets trailing spaces until it
+            ' is free.
+            Dim tKey As String = Languages.GetText(Wares(tWare("ware"))("name"))
+            Do While tWareList.ContainsKey(tKey)
+                tKey &= " "
+            Loop
+            tWareList.Add(tKey, tWare)
         Next
 
         ' The values are copied out in key order, so the loop below only needs the nodes.
