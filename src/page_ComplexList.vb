@@ -234,11 +234,11 @@ Partial Public Class page_ComplexList
         Dim btns() As String = Nothing
 
         ' The search target's Position is taken from dy, which already includes the padding and
-        ' minus the scroll value, so it is relative to the current view; it is recorded even when
+        ' minus the scroll value, so the scroll value is added back; it is recorded even when
         ' the header is off-screen.
         If Me.mItemForSearch IsNot Nothing AndAlso Me.mItemForSearch.Id = complex("key") Then
             Me.mItemForSearch.Founded = True
-            Me.mItemForSearch.Position = dy
+            Me.mItemForSearch.Position = dy + If(Me.Scroll Is Nothing, 0, Me.Scroll.Value)
         End If
 
         'draw the visible group rect and icons
