@@ -192,7 +192,7 @@ Partial Public Class page_ComplexList : Inherits ui_Page_Template
         ' is off-screen.
         If (mItemForSearch IsNot Nothing AndAlso mItemForSearch.Id = complex.Item("key")) Then
             mItemForSearch.Founded = True
-            mItemForSearch.Position = dy
+            mItemForSearch.Position = dy + If(Scroll Is Nothing, 0, Scroll.Value)
         End If
 
         ' Only visible captions are drawn and made clickable. Hidden ones still advance dy, which
