@@ -36,7 +36,7 @@ Partial Public Class page_ComplexList
         If mItemForSearch IsNot Nothing Then
             If mItemForSearch.Id = station("key") Then
                 mItemForSearch.Founded = True
-                mItemForSearch.Position = dy
+                mItemForSearch.Position = dy + If(Scroll Is Nothing, 0, Scroll.Value)
             End If
         End If
 
