@@ -152,13 +152,16 @@ Public Class page_ShipComparison : Inherits ui_Page_Template
             Me.InitTrackedItems()
             Dim myBuffer As BufferedGraphics
             Dim myGraphics As Graphics
+            Dim myContainerGraphics As Graphics = Nothing
             ' When the buffer cannot be allocated, the paint is abandoned without drawing, and the
             ' scroll range is not updated either.
             Try
+                myContainerGraphics = Me.Container.CreateGraphics
                 myBuffer = BufferedGraphicsManager.Current.Allocate(
-                           Me.Container.CreateGraphics, Me.Container.DisplayRectangle)
+                           myContainerGraphics, Me.Container.DisplayRectangle)
                 myGraphics = myBuffer.Graphics
             Catch ex As Exception
+                If myContainerGraphics IsNot Nothing Then myContainerGraphics.Dispose()
                 Return
             End Try
 
@@ -204,10 +207,11 @@ Public Class page_ShipComparison : Inherits ui_Page_Template
             End If
 
             ' Disposal comes after Render so the buffer is still valid while it is copied.
-            myBuffer.Render(Me.Container.CreateGraphics())
+            myBuffer.Render(myContainerGraphics)
             mPenLine.Dispose()
             myGraphics.Dispose()
             myBuffer.Dispose()
+            myContainerGraphics.Dispose()
             ' pY is the bottom of the content relative to the scrolled top. UpdateScroll is
             ' skipped while mEventEnabled is False.
             If Me.mEventEnabled Then UpdateScroll(vScrollValue, pY)
