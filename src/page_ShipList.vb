@@ -87,14 +87,17 @@ Public Class page_ShipList : Inherits ui_Page_Template
 
         Dim lMemoryBuffer As BufferedGraphics
         Dim lMemoryGraphics As Graphics
+        Dim lContainerGraphics As Graphics = Nothing
         Dim lPenBorder As Pen
 
         Try
             ' If the buffer cannot be allocated, the frame is skipped while the tracked items stay
             ' empty.
-            lMemoryBuffer = BufferedGraphicsManager.Current.Allocate(Container.CreateGraphics, Container.DisplayRectangle)
+            lContainerGraphics = Container.CreateGraphics
+            lMemoryBuffer = BufferedGraphicsManager.Current.Allocate(lContainerGraphics, Container.DisplayRectangle)
             lMemoryGraphics = lMemoryBuffer.Graphics
         Catch ex As Exception
+            If lContainerGraphics IsNot Nothing Then lContainerGraphics.Dispose()
             Return
         End Try
 
@@ -116,11 +119,12 @@ Public Class page_ShipList : Inherits ui_Page_Template
             Next
         End If
 
-        lMemoryBuffer.Render(Container.CreateGraphics)
+        lMemoryBuffer.Render(lContainerGraphics)
 
         lPenBorder.Dispose()
         lMemoryGraphics.Dispose()
         lMemoryBuffer.Dispose()
+        lContainerGraphics.Dispose()
 
         If Not mEventEnabled Then Return
         UpdateScroll(lScrollPosition, dy)
