@@ -158,12 +158,15 @@ Partial Public Class page_ShipProperties
 		Dim buff As BufferedGraphicsContext
 		Dim buffGraph As BufferedGraphics
 		Dim g As Graphics
+		Dim containerGraph As Graphics = Nothing
 		' If the buffer cannot be allocated, the frame is simply skipped.
 		Try
 			buff = BufferedGraphicsManager.Current
-			buffGraph = buff.Allocate(Me.Container.CreateGraphics, Me.Container.DisplayRectangle)
+			containerGraph = Me.Container.CreateGraphics
+			buffGraph = buff.Allocate(containerGraph, Me.Container.DisplayRectangle)
 			g = buffGraph.Graphics
 		Catch ex As Exception
+			If containerGraph IsNot Nothing Then containerGraph.Dispose()
 			Exit Sub
 		End Try
 
@@ -176,13 +179,14 @@ Partial Public Class page_ShipProperties
 		End If
 
 		'Draw screen
-		buffGraph.Render(Me.Container.CreateGraphics())
+		buffGraph.Render(containerGraph)
 
 		pnt.Dispose()
 
 		g.Dispose()
 
 		buffGraph.Dispose()
+		containerGraph.Dispose()
 
 		'---update scroll
 		If mEventEnabled Then
