@@ -89,12 +89,15 @@ Public Class page_StationExpanding
         Dim bufferContext As BufferedGraphicsContext = BufferedGraphicsManager.Current
         Dim bufferLayer As BufferedGraphics
         Dim g As Graphics
+        Dim containerGraphics As Graphics = Nothing
         ' If the buffer cannot be allocated, the paint is abandoned and the scroll range is left
         ' as it was.
         Try
-            bufferLayer = bufferContext.Allocate(Container.CreateGraphics, Container.DisplayRectangle)
+            containerGraphics = Container.CreateGraphics
+            bufferLayer = bufferContext.Allocate(containerGraphics, Container.DisplayRectangle)
             g = bufferLayer.Graphics
         Catch e As Exception
+            If containerGraphics IsNot Nothing Then containerGraphics.Dispose()
             Exit Sub
         End Try
         g.Clear(mBackColor)
@@ -107,9 +110,10 @@ Public Class page_StationExpanding
                 If uiGroup.Id = "storages" Then Call Paint_Storages(g, dx, dy, uiGroup)
             Next
         End If
-        bufferLayer.Render(Container.CreateGraphics)
+        bufferLayer.Render(containerGraphics)
         g.Dispose()
         bufferLayer.Dispose()
+        containerGraphics.Dispose()
         ' The scroll range is updated only while events are enabled; the final dy is the bottom of
         ' the drawn content.
         If mEventEnabled = False Then Exit Sub
