@@ -46,12 +46,15 @@ Partial Class page_TerraformingList
     InitTrackedItems()
     Dim bufgraphics As BufferedGraphics
     Dim g As Graphics
+    Dim containergraphics As Graphics = Nothing
     Try
       ' Drawing goes into a buffer the size of the display rectangle, which Render then copies to
       ' the panel in one step.
-      bufgraphics = BufferedGraphicsManager.Current.Allocate(Container.CreateGraphics, Container.DisplayRectangle)
+      containergraphics = Container.CreateGraphics
+      bufgraphics = BufferedGraphicsManager.Current.Allocate(containergraphics, Container.DisplayRectangle)
       g = bufgraphics.Graphics
     Catch ex As Exception
+      If containergraphics IsNot Nothing Then containergraphics.Dispose()
       ' inactive mdi window can throw a "NullReferenceException" and others
       Exit Sub
     End Try
@@ -70,10 +73,11 @@ Partial Class page_TerraformingList
         End If
       Next
     End If
-    bufgraphics.Render(Container.CreateGraphics())
+    bufgraphics.Render(containergraphics)
     p.Dispose()
     g.Dispose()
     bufgraphics.Dispose()
+    containergraphics.Dispose()
     If mEventEnabled Then
       ' Receives the offset after the last row, which shows how far the content extends.
       UpdateScroll(_scroll_value, _pageoffset)
