@@ -77,12 +77,15 @@ Public Class page_TerraformingProperties
 
     Dim buffer As BufferedGraphics
     Dim g As Graphics
+    Dim containerGraphics As Graphics = Nothing
     Try
       ' Drawing goes to an off-screen buffer and is copied with one Render; if allocation fails,
       ' the frame is skipped.
-      buffer = System.Drawing.BufferedGraphicsManager.Current.Allocate(Container.CreateGraphics, Container.DisplayRectangle)
+      containerGraphics = Container.CreateGraphics
+      buffer = System.Drawing.BufferedGraphicsManager.Current.Allocate(containerGraphics, Container.DisplayRectangle)
       g = buffer.Graphics
     Catch ex As Exception
+      If containerGraphics IsNot Nothing Then containerGraphics.Dispose()
       Exit Sub
     End Try
     Dim myGrayPen As New Pen(Color.LightGray, 1)
@@ -93,10 +96,11 @@ Public Class page_TerraformingProperties
     ' stays local to it.
     If mProject IsNot Nothing Then Paint_Project(g, iVirualDx, iVirualDy, mProject)
 
-    buffer.Render(Container.CreateGraphics)
+    buffer.Render(containerGraphics)
     myGrayPen.Dispose()
     g.Dispose()
     buffer.Dispose()
+    containerGraphics.Dispose()
 
     ' dy has been advanced past every row, drawn or not, so it marks the bottom of the content;
     ' UpdateScroll gets it together with the offset used for this pass. This is skipped while
