@@ -120,6 +120,7 @@ Public Class page_WareList
         Dim y As Integer = Me.Container.Padding.Left
         Dim g As Graphics
         Dim gBuffer As BufferedGraphics
+        Dim gScreen As Graphics = Nothing
         Dim gridPen As Pen
 
         ' --- cancel items and groups to find
@@ -129,9 +130,11 @@ Public Class page_WareList
         Try
             ' If the buffer cannot be allocated, this frame is skipped entirely and the scroll bar
             ' is not updated.
-            gBuffer = BufferedGraphicsManager.Current.Allocate(Me.Container.CreateGraphics, Me.Container.DisplayRectangle)
+            gScreen = Me.Container.CreateGraphics
+            gBuffer = BufferedGraphicsManager.Current.Allocate(gScreen, Me.Container.DisplayRectangle)
             g = gBuffer.Graphics
         Catch ex As Exception
+            If gScreen IsNot Nothing Then gScreen.Dispose()
             Return
         End Try
 
@@ -154,12 +157,13 @@ Public Class page_WareList
         End If
 
         ' --- render the result on screen
-        gBuffer.Render(Me.Container.CreateGraphics)
+        gBuffer.Render(gScreen)
 
         ' --- release pen and graphics
         gridPen.Dispose()
         g.Dispose()
         gBuffer.Dispose()
+        gScreen.Dispose()
 
         ' The scroll range is recalculated only while events are enabled.
         If Me.mEventEnabled = True Then
