@@ -164,13 +164,16 @@ Public Class page_WareProperties : Inherits ui_Page_Template
                 ' drawn rows never appear on screen.
                 Dim _backbuffer As BufferedGraphics
                 Dim _g As Graphics
+                Dim _screen As Graphics = Nothing
                 Try
                     ' Any failure while allocating the buffer leaves the method before anything is
                     ' drawn and before UpdateScroll, so the previous image and scroll range stay
                     ' as they were.
-                    _backbuffer = BufferedGraphicsManager.Current.Allocate(Me.Container.CreateGraphics(), Me.Container.DisplayRectangle)
+                    _screen = Me.Container.CreateGraphics()
+                    _backbuffer = BufferedGraphicsManager.Current.Allocate(_screen, Me.Container.DisplayRectangle)
                     _g = _backbuffer.Graphics
                 Catch ex As Exception
+                    If _screen IsNot Nothing Then _screen.Dispose()
                     Exit Sub
                 End Try
 
@@ -181,13 +184,14 @@ Public Class page_WareProperties : Inherits ui_Page_Template
                 If mWare IsNot Nothing Then Paint_Ware(_g, _dx, _dy, mWare)
 
                 'Draw content
-                _backbuffer.Render(Me.Container.CreateGraphics())
+                _backbuffer.Render(_screen)
 
                 'Dispose used variable 
                 _penGrey.Dispose()
                 ' The Graphics is released before its buffer, which owns it.
                 _g.Dispose()
                 _backbuffer.Dispose()
+                _screen.Dispose()
 
                 'Set scrollbar
                 If mEventEnabled Then UpdateScroll(_scroll, _dy)
