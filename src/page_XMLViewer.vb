@@ -66,12 +66,17 @@ Public Class page_XMLViewer
         InitTrackedItems()
         Dim bufferedGraphics As BufferedGraphics
         Dim g As Graphics
+        Dim containerGraphics As Graphics = Nothing
         Try
             ' If the buffer cannot be allocated, nothing is drawn and the scroll ranges stay as
             ' they were.
-            bufferedGraphics = BufferedGraphicsManager.Current.Allocate(Container.CreateGraphics, Container.DisplayRectangle)
+            containerGraphics = Container.CreateGraphics
+            bufferedGraphics = BufferedGraphicsManager.Current.Allocate(containerGraphics, Container.DisplayRectangle)
             g = bufferedGraphics.Graphics
-        Catch ex As Exception : Return : End Try
+        Catch ex As Exception
+            If containerGraphics IsNot Nothing Then containerGraphics.Dispose()
+            Return
+        End Try
         Dim p As Pen = New Pen(Color.LightGray, 1)
         'Clear
         mMaxDX = 0
@@ -80,9 +85,9 @@ Public Class page_XMLViewer
         If mItem IsNot Nothing Then
             Paint_Node(g, dx, dy, Me.Item)
         End If
-        bufferedGraphics.Render(Container.CreateGraphics)
+        bufferedGraphics.Render(containerGraphics)
         Dim w As Integer = g.VisibleClipBounds.Width
-        p.Dispose() : g.Dispose() : bufferedGraphics.Dispose()
+        p.Dispose() : g.Dispose() : bufferedGraphics.Dispose() : containerGraphics.Dispose()
         ' For example, a widest row of 900, a visible width of 600, left padding of 4 and a cell
         ' height of 20 give a maximum of 324.
         Dim MaxDX = mMaxDX - w + Container.Padding.Left + uiSIZE_CELL_HEIGHT
