@@ -222,13 +222,16 @@ Public Class ui_dlc_panel
         If Not Container Is Nothing Then
             Dim buffer As System.Drawing.BufferedGraphics
             Dim g As Graphics
+            Dim containerGraphics As Graphics = Nothing
             Dim showToolTip As Boolean = False
 
             'create grafix
             Try
-                buffer = BufferedGraphicsManager.Current.Allocate(Container.CreateGraphics(), Container.DisplayRectangle)
+                containerGraphics = Container.CreateGraphics()
+                buffer = BufferedGraphicsManager.Current.Allocate(containerGraphics, Container.DisplayRectangle)
                 g = buffer.Graphics
             Catch ex As Exception
+                If Not containerGraphics Is Nothing Then containerGraphics.Dispose()
                 Exit Sub
             End Try
 
@@ -368,9 +371,10 @@ Public Class ui_dlc_panel
             End If
 
             'render
-            buffer.Render(Container.CreateGraphics())
+            buffer.Render(containerGraphics)
             buffer.Dispose()
             g.Dispose()
+            containerGraphics.Dispose()
 
             'enable events
             mEventEnabled = True
