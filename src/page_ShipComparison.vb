@@ -175,6 +175,7 @@ Public Class page_ShipComparison
 
         Dim buffer As BufferedGraphics
         Dim g As Graphics
+        Dim containerGraphics As Graphics = Nothing
         Dim p As Pen
 
         ' Without a container there is nothing to draw on, and the scroll range is left as it was.
@@ -198,10 +199,12 @@ Public Class page_ShipComparison
 
             ' The allocation is wrapped so that any failure ends the repaint quietly. The panel
             ' then keeps its previous image, and the scroll range is not updated.
-            buffer = BufferedGraphicsManager.Current.Allocate(Container.CreateGraphics, Container.DisplayRectangle)
+            containerGraphics = Container.CreateGraphics
+            buffer = BufferedGraphicsManager.Current.Allocate(containerGraphics, Container.DisplayRectangle)
             g = buffer.Graphics
 
         Catch ex As Exception
+            If Not containerGraphics Is Nothing Then containerGraphics.Dispose()
             Exit Sub
         End Try
 
@@ -256,11 +259,12 @@ Public Class page_ShipComparison
 
         ' The finished frame replaces the visible area in one copy, so the sections are never seen
         ' half drawn.
-        buffer.Render(Container.CreateGraphics)
+        buffer.Render(containerGraphics)
 
         p.Dispose()
         g.Dispose()
         buffer.Dispose()
+        containerGraphics.Dispose()
 
 
         ' At this point dy is the laid-out height minus the scroll offset. For example, with an
