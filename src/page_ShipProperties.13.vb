@@ -154,13 +154,16 @@ Public Class page_ShipProperties
         'Initialize the drawing
         Dim bg As BufferedGraphics
         Dim g As Graphics
+        Dim containerGraphics As Graphics = Nothing
 
         Try
 
-            bg = BufferedGraphicsManager.Current.Allocate(Container.CreateGraphics, Container.DisplayRectangle)
+            containerGraphics = Container.CreateGraphics
+            bg = BufferedGraphicsManager.Current.Allocate(containerGraphics, Container.DisplayRectangle)
             g = bg.Graphics
 
         Catch ex As Exception
+            If containerGraphics IsNot Nothing Then containerGraphics.Dispose()
             ' If the buffer cannot be allocated, the paint is skipped without drawing anything.
             Exit Sub
         End Try
@@ -179,11 +182,12 @@ Public Class page_ShipProperties
         End If
 
         'Render and dispose the graphics object
-        bg.Render(Container.CreateGraphics)
+        bg.Render(containerGraphics)
 
         penLine.Dispose()
         g.Dispose()
         bg.Dispose()
+        containerGraphics.Dispose()
 
         'Set the scroll bar
         If mEventEnabled Then UpdateScroll(scrollY, scrollDY)
