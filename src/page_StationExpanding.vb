@@ -117,10 +117,13 @@ Public Class page_StationExpanding
 
                 Dim graphicsManager As BufferedGraphicsContext = BufferedGraphicsManager.Current
                 Dim buffer As BufferedGraphics
+                Dim containerGraphics As Graphics = Nothing
 
                 Try
-                    buffer = graphicsManager.Allocate(Me.Container.CreateGraphics(), Me.Container.DisplayRectangle)
+                    containerGraphics = Me.Container.CreateGraphics()
+                    buffer = graphicsManager.Allocate(containerGraphics, Me.Container.DisplayRectangle)
                 Catch ex As Exception
+                    If containerGraphics IsNot Nothing Then containerGraphics.Dispose()
                     ' If the buffer cannot be allocated, this paint is abandoned and the scroll
                     ' bar is not updated.
                     Exit Sub
@@ -141,9 +144,10 @@ Public Class page_StationExpanding
                     Next
                 End If
 
-                buffer.Render(Me.Container.CreateGraphics())
+                buffer.Render(containerGraphics)
                 g.Dispose()
                 buffer.Dispose()
+                containerGraphics.Dispose()
 
                 If mEventEnabled = False Then Exit Sub
                 ' After the loop, dy minus the starting offset is the total content height, which
