@@ -129,12 +129,15 @@ Public Class page_TerraformingProperties
         ' get drawing canvas
         Dim mDrawingCanvas As BufferedGraphics
         Dim mDrawingGraphic As Graphics
+        Dim mContainerGraphic As Graphics = Nothing
         Try
             ' The buffer covers the panel's DisplayRectangle, and that area becomes
             ' g.VisibleClipBounds for every visibility test in the section methods.
-            mDrawingCanvas = BufferedGraphicsManager.Current.Allocate(Me.Container.CreateGraphics, Me.Container.DisplayRectangle)
+            mContainerGraphic = Me.Container.CreateGraphics
+            mDrawingCanvas = BufferedGraphicsManager.Current.Allocate(mContainerGraphic, Me.Container.DisplayRectangle)
             mDrawingGraphic = mDrawingCanvas.Graphics
         Catch ex As Exception
+            If mContainerGraphic IsNot Nothing Then mContainerGraphic.Dispose()
             'error: most likely the app is closing or switching to another page
             Exit Sub
         End Try
@@ -153,13 +156,14 @@ Public Class page_TerraformingProperties
 
 
         ' finish paint cooy to buffer render to page
-        mDrawingCanvas.Render(Me.Container.CreateGraphics)
+        mDrawingCanvas.Render(mContainerGraphic)
 
         ' free resources    
         mGridPen.Dispose()
         ' The Graphics belongs to the buffered canvas, so it is disposed before the canvas itself.
         mDrawingGraphic.Dispose()
         mDrawingCanvas.Dispose()
+        mContainerGraphic.Dispose()
 
         ' UpdateScroll gets the offset used for this frame together with the final content bottom.
         ' It is skipped while mEventEnabled is False.
