@@ -111,6 +111,7 @@ Public Class page_WareProperties
             ' Get Buffered Graphics
             Dim bufferedGraphics As BufferedGraphics
             Dim g As Graphics
+            Dim containerGraphics As Graphics = Nothing
             ' Allocate throws when the display rectangle has zero width or height, for example
             ' when the panel is minimized. InitTrackedItems has already run by then, so the page
             ' has no hit targets until the next paint succeeds.
@@ -118,10 +119,12 @@ Public Class page_WareProperties
 
                 ' All drawing goes to a memory buffer the size of the display rectangle and is
                 ' copied to the screen in one Render call.
-                bufferedGraphics = BufferedGraphicsManager.Current.Allocate(Container.CreateGraphics, CType(Container, ScrollableControl).DisplayRectangle)
+                containerGraphics = Container.CreateGraphics
+                bufferedGraphics = BufferedGraphicsManager.Current.Allocate(containerGraphics, CType(Container, ScrollableControl).DisplayRectangle)
                 g = bufferedGraphics.Graphics
 
             Catch ex As System.Exception
+                If containerGraphics IsNot Nothing Then containerGraphics.Dispose()
                 ' System.ArgumentException: 'width' and 'height' must be greater than zero
                 Exit Sub
             End Try
@@ -143,7 +146,7 @@ Public Class page_WareProperties
 
 
             ' Render
-            bufferedGraphics.Render(Container.CreateGraphics)
+            bufferedGraphics.Render(containerGraphics)
 
 
             ' Clean ressources
@@ -153,6 +156,7 @@ Public Class page_WareProperties
             ' Clean graphical ressources
             g.Dispose()
             bufferedGraphics.Dispose()
+            containerGraphics.Dispose()
 
             ' Display Scrollbar acording panel size
             If mEventEnabled Then UpdateScroll(scroll_value, dy)
