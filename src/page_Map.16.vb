@@ -68,13 +68,7 @@ Partial Public Class page_Map
                             If subo("code") IsNot Nothing AndAlso subo("code").Length > 0 Then
                                 itxt = itxt & " (" & subo("code") & ")"
                             End If
-                            Dim subKey As String = itxt
-                            Dim n As Integer = 1
-                            While subos.ContainsKey(subKey)
-                                n += 1
-                                subKey = itxt & "_" & n
-                            End While
-                            subos.Add(subKey, subo)
+                            subos.Add(UniqueKey(subos, itxt), subo)
                         Next
 
                         ' Paint_Ship sets this to True when the last ship it drew was a group,
@@ -142,13 +136,7 @@ Partial Public Class page_Map
                 If docked_ship("code") IsNot Nothing AndAlso docked_ship("code").Length > 0 Then
                     itxt = itxt & " (" & docked_ship("code") & ")"
                 End If
-                Dim dockKey As String = itxt
-                Dim n As Integer = 1
-                While dockeds.ContainsKey(dockKey)
-                    n += 1
-                    dockKey = itxt & "_" & n
-                End While
-                dockeds.Add(dockKey, docked_ship)
+                dockeds.Add(UniqueKey(dockeds, itxt), docked_ship)
             Next
 
             Dim separated As Boolean = False
@@ -379,6 +367,20 @@ Partial Public Class page_Map
 
         dy = dy + ui_draw.uiSIZE_CELL_HEIGHT
     End Sub
+
+    ''' <summary>
+    ''' The text itself as a sort key, or the text with "_2", "_3" and so on when the list already
+    ''' holds it, so ships of the same name and code are all drawn.
+    ''' </summary>
+    Private Shared Function UniqueKey(list As SortedList(Of String, xml_node), text As String) As String
+        Dim key As String = text
+        Dim n As Integer = 1
+        While list.ContainsKey(key)
+            n += 1
+            key = text & "_" & n
+        End While
+        Return key
+    End Function
 
     ''' <summary>
     ''' Draws a group header: a clickable collapser, an optional icon, optional right-aligned info
