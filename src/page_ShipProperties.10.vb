@@ -325,7 +325,7 @@ Partial Public Class page_ShipProperties
                     Dim sShield As String = mShipEquipment("shields").Nodes(1).Name
 
                     For Each np As xml_node In mShip("connections").Nodes
-                        If np("tags").Contains("shield") And np("tags").Contains(sShield) Then
+                        If np("tags") IsNot Nothing AndAlso (np("tags").Contains("shield") And np("tags").Contains(sShield)) Then
                             ' Only empty connections are filled, and a connection that already
                             ' holds a child keeps it. The chosen shield is added as a "macro"
                             ' child whose "ref" is the shield's name.
@@ -345,7 +345,7 @@ Partial Public Class page_ShipProperties
                     Dim sEngine As String = mShipEquipment("engines").Nodes(1).Name
 
                     For Each np As xml_node In mShip("connections").Nodes
-                        If np("tags").Contains("engine") And np("tags").Contains(sEngine) Then
+                        If np("tags") IsNot Nothing AndAlso (np("tags").Contains("engine") And np("tags").Contains(sEngine)) Then
                             If np.Nodes.Count = 0 Then
                                 Dim findEngine = GetBestEngine(sEngine, np("tags"), sShipMakerRace)
                                 If findEngine IsNot Nothing Then
