@@ -66,6 +66,8 @@ Partial Public Class page_ShipProperties
                     ElseIf module_ship.ShipResources("thrusters.special").Nodes.Contains(node.Nodes(1)("ref")) Then
                         optionalThruster = module_ship.ShipResources("thrusters.special").Nodes(node.Nodes(1)("ref"))
                         thruster = optionalThruster
+                    Else
+                        optionalThruster = GetEmptyItem("thruster")
                     End If
                 Else
                     ' An empty connection still gets a named item from GetEmptyItem, so the row
