@@ -178,6 +178,7 @@ Partial Public Class page_ShipProperties
         ' The ammunition row comes before the modification rows. mods then receives the last
         ' modification node, or Nothing, and that result feeds the damage calculation.
         Paint_Ship_Military_Missile(g, dx, dy, item, selectorRect, modifierSelectorRect)
+        shieldCapacityModifier = 1
         mods = Paint_Ship_military_Modifications(g, dx, dy, item, selectorRect, modifierSelectorRect)
 
         Dim lineColorLG As New Pen(Color.LightGray, 1)
@@ -228,6 +229,8 @@ Partial Public Class page_ShipProperties
                 Dim m As xml_node = GetMacro(item("macro"))
                 If m IsNot Nothing Then
                     shieldCapacity = m("properties.recharge.max") * item("exist")
+                Else
+                    shieldCapacity = 0
                 End If
                 ' The value shown is the capacity scaled by the last modifier read, with the
                 ' shield unit label.
@@ -242,8 +245,8 @@ Partial Public Class page_ShipProperties
                 g.DrawLine(lineColorLG, CInt(dx), CInt(dy - 2), g.VisibleClipBounds.Width - 5, CInt(dy - 2))
                 dy += 1
             End If
-            lineColorLG.Dispose()
         End If
+        lineColorLG.Dispose()
 
     End Sub
 
