@@ -79,7 +79,7 @@ Partial Public Class page_ShipProperties
                     ' named by the ship's first equipment entry is tried.
                     Dim src_part_node As Object = module_ship.ShipResources(nodeName & "." & path)
 
-                    If Not src_part_node.nodes.contains(part_name) Then
+                    If src_part_node Is Nothing OrElse Not src_part_node.nodes.contains(part_name) Then
                         path = mShipEquipment.Item(nodeName).Nodes(1).Name
                         src_part_node = module_ship.ShipResources(nodeName & "." & path)
                     End If
@@ -117,9 +117,11 @@ Partial Public Class page_ShipProperties
 
                     ' Thrusters use the opposite order from engines: the equipment group is
                     ' searched first, then the ".special" group.
-                    path = mShipEquipment.Item(nodeName).Nodes(1).Name
-
-                    Dim src_node As Object = module_ship.ShipResources(nodeName & "." & path)
+                    Dim src_node As Object = Nothing
+                    If mShipEquipment.Item(nodeName) IsNot Nothing AndAlso mShipEquipment.Item(nodeName).Nodes.Count > 0 Then
+                        path = mShipEquipment.Item(nodeName).Nodes(1).Name
+                        src_node = module_ship.ShipResources(nodeName & "." & path)
+                    End If
 
                     If src_node IsNot Nothing AndAlso src_node.nodes.contains(name) Then
                         part = src_node.nodes(name)
@@ -153,7 +155,7 @@ Partial Public Class page_ShipProperties
             Case "shields"
                 ' Shields have no special-loadout branch; they always use the remembered-or-first
                 ' rule.
-                If mShipEquipment.Item(nodeName) IsNot Nothing Then
+                If mShipEquipment.Item(nodeName) IsNot Nothing AndAlso mShipEquipment.Item(nodeName).Nodes.Count > 0 Then
                     path = mShipEquipment.Item(nodeName).Nodes(1).Name
                     If module_ship.ShipResources(nodeName & "." & path) Is Nothing Then
                         Return Nothing
