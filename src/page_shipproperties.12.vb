@@ -92,7 +92,7 @@ Partial Public Class page_ShipProperties
                     ' e.g. "3_5_turret_a", so every ungrouped item becomes its own group.
                     Dim n As String = xSize & "_" & g
                     If g Is Nothing Then g = xNode("name") : n = xSize & "_" & t & "_" & g
-                    If g.Contains("group11") Then System.Diagnostics.Debugger.Break()
+                    If System.Diagnostics.Debugger.IsAttached AndAlso g.Contains("group11") Then System.Diagnostics.Debugger.Break()
 
                     'Look for the group within the collection, adding it if it does not exist.
                     Dim xGroup As xml_node = Nothing
@@ -337,6 +337,9 @@ Partial Public Class page_ShipProperties
                             xWeapon_Group.Nodes.Add(nw, nw("name"), x_sr)
                             x_sr += 1
                             x_ss += 1
+                        ElseIf x_sr < 1 Then
+                            xWeapon_Group.Nodes.Add(nw, nw("name"), 1)
+                            x_sr += 1
                         Else
                             xWeapon_Group.Nodes.Add(nw, nw("name"), , x_sr)
                             x_sr += 1
@@ -353,10 +356,14 @@ Partial Public Class page_ShipProperties
                 Next
                 ' Each missile is inserted before x_ss, which does not change inside this loop, so
                 ' each later missile lands ahead of the previous one. Without a right-side block,
-                ' the missiles go after x_sr.
+                ' the missiles go after x_sr, or at the front when x_sr is 0.
                 For Each ml As xml_node In xWeapons
                     If x_ss > 0 Then
                         xWeapon_Group.Nodes.Add(ml, ml("name"), x_ss)
+                    ElseIf x_sr < 1 And xWeapon_Group.Nodes.Count > 0 Then
+                        xWeapon_Group.Nodes.Add(ml, ml("name"), 1)
+                    ElseIf x_sr < 1 Then
+                        xWeapon_Group.Nodes.Add(ml, ml("name"))
                     Else
                         xWeapon_Group.Nodes.Add(ml, ml("name"), , x_sr)
                     End If
