@@ -1037,6 +1037,7 @@ Public Module ui_draw
             txtBrush.Color = SystemColors.HighlightText
         End If
         If mouseOver Then
+            txtFont.Dispose()
             txtFont = New Font(font, font.Style Or FontStyle.Underline)
         End If
 
@@ -1367,6 +1368,7 @@ Public Module ui_draw
                 End If
                 g.DrawEllipse(borderPen, drawRect)
                 g.FillPolygon(fillBrush2, StarPoints)
+                fillBrush2.Dispose()
 
             Case uiSTYLES_STATE_ICON.ShipOK, uiSTYLES_STATE_ICON.ShipNone, uiSTYLES_STATE_ICON.ShipFailedOrders,
                  uiSTYLES_STATE_ICON.ShipUnssignedCrew, uiSTYLES_STATE_ICON.ShipWrecked,
@@ -1408,6 +1410,7 @@ Public Module ui_draw
                 End If
                 g.DrawEllipse(borderPen, drawRect)
                 g.FillPolygon(fillBrush2, ShipPoints)
+                fillBrush2.Dispose()
         End Select
 
         g.SmoothingMode = oldSmoothingMode
@@ -1629,9 +1632,9 @@ Public Module ui_draw
             dotBrush.Color = SystemColors.HotTrack
         End If
         g.FillRectangle(backBrush, rect)
-        g.DrawLine(borderPen, rect.Left, posTop, rect.Width, posTop)
+        g.DrawLine(borderPen, rect.Left, posTop, rect.Right, posTop)
         borderPen.Color = SystemColors.ControlDark
-        g.DrawLine(borderPen, rect.Left, posBottom, rect.Width, posBottom)
+        g.DrawLine(borderPen, rect.Left, posBottom, rect.Right, posBottom)
 
         Dim cx As Integer = CInt(rect.Left + rect.Width / 2)
         Dim cy As Integer = CInt(rect.Top + rect.Height / 2)
@@ -1651,6 +1654,7 @@ Public Module ui_draw
 
         borderPen.Dispose()
         backBrush.Dispose()
+        dotBrush.Dispose()
 
         Dim item As New uiTRACKED_ITEM
         item.DrawRect = rect
@@ -1682,7 +1686,9 @@ Public Module ui_draw
             g.SmoothingMode = svg.Smooth
 
             g.FillRectangle(brush, rect)
-            g.Clip = New Region(New RectangleF(rect.X, rect.Y, rect.Width, rect.Height))
+            Dim clipRegion As New Region(New RectangleF(rect.X, rect.Y, rect.Width, rect.Height))
+            g.Clip = clipRegion
+            clipRegion.Dispose()
 
             Select Case layout
                 Case ImageLayout.None
@@ -1716,6 +1722,8 @@ Public Module ui_draw
                         Dim m As New Drawing2D.Matrix
                         m.Rotate(angle)
                         Dim bounds As RectangleF = path.GetBounds(m)
+                        path.Dispose()
+                        m.Dispose()
                         g.TranslateTransform(rect.X, rect.Y)
                         g.TranslateTransform(-bounds.X - ((bounds.Width - rect.Width) / 2), -bounds.Y - ((bounds.Height - rect.Height) / 2))
                         g.RotateTransform(angle)
@@ -1947,7 +1955,7 @@ Public Module ui_draw
                 Dim minstr As String = ui_FormatTime(CInt(TimeInSecond - (3600 * Math.Truncate(min))), FullFormat)
                 Result &= " " & minstr
             Else
-                Result = CStr(Math.Truncate(min)) & Languages.GetText(" {1001,102}")
+                Result = CStr(Fix(min - (day * 24))) & Languages.GetText(" {1001,102}")
             End If
             If day > 0 Then Result = day.ToString & " " & Languages.GetText("{1001,104}") & " " & Result
         End If
@@ -2597,7 +2605,9 @@ Public Module ui_draw
                             End Select
                             ' The outline is drawn after the cover, so every star keeps its full
                             ' outline.
-                            g.DrawPolygon(New Pen(Color.DarkGoldenrod, 1), StarPoints)
+                            Using starPen As New Pen(Color.DarkGoldenrod, 1)
+                                g.DrawPolygon(starPen, StarPoints)
+                            End Using
                             X += starWidth
                         Next
 
