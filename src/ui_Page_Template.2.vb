@@ -614,7 +614,7 @@ Public Class ui_Page_Template
                                 ui_draw.uiDRAW_Text(item.Tag, g, item.DrawRect, item.ForeColor, item.BackColor, item.Font, item.Format, False, False)
                             ' Here the faction name, shortname and color come from the node's own
                             ' attributes, not from module_faction.
-                            Case ui_draw.uiSTYLES_TRACKED_ITEM.Faction
+                            Case ui_draw.uiSTYLES_TRACKED_ITEM.Faction, ui_draw.uiSTYLES_TRACKED_ITEM.FactionLink
                                 Dim factionId As xml_node = item.Tag
                                 Dim faction As String = module_translate.Languages.GetText(factionId("name"))
                                 If factionId("shortname") IsNot Nothing Then faction = faction & " (" & module_translate.Languages.GetText(factionId("shortname")) & ")"
@@ -708,7 +708,7 @@ Public Class ui_Page_Template
                                     Dim p_selected As Boolean = (mSelectedItem = xml_module("key"))
                                     Dim p_value As String = module_translate.Languages.GetText(xml_module("name"))
                                     Dim p_hull = module_modules.GetModuleHullState(xml_module)
-                                    If p_hull < 1 Then p_value = p_value + " (" & module_translate.Languages.GetText("{1001,1}: ") & Fix(p_hull * 100) & "%)"
+                                    If p_hull < 1 And Not xml_module("state") = "building" Then p_value = p_value + " (" & module_translate.Languages.GetText("{1001,1}: ") & Fix(p_hull * 100) & "%)"
                                     ui_draw.uiDRAW_Text(p_value, g, item.DrawRect, mForeColor, mGroupBackColor, ui_draw.uiF_BOLD, ui_draw.uiSF_LEFT, False, p_selected)
                                 End If
                             Case ui_draw.uiSTYLES_TRACKED_ITEM.StationsBar
@@ -1009,6 +1009,10 @@ Public Class ui_Page_Template
                                     If TypeOf item.Tag(0) Is String And TypeOf param Is Object() Then
                                         If TypeOf param(0) Is xml_node Then
                                             mHoldButton = True
+                                            If holdTimer IsNot Nothing Then
+                                                holdTimer.Stop()
+                                                holdTimer.Dispose()
+                                            End If
                                             holdTimer = New Timer
                                             AddHandler holdTimer.Tick, AddressOf holderTimerTick
                                             Dim cparam As Object() = {item.Tag(0), item.Tag(1)}
