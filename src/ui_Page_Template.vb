@@ -1717,11 +1717,11 @@ Public Class ui_Page_Template
                                                         trackItem.DrawRect, trackItem.ForeColor, trackItem.BackColor,
                                                         trackItem.Font, trackItem.Format,
                                                         False)
-                                ' Only the Faction style is matched here. Its caption is the
+                                ' Faction and FactionLink are matched here. The caption is the
                                 ' node's translated "name" plus its "shortname" in brackets, and
                                 ' its color comes from the node's color.r, color.g and color.b
                                 ' instead of uiGetFactionColor.
-                                Case ui_draw.uiSTYLES_TRACKED_ITEM.Faction
+                                Case ui_draw.uiSTYLES_TRACKED_ITEM.Faction, ui_draw.uiSTYLES_TRACKED_ITEM.FactionLink
                                     Dim faction_item As xml_node = trackItem.Tag
                                     Dim faction As String = Languages.GetText(faction_item("name"))
                                     If faction_item("shortname") IsNot Nothing Then
@@ -2395,6 +2395,10 @@ Public Class ui_Page_Template
                                         ' enable click button flag
                                         mHoldButton = True
                                         ' set hold button to command for some seconds 
+                                        If holdTimer IsNot Nothing Then
+                                            holdTimer.Stop()
+                                            holdTimer.Dispose()
+                                        End If
                                         holdTimer = New Timer
                                         AddHandler holdTimer.Tick, AddressOf holderTimerTick
                                         Dim params() As Object = {trackitem.Tag(0), trackitem.Tag(1)}
@@ -2480,7 +2484,7 @@ Public Class ui_Page_Template
                 AddHandler inputTimer.Tick, AddressOf inputTimerTick
                 inputTimer.Interval = 200
                 inputTimer.Start()
-            Else
+            ElseIf inputTimer IsNot Nothing Then
                 inputTimer.Stop()
                 inputTimer.Start()
             End If
