@@ -25,7 +25,7 @@ Imports System.Runtime.CompilerServices
                 ' Whole numbers become text with one decimal, so 3.0 is stored as "3.0".
                 ' Fractional values are stored as the Double that Val returns.
                 If CLng(value) = value Then
-                    mValue = Format(CLng(value), "#.0") : Return
+                    mValue = Format(CLng(value), "0.0") : Return
                 Else
                     mValue = Val(value)
                 End If
