@@ -5,8 +5,8 @@
     Private mNodes As Collection
     <NonSerialized> Public mSyncLock As New Object
     <NonSerialized> Public mFinderSyncLock As New Object
-    Public Event Updated()
-    Public Event Changed()
+    <NonSerialized> Public Event Updated()
+    <NonSerialized> Public Event Changed()
 
     Public Sub New(ByVal name As String)
         Me.Name = name
@@ -153,7 +153,7 @@
                 Else ' Dealing with a subnode
                     Dim sli As Integer = InStr(name, ".")
                     Dim suba As String = Left(name, sli - 1)
-                    Dim subNode As xml_node = FindNodes(suba)
+                    Dim subNode As Object = FindNodes(suba)
                     ' A missing subnode on a dotted path is not created; the set does nothing.
                     If TypeOf (subNode) Is xml_node Then
                         Dim restName As String = Right(name, name.Length - sli)
