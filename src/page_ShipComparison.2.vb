@@ -1556,7 +1556,9 @@ Public Class page_ShipComparison : Inherits ui_Page_Template
             If Not Me.mNextItemIsOdd Then
                 fillColor = Me.mEvenBackColor
             End If
-            g.FillRectangle(New SolidBrush(fillColor), mRect)
+            Using fillBrush As New SolidBrush(fillColor)
+                g.FillRectangle(fillBrush, mRect)
+            End Using
 
             ' Centres the 16x16 remove icon vertically in the cell. For example, a cell height of
             ' 24 gives a top offset of (24 - 16) / 2 = 4.
