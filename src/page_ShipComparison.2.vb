@@ -277,7 +277,7 @@ Public Class page_ShipComparison : Inherits ui_Page_Template
             Me.mNextItemIsOdd = True
             For Each ship As xml_node In Me.mShips
                 ' properties.hull.max is the fallback. statistics.hull_max takes precedence when
-                ' present. hull_max in PrepareShips is built from statistics.hull_max only.
+                ' present. hull_max in PrepareShips is built with the same fallback.
                 Dim shipValue As Single = ship("properties.hull.max")
                 If ship("statistics.hull_max") IsNot Nothing Then
                     shipValue = ship("statistics.hull_max")
@@ -1645,7 +1645,9 @@ Public Class page_ShipComparison : Inherits ui_Page_Template
             For Each ship As xml_node In Me.mShips
                 ' Each entry keeps the largest value seen so far. Ship order does not change the
                 ' result.
-                If ship("statistics.hull_max") > Me.mShipsStatistics("hull_max") Then Me.mShipsStatistics("hull_max") = ship("statistics.hull_max")
+                Dim hullValue As Object = ship("statistics.hull_max")
+                If hullValue Is Nothing Then hullValue = ship("properties.hull.max")
+                If hullValue > Me.mShipsStatistics("hull_max") Then Me.mShipsStatistics("hull_max") = hullValue
                 If ship("statistics.shield") > Me.mShipsStatistics("shield_max") Then Me.mShipsStatistics("shield_max") = ship("statistics.shield")
                 If ship("statistics.radar_range_max") > Me.mShipsStatistics("radar_range_max") Then Me.mShipsStatistics("radar_range_max") = ship("statistics.radar_range_max")
                 ' The crew maximum comes from properties.statistics.max.capacity.crew. The crew
