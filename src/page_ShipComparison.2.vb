@@ -1649,7 +1649,9 @@ Public Class page_ShipComparison : Inherits ui_Page_Template
                 If hullValue Is Nothing Then hullValue = ship("properties.hull.max")
                 If hullValue > Me.mShipsStatistics("hull_max") Then Me.mShipsStatistics("hull_max") = hullValue
                 If ship("statistics.shield") > Me.mShipsStatistics("shield_max") Then Me.mShipsStatistics("shield_max") = ship("statistics.shield")
-                If ship("statistics.radar_range_max") > Me.mShipsStatistics("radar_range_max") Then Me.mShipsStatistics("radar_range_max") = ship("statistics.radar_range_max")
+                Dim radarValue As Object = ship("statistics.radar_range_max")
+                If radarValue Is Nothing Then radarValue = ship("properties.radar.range")
+                If radarValue > Me.mShipsStatistics("radar_range_max") Then Me.mShipsStatistics("radar_range_max") = radarValue
                 ' The crew maximum comes from properties.statistics.max.capacity.crew. The crew
                 ' bars in Paint_Crew draw properties.people.capacity + 1.
                 If ship("properties.statistics.max.capacity.crew") > Me.mShipsStatistics("crew_max") Then Me.mShipsStatistics("crew_max") = ship("properties.statistics.max.capacity.crew")
