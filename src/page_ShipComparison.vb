@@ -2020,7 +2020,9 @@ Public Class page_ShipComparison
                 bg = Me.mEvenBackColor
             End If
 
-            g.FillRectangle(New SolidBrush(bg), rect)
+            Using bg_brush As New SolidBrush(bg)
+                g.FillRectangle(bg_brush, rect)
+            End Using
 
             'remove button
             Dim button_rect As Rectangle = uiGetRectangle(rect.X, rect.Y + ((uiSIZE_CELL_HEIGHT - 16) / 2), 16, 16)
