@@ -365,7 +365,7 @@ Public Class page_ShipComparison
                 Dim tv As Single
 
                 ' properties.hull.max is only a fallback for ships with no statistics.hull_max.
-                ' The scale comes only from statistics.hull_max values collected by PrepareShips.
+                ' PrepareShips builds the scale with the same fallback.
                 tv = ship("properties.hull.max")
 
                 If Not ship("statistics.hull_max") Is Nothing Then
@@ -533,7 +533,7 @@ Public Class page_ShipComparison
                 tv = ship("properties.radar.range")
 
                 ' A ship with statistics.radar_range_max uses it even if properties.radar.range is
-                ' larger. The scale is built only from statistics.radar_range_max.
+                ' larger. PrepareShips builds the scale with the same fallback.
                 If Not ship("statistics.radar_range_max") Is Nothing Then
                     tv = ship("statistics.radar_range_max")
                 End If
@@ -2164,18 +2164,21 @@ Public Class page_ShipComparison
                 ' pass.
                 For Each ship As xml_node In Me.mShips
 
-                    ' The hull scale uses only statistics.hull_max, even for ships whose rows fall
-                    ' back to properties.hull.max.
-                    If ship("statistics.hull_max") > Me.mShipsStatistics("hull_max") Then
-                        Me.mShipsStatistics("hull_max") = ship("statistics.hull_max")
+                    ' The hull scale falls back to properties.hull.max, as the hull rows do.
+                    Dim hullValue As Object = ship("statistics.hull_max")
+                    If hullValue Is Nothing Then hullValue = ship("properties.hull.max")
+                    If hullValue > Me.mShipsStatistics("hull_max") Then
+                        Me.mShipsStatistics("hull_max") = hullValue
                     End If
 
                     If ship("statistics.shield") > Me.mShipsStatistics("shield_max") Then
                         Me.mShipsStatistics("shield_max") = ship("statistics.shield")
                     End If
 
-                    If ship("statistics.radar_range_max") > Me.mShipsStatistics("radar_range_max") Then
-                        Me.mShipsStatistics("radar_range_max") = ship("statistics.radar_range_max")
+                    Dim radarValue As Object = ship("statistics.radar_range_max")
+                    If radarValue Is Nothing Then radarValue = ship("properties.radar.range")
+                    If radarValue > Me.mShipsStatistics("radar_range_max") Then
+                        Me.mShipsStatistics("radar_range_max") = radarValue
                     End If
 
                     ' The crew scale is read from properties.statistics.max.capacity.crew, while
