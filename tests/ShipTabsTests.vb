@@ -54,6 +54,16 @@ Public Class ShipTabsTests
         End Sub
     End Class
 
+    ''' <summary>The ship comparison page on a panel, with the tips of its tracked items open to the tests.</summary>
+    Private Class Comparison : Inherits page_ShipComparison
+        Public Sub New(panel As Panel)
+            MyBase.New(panel, Nothing)
+        End Sub
+        Public Function Tips() As List(Of String)
+            Return mTrackedItems.Cast(Of uiTRACKED_ITEM).Select(Function(item) item.Tip).ToList
+        End Function
+    End Class
+
     Private Shared Function Speed(page As page_ShipProperties) As Integer
         Return CInt(page.Ship("statistics.speed"))
     End Function
@@ -144,6 +154,19 @@ Public Class ShipTabsTests
             Assert.Equal(0, CInt(page.Ship("statistics.shield")))
             page.Choose(shields(1))
             Assert.Equal(fitted, CInt(page.Ship("statistics.shield")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ComparedShipsWithoutHullStatisticsAreScaledToTheLargestHull()
+        Using panel As New Panel With {.Size = New Size(600, 4000)}
+            Dim page As New Comparison(panel)
+            ' Ships as the properties page prepares them, before its chassis group has been painted.
+            page.SetShip(module_ship.PrepareShip(module_ship.Ships(Fighter)))
+            page.SetShip(module_ship.PrepareShip(module_ship.Ships("ship_arg_s_heavyfighter_01_a_macro")))
+            ' Each hull bar carries the maximum, 5000 of the heavy fighter, as its tip.
+            Dim tip As String = Languages.GetText("{1001,19}: ") & (Format(5000, "### ### ### ### ##0.#").Trim & " " & Languages.GetText("{1001,118}")).Trim
+            Assert.Equal(2, page.Tips().Where(Function(t) t = tip).Count)
         End Using
     End Sub
 
