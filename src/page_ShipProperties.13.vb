@@ -1565,7 +1565,7 @@ Public Class page_ShipProperties
 
                 ' Acceleration is modified thrust over modified mass. For example, 1100 / 50 = 22.
                 If value IsNot Nothing Then speed = totalThrust / value
-                mShip("statistics.acceleration") = 1
+                mShip("statistics.acceleration") = CInt(speed)
 
 
                 r = uiGetRectangle(dx, dy, g.VisibleClipBounds.Width - dx - 5, uiSIZE_GROUP_HEIGHT)
