@@ -2296,7 +2296,7 @@ Public Class page_ShipProperties
                         If resource IsNot Nothing AndAlso resource("nodes").contains(macro) Then
 
                             result = resource("nodes")(macro)
-                            mSelectedEngine = result("name")
+                            mSelectedThruster = result("name")
 
                         Else
 
@@ -2306,7 +2306,7 @@ Public Class page_ShipProperties
                             If resource IsNot Nothing AndAlso resource("nodes").contains(macro) Then
 
                                 result = resource("nodes")(macro)
-                                mSelectedEngine = result("name")
+                                mSelectedThruster = result("name")
 
                             End If
 
