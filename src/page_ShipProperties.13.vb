@@ -2637,6 +2637,7 @@ Public Class page_ShipProperties
         Dim columnValue As New uiGROUP_COLUMN("", uiF_NORMAL, uiSF_CENTER, mGroupBackColor, mForeColor, uiSIZE_CELL_WIDTH, uiSTYLES_STATE_ICON.NONE, Nothing, Nothing)
         Dim columns() As uiGROUP_COLUMN = Nothing
         Dim nrOfColumn As Integer = 0
+        If node("column_names") IsNot Nothing Then nrOfColumn = node("column_names").Split("|").Length
 
         If Not RectangleF.Intersect(g.VisibleClipBounds, sr).IsEmpty Then
 
@@ -2645,7 +2646,6 @@ Public Class page_ShipProperties
                 ' column_names holds one or two text keys separated by "|". The first titles the
                 ' value column, and a second adds a count column.
                 Dim text As IList(Of String) = node("column_names").Split("|")
-                nrOfColumn = text.Count
 
                 columnValue.Text = Languages.GetText(text(0)).Trim
 
