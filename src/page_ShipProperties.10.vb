@@ -28,6 +28,7 @@ Partial Public Class page_ShipProperties
             Dim c2 As New ui_draw.uiGROUP_COLUMN("", ui_draw.uiF_NORMAL, ui_draw.uiSF_CENTER, mGroupBackColor, mForeColor, ui_draw.uiSIZE_CELL_WIDTH, ui_draw.uiSTYLES_STATE_ICON.NONE, Nothing, Nothing)
             Dim gcX() As ui_draw.uiGROUP_COLUMN = Nothing
             Dim nUC As Integer = 0
+            If node.Item("column_names") IsNot Nothing Then nUC = node.Item("column_names").Split("|").Length
             ' Drawing is skipped when the caption lies outside the visible clip, but dy still
             ' advances below.
             If Not RectangleF.Intersect(g.VisibleClipBounds, r0).IsEmpty Then
@@ -37,7 +38,6 @@ Partial Public Class page_ShipProperties
                     ' value column; two give a count column followed by a value column.
                     Dim list As IList(Of String) = node.Item("column_names").Split("|")
 
-                    nUC = list.Count
                     c1.Text = Languages.GetText(list(0)).Trim
                     gcX = {c1}
                     If list.Count = 2 Then
