@@ -1767,6 +1767,8 @@ Public Class page_ShipProperties
                             part = ShipResources("thrusters.special").Nodes(connection.Nodes(1)("ref"))
                             thruster = part
 
+                        Else
+                            part = GetEmptyItem("thruster")
                         End If
 
                     End If
