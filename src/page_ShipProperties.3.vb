@@ -62,14 +62,16 @@ Partial Public Class page_ShipProperties
 
       ' Totals are summed before the visibility check, so slots scrolled out of view still count.
       ' Sums are raw; ship and modification factors are applied later.
-      If xNode.Nodes.Count > 0 AndAlso xNode.Nodes(1)("ref") IsNot Nothing Then
-        xShield = GetShipShield("shields." & xConnectionTag, xNode.Nodes(1)("ref"))
+      xShield = Nothing
+      If xNode.Nodes.Count > 0 AndAlso xNode.Nodes(1)("ref") IsNot Nothing Then xShield = GetShipShield("shields." & xConnectionTag, xNode.Nodes(1)("ref"))
+      If xShield IsNot Nothing Then
         xCapacity += xShield("properties.recharge.max")
         xRechargeRate += xShield("properties.recharge.rate")
         xDelayTime += xShield("properties.recharge.delay")
         xliczba = xliczba + 1
       Else
-        ' An empty slot shows a placeholder item and adds nothing to the totals or to xliczba.
+        ' An empty slot, or one whose part the data lacks, shows a placeholder item and adds
+        ' nothing to the totals or to xliczba.
         xShield = GetEmptyItem("shieldgenerator")
       End If
 
