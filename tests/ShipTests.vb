@@ -133,4 +133,26 @@ Public Class ShipTests
         Assert.Null(module_ship.GetShipsGroupExclamations(New Collection From {crewed}, "Fleet", 0)(0))
     End Sub
 
+    <Fact>
+    Public Sub SavedShipWithPartsTheDataLacksIsShown()
+        Using panel As New Panel With {.Size = New Size(600, 4000)}
+            Dim page As New page_ShipProperties(panel, Nothing)
+            page.Ship = module_ship.Ships(Fighter).Copy
+            Dim yaw As Object = page.Ship("statistics.yaw")
+            ' As Form_Main puts a saved ship's parts on its slots.
+            For Each slot As String In {"con_thruster_01", "con_shield_01"}
+                Dim connection As xml_node = page.Ship("connections").Nodes(slot)
+                connection.Nodes.Clear()
+                Dim part As New xml_node("macro")
+                part("ref") = Replace(slot, "con_", "unknown_") & "_macro"
+                connection.Nodes.Add(part)
+            Next
+            page.RestoreShip(page.Ship)
+            ' The thruster figures stay those of the ship's thruster; the unknown shield adds none.
+            Assert.NotNull(yaw)
+            Assert.Equal(yaw, page.Ship("statistics.yaw"))
+            Assert.Equal(0, CInt(page.Ship("statistics.shield")))
+        End Using
+    End Sub
+
 End Class
