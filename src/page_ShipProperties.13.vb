@@ -1075,10 +1075,12 @@ Public Class page_ShipProperties
                     count += 1
                     r = uiGetRectangle(dx, dy, g.VisibleClipBounds.Width - dx - 5, uiSIZE_GROUP_HEIGHT)
 
-                    If connection.Nodes.Count > 0 AndAlso connection.Nodes(1)("ref") IsNot Nothing Then
+                    'Get the part
+                    partNode = Nothing
+                    If connection.Nodes.Count > 0 AndAlso connection.Nodes(1)("ref") IsNot Nothing Then partNode = GetShipShield("shields." & shieldsMount, connection.Nodes(1)("ref"))
 
-                        'Get the part
-                        partNode = GetShipShield("shields." & shieldsMount, connection.Nodes(1)("ref"))
+                    If partNode IsNot Nothing Then
+
                         rechargeMax += partNode("properties.recharge.max")
                         rechargeRate += partNode("properties.recharge.rate")
                         rechargeDelay += partNode("properties.recharge.delay")
