@@ -195,6 +195,10 @@ Public Class page_StationExpanding
         If resources Is Nothing Then Exit Sub
         For Each resource As xml_node In resources
             If resource("ref") IsNot Nothing Then Continue For
+            ' Wares whose production is neither a node nor a collection take no row at all,
+            ' whether on screen or not.
+            Dim production As Object = Wares(resource("id"))("production")
+            If TypeOf production IsNot xml_node AndAlso TypeOf production IsNot Collection Then Continue For
             Dim uiGroupRect As Rectangle = uiGetRectangle(dx, dy, g.VisibleClipBounds.Width - dx - 5, uiSIZE_GROUP_HEIGHT)
             If RectangleF.Intersect(g.VisibleClipBounds, uiGroupRect).IsEmpty = False Then
                 Dim uiColumn As New uiGROUP_COLUMN("", uiF_NORMAL, uiSF_LEFT, mBackColor, mForeColor, uiSIZE_CELL_WIDTH * 1.5, uiSTYLES_STATE_ICON.NONE, Nothing, Nothing)
@@ -212,23 +216,19 @@ Public Class page_StationExpanding
                     subgroup = True
                     ' A method already stored on the resource overrides the methodId passed in,
                     ' which is only the default for resources without one.
-                    If resource("method") IsNot Nothing Then methodId = resource("method")
+                    Dim resourceMethod As String = methodId
+                    If resource("method") IsNot Nothing Then resourceMethod = resource("method")
                     For Each xMethod As xml_node In methodSelection
-                        If xMethod("method") = methodId Then
+                        If xMethod("method") = resourceMethod Then
                             uiColumn.Text = Languages.GetText(xMethod("name"))
                             ' On first paint the matching method is also stored in the node. If no
-                            ' method matches methodId, the column text stays empty and "method"
+                            ' method matches, the column text stays empty and "method"
                             ' stays unset.
                             If resource("method") Is Nothing Then
                                 resource("method") = xMethod("method")
                             End If
                         End If
                     Next
-                Else
-                    ' Wares whose production is neither a node nor a collection are skipped before
-                    ' dy advances, so they take no row at all. Rows that are merely off screen
-                    ' still advance dy.
-                    Continue For
                 End If
                 uiColumn.Tag = "method"
                 Dim uiColumns() As uiGROUP_COLUMN = {uiColumn}
