@@ -285,6 +285,8 @@ Public Class page_TerraformingProperties
 
     If Not mGroups(groupId).Collapsed Then
       For Each effect As xml_node In project("effects").Nodes
+        ' A zero change with no value takes no row, on screen or off.
+        If CType(effect("change"), Integer) = 0 AndAlso effect("value") Is Nothing Then Continue For
         iRect = uiGetRectangle(dx, dy, g.VisibleClipBounds.Width - dx - 5, uiSIZE_GROUP_HEIGHT)
         If Not RectangleF.Intersect(g.VisibleClipBounds, iRect).IsEmpty Then
           Dim iBackColor As Color = mBackColor
@@ -312,9 +314,6 @@ Public Class page_TerraformingProperties
               uiColumn.ForeColor = Color.Green
             End If
           Else
-            ' A zero change with no value draws nothing; Continue For also bypasses the dy advance
-            ' and stripe toggle below.
-            If effect("value") Is Nothing Then Continue For
             uiColumn.Text = Format(effect("value"), "### ### ### ### ##0").Trim
             uiColumn.ForeColor = mForeColor
           End If
@@ -376,6 +375,8 @@ Public Class page_TerraformingProperties
           ' A stat without ranges shows its lower bound as a number instead of boxes.
           If iMaxValue = -1 Then
             uiColumn.Text = Format(iMin, "### ### ### ### ##0").Trim
+          Else
+            uiColumn.Text = ""
           End If
           uiColumn.BackColor = iBackColor
 
@@ -523,6 +524,8 @@ Public Class page_TerraformingProperties
       uiColumn2.BackColor = mBackColor
 
       For Each iSideEffect As xml_node In project("sideeffects").Nodes
+        ' A stat side effect with a zero or missing chance takes no row, on screen or off.
+        If iSideEffect("stat") IsNot Nothing AndAlso CType(iSideEffect("chance"), Integer) <= 0 Then Continue For
         iRect = uiGetRectangle(dx, dy, g.VisibleClipBounds.Width - dx - 5, uiSIZE_GROUP_HEIGHT)
         If Not RectangleF.Intersect(g.VisibleClipBounds, iRect).IsEmpty Then
           Dim iBackColor As Color = mBackColor
@@ -549,8 +552,6 @@ Public Class page_TerraformingProperties
               uiColumn1.Text = Format(iSideEffect("value"), "### ### ### ### ##0").Trim
               uiColumn1.ForeColor = mForeColor
             End If
-            ' A zero or missing chance hides the row.
-            If iChance <= 0 Then Continue For
             uiColumn2.Text = Format(iChance, "### ### ### ### ##0").Trim & "%"
             uiColumn2.ForeColor = uiColumn1.ForeColor
 
@@ -622,9 +623,9 @@ Public Class page_TerraformingProperties
     Dim iMultiplier As Integer = 1
     ' Amounts are scaled by a whole-number multiplier so the listed cost approaches
     ' resources.price. For example, a required 1 000 000 over a base cost of 300 000 gives
-    ' Fix(3.33) = 3, so amounts are tripled and 900 000 is listed. Without a required price, the
-    ' base amounts are shown.
-    If needMoney > 0 Then iMultiplier = CInt(Fix(needMoney / projectPrice))
+    ' Fix(3.33) = 3, so amounts are tripled and 900 000 is listed. Without a required price, or
+    ' with one below the base cost, the base amounts are shown.
+    If needMoney > 0 Then iMultiplier = Math.Max(1, CInt(Fix(needMoney / projectPrice)))
 
     iRect = uiGetRectangle(dx, dy, g.VisibleClipBounds.Width - dx - 5, uiSIZE_GROUP_HEIGHT)
     Dim groupId As String = "resources"
@@ -650,6 +651,8 @@ Public Class page_TerraformingProperties
       Dim iTotalPrice As Long = 0
 
       For Each iResource As xml_node In project("resources").Nodes
+        ' The total counts every row, drawn or not.
+        iTotalPrice += CLng(iResource("amount") * iMultiplier) * CType(Wares(iResource("ware")), xml_node)("price.max")
         iRect = uiGetRectangle(dx, dy, g.VisibleClipBounds.Width - dx - 5, uiSIZE_GROUP_HEIGHT)
         If Not RectangleF.Intersect(g.VisibleClipBounds, iRect).IsEmpty Then
           Dim iBackColor As Color = mBackColor
@@ -662,7 +665,6 @@ Public Class page_TerraformingProperties
           ' price.
           Dim iAmount As Long = iResource("amount") * iMultiplier
           Dim iPrice As Long = iAmount * iWare("price.max")
-          iTotalPrice += iPrice
 
           uiColumnAmount.Text = Format(iAmount, "### ### ### ### ##0").Trim
           uiColumnPrice.Text = Format(iPrice, "### ### ### ### ##0").Trim & " " & Languages.GetText("{1001,101}").Trim
@@ -771,15 +773,13 @@ Public Class page_TerraformingProperties
     If Not mGroups(groupId).Collapsed Then
 
       For Each iRemovedProject As xml_node In project("removedprojects").Nodes
+        ' Ids not found in the project list are skipped, on screen or off.
+        If Not Terraforming("projects").Nodes.Contains(iRemovedProject("id")) Then Continue For
         iRect = uiGetRectangle(dx, dy, g.VisibleClipBounds.Width - dx - 5, uiSIZE_GROUP_HEIGHT)
         If Not RectangleF.Intersect(g.VisibleClipBounds, iRect).IsEmpty Then
           Dim iBackColor As Color = mBackColor
           If Not mNextItemIsOdd Then iBackColor = mEvenBackColor
           Dim iRemovedProjectNode As xml_node = CType(Terraforming("projects").Nodes(iRemovedProject("id")), xml_node)
-
-          ' Ids not found in the project list are skipped.
-          If iRemovedProjectNode Is Nothing Then Continue For
-
           uiTrackedItems = uiDraw_GroupItem(True, Languages.GetText(iRemovedProjectNode("name")).Trim, Nothing, g, iRect, uiF_NORMAL, iBackColor, mForeColor, False, False, False, False, Nothing)
           SetTrackedItems(uiTrackedItems, Nothing)
         End If
@@ -787,6 +787,7 @@ Public Class page_TerraformingProperties
         mNextItemIsOdd = Not mNextItemIsOdd
       Next
     End If
+    iForeBrush.Dispose()
   End Sub
 
   ''' <summary>
