@@ -237,6 +237,106 @@ Public Class DataTabsTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' The terraforming project page on a panel, with the texts of its value columns open: drawn in
+    ''' columns narrower than any text, each column keeps its whole text as its tip.
+    ''' </summary>
+    Private Class TerraformingProperties : Inherits page_TerraformingProperties
+        Public Sub New(panel As Panel, scroll As myVScrollBar)
+            MyBase.New(panel, scroll)
+        End Sub
+        Public Function Columns() As List(Of String)
+            Return mTrackedItems.Cast(Of uiTRACKED_ITEM).Where(Function(t) t.Style = uiSTYLES_TRACKED_ITEM.GroupColumn).Select(Function(t) t.Tip).ToList
+        End Function
+    End Class
+
+    ''' <summary>A project node with one section of child nodes, each with the given attributes.</summary>
+    Private Shared Function NewProject(section As String, ParamArray children As String()()) As xml_node
+        Dim node As New xml_node("project")
+        node("id") = "test_project"
+        node("name") = "test project"
+        node.Nodes.Add(New xml_node(section))
+        For Each attributes In children
+            Dim child As New xml_node(attributes(0))
+            For n = 1 To attributes.Length - 1 Step 2
+                child(attributes(n)) = attributes(n + 1)
+            Next
+            CType(node(section), xml_node).Nodes.Add(child)
+        Next
+        Return node
+    End Function
+
+    <Fact>
+    Public Sub TerraformingResourcesBelowTheirPriceShowTheBaseAmountsAndTheTotalOfEveryRow()
+        ' Base cost 10 x 22 + 20 x 60 + 5 x 180 + 50 x 40 + 10 x 70 = 5 020, above the price asked.
+        Dim resources As xml_node = NewProject("resources", {"ware", "ware", "energycells", "amount", "10"}, {"ware", "ware", "ore", "amount", "20"},
+                                            {"ware", "ware", "refinedmetals", "amount", "5"}, {"ware", "ware", "foodrations", "amount", "50"}, {"ware", "ware", "medicalsupplies", "amount", "10"})
+        resources("resources")("price") = 1000
+        Dim saved As Single = uiColumnWidthFactor
+        uiColumnWidthFactor = 0.01
+        Try
+            Using panel As New Panel With {.Width = 600, .Height = uiSIZE_GROUP_HEIGHT * 3}
+                Dim scroll As New myVScrollBar
+                Dim page As New TerraformingProperties(panel, scroll)
+                page.Project = resources
+                Dim credits As String = " " & Languages.GetText("{1001,101}").Trim
+                Assert.Contains("10", page.Columns())
+                Assert.Contains("220" & credits, page.Columns())
+                ' Scrolled down to the total, the first rows are above the view.
+                scroll.Value = scroll.Maximum
+                Assert.DoesNotContain("220" & credits, page.Columns())
+                Assert.Contains("5 020" & credits, page.Columns())
+            End Using
+        Finally
+            uiColumnWidthFactor = saved
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub TerraformingProjectRemovingAnUnknownProjectListsOnlyTheKnownOne()
+        Dim heights As New List(Of Integer)
+        For Each removing In {NewProject("removedprojects", {"project", "id", "atmo_heating"}),
+                              NewProject("removedprojects", {"project", "id", "no_such_project"}, {"project", "id", "atmo_heating"})}
+            Using panel As New Panel With {.Width = 600, .Height = uiSIZE_GROUP_HEIGHT * 2}
+                Dim scroll As New myVScrollBar
+                Dim page As New TerraformingProperties(panel, scroll)
+                page.Project = removing
+                heights.Add(scroll.Maximum)
+            End Using
+        Next
+        Assert.NotEqual(0, heights(0))
+        Assert.Equal(heights(0), heights(1))
+    End Sub
+
+    <Fact>
+    Public Sub TerraformingConditionOnAStatWithRangesShowsNoNumberOfTheConditionAbove()
+        ' A stat with two ranges; the stub's temperature has none and shows its lower bound.
+        Dim stat As New xml_node("stat")
+        stat("id") = "test_stat"
+        stat("name") = "test stat"
+        For state = 1 To 2
+            Dim range As New xml_node("range")
+            range("state") = state
+            range("end") = state * 2
+            stat.Nodes.Add(range)
+        Next
+        Dim stats As Collection = CType(Terraforming("stats"), xml_node).Nodes
+        stats.Add(stat, "test_stat")
+        Dim saved As Single = uiColumnWidthFactor
+        uiColumnWidthFactor = 0.01
+        Try
+            Dim conditions As xml_node = NewProject("conditions", {"condition", "stat", "temperature", "minvalue", "3"}, {"condition", "stat", "test_stat", "min", "1", "max", "2"})
+            Using panel As New Panel With {.Width = 600, .Height = 400}
+                Dim page As New TerraformingProperties(panel, New myVScrollBar)
+                page.Project = conditions
+                Assert.Equal({"3"}, page.Columns())
+            End Using
+        Finally
+            uiColumnWidthFactor = saved
+            stats.Remove("test_stat")
+        End Try
+    End Sub
+
     <Fact>
     Public Sub MilitaryListsWeaponsUnderTheirGroupAndKeepsItsFilterOnUpdate()
         Const weapon As String = "weapons_small/weapon_arg_s_pulse_01_mk1_macro"

@@ -90,6 +90,59 @@ Public Class StationTests
         Assert.Equal(10000.0, CDbl(module_Station.GetStationCargos(station)("capacity")))
     End Sub
 
+    ''' <summary>The station expanding page on a panel, showing a resources group of the expandings.</summary>
+    Private Class StationExpanding : Inherits page_StationExpanding
+        Public Sub New(panel As Panel)
+            MyBase.New(panel, Nothing, Nothing)
+        End Sub
+        Public Sub ShowResources(resources As xml_node)
+            mGroups = New Collection
+            mGroups.Add(New uiGROUP("resources", False, resources, Nothing), "resources")
+            Painting()
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub ExpandingResourceWithoutAMethodGetsTheDefaultNotTheMethodAboveIt()
+        ' Two wares made by a default and an argon method; the first resource has argon chosen, the
+        ' second no method yet.
+        Dim ids As String() = {"expanding_ware_a", "expanding_ware_b"}
+        Dim resources As New xml_node("resources")
+        resources("name") = "{1001,46}"
+        resources("enabled") = True
+        Try
+            For Each id As String In ids
+                Dim ware As New xml_node("ware")
+                ware("id") = id
+                ware("transport") = "container"
+                For Each method As String In {"default", "argon"}
+                    Dim production As New xml_node("production")
+                    production("method") = method
+                    production("name") = method
+                    ware.Nodes.Add(production, method)
+                Next
+                module_ware.Wares.Add(ware, id)
+                Dim resource As New xml_node("ware")
+                resource("id") = id
+                resource("name") = id
+                resource("enabled") = True
+                resources.Nodes.Add(resource, id)
+            Next
+            CType(resources.Nodes(ids(0)), xml_node)("method") = "argon"
+
+            Using panel As New Panel With {.Width = 600, .Height = 400}
+                Dim page As New StationExpanding(panel)
+                page.ShowResources(resources)
+            End Using
+            Assert.Equal("argon", CStr(CType(resources.Nodes(ids(0)), xml_node)("method")))
+            Assert.Equal("default", CStr(CType(resources.Nodes(ids(1)), xml_node)("method")))
+        Finally
+            For Each id As String In ids
+                If module_ware.Wares.Contains(id) Then module_ware.Wares.Remove(id)
+            Next
+        End Try
+    End Sub
+
     <Fact>
     Public Sub ExclamationFlagsPadAndToggleOneFlag()
         Dim station As New xml_node("station")
