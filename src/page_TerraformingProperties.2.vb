@@ -524,8 +524,10 @@ Public Class page_TerraformingProperties
       uiColumn2.BackColor = mBackColor
 
       For Each iSideEffect As xml_node In project("sideeffects").Nodes
-        ' A stat side effect with a zero or missing chance takes no row, on screen or off.
+        ' A stat side effect with a zero or missing chance, or with a zero change and no value,
+        ' takes no row, on screen or off.
         If iSideEffect("stat") IsNot Nothing AndAlso CType(iSideEffect("chance"), Integer) <= 0 Then Continue For
+        If iSideEffect("stat") IsNot Nothing AndAlso CType(iSideEffect("change"), Integer) = 0 AndAlso iSideEffect("value") Is Nothing Then Continue For
         iRect = uiGetRectangle(dx, dy, g.VisibleClipBounds.Width - dx - 5, uiSIZE_GROUP_HEIGHT)
         If Not RectangleF.Intersect(g.VisibleClipBounds, iRect).IsEmpty Then
           Dim iBackColor As Color = mBackColor
@@ -548,7 +550,6 @@ Public Class page_TerraformingProperties
               uiColumn1.Text = "+" & Format(Math.Abs(iChange), "### ### ### ### ##0").Trim
               uiColumn1.ForeColor = Color.DarkRed
             Else
-              If iSideEffect("value") Is Nothing Then Continue For
               uiColumn1.Text = Format(iSideEffect("value"), "### ### ### ### ##0").Trim
               uiColumn1.ForeColor = mForeColor
             End If
