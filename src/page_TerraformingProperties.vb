@@ -550,7 +550,7 @@ Public Class page_TerraformingProperties
                     mBackColor = Me.mBackColor : If Not mNextItemIsOdd Then mBackColor = Me.mEvenBackColor
                     ' Only stats without range nodes put a number in the value column, and that
                     ' number is the lower bound.
-                    If mStepsAvailable = -1 Then mGroupColumn.Text = Format(mValueMin, "### ### ### ### ##0").Trim
+                    If mStepsAvailable = -1 Then mGroupColumn.Text = Format(mValueMin, "### ### ### ### ##0").Trim Else mGroupColumn.Text = ""
                     mGroupColumn.BackColor = mBackColor
                     mGroupColumns = New uiGROUP_COLUMN() {mGroupColumn}
                     mGroupTrackedItems = uiDraw_GroupItem(True, Languages.GetText(mTerraformingStat("name")).Trim, mGroupColumns, g, mRect, uiF_NORMAL, mBackColor, mForeColor)
@@ -635,9 +635,9 @@ Public Class page_TerraformingProperties
         If mMaximumPrice > 0 Then
             ' The multiplier is the truncated ratio of the stated price to the summed cost. A
             ' stated 1,000,000 against 300,000 gives 3, so amounts are tripled and the rows total
-            ' 900,000. A stated price below the summed cost gives 0, and a missing or zero stated
-            ' price keeps the multiplier at 1.
-            mPriceMultiplier = CInt(Fix(mMaximumPrice / mCurrentPrice))
+            ' 900,000. A stated price below the summed cost, or a missing or zero stated
+            ' price, keeps the multiplier at 1.
+            mPriceMultiplier = Math.Max(1, CInt(Fix(mMaximumPrice / mCurrentPrice)))
         End If
 
         ' draw category
@@ -679,8 +679,6 @@ Public Class page_TerraformingProperties
                     Dim mColor As Color = ui_WareTransportColor(mWare("transport"))
                     Dim mAmount As Long = mResource("amount") * mPriceMultiplier
                     Dim mPrice As Long = mAmount * mWare("price.max")
-                    ' The total row shows the sum accumulated here over the rows that were drawn.
-                    mPriceTotal += mPrice
                     mGroupColumn1.Text = Format(mAmount, "### ### ### ### ##0").Trim
                     mGroupColumn2.Text = Format(mPrice, "### ### ### ### ##0").Trim & " " & Languages.GetText("{1001,101}").Trim
 
@@ -691,6 +689,10 @@ Public Class page_TerraformingProperties
                     mGroupTrackedItems = uiDraw_GroupItem(True, Languages.GetText(mWare("name")).Trim, mGroupColumns, g, mRect, uiF_NORMAL, mBackColor, mColor)
                     SetTrackedItems(mGroupTrackedItems)
                 End If
+                ' The total row shows the sum accumulated here over every row, drawn or not.
+                Dim mTotalWare As xml_node = Wares.Item(mResource("ware"))
+                Dim mTotalAmount As Long = mResource("amount") * mPriceMultiplier
+                mPriceTotal += mTotalAmount * mTotalWare("price.max")
                 dy += mRect.Height
 
                 mNextItemIsOdd = Not mNextItemIsOdd
@@ -1043,6 +1045,8 @@ Public Class page_TerraformingProperties
             Next
         End If
 
+        'clear graphic tools
+        mFontBrush.Dispose()
     End Sub
 
     ''' <summary>
