@@ -439,8 +439,9 @@ Public Class page_TerraformingProperties
             Dim mBackColor As Color
             ' A Continue For in this loop skips both the dy advance and the stripe toggle. A
             ' skipped effect therefore leaves no gap and does not break the alternating row
-            ' colors.
+            ' colors. A zero change without a value attribute is not listed, on screen or off.
             For Each mEffect As xml_node In project("effects").Nodes
+                If CType(mEffect("change"), Integer) = 0 AndAlso mEffect("value") Is Nothing Then Continue For
                 mRect = uiGetRectangle(dx, dy, g.VisibleClipBounds.Width - dx - 5, uiSIZE_GROUP_HEIGHT)
                 ' set group information
                 If RectangleF.Intersect(g.VisibleClipBounds, mRect).IsEmpty = False Then
@@ -463,9 +464,7 @@ Public Class page_TerraformingProperties
                         mGroupColumn.Text = "+" & Format(Math.Abs(mChange), "### ### ### ### ##0").Trim
                         If mDynamicStat And mTerraformingStat.Nodes.Count > 0 Then mGroupColumn.ForeColor = Color.DarkRed Else mGroupColumn.ForeColor = Color.Green
                     Else
-                        ' A zero change falls back to the effect's value attribute. When that
-                        ' attribute is also missing, the effect is not listed.
-                        If mEffect("value") Is Nothing Then Continue For
+                        ' A zero change falls back to the effect's value attribute.
                         mGroupColumn.Text = Format(mEffect("value"), "### ### ### ### ##0").Trim
                         mGroupColumn.ForeColor = mForeColor
                     End If
@@ -917,6 +916,10 @@ Public Class page_TerraformingProperties
             mGroupColumn2.BackColor = Me.mBackColor
             Dim mBackColor As Color
             For Each mSideEffect As xml_node In project("sideeffects").Nodes
+                ' A stat side effect with a zero or missing chance, or with a zero change and no
+                ' value, is skipped on screen or off.
+                If mSideEffect("stat") IsNot Nothing AndAlso CType(mSideEffect("chance"), Integer) <= 0 Then Continue For
+                If mSideEffect("stat") IsNot Nothing AndAlso CType(mSideEffect("change"), Integer) = 0 AndAlso mSideEffect("value") Is Nothing Then Continue For
                 mRect = uiGetRectangle(dx, dy, g.VisibleClipBounds.Width - dx - 5, uiSIZE_GROUP_HEIGHT)
                 ' set group information
                 If RectangleF.Intersect(g.VisibleClipBounds, mRect).IsEmpty = False Then
@@ -937,14 +940,11 @@ Public Class page_TerraformingProperties
                             mGroupColumn1.Text = "+" & Format(Math.Abs(change), "### ### ### ### ##0").Trim
                             mGroupColumn1.ForeColor = Color.DarkRed
                         Else
-                            ' A zero change falls back to the value attribute, and the row is
-                            ' skipped when that is missing.
-                            If mSideEffect("value") Is Nothing Then Continue For
+                            ' A zero change falls back to the value attribute.
                             mGroupColumn1.Text = Format(mSideEffect("value"), "### ### ### ### ##0").Trim
                             mGroupColumn1.ForeColor = mForeColor
                         End If
                         'draw chance
-                        If chance <= 0 Then Continue For
                         mGroupColumn2.Text = Format(chance, "### ### ### ### ##0").Trim & "%"
                         ' The chance takes the same color as the change, so both columns of a row
                         ' match.
@@ -1028,14 +1028,14 @@ Public Class page_TerraformingProperties
         If Not mGroups("removedprojects").Collapsed Then
             Dim mBackColor As Color
             For Each mRemovedProject As xml_node In project("removedprojects").Nodes
+                ' An id with no matching project is skipped without advancing dy, on screen or off,
+                ' so unknown references take up no space.
+                If Not terraforming("projects").Nodes.Contains(mRemovedProject("id")) Then Continue For
                 mRect = uiGetRectangle(dx, dy, g.VisibleClipBounds.Width - dx - 5, uiSIZE_GROUP_HEIGHT)
                 ' set group information
                 If RectangleF.Intersect(g.VisibleClipBounds, mRect).IsEmpty = False Then
                     mBackColor = Me.mBackColor : If Not mNextItemIsOdd Then mBackColor = Me.mEvenBackColor
                     Dim mTerraformingProject As xml_node = terraforming("projects").Nodes(mRemovedProject("id"))
-                    ' An id with no matching project is skipped without advancing dy, so unknown
-                    ' references take up no space.
-                    If mTerraformingProject Is Nothing Then Continue For
                     mGroupTrackedItems = uiDraw_GroupItem(True, Languages.GetText(mTerraformingProject("name")).Trim, Nothing, g, mRect, uiF_NORMAL, mBackColor, mForeColor)
                     SetTrackedItems(mGroupTrackedItems)
                 End If
