@@ -259,7 +259,7 @@ Public Class page_StationExpanding
                 Dim method As Boolean = False
                 ' A ware's production is either a single node, which is shown as plain text with
                 ' no choice, or a Collection of alternatives, which gets a drop list. Anything
-                ' else skips the row without advancing dy.
+                ' else skips the row but still advances dy.
                 Dim node As Object = ware("production")
                 If TypeOf (node) Is xml_node Then
                     column.Text = Languages.GetText(node("name"))
@@ -277,6 +277,7 @@ Public Class page_StationExpanding
                         End If
                     Next
                 Else
+                    dy += uiSIZE_GROUP_HEIGHT
                     Continue For
                 End If
                 column.Tag = "method"
