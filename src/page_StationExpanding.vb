@@ -269,9 +269,10 @@ Public Class page_StationExpanding
                     ' A method already stored on the resource takes precedence over the one passed
                     ' in. If no alternative matches, the column text stays empty and no method is
                     ' stored.
-                    If resource("method") IsNot Nothing Then methodId = resource("method")
+                    Dim resourceMethod As String = methodId
+                    If resource("method") IsNot Nothing Then resourceMethod = resource("method")
                     For Each m As xml_node In node
-                        If m("method") = methodId Then
+                        If m("method") = resourceMethod Then
                             column.Text = Languages.GetText(m("name"))
                             If resource("method") Is Nothing Then resource("method") = m("method")
                         End If
