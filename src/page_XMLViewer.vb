@@ -237,7 +237,7 @@ Public Class page_XMLViewer
             Next
             ' The closing row uses the node's own Name, not the dotted group key or the macro
             ' name.
-            Dim sf As String = Replace("<%s/>", "%s", node.Name)
+            Dim sf As String = Replace("</%s>", "%s", node.Name)
             dx_txt = g.MeasureString(sf.Trim, uiF_NORMAL).Width
             textRect = New RectangleF(dx + uiSIZE_CELL_HEIGHT + tabs, dy, dx_txt, uiSIZE_CELL_HEIGHT)
 
