@@ -161,7 +161,7 @@ Module module_translate
 
                                 End If
                             Case Else
-                                If .IsEmptyElement = False Then .Skip()
+                                If .IsEmptyElement = False Then .Skip() : Continue While
                         End Select
                     End If
                     .Read()
@@ -221,7 +221,7 @@ Module module_translate
 
                                     End If
                                 Case Else
-                                    If .IsEmptyElement = False Then .Skip()
+                                    If .IsEmptyElement = False Then .Skip() : Continue While
                             End Select
                         End If
                         .Read()
@@ -287,7 +287,7 @@ Module module_translate
 
                                                 End If
                                             Case Else
-                                                If .IsEmptyElement = False Then .Skip()
+                                                If .IsEmptyElement = False Then .Skip() : Continue While
                                         End Select
                                     End If
                                     .Read()
