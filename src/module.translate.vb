@@ -224,7 +224,7 @@ errorHandler:
                             Case Else
                                 ' Skips the content of unknown elements so their inner page or
                                 ' t elements are not read.
-                                If .IsEmptyElement = False Then .Skip()
+                                If .IsEmptyElement = False Then .Skip() : Continue While
                         End Select
                     End If
                 End With
@@ -296,7 +296,7 @@ errorHandler:
                                     End If
                                     '-------------------------------------------------------------------------
                                 Case Else
-                                    If .IsEmptyElement = False Then .Skip()
+                                    If .IsEmptyElement = False Then .Skip() : Continue While
                             End Select
                         End If
                     End With
@@ -363,7 +363,7 @@ errorHandler:
                                                 End If
                                                 '-------------------------------------------------------------------------
                                             Case Else
-                                                If .IsEmptyElement = False Then .Skip()
+                                                If .IsEmptyElement = False Then .Skip() : Continue While
                                         End Select
                                     End If
                                 End With
