@@ -521,9 +521,11 @@ Public Class page_WareList
 
                         If ware("production") IsNot Nothing Then
                             If TypeOf ware("production") Is Collection Then
+                                Dim matched As Boolean = False
                                 For Each production As Xml_Node In ware("production")
                                     If production("method") = tool("id") Then
                                         lTool &= production("time") & SEPARATOR & production("amount") & SEPARATOR
+                                        matched = True
 
                                         ' Every resource column gets a separator, and an amount
                                         ' only if this method uses that resource. This keeps the
@@ -540,25 +542,33 @@ Public Class page_WareList
                                         Next
                                     End If
                                 Next
+                                If Not matched Then
+                                    lTool &= String.Concat(Enumerable.Repeat(SEPARATOR, resources1.Count + 2))
+                                End If
                             ElseIf TypeOf ware("production") Is Xml_Node Then
                                 ' --- adding production time and value
                                 Dim production As Xml_Node = ware("production")
-                                lTool &= production("time") & SEPARATOR & production("amount") & SEPARATOR
+                                If production("method") = tool("id") Then
+                                    lTool &= production("time") & SEPARATOR & production("amount") & SEPARATOR
 
-                                For Each mainWare As Xml_Node In resources1
-                                    If production("primary") IsNot Nothing Then
-                                        For Each resource As Xml_Node In production("primary").Nodes
-                                            If resource("ware") = mainWare("id") Then
-                                                lTool &= resource("amount")
-                                            End If
-                                        Next
-                                    End If
-                                    lTool &= SEPARATOR
-                                Next
+                                    For Each mainWare As Xml_Node In resources1
+                                        If production("primary") IsNot Nothing Then
+                                            For Each resource As Xml_Node In production("primary").Nodes
+                                                If resource("ware") = mainWare("id") Then
+                                                    lTool &= resource("amount")
+                                                End If
+                                            Next
+                                        End If
+                                        lTool &= SEPARATOR
+                                    Next
+                                Else
+                                    lTool &= String.Concat(Enumerable.Repeat(SEPARATOR, resources1.Count + 2))
+                                End If
                             End If
                         Else
+                            lTool &= SEPARATOR & SEPARATOR
                             For Each mainWare As Xml_Node In resources1
-                                l &= SEPARATOR
+                                lTool &= SEPARATOR
                             Next
                         End If
                         My.Computer.FileSystem.WriteAllText(fi.FullName, l & lTool & ownerFactions & vbNewLine, True)
