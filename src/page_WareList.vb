@@ -604,6 +604,7 @@ Public Class page_WareList
             SaveSetting(Application.ProductName, "Settings", "LastSavePath", ifo.DirectoryName)
             fi = ifo
         End If
+        fd.Dispose()
         Return fi
     End Function
 
