@@ -135,6 +135,20 @@ Public Class DataTests
     End Sub
 
     <Fact>
+    Public Sub ATextRightAfterAnElementThatIsNotTextIsRead()
+        Dim local As String = Path.Combine(StubGame.Folder, "t", "0002-L044.xml")
+        Directory.CreateDirectory(Path.GetDirectoryName(local))
+        Try
+            File.WriteAllText(local, "<language id=""44""><page id=""99001""><t id=""1"">one</t><note>x</note><t id=""2"">two</t></page></language>")
+            Dim page As translate_Page = module_translate.translate_LoadLanguage("44")("99001")
+            Assert.Equal({"one", "two"}, page.Text.Cast(Of String))
+        Finally
+            File.Delete(local)
+            Directory.Delete(Path.GetDirectoryName(local))
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub LanguageSwitchTranslatesControlsFromTheirOriginalCaptions()
         Dim saved As String = Languages.Current
         Using panel As New Panel With {.Name = "Panel_Test"}, tips As New ToolTip
