@@ -1876,9 +1876,8 @@ Public Class ui_Page_Template
                                         ui_draw.uiDRAW_Checkbox(True, state, graph,
                                                                 trackItem.DrawRect, trackItem.BackColor, False)
                                     End If
-                                ' Modules here also use the page colors, and the hull share is
-                                ' added for any module below full hull, including ones whose state
-                                ' is "building".
+                                ' Modules here also use the page colors; as on hover, modules whose
+                                ' state is "building" show no hull share.
                                 Case ui_draw.uiSTYLES_TRACKED_ITEM.StationModule
                                     If trackItem.Tag IsNot Nothing Then
                                         Dim module_item As xml_node = trackItem.Tag
@@ -1889,7 +1888,7 @@ Public Class ui_Page_Template
                                         ' get hul state 
                                         Dim moduleHull As Single = GetModuleHullState(module_item)
                                         ' add state in text 
-                                        If moduleHull < 1 Then moduleText &= " (" & Languages.GetText("{1001,1}: ") & Fix(moduleHull * 100) & "%)"
+                                        If moduleHull < 1 And Not module_item("state") = "building" Then moduleText &= " (" & Languages.GetText("{1001,1}: ") & Fix(moduleHull * 100) & "%)"
                                         ' create text title 
                                         ui_draw.uiDRAW_Text(moduleText, graph,
                                                            trackItem.DrawRect, mForeColor, mGroupBackColor,
