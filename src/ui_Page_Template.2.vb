@@ -1083,7 +1083,7 @@ Public Class ui_Page_Template
                 AddHandler inputTimer.Tick, AddressOf inputTimerTick
                 inputTimer.Interval = 200
                 inputTimer.Start()
-            Else
+            ElseIf inputTimer IsNot Nothing Then
                 inputTimer.Stop()
                 inputTimer.Start()
             End If
