@@ -41,6 +41,7 @@ Public Class ui_dlc_panel
                     ' With one extension the next index points back to the same item.
                     dlcNextIndex = 1
                     If mExtensions.Count > 1 Then dlcNextIndex = 2
+                    mOpacity = 1
 
                     'paint
                     Painting()
@@ -59,7 +60,8 @@ Public Class ui_dlc_panel
             End If
 
             'stop animation if no extensions
-            If mExtensions Is Nothing Then
+            If mExtensions Is Nothing OrElse mExtensions.Count = 0 Then
+                dlcIndex = 0
                 If Not mTimer Is Nothing Then mTimer.Stop()
             End If
         End Set
@@ -120,6 +122,7 @@ Public Class ui_dlc_panel
         'restart timer
         If Not mTimer Is Nothing Then
             ' While paused the timer stays stopped until play is pressed.
+            If Me.mAnimation = AnimationStatus.Show Then mTimer.Interval = mTimeShow
             If Me.mAnimation <> AnimationStatus.Pause Then mTimer.Start()
         End If
     End Sub
