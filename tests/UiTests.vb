@@ -43,6 +43,12 @@ Public Class UiTests
             MouseClick(Container, New MouseEventArgs(button, 1, p.X, p.Y, 0))
         End Sub
 
+        Public Sub Press(item As ui_draw.uiTRACKED_ITEM, down As Boolean)
+            Dim p As Point = item.TrackRect.Location + New Size(item.TrackRect.Width \ 2, item.TrackRect.Height \ 2)
+            Dim args As New MouseEventArgs(MouseButtons.Left, 1, p.X, p.Y, 0)
+            If down Then MouseDown(Container, args) Else MouseUp(Container, args)
+        End Sub
+
         Protected Overrides Sub Painting()
             InitTrackedItems()
             Using g As Graphics = Container.CreateGraphics()
@@ -143,6 +149,55 @@ Public Class UiTests
             Threading.Thread.Sleep(10)
         End While
         Assert.Equal({"arg"}, page.Masks)
+    End Sub
+
+    <Fact>
+    Public Sub HeldButtonRepeatsOnlyItsOwnCommandAfterADoublePress()
+        Dim page As GroupsPage = NewPage()
+        page.SetGroups("wares", "ships")
+        ' Buttons whose payload is an array led by a node (the pages' +/- buttons) repeat while held.
+        Dim holdable = Function(index As Integer) As ui_draw.uiTRACKED_ITEM
+                           Dim item As ui_draw.uiTRACKED_ITEM = page.Tracked(ui_draw.uiSTYLES_TRACKED_ITEM.SVGButton, index)
+                           item.Tag = {"button_add", New Object() {item.Tag(1)}}
+                           Return item
+                       End Function
+        ' A second button goes down before the first is released, then both are released.
+        Dim wares As ui_draw.uiTRACKED_ITEM = holdable(0)
+        page.Press(wares, True)
+        page.Press(wares, True)
+        page.Press(wares, False)
+
+        Dim ships As ui_draw.uiTRACKED_ITEM = holdable(1)
+        page.Press(ships, True)
+        Dim wait As Stopwatch = Stopwatch.StartNew()
+        While wait.ElapsedMilliseconds < 900
+            Application.DoEvents()
+            Threading.Thread.Sleep(10)
+        End While
+        page.Press(ships, False)
+        Assert.NotEmpty(page.Buttons)
+        Assert.All(page.Buttons, Sub(b) Assert.Equal("ships", CType(b(1), xml_node).Name))
+    End Sub
+
+    <Fact>
+    Public Sub WholeHoursFromADayOnAreCountedPastTheDays()
+        Dim hours As String = module_translate.Languages.GetText(" {1001,102}")
+        Assert.Equal("1 " & module_translate.Languages.GetText("{1001,104}") & " 1" & hours, ui_draw.ui_FormatTime(25 * 3600))
+        Assert.Equal("1 " & module_translate.Languages.GetText("{1001,104}") & " 1" & hours & " " & ui_draw.ui_FormatTime(60), ui_draw.ui_FormatTime(25 * 3600 + 60))
+    End Sub
+
+    <Fact>
+    Public Sub ExtensionPanelRepaintsAfterItsListIsEmptied()
+        Dim panel As New Panel With {.Width = 400, .Height = 80}
+        panel.CreateControl()
+        Dim dlc As New ui_dlc_panel(panel)
+        dlc.Extensions = ext.Extensions
+        Assert.NotNull(dlc.PatchId)
+        For Each emptied As Collection In {New Collection, Nothing}
+            dlc.Extensions = emptied
+            dlc.Refresh()
+            Assert.Null(dlc.PatchId)
+        Next
     End Sub
 
     <Fact>

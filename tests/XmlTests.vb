@@ -17,6 +17,20 @@ Public Class XmlTests
     End Sub
 
     <Fact>
+    Public Sub RepeatedChildrenAndListenersLeaveSettingAndCopying()
+        Dim station As New xml_node("station")
+        station.Nodes.Add(New xml_node("module"))
+        station.Nodes.Add(New xml_node("module"))
+        ' A dotted path through several children of one name writes nothing, as it reads Nothing.
+        station("module.hull") = 1
+        Assert.Null(station("module.hull"))
+        ' A node that a window's control listens to copies without its listeners.
+        Dim listener As New Panel
+        AddHandler station.Updated, AddressOf listener.Refresh
+        Assert.Equal(2, station.Copy().Nodes.Count)
+    End Sub
+
+    <Fact>
     Public Sub ParsesEntriesWithCollectorsAndSkippedNodes()
         Dim xml As String = "<wares><defaults><ware id=""d""/></defaults><ware id=""a"" price=""12""><production method=""x""/>" &
                             "<production method=""y""/><icon/><owner faction=""f1""/><owner faction=""f2""/></ware><ware id=""b""/></wares>"
