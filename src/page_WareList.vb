@@ -519,38 +519,20 @@ Public Class page_WareList
                     For Each tool As Xml_Node In methods
                         Dim lTool As String = tool("name") & SEPARATOR
 
-                        If ware("production") IsNot Nothing Then
-                            If TypeOf ware("production") Is Collection Then
-                                Dim matched As Boolean = False
-                                For Each production As Xml_Node In ware("production")
-                                    If production("method") = tool("id") Then
-                                        lTool &= production("time") & SEPARATOR & production("amount") & SEPARATOR
-                                        matched = True
-
-                                        ' Every resource column gets a separator, and an amount
-                                        ' only if this method uses that resource. This keeps the
-                                        ' cells aligned with the header.
-                                        For Each mainWare As Xml_Node In resources1
-                                            If production("primary") IsNot Nothing Then
-                                                For Each resource As Xml_Node In production("primary").Nodes
-                                                    If resource("ware") = mainWare("id") Then
-                                                        lTool &= resource("amount")
-                                                    End If
-                                                Next
-                                            End If
-                                            lTool &= SEPARATOR
-                                        Next
-                                    End If
-                                Next
-                                If Not matched Then
-                                    lTool &= String.Concat(Enumerable.Repeat(SEPARATOR, resources1.Count + 2))
-                                End If
-                            ElseIf TypeOf ware("production") Is Xml_Node Then
-                                ' --- adding production time and value
-                                Dim production As Xml_Node = ware("production")
+                        ' A single production is read as a list of one; a ware without this
+                        ' method, or without production, gets empty cells in the header's columns.
+                        Dim productions As Object = ware("production")
+                        If TypeOf productions Is Xml_Node Then productions = New Collection From {productions}
+                        Dim matched As Boolean = False
+                        If TypeOf productions Is Collection Then
+                            For Each production As Xml_Node In productions
                                 If production("method") = tool("id") Then
                                     lTool &= production("time") & SEPARATOR & production("amount") & SEPARATOR
+                                    matched = True
 
+                                    ' Every resource column gets a separator, and an amount
+                                    ' only if this method uses that resource. This keeps the
+                                    ' cells aligned with the header.
                                     For Each mainWare As Xml_Node In resources1
                                         If production("primary") IsNot Nothing Then
                                             For Each resource As Xml_Node In production("primary").Nodes
@@ -561,16 +543,10 @@ Public Class page_WareList
                                         End If
                                         lTool &= SEPARATOR
                                     Next
-                                Else
-                                    lTool &= String.Concat(Enumerable.Repeat(SEPARATOR, resources1.Count + 2))
                                 End If
-                            End If
-                        Else
-                            lTool &= SEPARATOR & SEPARATOR
-                            For Each mainWare As Xml_Node In resources1
-                                lTool &= SEPARATOR
                             Next
                         End If
+                        If Not matched Then lTool &= String.Concat(Enumerable.Repeat(SEPARATOR, resources1.Count + 2))
                         My.Computer.FileSystem.WriteAllText(fi.FullName, l & lTool & ownerFactions & vbNewLine, True)
                     Next
                 End If
