@@ -119,33 +119,31 @@ Public Class DataTests
         End Try
     End Sub
 
-    <Fact>
-    Public Sub TextsWithoutSpaceBetweenThemAreAllRead()
-        ' The optional file t\0002-L044.xml beside the catalogs adds pages to the English texts.
+    ''' <summary>
+    ''' The texts of page 99001 as the English texts are read with the optional file t\0002-L044.xml
+    ''' beside the catalogs holding that page.
+    ''' </summary>
+    Private Shared Function LocalPageTexts(pageXml As String) As List(Of String)
         Dim local As String = Path.Combine(StubGame.Folder, "t", "0002-L044.xml")
         Directory.CreateDirectory(Path.GetDirectoryName(local))
         Try
-            File.WriteAllText(local, "<language id=""44""><page id=""99001""><t id=""1"">one</t><t id=""2"">two</t><t id=""3"">three</t></page></language>")
+            File.WriteAllText(local, "<language id=""44""><page id=""99001"">" & pageXml & "</page></language>")
             Dim page As translate_Page = module_translate.translate_LoadLanguage("44")("99001")
-            Assert.Equal({"one", "two", "three"}, page.Text.Cast(Of String))
+            Return page.Text.Cast(Of String).ToList
         Finally
             File.Delete(local)
             Directory.Delete(Path.GetDirectoryName(local))
         End Try
+    End Function
+
+    <Fact>
+    Public Sub TextsWithoutSpaceBetweenThemAreAllRead()
+        Assert.Equal({"one", "two", "three"}, LocalPageTexts("<t id=""1"">one</t><t id=""2"">two</t><t id=""3"">three</t>"))
     End Sub
 
     <Fact>
     Public Sub ATextRightAfterAnElementThatIsNotTextIsRead()
-        Dim local As String = Path.Combine(StubGame.Folder, "t", "0002-L044.xml")
-        Directory.CreateDirectory(Path.GetDirectoryName(local))
-        Try
-            File.WriteAllText(local, "<language id=""44""><page id=""99001""><t id=""1"">one</t><note>x</note><t id=""2"">two</t></page></language>")
-            Dim page As translate_Page = module_translate.translate_LoadLanguage("44")("99001")
-            Assert.Equal({"one", "two"}, page.Text.Cast(Of String))
-        Finally
-            File.Delete(local)
-            Directory.Delete(Path.GetDirectoryName(local))
-        End Try
+        Assert.Equal({"one", "two"}, LocalPageTexts("<t id=""1"">one</t><note>x</note><t id=""2"">two</t>"))
     End Sub
 
     <Fact>
