@@ -26,7 +26,7 @@ Partial Public Class page_Map
             ' collapsed: only the header is drawn and the item rows are skipped.
             Dim state As Boolean = True
             Dim key As String = "ship_units"
-            If mGroupsState.Contains(key) Then state = CType(mGroupsState.Item(key), Object).state
+            If mGroupsState.Contains(key) Then state = mGroupsState.Item(key).state
             ' Registers the key with its current state before the header for that key is painted.
             Me.SetGroup(key, state, False)
 
@@ -56,7 +56,7 @@ Partial Public Class page_Map
             ' leaves the other groups as they are.
             Dim state As Boolean = True
             Dim key As String = "ship_countermeasure"
-            If mGroupsState.Contains(key) Then state = CType(mGroupsState.Item(key), Object).state
+            If mGroupsState.Contains(key) Then state = mGroupsState.Item(key).state
             Me.SetGroup(key, state, False)
 
             Dim Res As Object = {BlockCounter.Item("amount").ToString & "/" & BlockCounter.Item("max"), mForeColor, uiF_NORMAL}
@@ -77,7 +77,7 @@ Partial Public Class page_Map
 
             Dim state As Boolean = True
             Dim key As String = "ship_missiles"
-            If mGroupsState.Contains(key) Then state = CType(mGroupsState.Item(key), Object).state
+            If mGroupsState.Contains(key) Then state = mGroupsState.Item(key).state
             Me.SetGroup(key, state, False)
 
             ' The amount/max pair comes from the missiles block itself, not from adding up its
@@ -102,7 +102,7 @@ Partial Public Class page_Map
             ' in with.
             Dim state As Boolean = True
             Dim key As String = "ship_deployable"
-            If mGroupsState.Contains(key) Then state = CType(mGroupsState.Item(key), Object).state
+            If mGroupsState.Contains(key) Then state = mGroupsState.Item(key).state
             Me.SetGroup(key, state, False)
 
             Dim Res As Object = {BlockDeployable.Item("amount").ToString & "/" & BlockDeployable.Item("max"), mForeColor, uiF_NORMAL}
@@ -145,7 +145,7 @@ Partial Public Class page_Map
         'user defined size for chassis
         Dim state As Boolean = True
         key = "ship_equipments"
-        If mGroupsState.Contains(key) Then state = CType(mGroupsState.Item(key), Object).state
+        If mGroupsState.Contains(key) Then state = mGroupsState.Item(key).state
         Me.SetGroup(key, state, False)
         Dim gRes As Object = Nothing
         ' The right-hand caption is set only when the group is expanded; a collapsed header shows
@@ -239,7 +239,7 @@ Partial Public Class page_Map
             'user defined cargovolume
             Dim state As Boolean = True
             Dim key As String = "ship_storage"
-            If mGroupsState.Contains(key) Then state = CType(mGroupsState.Item(key), Object).state
+            If mGroupsState.Contains(key) Then state = mGroupsState.Item(key).state
             Me.SetGroup(key, state, False)
             Paint_Group(g, dx, dy, key, Languages.GetText("{1001,1400}"), state, Nothing, Nothing, Nothing)
             ' A collapsed group returns right after its header, so, unlike the expanded case, no
@@ -284,7 +284,7 @@ Partial Public Class page_Map
         'user defined modifications
         Dim state As Boolean = True
         Dim key As String = "ship_modifications"
-        If mGroupsState.Contains(key) Then state = CType(mGroupsState.Item(key), Object).state
+        If mGroupsState.Contains(key) Then state = mGroupsState.Item(key).state
         Me.SetGroup(key, state, False)
 
         Dim gTitle As String = Languages.GetText("{1001,8031}")
