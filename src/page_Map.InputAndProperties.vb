@@ -275,7 +275,7 @@ Partial Public Class page_Map
     ''' </summary>
     Protected Overrides Sub KeyUp(sender As Object, e As KeyEventArgs)
         ' переключаем между балансом цены и количеством
-        If e.KeyValue = 16 Then
+        If e.KeyValue = Keys.ShiftKey Then
             If Not mSettingsAnalize Then
                 mTooltipBalanceMode = Not mTooltipBalanceMode
                 mUpdateExcalamations = True
@@ -287,7 +287,7 @@ Partial Public Class page_Map
                 mTrackedMapRectange = Nothing
                 Painting()
             End If
-        ElseIf e.KeyValue = 17 Then
+        ElseIf e.KeyValue = Keys.ControlKey Then
             ' Key code 17 only has an effect while both analysis and offer analysis are on. It
             ' then flips between all offers and only the best offers.
             If mSettingsAnalize AndAlso mSettingsAnalyzeOffers Then
