@@ -289,7 +289,7 @@ Partial Public Class page_Map
             Exit_Found = True
         End If
 
-        Dim TrackedResourceAreas2 As Collection = New Collection
+        Dim HoveredResourceAreas As Collection = New Collection
         ' Two area modes: below main.distVersion 9 a single area is keyed by its position, and
         ' otherwise every area whose ellipse contains the cursor is collected.
         If main.distVersion < 9 Then
@@ -350,37 +350,37 @@ Partial Public Class page_Map
                             End Using
 
                             If TrackImage.GetPixel(e.X, e.Y).Name = "ffffffff" Then
-                                TrackedResourceAreas2.Add(Region.Tag)
+                                HoveredResourceAreas.Add(Region.Tag)
                             End If
                         End Using
                     End If
                 Next
 
-                If TrackedResourceAreas2.Count <> 0 Then
+                If HoveredResourceAreas.Count <> 0 Then
 
                     Dim NewToolTip As Boolean = False
                     ' NewToolTip turns True if any hit area key is new or any previously tracked
-                    ' key is no longer hit. Equals3 starts as a copy of the old keys and loses
-                    ' each key that is hit again; with old {a, b} and new {a}, Equals3 ends as
+                    ' key is no longer hit. StaleAreaIds starts as a copy of the old keys and loses
+                    ' each key that is hit again; with old {a, b} and new {a}, StaleAreaIds ends as
                     ' {b}, so the tooltip is rebuilt.
                     If TrackedAreas Is Nothing Then
                         NewToolTip = True
                     Else
-                        Dim Equals3 As Collection = New Collection
+                        Dim StaleAreaIds As Collection = New Collection
                         If TrackedAreas IsNot Nothing Then
                             For Each item As String In TrackedAreas
-                                Equals3.Add(item, item)
+                                StaleAreaIds.Add(item, item)
                             Next
                         End If
-                        For Each Area As xml_node In TrackedResourceAreas2
+                        For Each Area As xml_node In HoveredResourceAreas
                             Dim AreaId As String = CInt(Area("x")).ToString & "_" & CInt(Area("z")).ToString
                             If TrackedAreas.Contains(AreaId) = False Then
                                 NewToolTip = True
                             Else
-                                If Equals3.Contains(AreaId) = True Then Equals3.Remove(AreaId)
+                                If StaleAreaIds.Contains(AreaId) = True Then StaleAreaIds.Remove(AreaId)
                             End If
                         Next
-                        If Equals3.Count <> 0 Then
+                        If StaleAreaIds.Count <> 0 Then
                             NewToolTip = True
                         End If
                     End If
@@ -405,7 +405,7 @@ Partial Public Class page_Map
                         ' each key is also the collection key, so keys must be unique.
                         If TrackedAreas Is Nothing Then TrackedAreas = New Collection
                         TrackedAreas.Clear()
-                        For Each Area As xml_node In TrackedResourceAreas2
+                        For Each Area As xml_node In HoveredResourceAreas
                             Dim AreaId As String = CInt(Area("x")).ToString & "_" & CInt(Area("z")).ToString
                             TrackedAreas.Add(AreaId, AreaId)
                         Next
@@ -569,7 +569,7 @@ Partial Public Class page_Map
                             If main.distVersion < 9 Then
                                 ToolTip = GetResourceAreaExclamation(ShowTooltipItem.Tag)
                             Else
-                                ToolTip = GetResourceAreasExclamation(TrackedResourceAreas2)
+                                ToolTip = GetResourceAreasExclamation(HoveredResourceAreas)
                             End If
                         Case Else
                             ToolTip = ShowTooltipItem.ToolTip.Tag

@@ -47,7 +47,7 @@ Partial Public Class page_Map
                 ' drawn again.
                 tGraph.Clear(mBackColor)
 
-                Dim tZochqueue As New Collection
+                Dim tTopQueue As New Collection
                 For Each tBufferObject In mRenderBuffer
                     If TypeOf (tBufferObject) Is Bitmap Then
                         Dim tBitmap = CType(tBufferObject, Bitmap)
@@ -67,7 +67,7 @@ Partial Public Class page_Map
                         ' A sector object is held back only when it has highlight objects and is the
                         ' tracked one; otherwise it is painted where it sits in the buffer.
                         If tSectorObject.HaveHighlightObjects And tSectorObject.ObjectId = mTrackedSectorObject Then
-                            tZochqueue.Add(tSectorObject)
+                            tTopQueue.Add(tSectorObject)
                         Else
                             tSectorObject.Paint(tGraph)
                         End If
@@ -80,7 +80,7 @@ Partial Public Class page_Map
                         ' Paths without an ObjectId are never held back.
                         If tPathObject.ObjectId IsNot Nothing Then
                             If tPathObject.ObjectId = mTrackedSectorObject Then
-                                tZochqueue.Add(tPathObject)
+                                tTopQueue.Add(tPathObject)
                             Else
                                 tPathObject.Paint(tGraph)
                             End If
@@ -94,8 +94,8 @@ Partial Public Class page_Map
 
                 ' Held-back items keep their buffer order among themselves but land above everything
                 ' else.
-                For Each tZochObject In tZochqueue
-                    tZochObject.Paint(tGraph)
+                For Each tTopObject In tTopQueue
+                    tTopObject.Paint(tGraph)
                 Next
 
                 tBuffer.Render(tTarget)

@@ -287,8 +287,8 @@ Partial Public Class page_Map
                     ' the name orange. For example, 0.4567 becomes Fix(456.7) / 10 = 45.6, shown
                     ' as "45.6%". A hull of exactly 1 adds nothing.
                     If node("hull") > 0 And node("hull") < 1 Then
-                        Dim adud As Single = Fix(node("hull") * 1000) / 10
-                        text1 += Languages.GetText(" \({1001,1}: " & Format(adud, "##0.0").Trim & "%\)")
+                        Dim hullPercent As Single = Fix(node("hull") * 1000) / 10
+                        text1 += Languages.GetText(" \({1001,1}: " & Format(hullPercent, "##0.0").Trim & "%\)")
                         color1 = Color.Orange
                     End If
                     ' The state picks the right-hand text and colors. "wrecked" and "building"
