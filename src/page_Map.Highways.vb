@@ -301,46 +301,46 @@ Partial Public Class page_Map
                                         ' skipped. Example: link A to B stores "B", and the later
                                         ' connection B is skipped.
                                         If Not validGateConnections.Contains(connection("name")) Then
-                                            Dim subsectorNext As xml_node = Nothing
+                                            Dim gateNext As xml_node = Nothing
                                             ' The destination may already be an xml_node, or a
                                             ' string reference containing ":". A string is
                                             ' resolved through GetUniverseParent and the node is
                                             ' written back, so later passes skip the lookup. Any
-                                            ' other value leaves subsectorNext as Nothing, and no
+                                            ' other value leaves gateNext as Nothing, and no
                                             ' link is drawn.
                                             Dim dest As Object = connection("destination")
                                             If TypeOf (dest) Is xml_node Then
-                                                subsectorNext = CType(dest, xml_node)
+                                                gateNext = CType(dest, xml_node)
                                             ElseIf TypeOf (dest) Is String AndAlso dest.Contains(":") Then
-                                                subsectorNext = GetUniverseParent(galaxy, dest)
-                                                If subsectorNext IsNot Nothing Then
-                                                    connection("destination") = subsectorNext
+                                                gateNext = GetUniverseParent(galaxy, dest)
+                                                If gateNext IsNot Nothing Then
+                                                    connection("destination") = gateNext
                                                 End If
                                             End If
-                                            If subsectorNext IsNot Nothing Then
-                                                ' clusterNext is two parent levels above the
+                                            If gateNext IsNot Nothing Then
+                                                ' sectorNext is two parent levels above the
                                                 ' destination node, and the hidden flag on
-                                                ' clusterNext's own parent suppresses the link.
-                                                Dim sectorNext As xml_node = subsectorNext("parent")
-                                                Dim clusterNext As xml_node = sectorNext("parent")
-                                                If CType(clusterNext("parent"), xml_node)("hidden") Then
+                                                ' sectorNext's own parent suppresses the link.
+                                                Dim zoneNext As xml_node = gateNext("parent")
+                                                Dim sectorNext As xml_node = zoneNext("parent")
+                                                If CType(sectorNext("parent"), xml_node)("hidden") Then
                                                     Continue For
                                                 End If
                                                 ' A link is skipped when both the current sector and
-                                                ' clusterNext are invisible, or when either gate
+                                                ' sectorNext are invisible, or when either gate
                                                 ' name is missing from Jumpgates, because both
                                                 ' gates' x/z values are needed for the control
                                                 ' points.
-                                                If Not sector("map.visible") And Not clusterNext("map.visible") Then
+                                                If Not sector("map.visible") And Not sectorNext("map.visible") Then
                                                     Continue For
-                                                ElseIf Not MapGlobal.Jumpgates.Contains(connection("name")) Or Not MapGlobal.Jumpgates.Contains(subsectorNext("name")) Then
+                                                ElseIf Not MapGlobal.Jumpgates.Contains(connection("name")) Or Not MapGlobal.Jumpgates.Contains(gateNext("name")) Then
                                                     Continue For
                                                 Else
-                                                    validGateConnections.Add(subsectorNext("name"), subsectorNext("name"))
+                                                    validGateConnections.Add(gateNext("name"), gateNext("name"))
                                                     Dim gateOutbound As xml_node
                                                     gateOutbound = MapGlobal.Jumpgates.Item(connection("name"))
                                                     Dim gateInbound As xml_node
-                                                    gateInbound = MapGlobal.Jumpgates.Item(subsectorNext("name"))
+                                                    gateInbound = MapGlobal.Jumpgates.Item(gateNext("name"))
                                                     ' The outbound location is the sector's draw offset
                                                     ' plus the zone and gate offsets, scaled by the
                                                     ' sector's factor. The draw offsets and
@@ -358,19 +358,19 @@ Partial Public Class page_Map
                                                     Dim pointX As Integer = drawOffsetX + (zone("offset.position.x") + connection("offset.position.x")) * scaleFactor
                                                     Dim pointY As Integer = drawOffsetY - (zone("offset.position.z") + connection("offset.position.z")) * scaleFactor
                                                     Dim outboundLocation = New PointF(pointX, pointY)
-                                                    ' The inbound side uses clusterNext's own full-view
+                                                    ' The inbound side uses sectorNext's own full-view
                                                     ' scale and draw offset, taken from the same cache
-                                                    ' and keyed by clusterNext's name.
-                                                    If Not scaledSectorNames.Contains(clusterNext("name")) Then
-                                                        scaleFactor = 1 / GetSectorFullViewScale(clusterNext)
-                                                        scaledSectorNames.Add(scaleFactor, clusterNext("name"))
+                                                    ' and keyed by sectorNext's name.
+                                                    If Not scaledSectorNames.Contains(sectorNext("name")) Then
+                                                        scaleFactor = 1 / GetSectorFullViewScale(sectorNext)
+                                                        scaledSectorNames.Add(scaleFactor, sectorNext("name"))
                                                     Else
-                                                        scaleFactor = scaledSectorNames.Item(clusterNext("name"))
+                                                        scaleFactor = scaledSectorNames.Item(sectorNext("name"))
                                                     End If
-                                                    drawOffsetX = clusterNext("map.drawOffsetX")
-                                                    drawOffsetY = clusterNext("map.drawOffsetY")
-                                                    pointX = drawOffsetX + (sectorNext("offset.position.x") + subsectorNext("offset.position.x")) * scaleFactor
-                                                    pointY = drawOffsetY - (sectorNext("offset.position.z") + subsectorNext("offset.position.z")) * scaleFactor
+                                                    drawOffsetX = sectorNext("map.drawOffsetX")
+                                                    drawOffsetY = sectorNext("map.drawOffsetY")
+                                                    pointX = drawOffsetX + (zoneNext("offset.position.x") + gateNext("offset.position.x")) * scaleFactor
+                                                    pointY = drawOffsetY - (zoneNext("offset.position.z") + gateNext("offset.position.z")) * scaleFactor
                                                     Dim inboundLocation = New PointF(pointX, pointY)
                                                     ' subdivisions is one third of the straight pixel
                                                     ' distance between the gates, rounded to Integer.
@@ -402,7 +402,7 @@ Partial Public Class page_Map
                                                     If gateOutbound("ring") = 1 And gateInbound("ring") = 1 Then
                                                         tag &= " ring"
                                                     End If
-                                                    tag &= " " & sector("name") & " " & clusterNext("name")
+                                                    tag &= " " & sector("name") & " " & sectorNext("name")
                                                     jumpHighwayPath("tag") = tag
                                                     jumpHighwayPath.Nodes.Add(outboundLocation)
                                                     jumpHighwayPath.Nodes.Add(controlOutbound)
