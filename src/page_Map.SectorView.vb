@@ -1353,7 +1353,7 @@ Partial Public Class page_Map
 												Dim svgImage As svg = ship(2)
 												Dim shipRect As Rectangle = ship(3)
 												Dim areaColor As Color = ship(4)
-												Dim shipScale As Single = ship(5)
+												Dim shipRotation As Single = ship(5)
 												Dim objectCenterX As Single = ship(6)
 												Dim objectCenterY As Single = ship(7)
 												Dim objectChangeZ As Single = ship(8)
@@ -1394,7 +1394,7 @@ Partial Public Class page_Map
 													' the stem is drawn over icons above the plane and
 													' under icons below it.
 													If objectChangeZ > 0 Then
-														sectorImage.AddSvgImage(svgImage.Id, shipRect, shipScale, areaColor, True, excludeFilter)
+														sectorImage.AddSvgImage(svgImage.Id, shipRect, shipRotation, areaColor, True, excludeFilter)
 
 														Dim objectRect As New GraphicsPath
 														objectRect.StartFigure()
@@ -1414,14 +1414,14 @@ Partial Public Class page_Map
 														sectorImage.AddPath(blackLine, objectRect, Nothing)
 														objectRect.Dispose()
 
-														sectorImage.AddSvgImage(svgImage.Id, shipRect, shipScale, areaColor, True, excludeFilter)
+														sectorImage.AddSvgImage(svgImage.Id, shipRect, shipRotation, areaColor, True, excludeFilter)
 													Else
-														sectorImage.AddSvgImage(svgImage.Id, shipRect, shipScale, areaColor, True, excludeFilter)
+														sectorImage.AddSvgImage(svgImage.Id, shipRect, shipRotation, areaColor, True, excludeFilter)
 													End If
 
 													mRenderBuffer.Add(sectorImage, controlShip("id"))
 
-													regionTrackedItem = uiDRAW_SVG(True, svgImage, ImageLayout.Zoom, Nothing, shipRect, Color.Transparent, areaColor, True, excludeFilter, shipScale)
+													regionTrackedItem = uiDRAW_SVG(True, svgImage, ImageLayout.Zoom, Nothing, shipRect, Color.Transparent, areaColor, True, excludeFilter, shipRotation)
 
 												End If
 
