@@ -450,8 +450,7 @@ Partial Public Class page_Map
 										objectRect.AddRectangle(drawRect)
 										' The RenderPath is named x_z, using the area's integer
 										' coordinates.
-										Dim objectName As RenderPath = New RenderPath(New Pen(areaColor), objectRect, resourceAreaName, "area")
-										mRenderBuffer.Add(objectName)
+										mRenderBuffer.Add(New RenderPath(New Pen(areaColor), objectRect, resourceAreaName, "area"))
 
 									Else
 										' start + end
@@ -493,8 +492,7 @@ Partial Public Class page_Map
 										Dim objectRect As New GraphicsPath
 										objectRect.StartFigure()
 										objectRect.AddEllipse(drawRect)
-										Dim objectName As RenderPath = New RenderPath(New Pen(areaColor), objectRect, resourceAreaName, "area")
-										mRenderBuffer.Add(objectName)
+										mRenderBuffer.Add(New RenderPath(New Pen(areaColor), objectRect, resourceAreaName, "area"))
 									End If
 
 									' Uses the area node itself as the tooltip tag together with
@@ -1103,12 +1101,7 @@ Partial Public Class page_Map
 											sectorObject("map.view") = "galaxy"
 
 										Else
-											Dim nodeBuffer As Object
-											nodeBuffer = sectorObject("map.rectPaint")
-											Dim controlrect As Rectangle = nodeBuffer
-
-
-											objectRect = controlrect
+											objectRect = sectorObject("map.rectPaint")
 										End If
 
 										' Each placed station is also recorded with its rectangle,
