@@ -139,8 +139,8 @@ Partial Public Class page_Map
             Dim closeClusters As New Microsoft.VisualBasic.Collection
             ' Without a system id, no neighbours are collected, so all six edges are drawn.
             If cluster("properties.identification.system") IsNot Nothing Then
-                For Each cluster2String In galaxy("connections.clusters").Nodes
-                    Dim cluster2 As xml_node = cluster2String
+                For Each cluster2Item In galaxy("connections.clusters").Nodes
+                    Dim cluster2 As xml_node = cluster2Item
                     If cluster2("properties.identification.system") = systemId AndAlso Not cluster2("name") = cluster("name") Then
                         Dim clusterNeighborOffsetX As Long = cluster2("offset.position.x")
                         Dim clusterNeighborOffsetY = -cluster2("offset.position.z")
