@@ -296,7 +296,7 @@ Partial Module module_map
 
         ' The running total is built directly in the sector node, starting from 0. This makes the
         ' node itself the cache.
-        sector("maxpopulation") = CInt(0)
+        sector("maxpopulation") = 0
 
         For Each world As xml_node In sector("properties.worlds").Nodes
 
