@@ -390,9 +390,7 @@ Partial Module module_map
         GetRegionProjections(region, regionRect1, regionRect2, regionRect3)
 
         'get sector intersection with region 
-        Dim interSectionRect As RectangleF = RectangleF.Intersect(regionRect1, sectorRect1)
-
-        Return interSectionRect
+        Return RectangleF.Intersect(regionRect1, sectorRect1)
 
     End Function
 
