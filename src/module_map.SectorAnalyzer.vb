@@ -249,22 +249,22 @@ Partial Module module_map
             sector("analyzer.stations").Nodes.Clear()
 
             Dim stations As New Collection
-            Dim stationModules As New Collection
-            Dim stationCount As Long = GetSectorStations(sector, stations, stationModules, checkRelation, relations)
+            Dim playerStations As New Collection
+            Dim stationCount As Long = GetSectorStations(sector, stations, playerStations, checkRelation, relations)
             ' With no stations, this returns the empty node at once, without setting a count,
             ' filtering or sorting. Because the node now exists, later calls treat it as cached.
             If stationCount = 0 Then Return sector("analyzer.stations")
 
-            ' Modules are merged into the same list, so each station and each module adds one to
-            ' its owner's amount.
-            For Each this_module As xml_node In stationModules
-                stations.Add(this_module)
+            ' Player stations are merged into the same list, so each station adds one to its
+            ' owner's amount.
+            For Each station As xml_node In playerStations
+                stations.Add(station)
             Next
 
             Dim sectorFactions As New Collection
             Dim xFaction As xml_node = Nothing
-            For Each this_module As xml_node In stations
-                Dim sOwner As String = this_module("owner")
+            For Each station As xml_node In stations
+                Dim sOwner As String = station("owner")
                 ' Owners that are missing or not in the faction table are grouped under the single
                 ' key "ownerless".
                 If sOwner Is Nothing OrElse Not module_faction.Factions.Contains(sOwner) Then sOwner = "ownerless"
@@ -298,22 +298,22 @@ Partial Module module_map
                 End If
 
                 xFaction = sectorFactions(sOwner)
-                ' Counts once per station or module, whether or not its faction entry was just
+                ' Counts once per station, whether or not its faction entry was just
                 ' created.
                 xFaction("amount") += 1
             Next
 
             sector("analyzer.stations").Nodes = sectorFactions
-            ' Stores the total from GetSectorStations, which can differ from the sum of the
-            ' amounts because modules are counted separately above.
+            ' Stores the total from GetSectorStations, the NPC and player stations counted
+            ' above.
             sector("analyzer.stations.count") = stationCount
         End If
 
         Dim result As xml_node = Nothing
         If checkRelation And relations IsNot Nothing Then
             result = New xml_node("stations")
-            For Each this_module As xml_node In sector("analyzer.stations").Nodes
-                Dim factionId As String = this_module("id")
+            For Each faction As xml_node In sector("analyzer.stations").Nodes
+                Dim factionId As String = faction("id")
                 Dim factionRelation As Single = 0
                 ' A faction with no relations entry, or no entry toward the player, keeps relation
                 ' 0 and is therefore listed.
@@ -330,7 +330,7 @@ Partial Module module_map
                 If factionRelation < -10 Then Continue For
                 ' The filtered node reuses the cached faction nodes, keyed by faction id, and
                 ' leaves the cached list itself unchanged.
-                result.Nodes.Add(this_module, factionId)
+                result.Nodes.Add(faction, factionId)
             Next
         Else
             result = sector("analyzer.stations")

@@ -37,13 +37,13 @@ Partial Module module_map
             sector("analyzer.offers").Nodes.Clear()
 
             Dim stations As New Collection
-            Dim modules As New Collection
+            Dim playerStations As New Collection
             ' With no stations the balance is returned empty and the offers stay cleared.
-            If GetSectorStations(sector, stations, modules, checkRelation, relations) = 0 Then Return sector("analyzer.balance").Nodes
+            If GetSectorStations(sector, stations, playerStations, checkRelation, relations) = 0 Then Return sector("analyzer.balance").Nodes
 
-            ' Modules are appended to the station list so one loop aggregates both kinds of node
-            ' in the same way.
-            For Each station As xml_node In modules
+            ' Player stations are appended to the station list so one loop aggregates both kinds
+            ' of station in the same way.
+            For Each station As xml_node In playerStations
                 stations.Add(station)
             Next
 
