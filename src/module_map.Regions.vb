@@ -171,7 +171,7 @@ Partial Module module_map
         Dim s, cent As Single
         ' Each boundary node gives one path; a class other than the three handled leaves its path
         ' empty, so an empty Region is still added for it.
-        Dim enumer As Collection = GetRegionBoundaries(region)  'get region objects list
+        Dim boundaries As Collection = GetRegionBoundaries(region)  'get region objects list
         Dim rect As Rectangle
         Dim sectorOffsetX As Integer = 0
         Dim sectorOffsetZ As Integer = 0
@@ -189,7 +189,7 @@ Partial Module module_map
         ' Integer division by 1000 truncates, and negating Z flips its axis, matching the area
         ' squares in GetRegionsExclamation.
         Dim regionOffsetZ As Single = -(region("offset.position.z") - sectorOffsetZ) \ 1000
-        For Each b As xml_node In enumer   'for every object 
+        For Each b As xml_node In boundaries   'for every object 
             Dim result_path As GraphicsPath = New GraphicsPath  'create object path
             Select Case b("class")
                 Case "cylinder", "sphere"                                          'for "cylinders" and "spheres"
@@ -314,14 +314,14 @@ Partial Module module_map
             ' ware "ore" and yield "high", which is 4 on the version 9 scale.
             Dim ref() As String = CStr(area("ref")).Split(New Char() {"_"c})
             If ref.Length <> 5 Then Continue For   'the area id must contain 5 parts divided by "_": bgs,s_<region_name>_<ware_id>_<yield_value>_<index>
-            Dim op1 As String = ref(0) & "_" & ref(1)  'region id included in area id
-            Dim op2 As String = ref(2)          'ware id included in area id
-            Dim op3 As String = ref(3)          'region yield included in area id
-            Dim op4 As String = ref(4)          'index of resource area region
-            If op2 <> wareId Then Continue For
+            Dim areaRegion As String = ref(0) & "_" & ref(1)  'region id included in area id
+            Dim areaWare As String = ref(2)          'ware id included in area id
+            Dim areaYield As String = ref(3)          'region yield included in area id
+            Dim areaIndex As String = ref(4)          'index of resource area region
+            If areaWare <> wareId Then Continue For
             ' Only the yield part is used; the region and index parts are read but take no part in
             ' the result.
-            Dim yieldValue As Integer = GetRegionYieldValue(op3)
+            Dim yieldValue As Integer = GetRegionYieldValue(areaYield)
             If value < yieldValue Then
                 value = yieldValue
             End If
@@ -459,7 +459,7 @@ Partial Module module_map
         Dim regionOffsetZ As Long = region("offset.position.z")
         ' Cosine of the rotation in degrees, passed on so each boundary projection can be scaled
         ' the same way as the paths in GetRegionPathsCollection.
-        Dim kos As Single = Math.Cos(region("rotation") * 0.017453292519943295)
+        Dim rotationCosine As Single = Math.Cos(region("rotation") * 0.017453292519943295)
         Dim regionObjects As Collection = GetRegionBoundaries(region)
         regionRectXZ = RectangleF.Empty
         regionRectXY = RectangleF.Empty
@@ -471,7 +471,7 @@ Partial Module module_map
             rectXZ = RectangleF.Empty
             rectXY = RectangleF.Empty
             rectYZ = RectangleF.Empty
-            GetRegionBoundaryProjections(regionOffsetX, regionOffsetY, regionOffsetZ, kos, boundary, rectXZ, rectXY, rectYZ)
+            GetRegionBoundaryProjections(regionOffsetX, regionOffsetY, regionOffsetZ, rotationCosine, boundary, rectXZ, rectXY, rectYZ)
             ' The first boundary is taken as it stands because a union with Empty would stretch to
             ' the origin, e.g. Empty with (10, 10, 5, 5) gives (0, 0, 15, 15).
             If Not done Then

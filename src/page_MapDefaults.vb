@@ -130,23 +130,23 @@ Partial Module module_map
 
 	''' <summary>
 	''' Fills three axis-aligned rectangles around the region position: a top view (XZ) and two side
-	''' views (XY, YZ). Every size is multiplied by regionRotation and rounded by CLng. An
+	''' views (XY, YZ). Every size is multiplied by rotationCosine and rounded by CLng. An
 	''' unrecognised class leaves the ByRef rectangles as the caller passed them.
 	''' </summary>
-	Private Sub GetRegionBoundaryProjections(regionX As Long, regionY As Long, regionZ As Long, regionRotation As Single, boundary As xml_node, ByRef regionRectXZ As RectangleF, ByRef regionRectXY As RectangleF, ByRef regionRectYZ As RectangleF)
+	Private Sub GetRegionBoundaryProjections(regionX As Long, regionY As Long, regionZ As Long, rotationCosine As Single, boundary As xml_node, ByRef regionRectXZ As RectangleF, ByRef regionRectXY As RectangleF, ByRef regionRectYZ As RectangleF)
 		Dim invert As Boolean = If(boundary("invert") = True, True, False)
 
 		Select Case boundary("class")
 			Case "sphere"
-				' With r = 500, regionRotation = 1 and the region at x = 1000, z = 2000, the top
+				' With r = 500, rotationCosine = 1 and the region at x = 1000, z = 2000, the top
 				' view becomes (500, 1500, 1000, 1000).
-				Dim radius As Long = CLng(boundary("size.r") * regionRotation)
+				Dim radius As Long = CLng(boundary("size.r") * rotationCosine)
 				regionRectXZ = New RectangleF(regionX - radius, regionZ - radius, radius * 2, radius * 2)
 				regionRectXY = New RectangleF(regionX - radius, regionY - radius, radius * 2, radius * 2)
 				regionRectYZ = New RectangleF(regionY - radius, regionZ - radius, radius * 2, radius * 2)
 			Case "cylinder"
-				Dim radius = CLng(boundary("size.r") * regionRotation)
-				Dim length = CLng(boundary("size.linear") * regionRotation)
+				Dim radius = CLng(boundary("size.r") * rotationCosine)
+				Dim length = CLng(boundary("size.linear") * rotationCosine)
 				regionRectXZ = New RectangleF(regionX - radius, regionZ - radius, radius * 2, radius * 2)
 				' In the side views, the cylinder's length is centred on the region's y
 				' coordinate.
@@ -154,9 +154,9 @@ Partial Module module_map
 				regionRectYZ = New RectangleF(regionY - length / 2, regionZ - radius, length, radius * 2)
 			Case "box"
 				' Box sizes act as half extents: sx = 100 at x = 0 spans -100 to 100.
-				Dim sx As Long = CLng(boundary("size.x") * regionRotation)
-				Dim sy As Long = CLng(boundary("size.y") * regionRotation)
-				Dim sz As Long = CLng(boundary("size.z") * regionRotation)
+				Dim sx As Long = CLng(boundary("size.x") * rotationCosine)
+				Dim sy As Long = CLng(boundary("size.y") * rotationCosine)
+				Dim sz As Long = CLng(boundary("size.z") * rotationCosine)
 				regionRectXZ = New RectangleF(regionX - sx, regionZ - sz, sx * 2, sz * 2)
 				regionRectXY = New RectangleF(regionX - sx, regionY - sy, sx * 2, sy * 2)
 				regionRectYZ = New RectangleF(regionY - sy, regionZ - sz, sy * 2, sz * 2)
@@ -168,7 +168,7 @@ Partial Module module_map
 				Dim pointsXZ(-1) As Drawing.PointF
 				Dim pointsXY(-1) As Drawing.PointF
 				Dim pointsYZ(-1) As Drawing.PointF
-				GetRegionSplinetubeData(regionX, regionY, regionZ, regionRotation, boundary, r, pointsXZ, pointsXY, pointsYZ)
+				GetRegionSplinetubeData(regionX, regionY, regionZ, rotationCosine, boundary, r, pointsXZ, pointsXY, pointsYZ)
 
 				Dim pathXZ = New Drawing2D.GraphicsPath()
 				pathXZ.AddCurve(pointsXZ)
@@ -194,7 +194,7 @@ Partial Module module_map
 	''' and if there are several, the last one wins. Every other child is a point, appended to all
 	''' three arrays so that equal indexes always refer to the same point.
 	''' </summary>
-	Private Sub GetRegionSplinetubeData(regionX As Long, regionY As Long, regionZ As Long, regionRotation As Single, boundary As xml_node, ByRef r As Long, ByRef pointsXZ() As Drawing.PointF, ByRef pointsXY() As Drawing.PointF, ByRef pointsYZ() As Drawing.PointF)
+	Private Sub GetRegionSplinetubeData(regionX As Long, regionY As Long, regionZ As Long, rotationCosine As Single, boundary As xml_node, ByRef r As Long, ByRef pointsXZ() As Drawing.PointF, ByRef pointsXY() As Drawing.PointF, ByRef pointsYZ() As Drawing.PointF)
 		r = 0
 		pointsXZ = New PointF(-1) {}
 		pointsXY = New PointF(-1) {}
@@ -207,16 +207,16 @@ Partial Module module_map
 				' ReDim Preserve with the old length as the new upper bound adds exactly one
 				' element, which is then filled at Length - 1.
 				ReDim Preserve pointsXZ(pointsXZ.Length)
-				pointsXZ(pointsXZ.Length - 1).X = regionX + n("x") * regionRotation
-				pointsXZ(pointsXZ.Length - 1).Y = regionZ + n("z") * regionRotation
+				pointsXZ(pointsXZ.Length - 1).X = regionX + n("x") * rotationCosine
+				pointsXZ(pointsXZ.Length - 1).Y = regionZ + n("z") * rotationCosine
 
 				ReDim Preserve pointsXY(pointsXY.Length)
-				pointsXY(pointsXY.Length - 1).X = regionX + n("x") * regionRotation
-				pointsXY(pointsXY.Length - 1).Y = regionY + n("y") * regionRotation
+				pointsXY(pointsXY.Length - 1).X = regionX + n("x") * rotationCosine
+				pointsXY(pointsXY.Length - 1).Y = regionY + n("y") * rotationCosine
 
 				ReDim Preserve pointsYZ(pointsYZ.Length)
-				pointsYZ(pointsYZ.Length - 1).X = regionY + n("y") * regionRotation
-				pointsYZ(pointsYZ.Length - 1).Y = regionZ + n("z") * regionRotation
+				pointsYZ(pointsYZ.Length - 1).X = regionY + n("y") * rotationCosine
+				pointsYZ(pointsYZ.Length - 1).Y = regionZ + n("z") * rotationCosine
 			End If
 		Next
 	End Sub
