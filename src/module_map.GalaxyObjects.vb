@@ -15,7 +15,7 @@ Partial Module module_map
         Dim obj As xml_node
         Dim stMacro As xml_node
         Dim parent As xml_node
-        Dim z As xml_node
+        Dim sector As xml_node
         Dim s As xml_node
         Dim sn As xml_node
         Dim n As xml_node
@@ -136,29 +136,29 @@ Partial Module module_map
             c += 1
             Form_SplashNew.SetSplashStatus("Initailizing universe: " & CInt((c * 100) / tc) & "%")
 
-            Dim mapStat As xml_node = Nothing
-            z = Nothing
+            Dim zone As xml_node = Nothing
+            sector = Nothing
             Dim tag As String
 
-            ' mapStat receives the zone that will hold the station, and z receives that zone's
+            ' zone receives the zone that will hold the station, and sector receives that zone's
             ' sector. For a sector location, the zone at index 1 of that sector is used.
             Select Case CStr(stStat("location.class")) ' world locations not supported
                 Case "zone"
                     If mZones.Contains(stStat("location.macro")) Then
-                        mapStat = CType(mZones(stStat("location.macro")), xml_node)
+                        zone = CType(mZones(stStat("location.macro")), xml_node)
                     End If
-                    If mapStat Is Nothing Then
+                    If zone Is Nothing Then
                         Continue For
                     End If
-                    z = CType(mapStat("parent"), xml_node)
+                    sector = CType(zone("parent"), xml_node)
                 Case "sector"
                     If mSectors.Contains(stStat("location.macro")) Then
-                        z = CType(mSectors(stStat("location.macro")), xml_node)
+                        sector = CType(mSectors(stStat("location.macro")), xml_node)
                     End If
-                    If z Is Nothing Then
+                    If sector Is Nothing Then
                         Continue For
                     End If
-                    mapStat = CType(z("connections.zones").Nodes(1), xml_node)
+                    zone = CType(sector("connections.zones").Nodes(1), xml_node)
                 Case Else
                     Continue For
             End Select
@@ -189,25 +189,25 @@ Partial Module module_map
                 ' The faction value "faction.player" is stored as the owner "player".
                 If faction = "faction.player" Then faction = "player"
                 n("owner") = faction
-                If mapStat("connections") Is Nothing Then mapStat.Nodes.Add(New xml_node("connections")) ' E3 fix
-                If mapStat("connections.stations") Is Nothing Then mapStat("connections").Nodes.Add(New xml_node("stations"))
+                If zone("connections") Is Nothing Then zone.Nodes.Add(New xml_node("connections")) ' E3 fix
+                If zone("connections.stations") Is Nothing Then zone("connections").Nodes.Add(New xml_node("stations"))
                 ' The station gets a back link to its zone, following the same "parent" convention
                 ' as the mZones entries.
-                n("parent") = mapStat
-                mapStat("connections.stations").Nodes.Add(n, stStat("id"))
+                n("parent") = zone
+                zone("connections.stations").Nodes.Add(n, stStat("id"))
 
                 ' try change sector/zone owner
                 Select Case tag
                     Case "defence"
-                        z("owner") = faction
+                        sector("owner") = faction
                     Case "shipyard"
-                        If z("owner") Is Nothing Then z("owner") = faction
+                        If sector("owner") Is Nothing Then sector("owner") = faction
                     Case "wharf"
-                        If z("owner") Is Nothing Then z("owner") = faction
+                        If sector("owner") Is Nothing Then sector("owner") = faction
                     Case "equipmentdock"
-                        If z("owner") Is Nothing Then z("owner") = faction
+                        If sector("owner") Is Nothing Then sector("owner") = faction
                     Case "tradestation"  ' E3 fix
-                        If z("owner") Is Nothing Then z("owner") = faction
+                        If sector("owner") Is Nothing Then sector("owner") = faction
                     Case "piratebase"
                     Case "piratedock"
                 End Select
