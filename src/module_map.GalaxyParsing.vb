@@ -3,7 +3,7 @@ Partial Module module_map
 #Region "Parse & Patch"
 
     Private Sub parse_Galaxy()
-        Dim sectors As New Collection
+        Dim filledContainers As New Collection
         Dim nms As New Collection
 
         For i% = 1 To 2
@@ -48,8 +48,8 @@ Partial Module module_map
                         c("parent") = Galaxy
                         nodes.Nodes.Add(c, n("name").toLower)
                         nms.Add(n("name"), n("name"))
-                        If Not sectors.Contains(s) Then
-                            sectors.Add(s, s)
+                        If Not filledContainers.Contains(s) Then
+                            filledContainers.Add(s, s)
                         End If
                     End If
                 ElseIf s = "destination" Then
@@ -57,11 +57,11 @@ Partial Module module_map
                         ' Example: ../c1/s1/z1/g1 becomes c1, s1, z1, g1, the keys for cluster,
                         ' sector, zone and gate.
                         Dim p$() = Replace(n("path").toLower, "../", "").Split("/")
-                        Dim tmp1 As xml_node = Galaxy("connections.clusters").Nodes(p(0))("connections.sectors").Nodes(p(1))("connections.zones").Nodes(p(2))("connections.gates").Nodes(p(3))
+                        Dim gate As xml_node = Galaxy("connections.clusters").Nodes(p(0))("connections.sectors").Nodes(p(1))("connections.zones").Nodes(p(2))("connections.gates").Nodes(p(3))
                         p = Replace(n("macro.path"), "../", "").Split("/")
-                        Dim tmp2 As xml_node = Galaxy("connections.clusters").Nodes(p(0))("connections.sectors").Nodes(p(1))("connections.zones").Nodes(p(2))("connections.gates").Nodes(p(3))
-                        tmp1("destination") = tmp2
-                        tmp2("destination") = tmp1
+                        Dim otherGate As xml_node = Galaxy("connections.clusters").Nodes(p(0))("connections.sectors").Nodes(p(1))("connections.zones").Nodes(p(2))("connections.gates").Nodes(p(3))
+                        gate("destination") = otherGate
+                        otherGate("destination") = gate
                         nms.Add(n("name"), n("name"))
                     End If
                 End If

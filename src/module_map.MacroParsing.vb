@@ -10,7 +10,7 @@ Partial Module module_map
         If data Is Nothing Then Return
 
         ' Records which container names received an item in this call.
-        Dim clusters As New Collection
+        Dim filledContainers As New Collection
         Dim macro_ref As xml_node = Nothing
 
         'loop clusters
@@ -146,14 +146,14 @@ Partial Module module_map
 
                                                     'updates sechighway.
                                                     If MapGlobal.Sechighways.Contains(key_node("name")) Then
-                                                        Dim node2v1 As xml_node = MapGlobal.Sechighways(key_node("name"))
+                                                        Dim highwayBoundaries As xml_node = MapGlobal.Sechighways(key_node("name"))
                                                         ' The zone's parent is its sector and the sector's
                                                         ' parent is the cluster, so the boundaries entry
                                                         ' learns where this end of the highway lies.
-                                                        node2v1("cluster") = child_node("parent")("parent")("name")
-                                                        node2v1("sector") = child_node("parent")("name")
-                                                        node2v1("zone") = child_node("name")
-                                                        node2v1("name") = key_node("name")
+                                                        highwayBoundaries("cluster") = child_node("parent")("parent")("name")
+                                                        highwayBoundaries("sector") = child_node("parent")("name")
+                                                        highwayBoundaries("zone") = child_node("name")
+                                                        highwayBoundaries("name") = key_node("name")
                                                     End If
 
                                                 ' Same resolution as the entry point, applied to the
@@ -171,11 +171,11 @@ Partial Module module_map
 
                                                     'updates sechighway.
                                                     If MapGlobal.Sechighways.Contains(key_node("name")) Then
-                                                        Dim node2v2 As xml_node = MapGlobal.Sechighways(key_node("name"))
-                                                        node2v2("cluster") = child_node("parent")("parent")("name")
-                                                        node2v2("sector") = child_node("parent")("name")
-                                                        node2v2("zone") = child_node("name")
-                                                        node2v2("name") = key_node("name")
+                                                        Dim highwayBoundaries As xml_node = MapGlobal.Sechighways(key_node("name"))
+                                                        highwayBoundaries("cluster") = child_node("parent")("parent")("name")
+                                                        highwayBoundaries("sector") = child_node("parent")("name")
+                                                        highwayBoundaries("zone") = child_node("name")
+                                                        highwayBoundaries("name") = key_node("name")
                                                     End If
                                             End Select
                                         Next
@@ -188,8 +188,8 @@ Partial Module module_map
 
                                         ' Continue skips the generic offset step below, because
                                         ' highway offsets live on each entry and exit child.
-                                        If clusters.Contains(ref) Then Continue For
-                                        clusters.Add(ref, ref)
+                                        If filledContainers.Contains(ref) Then Continue For
+                                        filledContainers.Add(ref, ref)
                                         Continue For
 
                                     End If
@@ -218,7 +218,7 @@ Partial Module module_map
                                     ' here and in entries.
                                     Item.Nodes.Add(core_node, connection("name"))
                                     entries.Add(connection("name"), connection("name"))
-                                    If Not clusters.Contains(ref) Then clusters.Add(ref, ref)
+                                    If Not filledContainers.Contains(ref) Then filledContainers.Add(ref, ref)
                                 End If
 
                             End If
