@@ -26,9 +26,9 @@ Partial Module module_map
             ' the loops always have a target.
             galaxy("analyzer.stations").Nodes.Clear()
 
-            Dim sum, numsum As Integer
+            Dim sum, sectorCount As Integer
             sum = 0
-            numsum = 0
+            sectorCount = 0
 
 
             Dim col As New Collection
@@ -43,7 +43,7 @@ Partial Module module_map
                         For Each sector As xml_node In cluster("connections.sectors").Nodes
                             ' Counts every sector of a visible cluster, stored as
                             ' "analyzer.sectors".
-                            numsum += 1
+                            sectorCount += 1
 
                             analyzer = GetSectorAnalyzerStation(sector, False, Nothing)
 
@@ -72,7 +72,7 @@ Partial Module module_map
             ' entries up directly.
             galaxy("analyzer.stations").Nodes = col
             galaxy("analyzer.stations.count") = sum
-            galaxy("analyzer.sectors") = numsum
+            galaxy("analyzer.sectors") = sectorCount
 
         End If
 

@@ -147,13 +147,13 @@ Partial Module module_map
                                    Not mapSearch("language") = Languages.Current Then
                                 ' From the returned array, index 0 is used as the name text, index
                                 ' 2 as the colour and index 4 as the icon.
-                                Dim shortName = GetShipNameParams(ship, True)
-                                Dim name As String = Languages.GetText(shortName(0))
+                                Dim nameParams = GetShipNameParams(ship, True)
+                                Dim name As String = Languages.GetText(nameParams(0))
                                 If Not ship("code") Is Nothing Then name &= " (" & ship("code") & ")"
 
                                 mapSearch("name") = name
-                                mapSearch("nameColor") = shortName(2)
-                                mapSearch("svg") = shortName(4)
+                                mapSearch("nameColor") = nameParams(2)
+                                mapSearch("svg") = nameParams(4)
                                 mapSearch("language") = Languages.Current
                             End If
 

@@ -60,15 +60,15 @@ Partial Module module_map
         ' The bonus is population divided by one billion, capped at 10 (1000%). The row is skipped
         ' below 0.01, that is, under ten million people. For example, 2.5e9 gives 2.5, and the
         ' percent format shows "+250%".
-        Dim sunmax As Single = popu / 1000000000.0
-        If sunmax > 10 Then sunmax = 10
-        If sunmax < 0.01 Then
+        Dim populationBonus As Single = popu / 1000000000.0
+        If populationBonus > 10 Then populationBonus = 10
+        If populationBonus < 0.01 Then
             ' niente
         Else
             info = New ui_draw.ToolTipInfoString
             info.IsGroupCaption = False
             info.Caption = Languages.GetText("{1001, 11296}")
-            info.Status = "+" + Format(sunmax, "### ### ##0%").Trim
+            info.Status = "+" + Format(populationBonus, "### ### ##0%").Trim
             info.StatusColor = Color.Green
             info.SignState = -1
             result.Add(info)
@@ -280,10 +280,10 @@ Partial Module module_map
         If system("properties.identification.system") IsNot Nothing AndAlso
             system("parent") IsNot Nothing Then
 
-            Dim clusters As xml_node = system("parent")
+            Dim galaxyNode As xml_node = system("parent")
             ' Siblings are the clusters under the same parent that share the parent system's
             ' identification.system value.
-            For Each child As xml_node In clusters("connections.clusters").Nodes
+            For Each child As xml_node In galaxyNode("connections.clusters").Nodes
                 If child("properties.identification.system") = system("properties.identification.system") AndAlso
                     Not child("name") = system("name") Then
                     If child("properties.system") IsNot Nothing Then
@@ -306,9 +306,9 @@ Partial Module module_map
             ' a matching moon of 2e9 adds 3e9.
             If world("factor") IsNot Nothing Then mult = world("factor")
 
-            For Each planet As xml_node In systems
+            For Each systemNode As xml_node In systems
 
-                Dim properties As xml_node = planet("properties.system")
+                Dim properties As xml_node = systemNode("properties.system")
                 If properties("planets") IsNot Nothing Then
 
                     For Each child As xml_node In properties("planets").Nodes

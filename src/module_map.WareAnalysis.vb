@@ -13,9 +13,9 @@ Partial Module module_map
         ' has to handle a Nothing result.
         If sector Is Nothing Or analizedWareId Is Nothing Then Return Nothing
 
-        ' galaxyValue only changes when trade data is found. It decides the sign on the header
+        ' sectorValue only changes when trade data is found. It decides the sign on the header
         ' row, so a sector with mining data only keeps 0 and gets no sign.
-        Dim tti As New ui_draw.ToolTipInfoString, result As New Collection, galaxyValue As Long = 0
+        Dim tti As New ui_draw.ToolTipInfoString, result As New Collection, sectorValue As Long = 0
         ' If no relations collection is passed, the relation filter is dropped and every sector is
         ' analysed without it.
         If checkRelation And relations Is Nothing Then checkRelation = False
@@ -38,16 +38,16 @@ Partial Module module_map
             If Not showOffers Then
 
                 'sector demand - supply
-                galaxyValue = trade("amount")
+                sectorValue = trade("amount")
                 ' The format has only # placeholders, so a zero balance gives an empty gray
                 ' status. The sign is dropped by Abs and added back below, so -12500 is shown as
                 ' "-12 500" in dark red.
-                Dim statusColor As Color = Color.Gray, status As String = Format(Math.Abs(galaxyValue), "### ### ### ###").Trim
-                If galaxyValue > 0 Then
+                Dim statusColor As Color = Color.Gray, status As String = Format(Math.Abs(sectorValue), "### ### ### ###").Trim
+                If sectorValue > 0 Then
                     status = "+" & status
                     statusColor = Color.Green
                 End If
-                If galaxyValue < 0 Then
+                If sectorValue < 0 Then
                     status = "-" & status
                     statusColor = Color.DarkRed
                 End If
@@ -77,7 +77,7 @@ Partial Module module_map
             Else
                 'active offers markets
                 Dim offerBalance As Integer = trade("sell") - trade("buy")
-                galaxyValue = offerBalance
+                sectorValue = offerBalance
                 tti = New ui_draw.ToolTipInfoString With {.IsGroupCaption = True, .Caption = module_translate.Languages.GetText("{1001,1113}") & " (" & trade("offers") & "):", .SignState = -1}
                 ' In a single-line If, each group of statements joined by colons belongs to its
                 ' own branch. This gives three cases: green with a plus, dark red with a minus, or
@@ -163,11 +163,11 @@ Partial Module module_map
 
         'result state
         tti = New ui_draw.ToolTipInfoString With {.IsGroupCaption = True, .Caption = sectorName}
-        ' The header sign follows galaxyValue, which is amount in balance mode and sell minus buy
+        ' The header sign follows sectorValue, which is amount in balance mode and sell minus buy
         ' in offers mode. The select_ variants mark that the value comes from offers.
-        If galaxyValue = 0 Then
+        If sectorValue = 0 Then
             tti.SignState = ui_draw.SignState.none
-        ElseIf galaxyValue > 0 Then
+        ElseIf sectorValue > 0 Then
             tti.SignState = ui_draw.SignState.add
             If showOffers Then tti.SignState = ui_draw.SignState.select_add
         Else

@@ -672,7 +672,7 @@ Partial Module module_map
 			If obj("resources") Is Nothing AndAlso mRegionObjGroups IsNot Nothing Then
 				'Cummulate and add Resources:
 				If obj("fields") IsNot Nothing Then
-					Dim localPlanetResourceNode As xml_node = New xml_node("resources")
+					Dim regionResources As xml_node = New xml_node("resources")
 					For Each res As xml_node In obj("fields").Nodes
 						Select Case res.Name
 							Case "nebula"
@@ -681,12 +681,12 @@ Partial Module module_map
 								End If
 								For Each resource As String In res("resources").Split(" ")
 									Dim resourceNode As xml_node
-									If localPlanetResourceNode.Nodes.Contains(resource) Then
-										resourceNode = DirectCast(localPlanetResourceNode.Nodes(resource), xml_node)
+									If regionResources.Nodes.Contains(resource) Then
+										resourceNode = DirectCast(regionResources.Nodes(resource), xml_node)
 									Else
 										resourceNode = New xml_node("resource")
 										resourceNode("ware") = resource
-										localPlanetResourceNode.Nodes.Add(resourceNode, CStr(resourceNode("ware")))
+										regionResources.Nodes.Add(resourceNode, CStr(resourceNode("ware")))
 									End If
 									If res("localdensity") > resourceNode("yield") Then
 										resourceNode("yield") = res("localdensity")
@@ -697,25 +697,25 @@ Partial Module module_map
 								If regionObjectGroup Is Nothing OrElse mRegionObjGroups.Contains(regionObjectGroup) = False Then
 									Continue For
 								End If
-								Dim rufResource As xml_node = DirectCast(mRegionObjGroups.Item(regionObjectGroup), xml_node)
-								If rufResource("resource") Is Nothing Then
+								Dim objectGroup As xml_node = DirectCast(mRegionObjGroups.Item(regionObjectGroup), xml_node)
+								If objectGroup("resource") Is Nothing Then
 									Continue For
 								End If
-								Dim resourceString As String = CType(rufResource("resource"), String)
+								Dim resourceString As String = CType(objectGroup("resource"), String)
 								Dim resourceNode As xml_node
-								If localPlanetResourceNode.Nodes.Contains(resourceString) Then
-									resourceNode = DirectCast(localPlanetResourceNode.Nodes(rufResource("resource")), xml_node)
+								If regionResources.Nodes.Contains(resourceString) Then
+									resourceNode = DirectCast(regionResources.Nodes(objectGroup("resource")), xml_node)
 								Else
 									resourceNode = New xml_node("resource")
-									resourceNode("ware") = rufResource("resource")
-									localPlanetResourceNode.Nodes.Add(resourceNode, CStr(resourceNode("ware")))
+									resourceNode("ware") = objectGroup("resource")
+									regionResources.Nodes.Add(resourceNode, CStr(resourceNode("ware")))
 								End If
-								If rufResource("yield") > resourceNode("yield") Then
-									resourceNode("yield") = rufResource("yield")
+								If objectGroup("yield") > resourceNode("yield") Then
+									resourceNode("yield") = objectGroup("yield")
 								End If
 						End Select
 					Next
-					obj.Nodes.Add(localPlanetResourceNode)
+					obj.Nodes.Add(regionResources)
 				End If
 			End If
 			' The fields subtree is dropped from every region, including regions that keep
