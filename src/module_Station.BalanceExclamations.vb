@@ -263,11 +263,11 @@ Partial Module module_Station
         If balance = 0 Then
             ' A missing balance entry and a skipped check give the same sign as a real zero
             ' balance.
-            infoString.SignState = 14
+            infoString.SignState = ui_draw.uiSTYLES_STATE_ICON.Unused
         ElseIf balance > 0 Then
-            infoString.SignState = 15
+            infoString.SignState = ui_draw.uiSTYLES_STATE_ICON.BalancePlus
         Else
-            infoString.SignState = 16
+            infoString.SignState = ui_draw.uiSTYLES_STATE_ICON.BalanceMinus
         End If
 
 

@@ -160,7 +160,7 @@ Partial Module module_Station
                         {.Caption = module_translate.Languages.GetText("{1001,7935}:"),
                         .CaptionColor = Color.Black,
                         .IsGroupCaption = True,
-                        .SignState = 17}
+                        .SignState = uiSTYLES_STATE_ICON.Info}
                 ' Before:=1 puts the header above the stat lines already collected.
                 sec_calc.Add(tipln, , 1)
             End If

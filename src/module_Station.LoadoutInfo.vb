@@ -238,7 +238,7 @@ Partial Module module_Station
                 Exclamation.Caption = Languages.GetText("{1001,7935}:")
                 Exclamation.CaptionColor = Color.Black
                 Exclamation.IsGroupCaption = True
-                Exclamation.SignState = 17
+                Exclamation.SignState = uiSTYLES_STATE_ICON.Info
                 If statistics.Nodes.Count = 0 Then
                     Exclamation.Status = Languages.GetText("{1001,7936}")
                     Exclamation.StatusColor = Color.Black

@@ -444,10 +444,10 @@ Partial Module module_Station
                         ' sign.
                         If station("workexist") = 0 Then
                             tiList.StatusColor = Color.Red
-                            tiList.SignState = 12
+                            tiList.SignState = uiSTYLES_STATE_ICON.ProductionExclamation
                         Else
                             tiList.StatusColor = Color.Orange
-                            tiList.SignState = 12
+                            tiList.SignState = uiSTYLES_STATE_ICON.ProductionExclamation
                         End If
 
                         If GetExclamationTrigger(station, exclamationParameter.Workforces) Then
@@ -459,7 +459,7 @@ Partial Module module_Station
                     ' above.
                     If station("workunused") = 1 Then
                         tiList.StatusColor = Color.Gray
-                        tiList.SignState = 14
+                        tiList.SignState = uiSTYLES_STATE_ICON.Unused
                     End If
 
                     ' Every entry added with Before 1 goes to the top of the list, so the last one
@@ -489,7 +489,7 @@ Partial Module module_Station
                 tiList.Caption = Languages.GetText("{20208,10601}")
                 tiList.Status = station("factionrepresentative")
                 tiList.StatusColor = ui_GetRelationColor(station("owner"), xmlFactions)
-                tiList.SignState = 17
+                tiList.SignState = uiSTYLES_STATE_ICON.Info
 
                 tiLines.Add(tiList, , 1)
 
@@ -512,7 +512,7 @@ Partial Module module_Station
                         tiList.Caption = Languages.GetText("{20208,30501}")
                         tiList.Status = Languages.GetText("{1001,2687}")
                         tiList.StatusColor = Color.Red
-                        tiList.SignState = 9
+                        tiList.SignState = uiSTYLES_STATE_ICON.NoManager
                         tiLines.Add(tiList, , 1)
 
                         If GetExclamationTrigger(station, exclamationParameter.ShipTrader) Then
@@ -530,7 +530,7 @@ Partial Module module_Station
                         tiList.Caption = Languages.GetText("{20208,30301}")
                         tiList.Status = Languages.GetText("{1001,2687}")
                         tiList.StatusColor = Color.Red
-                        tiList.SignState = 9
+                        tiList.SignState = uiSTYLES_STATE_ICON.NoManager
                         tiLines.Add(tiList, , 1)
 
                         If GetExclamationTrigger(station, exclamationParameter.Manager) Then
