@@ -525,7 +525,7 @@ Partial Module module_Station
                     End If
                 End If
                 ' Keeps the highest enum value over all groups as the station sign.
-                If sign < groupSign Then sign = CType(groupSign, uiSTYLES_STATE_ICON)
+                If sign < groupSign Then sign = groupSign
 
                 toolTip = New ToolTipInfoString
                 toolTip.IsGroupCaption = True
