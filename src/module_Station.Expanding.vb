@@ -489,16 +489,16 @@ Partial Module module_Station
                                                complex As xml_node) As xml_node
         If station Is Nothing Or complex Is Nothing Then Return Nothing
 
-        Dim SuboORd As xml_node = Analyzer_Subordinates_Ships(station, complex)
+        Dim subordinates As xml_node = Analyzer_Subordinates_Ships(station, complex)
 
-        Dim SubODnode As xml_node = Nothing
+        Dim subordinatedInfo As xml_node = Nothing
 
         Dim detailCount As Integer = 0
         Dim toolTip As ToolTipInfoString = Nothing
         Dim toolTips As New Collection
         Dim sign As uiSTYLES_STATE_ICON = uiSTYLES_STATE_ICON.ShipOK
-        If Not SuboORd Is Nothing AndAlso SuboORd.Nodes.Count <> 0 Then
-            For Each nodeGroup As xml_node In SuboORd.Nodes
+        If Not subordinates Is Nothing AndAlso subordinates.Nodes.Count <> 0 Then
+            For Each nodeGroup As xml_node In subordinates.Nodes
                 ' Empty groups add neither a line nor to the ship count.
                 If nodeGroup.Nodes.Count = 0 Then Continue For
 
@@ -546,9 +546,9 @@ Partial Module module_Station
             ' known.
             toolTips.Add(toolTip, Before:=1)
 
-            SubODnode = New xml_node("subodinatedInfo")
-            SubODnode("sign") = sign
-            SubODnode("exclamations") = toolTips
+            subordinatedInfo = New xml_node("subodinatedInfo")
+            subordinatedInfo("sign") = sign
+            subordinatedInfo("exclamations") = toolTips
 
 
         Else
@@ -562,13 +562,13 @@ Partial Module module_Station
             toolTip.StatusColor = Color.Black
             toolTips.Add(toolTip)
 
-            SubODnode = New xml_node("subodinatedInfo")
-            SubODnode("sign") = sign
-            SubODnode("exclamations") = toolTips
+            subordinatedInfo = New xml_node("subodinatedInfo")
+            subordinatedInfo("sign") = sign
+            subordinatedInfo("exclamations") = toolTips
 
         End If
 
-        Return SubODnode
+        Return subordinatedInfo
 
     End Function
 #End Region
