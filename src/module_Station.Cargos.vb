@@ -135,19 +135,18 @@ Partial Module module_Station
                 End If
             End If
         Next
-        ' In this loop cargoNode holds a ware collected from production and wareNode holds a cargo
-        ' type. Each ware joins every cargo type whose id contains its transport. A ware already
-        ' there from stored goods keeps its exist amount but takes the production and consumption
-        ' figures.
-        For Each cargoNode As xml_node In cargoWares
-            For Each wareNode As xml_node In builder.Nodes
-                If wareNode("id").Contains(cargoNode("transport")) Then
-                    If wareNode.Nodes.Contains(cargoNode("id")) Then
-                        Dim cargoWare As xml_node = wareNode.Nodes(cargoNode("id"))
-                        cargoWare("production") = cargoNode("production")
-                        cargoWare("consumption") = cargoNode("consumption")
+        ' Each ware collected from production joins every cargo type whose id contains its
+        ' transport. A ware already there from stored goods keeps its exist amount but takes the
+        ' production and consumption figures.
+        For Each wareNode As xml_node In cargoWares
+            For Each cargoNode As xml_node In builder.Nodes
+                If cargoNode("id").Contains(wareNode("transport")) Then
+                    If cargoNode.Nodes.Contains(wareNode("id")) Then
+                        Dim cargoWare As xml_node = cargoNode.Nodes(wareNode("id"))
+                        cargoWare("production") = wareNode("production")
+                        cargoWare("consumption") = wareNode("consumption")
                     Else
-                        wareNode.Nodes.Add(cargoNode, cargoNode("id"))
+                        cargoNode.Nodes.Add(wareNode, wareNode("id"))
                     End If
                 End If
             Next
