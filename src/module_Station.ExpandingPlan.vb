@@ -119,15 +119,15 @@ Partial Module module_Station
                         storages = True
                     End If
                 Else
-                    For Each wareId As String In neededStorages
+                    For Each transport As String In neededStorages
                         ' The condensate transport never triggers a storage expansion.
-                        If wareId = "condensate" Then Continue For
-                        If enabledStorages IsNot Nothing AndAlso enabledStorages.Contains(wareId) AndAlso Not enabledStorages(wareId)("enabled") Then Continue For
-                        If Not stationStorages.Nodes.Contains(wareId) Then
+                        If transport = "condensate" Then Continue For
+                        If enabledStorages IsNot Nothing AndAlso enabledStorages.Contains(transport) AndAlso Not enabledStorages(transport)("enabled") Then Continue For
+                        If Not stationStorages.Nodes.Contains(transport) Then
                             hasExpanding = True
                             storages = True
                             Exit For
-                        ElseIf expandings IsNot Nothing AndAlso expandings("resources") IsNot Nothing AndAlso (expandings("resources").Nodes.Count = 0 Or Not expandings("resources.enabled")) AndAlso stationStorages.Nodes(wareId)("limit_volume") < 1 Then
+                        ElseIf expandings IsNot Nothing AndAlso expandings("resources") IsNot Nothing AndAlso (expandings("resources").Nodes.Count = 0 Or Not expandings("resources.enabled")) AndAlso stationStorages.Nodes(transport)("limit_volume") < 1 Then
                             hasExpanding = True
                             storages = True
                             Exit For
@@ -358,16 +358,16 @@ Partial Module module_Station
             storages = expandings("storages")
         End If
         Dim expandingStorages As New Collection
-        For Each wareId As String In neededStorages
+        For Each transport As String In neededStorages
             Dim expandingStorage As New xml_node("storage")
-            expandingStorage("id") = wareId
-            expandingStorage("name") = WaresDefaults("transports").Nodes(wareId)("name")
-            If storages.Nodes.Contains(wareId) Then
-                expandingStorage("enabled") = storages.Nodes(wareId)("enabled")
+            expandingStorage("id") = transport
+            expandingStorage("name") = WaresDefaults("transports").Nodes(transport)("name")
+            If storages.Nodes.Contains(transport) Then
+                expandingStorage("enabled") = storages.Nodes(transport)("enabled")
             Else
                 expandingStorage("enabled") = True
             End If
-            expandingStorages.Add(expandingStorage, wareId)
+            expandingStorages.Add(expandingStorage, transport)
         Next
         ' The storage list is replaced wholesale, so transports no longer needed are dropped.
         ' Those kept retain their enabled flag.
