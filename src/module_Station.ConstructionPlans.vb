@@ -42,11 +42,11 @@ Partial Module module_Station
             If component_milit IsNot Nothing AndAlso component_milit.Nodes.Count <> 0 Then
                 m_sign_state = uiSTYLES_STATE_ICON.MilitaryNone
 
-                For Each node_nill As xml_node In component_milit.Nodes("statistics").Nodes
-                    Dim stat As xml_node = New xml_node(node_nill.Name)
-                    stat("name") = module_translate.Languages.GetText(CStr(node_nill("name")))
-                    stat("index") = node_nill("index")
-                    stat("max") = node_nill("max")
+                For Each node_statistic As xml_node In component_milit.Nodes("statistics").Nodes
+                    Dim stat As xml_node = New xml_node(node_statistic.Name)
+                    stat("name") = module_translate.Languages.GetText(CStr(node_statistic("name")))
+                    stat("index") = node_statistic("index")
+                    stat("max") = node_statistic("max")
                     stat("amount") = 0
                     milit_stat.Nodes.Add(stat, stat.Name)
                 Next
@@ -56,20 +56,20 @@ Partial Module module_Station
                 Dim sec_upgrade_tur As New Microsoft.VisualBasic.Collection
                 Dim sec_upgrade_shl As New Microsoft.VisualBasic.Collection
 
-                For Each gate_node As xml_node In conn("connections").Nodes
-                    If gate_node("macro") Is Nothing OrElse Not TypeOf gate_node("macro") Is String Then Continue For
+                For Each upgrade_node As xml_node In conn("connections").Nodes
+                    If upgrade_node("macro") Is Nothing OrElse Not TypeOf upgrade_node("macro") Is String Then Continue For
 
-                    Dim gate_m As xml_node = GetMacro(CStr(gate_node("macro")))
-                    If gate_m IsNot Nothing AndAlso gate_m("patch") IsNot Nothing AndAlso Not ext_patch.Contains(CStr(gate_m("patch"))) Then ext_patch.Add(gate_m("patch"), CStr(gate_m("patch")))
+                    Dim upgrade_m As xml_node = GetMacro(CStr(upgrade_node("macro")))
+                    If upgrade_m IsNot Nothing AndAlso upgrade_m("patch") IsNot Nothing AndAlso Not ext_patch.Contains(CStr(upgrade_m("patch"))) Then ext_patch.Add(upgrade_m("patch"), CStr(upgrade_m("patch")))
 
-                    Dim mgr As xml_node = GetMilitaryGroupByConnnection(component_milit, CStr(gate_node("connection")))
+                    Dim mgr As xml_node = GetMilitaryGroupByConnnection(component_milit, CStr(upgrade_node("connection")))
                     If mgr Is Nothing Then Continue For
 
                     Dim sec As String = Nothing
                     Dim key_token As String = Nothing
                     Dim collection As Microsoft.VisualBasic.Collection = Nothing
 
-                    Select Case gate_node.Name
+                    Select Case upgrade_node.Name
                         Case "turret", "missileturret"
                             sec = "turrets"
                             collection = sec_upgrade_tur
@@ -104,7 +104,7 @@ Partial Module module_Station
 
                     Else
                         sec_group = New xml_node(sec)
-                        sec_group("macro") = gate_node("macro")
+                        sec_group("macro") = upgrade_node("macro")
                         sec_group("group") = key_token
                         collection.Add(sec_group, key_token)
                     End If
@@ -253,7 +253,7 @@ Partial Module module_Station
                         If vl("upgrades.groups") IsNot Nothing Then
                             Dim milit As xml_node = GetComponentMilitary(CStr(mc("component.ref")))
                             If milit IsNot Nothing Then
-                                Dim sec_gate As New Microsoft.VisualBasic.Collection
+                                Dim sec_connections As New Microsoft.VisualBasic.Collection
 
                                 For Each conn_group_need As xml_node In vl("upgrades.groups").Nodes
                                     ' mc is reused here. The module macro was only needed for the
@@ -268,10 +268,10 @@ Partial Module module_Station
                                     ' never reaches 0 on the way down, so every matching slot is
                                     ' filled.
                                     If conn_group_need("exact") IsNot Nothing Then count_need = CInt(Val(conn_group_need("exact")))
-                                    Dim key_size As String = CStr(conn_group_need("group"))
+                                    Dim key_group As String = CStr(conn_group_need("group"))
 
                                     Dim gr_source As xml_node = Nothing
-                                    If milit.Nodes.Contains(key_size) Then gr_source = milit.Nodes.Item(key_size)
+                                    If milit.Nodes.Contains(key_group) Then gr_source = milit.Nodes.Item(key_group)
                                     If gr_source Is Nothing Then Return main.OperationStatus.Incompatible
                                     ' Fills the first count_need slots of the group, in group
                                     ' order, whose node name matches the plan group's name
@@ -281,18 +281,18 @@ Partial Module module_Station
                                             Dim cg As New xml_node(sec_name)
                                             cg("macro") = name_macro
                                             cg("connection") = stgroup("connection")
-                                            sec_gate.Add(cg)
+                                            sec_connections.Add(cg)
 
                                             count_need -= 1
                                             If count_need = 0 Then Exit For
                                         End If
                                     Next
                                 Next
-                                If sec_gate.Count > 0 Then
+                                If sec_connections.Count > 0 Then
                                     conn.Nodes.Add(New xml_node("connections"))
                                     ' The connections node takes the collected mounts as its node
                                     ' collection.
-                                    conn("connections").Nodes = sec_gate
+                                    conn("connections").Nodes = sec_connections
                                 End If
                             End If
                         End If
