@@ -337,14 +337,14 @@ Partial Public Class page_ComplexProperies
 
                             Select Case connectionGroup.Name
                                 Case "shieldgenerator"
-                                    CType(configurationGroup, xml_node)("shields_macro") = connectionGroup("macro")
+                                    configurationGroup("shields_macro") = connectionGroup("macro")
                                     ' The amount starts unset, and late-bound addition treats
                                     ' Nothing as zero, so the first match gives 1; with several
                                     ' macros in one group the last one seen is kept.
-                                    CType(configurationGroup, xml_node)("shields_amount") = CType(configurationGroup, xml_node)("shields_amount") + 1
+                                    configurationGroup("shields_amount") = configurationGroup("shields_amount") + 1
                                 Case "turret", "missileturret"
-                                    CType(configurationGroup, xml_node)("turrets_macro") = connectionGroup("macro")
-                                    CType(configurationGroup, xml_node)("turrets_amount") = CType(configurationGroup, xml_node)("turrets_amount") + 1
+                                    configurationGroup("turrets_macro") = connectionGroup("macro")
+                                    configurationGroup("turrets_amount") = configurationGroup("turrets_amount") + 1
                             End Select
 
                             found = True

@@ -91,7 +91,7 @@ Partial Public Class page_ComplexProperies
             ' Only the collapser element is registered. Its Tag is the group entry, so clicking it
             ' can flip that group's Collapsed flag for the next repaint.
             For Each c In ct
-                t = CType(c, ui_draw.uiTRACKED_ITEM)
+                t = c
 
                 Select Case t.Style
                     Case ui_draw.uiSTYLES_TRACKED_ITEM.GroupCollapser
@@ -121,7 +121,7 @@ Partial Public Class page_ComplexProperies
 
             If Not ct Is Nothing Then
                 For Each c In ct
-                    t = CType(c, ui_draw.uiTRACKED_ITEM)
+                    t = c
 
                     Select Case t.Style
                         ' The ID value cell becomes a clipboard item carrying the raw id. Clicking
@@ -146,7 +146,7 @@ Partial Public Class page_ComplexProperies
 
             If Not ct Is Nothing Then
                 For Each c In ct
-                    t = CType(c, ui_draw.uiTRACKED_ITEM)
+                    t = c
 
                     Select Case t.Style
                         Case ui_draw.uiSTYLES_TRACKED_ITEM.GroupColumn
@@ -260,7 +260,7 @@ Partial Public Class page_ComplexProperies
                     ' that tip.
                     If Not ct Is Nothing Then
                         For Each c In ct
-                            t = CType(c, ui_draw.uiTRACKED_ITEM)
+                            t = c
 
                             Select Case t.Style
                                 Case ui_draw.uiSTYLES_TRACKED_ITEM.Text
@@ -336,7 +336,7 @@ Partial Public Class page_ComplexProperies
 
                     ct = ui_draw.uiDraw_GroupCaption(True, gName, groupColumns, group_collapsed, g, r, ui_draw.uiF_BOLD, Me.mGroupBackColor, Me.mForeColor, False, True, Nothing, False, False, False, stateicon, Nothing, Nothing)
                     For Each c In ct
-                        t = CType(c, ui_draw.uiTRACKED_ITEM)
+                        t = c
 
                         Select Case t.Style
                             Case ui_draw.uiSTYLES_TRACKED_ITEM.GroupCollapser
@@ -447,7 +447,7 @@ Partial Public Class page_ComplexProperies
             ct = ui_draw.uiDraw_GroupCaption(True, name, groupColumns, groupCollapsed, g, r, ui_draw.uiF_BOLD, mGroupBackColor, mForeColor, False, False, Nothing, False, False, False, sign, Nothing, Nothing)
 
             For Each c In ct
-                t = CType(c, ui_draw.uiTRACKED_ITEM)
+                t = c
 
                 Select Case t.Style
                     Case ui_draw.uiSTYLES_TRACKED_ITEM.GroupCollapser

@@ -453,7 +453,7 @@ Partial Public Class page_ComplexProperies
                 column.Sign = uiSTYLES_STATE_ICON.NONE
                 ' The capacity is grouped in thousands with spaces and then trimmed. For example,
                 ' 1234567 becomes "1 234 567" followed by the unit text.
-                column.Text = CStr(Format(analyzer("capacity"), "### ### ### ##0")).Trim & " " & Languages.GetText("{1001,110}")
+                column.Text = Format(analyzer("capacity"), "### ### ### ##0").Trim & " " & Languages.GetText("{1001,110}")
 
                 If analyzer.Nodes.Count > 0 Then
                     trackedItems = uiDraw_GroupCaption(True, text, columns, state, g, rectGroup, uiF_BOLD, mBackColor, tcolor, False, False, Nothing, False, False, False, uiSTYLES_STATE_ICON.NONE, Nothing, Nothing)
@@ -506,7 +506,7 @@ Partial Public Class page_ComplexProperies
                     bcolor = mBackColor
                     If mNextItemIsOdd = False Then bcolor = mEvenBackColor
 
-                    amount = CStr(Format(storage("amount"), "### ### ##0")).Trim()
+                    amount = Format(storage("amount"), "### ### ##0").Trim()
                     column.Text = amount
                     column.ForeColor = mForeColor
                     column.Sign = uiSTYLES_STATE_ICON.NONE
