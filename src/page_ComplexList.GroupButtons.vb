@@ -298,7 +298,7 @@ Partial Public Class page_ComplexList
                     Case "button_edit"
                         If tag = "workexist" Then
                             Dim amount As Long = connection(tag)
-                            Dim amaxount_max As Long = connection("calculator.workforces.max")
+                            Dim amount_max As Long = connection("calculator.workforces.max")
 
                             Dim caption As String = "{1001,3105}: {1001,9415}" '"Workforce: Used workplaces"
                             ' The workforce dialog is placed centred horizontally on the cursor
@@ -311,7 +311,7 @@ Partial Public Class page_ComplexList
                             ' The new value is written back and StationUpdate recomputes the
                             ' station only when the dialog returns OK and the value actually
                             ' changed.
-                            If form.ShowPan(amount, amaxount_max, caption, 0) = DialogResult.OK Then
+                            If form.ShowPan(amount, amount_max, caption, 0) = DialogResult.OK Then
                                 amount = form.Value
                                 'user changed value
                                 If connection(tag) <> amount Then
@@ -326,7 +326,7 @@ Partial Public Class page_ComplexList
                         If tag = "workexist" Then
 
                             Dim amount As Long = connection(tag)
-                            Dim amaxount_max As Long = connection("calculator.workforces.max")
+                            Dim amount_max As Long = connection("calculator.workforces.max")
 
                             If buttonId = "button_increase" Then
                                 amount += 1
@@ -339,8 +339,8 @@ Partial Public Class page_ComplexList
                             ' 200, need 150 and a current value of 150, an increase gives 151,
                             ' which is then capped back to 150.
                             If amount < 0 Then amount = 0
-                            If amount > amaxount_max Then
-                                amount = amaxount_max
+                            If amount > amount_max Then
+                                amount = amount_max
                             End If
 
                             If amount > connection("calculator.workforces.need") Then amount = connection("calculator.workforces.need")
@@ -371,9 +371,9 @@ Partial Public Class page_ComplexList
                             If connection("calculator.workforces") IsNot Nothing Then
 
                                 Dim amount As Long = connection("calculator.workforces").Nodes(key)("value")
-                                Dim amaxount_max As Long = connection("calculator.workforces").Nodes(key)("amount")
+                                Dim amount_max As Long = connection("calculator.workforces").Nodes(key)("amount")
 
-                                If buttonId = "button_increase" AndAlso amount < amaxount_max Then
+                                If buttonId = "button_increase" AndAlso amount < amount_max Then
                                     amount += 1
                                     connection("workexist") += 1
                                 ElseIf buttonId = "button_decrease" AndAlso amount > 0 Then
@@ -469,10 +469,10 @@ Partial Public Class page_ComplexList
                 ' by the needed workforce. For example, with max 200 and need 150, a double-click
                 ' increase gives 150.
                 Dim amount As Long = connection(tag)
-                Dim amaxount_max As Long = connection("calculator.workforces.max")
+                Dim amount_max As Long = connection("calculator.workforces.max")
 
                 If buttonId = "button_increase" Then
-                    amount = amaxount_max
+                    amount = amount_max
                 ElseIf buttonId = "button_decrease" Then
                     amount = 0
                 End If
@@ -497,11 +497,11 @@ Partial Public Class page_ComplexList
                     ' to workexist. Decrease sets the value to 0 and subtracts the previous value.
                     ' Both steps keep workexist in line with the per-key values.
                     Dim amount As Long = connection("calculator.workforces").Nodes(key)("value")
-                    Dim amaxount_max As Long = connection("calculator.workforces").Nodes(key)("amount")
+                    Dim amount_max As Long = connection("calculator.workforces").Nodes(key)("amount")
 
                     If buttonId = "button_increase" Then
-                        connection("workexist") += amaxount_max - amount
-                        amount = amaxount_max
+                        connection("workexist") += amount_max - amount
+                        amount = amount_max
                     ElseIf buttonId = "button_decrease" Then
                         connection("workexist") -= amount
                         amount = 0

@@ -170,7 +170,7 @@ Partial Public Class page_ComplexProperies
         Dim tLog As xml_node = station("economylog.money")
         If tLog Is Nothing Then Exit Sub
         Dim tHeader As uiGROUP_COLUMN() = Nothing
-        Dim tTest As String = Nothing
+        Dim tText As String = Nothing
         Dim tBounds As Rectangle
         ' The money column spans two cells plus three pixels, which leaves room for the larger
         ' figures.
@@ -238,24 +238,24 @@ Partial Public Class page_ComplexProperies
                     Select Case i
                         Case 1
                             tHeader = {GetColumnsByValue(Fix(tLog("trade") / 100), , tWidth, tColBackColor)}
-                            tTest = Languages.GetText("{1001,7104}") '"Trade"
+                            tText = Languages.GetText("{1001,7104}") '"Trade"
                             tFont = uiF_NORMAL
                             tFontFormat = uiSF_LEFT
                         Case 2
                             tHeader = {GetColumnsByValue(Fix(tLog("transfer") / 100), , tWidth, tColBackColor)}
-                            tTest = Languages.GetText("{1001,7875}, {1001,2000}") '"Transfer"
+                            tText = Languages.GetText("{1001,7875}, {1001,2000}") '"Transfer"
                             tFont = uiF_NORMAL
                             tFontFormat = uiSF_LEFT
                         Case 3
                             ' The total row uses a bold value and a bold, right-aligned label,
                             ' which sets it apart from the two left-aligned rows above it.
                             tHeader = {GetColumnsByValue(Fix(tLog("total") / 100), , tWidth, tColBackColor, uiF_BOLD)}
-                            tTest = Languages.GetText("{1001,2442}") 'Total
+                            tText = Languages.GetText("{1001,2442}") 'Total
                             tFont = uiF_BOLD
                             tFontFormat = uiSF_RIGHT
                     End Select
 
-                    Dim tGroupItems = uiDraw_GroupItem(True, tTest, tHeader, g, tBounds, tFont, tColBackColor, mForeColor, False, False, False, False, Nothing, tFontFormat, uiSTYLES_STATE_ICON.NONE, Nothing, Nothing, True)
+                    Dim tGroupItems = uiDraw_GroupItem(True, tText, tHeader, g, tBounds, tFont, tColBackColor, mForeColor, False, False, False, False, Nothing, tFontFormat, uiSTYLES_STATE_ICON.NONE, Nothing, Nothing, True)
                     For Each tItem In tGroupItems
                         Select Case tItem.Style
                             Case uiSTYLES_TRACKED_ITEM.Text

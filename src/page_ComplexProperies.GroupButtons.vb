@@ -303,10 +303,10 @@ Partial Public Class page_ComplexProperies
                                         If place = "shield" Then
                                             k = "shieldgenerator"
                                         End If
-                                        Dim newItemNodsd As New xml_node(k)
-                                        newItemNodsd.Item("macro") = macro
-                                        newItemNodsd.Item("connection") = slot.Item("connection")
-                                        connected.Nodes.Add(newItemNodsd, newItemNodsd.Item("connection"))
+                                        Dim newItemNode As New xml_node(k)
+                                        newItemNode.Item("macro") = macro
+                                        newItemNode.Item("connection") = slot.Item("connection")
+                                        connected.Nodes.Add(newItemNode, newItemNode.Item("connection"))
                                     End If
                                 End If
 

@@ -372,10 +372,10 @@ Public Class page_ModulesList : Inherits ui_Page_Template
                     addnote = Languages.GetText("{1001,3106}: {20102,1001}").Trim
                 Case "habitation"
                     '...Population
-                    Dim rfraktion As xml_node = Races(buildmodule("properties.workforce.race"))
+                    Dim race As xml_node = Races(buildmodule("properties.workforce.race"))
                     ' Capacity is scaled by the build count. For example, capacity 250 with a
                     ' count of 3 shows "750 (race)".
-                    Dim text As String = Format(buildmodule("properties.workforce.capacity") * add_amount, "### ### ### ##0").Trim & Replace(" (%1)", "%1", Languages.GetText(rfraktion("name")))
+                    Dim text As String = Format(buildmodule("properties.workforce.capacity") * add_amount, "### ### ### ##0").Trim & Replace(" (%1)", "%1", Languages.GetText(race("name")))
                     column.Text = text
                     addnote = Languages.GetText("{1001,3106}: {20109,6701}").Trim
                 Case "storage"
@@ -1795,17 +1795,17 @@ Public Class page_ModulesList : Inherits ui_Page_Template
     Private Sub SortingMilitary(ByVal connection As xml_node, ByVal military As xml_node, ByRef sortedGroups As SortedList(Of String, xml_node), ByRef groupsTypes As Collection)
         '...Add current equipment from connection to military
         If Not connection("connections") Is Nothing Then
-            For Each conenctionItem As xml_node In connection("connections").Nodes
+            For Each connectionItem As xml_node In connection("connections").Nodes
                 For Each group As xml_node In military.Nodes
                     For Each item As xml_node In group.Nodes
-                        If item("connection") = conenctionItem("connection") Then
-                            item("macro") = conenctionItem("macro")
-                            Select Case conenctionItem.Name
+                        If item("connection") = connectionItem("connection") Then
+                            item("macro") = connectionItem("macro")
+                            Select Case connectionItem.Name
                                 Case "shieldgenerator"
-                                    group("shields_macro") = conenctionItem("macro")
+                                    group("shields_macro") = connectionItem("macro")
                                     group("shields_amount") += 1
                                 Case "turret", "missileturret"
-                                    group("turrets_macro") = conenctionItem("macro")
+                                    group("turrets_macro") = connectionItem("macro")
                                     group("turrets_amount") += 1
                             End Select
                             ' One installed connection fills at most one slot per slot group.
@@ -1897,8 +1897,8 @@ Public Class page_ModulesList : Inherits ui_Page_Template
                 If buildmodule Is Nothing OrElse buildmodule("component.ref") Is Nothing Then Continue For
                 Dim component As xml_node = GetComponentMilitary(buildmodule("component.ref"))
                 If component Is Nothing OrElse component("statistics") Is Nothing Then Continue For
-                Dim componetstatistics As xml_node = component("statistics")
-                For Each capacityItem As xml_node In componetstatistics.Nodes()
+                Dim componentStatistics As xml_node = component("statistics")
+                For Each capacityItem As xml_node In componentStatistics.Nodes()
                     Dim capacityid As String = GetMilitaryConnectionID(capacityItem("tags"))
                     Dim listItemId As String = capacityItem("index") & "_" & capacityid
                     ' The first module that has a slot key decides that row's name.
