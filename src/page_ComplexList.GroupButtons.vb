@@ -561,11 +561,11 @@ Partial Public Class page_ComplexList
 
                 ret.SignState = False
             ElseIf state = "choosingitem" Then 'stationChoosingItems
-                ret.SignState = 4 'uiSTYLES_STATE_ICON.NotWorking
+                ret.SignState = uiSTYLES_STATE_ICON.NotWorking
                 ret.StatusColor = Color.Orange
                 ret.Status = Languages.GetText("{1001,1606}")
             ElseIf state = "waitingforresources" Then
-                ret.SignState = 2 'uiSTYLES_STATE_ICON.NotSupplied
+                ret.SignState = uiSTYLES_STATE_ICON.WaitingForResources
                 ret.Status = Languages.GetText("{1001,4231}")
                 ret.StatusColor = Color.Red
             ElseIf state = "building" Then
@@ -579,7 +579,7 @@ Partial Public Class page_ComplexList
             ' A disabled module overrides every state except building with the gray
             ' not-operational status.
             If Not connection("enabled") And Not connection("state") = "building" Then
-                ret.SignState = 14 'uiSTYLES_STATE_ICON.NotOperational
+                ret.SignState = uiSTYLES_STATE_ICON.Unused
                 ret.Status = Languages.GetText("{1001,8942}")
                 ret.StatusColor = Color.DarkGray
             End If
