@@ -54,7 +54,7 @@ Partial Public Class page_ComplexProperies
                 ' collapsed group shows no button.
                 If mSortCargo = uiSortMethods.Amount Then
                     sort = New String() {"button_sort_name"}
-                ElseIf mSortCargo = 0 Then
+                ElseIf mSortCargo = uiSortMethods.Name Then
                     sort = New String() {"button_sort_amount"}
                 End If
             End If
@@ -291,7 +291,7 @@ Partial Public Class page_ComplexProperies
                     sort = New String() {"button_sort_balance"}
                 ElseIf mSortBalance = uiSortMethods.Balance Then
                     sort = New String() {"button_sort_name"}
-                ElseIf mSortBalance = 0 Then
+                ElseIf mSortBalance = uiSortMethods.Name Then
                     sort = New String() {"button_sort_amount"}
                 End If
             End If
