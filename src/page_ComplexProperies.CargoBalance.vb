@@ -59,7 +59,7 @@ Partial Public Class page_ComplexProperies
                 End If
             End If
             Dim items() As uiTRACKED_ITEM = uiDraw_GroupCaption(True, Languages.GetText("{1001,3289}").Trim, columns, collapsed, g, r, uiF_BOLD, mGroupBackColor, mForeColor, False, True, sort, False, False, False, hint)
-            For Each item As uiTRacked_Item In items
+            For Each item As uiTRACKED_ITEM In items
                 Select Case item.Style
                     ' Tagging the collapser with its group entry is what lets a click find the
                     ' state to toggle.
@@ -150,8 +150,8 @@ Partial Public Class page_ComplexProperies
                 cLimit.BackColor = mBackColor
                 ' The storage caption draws its name in the storage's ware colour on the plain
                 ' background.
-                Dim it() As uiTRacked_Item = uiDraw_GroupCaption(True, name, columns, bCollapsed, g, r, uiF_BOLD, mBackColor, wareColor, False, False, Nothing, False, False, False, uiSTYLES_STATE_ICON.NONE)
-                For Each item As uiTRacked_Item In it
+                Dim it() As uiTRACKED_ITEM = uiDraw_GroupCaption(True, name, columns, bCollapsed, g, r, uiF_BOLD, mBackColor, wareColor, False, False, Nothing, False, False, False, uiSTYLES_STATE_ICON.NONE)
+                For Each item As uiTRACKED_ITEM In it
                     Select Case item.Style
                         Case uiSTYLES_TRACKED_ITEM.GroupCollapser
                             ' The collapser is tracked only when the storage has child wares, so a
@@ -296,7 +296,7 @@ Partial Public Class page_ComplexProperies
                 End If
             End If
             Dim items() As uiTRACKED_ITEM = uiDraw_GroupCaption(True, Languages.GetText("{1001,46}").Trim, columns, collapsed, g, r, uiF_BOLD, mGroupBackColor, mForeColor, False, True, sort, False, False, False, uiSTYLES_STATE_ICON.NONE)
-            For Each item As uiTRacked_Item In items
+            For Each item As uiTRACKED_ITEM In items
                 Select Case item.Style
                     Case uiSTYLES_TRACKED_ITEM.GroupCollapser
                         item.Tag = mGroups(groupId)
@@ -354,8 +354,8 @@ Partial Public Class page_ComplexProperies
                 End If
                 Dim super() As String = Nothing
                 If factories IsNot Nothing And mItem("class") = "station" Then super = New String() {"button_add"}
-                Dim gItems() As uiTracked_Item = uiDraw_GroupItem(True, name, columns, g, r, uiF_NORMAL, bColor, wareColor, False, False, False, False, super, Nothing, uiSTYLES_STATE_ICON.NONE, Nothing, Nothing, True)
-                For Each gItem As uiTracked_Item In gItems
+                Dim gItems() As uiTRACKED_ITEM = uiDraw_GroupItem(True, name, columns, g, r, uiF_NORMAL, bColor, wareColor, False, False, False, False, super, Nothing, uiSTYLES_STATE_ICON.NONE, Nothing, Nothing, True)
+                For Each gItem As uiTRACKED_ITEM In gItems
                     Select Case gItem.Style
                         ' Name cells become ware items tagged with the ware node. They are tracked
                         ' even without a tip, while a tooltip is created only when there is tip
