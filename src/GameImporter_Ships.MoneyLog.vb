@@ -37,7 +37,7 @@ Partial Friend Class GameImporter_Ships
                 Do
                     If .IsStartElement AndAlso .Name = "log" Then
 
-                        _attrType = CStr(.GetAttribute("type"))
+                        _attrType = .GetAttribute("type")
                         _attrOwnerId = Helper_Get_ID(.GetAttribute("owner"))
 
                         ' An entry without a type or owner is skipped. Jumping to ende still

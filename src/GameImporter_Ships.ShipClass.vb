@@ -161,7 +161,7 @@ Partial Class GameImporter_Ships
                                         ' a node under the same id. Weapons without an id, or with
                                         ' no matching connection, are skipped silently.
                                         If Not id1 Is Nothing Then c = ship("connections").Nodes.Contains(id1) Else c = False
-                                        If CBool(c) Then
+                                        If c Then
                                             ' The matching connection is marked active="1". This
                                             ' is the only part of the weapon group data kept on
                                             ' the ship.

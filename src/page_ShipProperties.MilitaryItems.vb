@@ -184,7 +184,7 @@ Partial Public Class page_ShipProperties
         Dim lineColorLG As New Pen(Color.LightGray, 1)
         ' The separator and the performance row appear only when a part is installed.
         If item("macro") IsNot Nothing Then
-            g.DrawLine(lineColorLG, CInt(selectorRect.X), dy - 1, g.VisibleClipBounds.Width - 5, dy - 1)
+            g.DrawLine(lineColorLG, selectorRect.X, dy - 1, g.VisibleClipBounds.Width - 5, dy - 1)
             dy += 2
 
             ' Paint Weapon Performance Values
@@ -239,10 +239,10 @@ Partial Public Class page_ShipProperties
 
             ' Both branches draw the same closing separator and add one pixel.
             If mods Is Nothing Then
-                g.DrawLine(lineColorLG, CInt(dx), CInt(dy - 2), g.VisibleClipBounds.Width - 5, CInt(dy - 2))
+                g.DrawLine(lineColorLG, dx, dy - 2, g.VisibleClipBounds.Width - 5, dy - 2)
                 dy += 1
             Else
-                g.DrawLine(lineColorLG, CInt(dx), CInt(dy - 2), g.VisibleClipBounds.Width - 5, CInt(dy - 2))
+                g.DrawLine(lineColorLG, dx, dy - 2, g.VisibleClipBounds.Width - 5, dy - 2)
                 dy += 1
             End If
         End If
@@ -263,7 +263,7 @@ Partial Public Class page_ShipProperties
         Dim mods As xml_node = Nothing
         Dim itemBackColor As Color
         ' The visibility test uses a rectangle indented by 30 pixels.
-        Dim l = uiGetRectangle(CInt(dx + 30), dy, CInt(g.VisibleClipBounds.Width - dx - 5 - uiSIZE_CELL_HEIGHT), uiSIZE_GROUP_HEIGHT)
+        Dim l = uiGetRectangle(dx + 30, dy, CInt(g.VisibleClipBounds.Width - dx - 5 - uiSIZE_CELL_HEIGHT), uiSIZE_GROUP_HEIGHT)
         If Not RectangleF.Intersect(g.VisibleClipBounds, l).IsEmpty Then
             ' captionRect is a Rectangle structure passed ByVal, so moving it to dy changes only
             ' this method's copy.

@@ -191,7 +191,7 @@ Partial Public Class page_ShipProperties
                     ' and drag modifier 1.0 give a baseline of 25 and a value of 30, which is
                     ' shown green.
                     If rot_score <> 0.0 And pitch_score <> 0.0 Then
-                        strafeOptThrust = CSng(rot_score / pitch_score)
+                        strafeOptThrust = rot_score / pitch_score
                         ' The strafe thrust modifier scales the numerator and the drag modifier
                         ' scales the denominator, so a drag modifier below 1 raises the speed.
                         strafeForce = rot_score * GetModificationValue("strafethrust") / (pitch_score * GetModificationValue("drag"))
@@ -261,7 +261,7 @@ Partial Public Class page_ShipProperties
                     ' Same zero guard as the vertical row. With strafe 100 and horizontal drag 5,
                     ' the baseline is 20.
                     If rot_score <> 0.0 And yaw_score <> 0.0 Then
-                        strafeOptThrust = CSng(rot_score / yaw_score)
+                        strafeOptThrust = rot_score / yaw_score
                         ' The modifiers are the same as for the vertical row, so the two rows
                         ' differ only by the drag value.
                         strafeForce = rot_score * GetModificationValue("strafethrust") / (yaw_score * GetModificationValue("drag"))
@@ -319,11 +319,11 @@ Partial Public Class page_ShipProperties
                     ' If mass is zero, the guard keeps the division from running and the row shows
                     ' 0.0.
                     If rot_score <> 0.0 And strafeMass <> 0.0 Then
-                        strafeOptThrust = CSng(rot_score / strafeMass)
+                        strafeOptThrust = rot_score / strafeMass
                         ' Here the mass modifier replaces the drag modifier. For example, strafe
                         ' 100, mass 50, strafethrust modifier 1.2 and mass modifier 1.0 give a
                         ' baseline of 2 and a value of 2.4.
-                        strafeForce = CSng(rot_score * GetModificationValue("strafethrust") / (strafeMass * GetModificationValue("mass")))
+                        strafeForce = rot_score * GetModificationValue("strafethrust") / (strafeMass * GetModificationValue("mass"))
                     End If
 
                     'set forecolor green if > opt, red if < opt
