@@ -563,13 +563,13 @@ Partial Friend Class GameImporter_Ships
         'os the main "map" node this information is no longer needed once embedded in clusters connections
         If galaxy Is Nothing Then Return
         If galaxy("connections.clusters") Is Nothing Then Return
-        Dim sterlingConnections As Integer
+        Dim importedConnections As Integer
         Dim unknownConnections As Integer
-        sterlingConnections = 0
+        importedConnections = 0
         unknownConnections = 0
         For Each cluster As xml_node In galaxy("connections.clusters").Nodes
             If cluster("imported") Then
-                sterlingConnections += 1
+                importedConnections += 1
                 cluster.RemoveAttributes("imported")
             Else
                 unknownConnections += 1

@@ -46,9 +46,9 @@ Partial Public Class page_ShipProperties
 
     Dim xTags As uiGROUP_COLUMN()
     Dim xNumber As Integer = 0
-    ' xNumber counts every matching slot, xliczba only slots with a fitted shield, and xliczba is
-    ' the divisor when averaging delays.
-    Dim xliczba As Integer = 0
+    ' xNumber counts every matching slot, xFittedCount only slots with a fitted shield, and
+    ' xFittedCount is the divisor when averaging delays.
+    Dim xFittedCount As Integer = 0
 
     For Each xNode As xml_node In mShip("connections").Nodes
       If xNode("tags") Is Nothing Then Continue For
@@ -68,10 +68,10 @@ Partial Public Class page_ShipProperties
         xCapacity += xShield("properties.recharge.max")
         xRechargeRate += xShield("properties.recharge.rate")
         xDelayTime += xShield("properties.recharge.delay")
-        xliczba = xliczba + 1
+        xFittedCount = xFittedCount + 1
       Else
         ' An empty slot, or one whose part the data lacks, shows a placeholder item and adds
-        ' nothing to the totals or to xliczba.
+        ' nothing to the totals or to xFittedCount.
         xShield = GetEmptyItem("shieldgenerator")
       End If
 
@@ -274,8 +274,8 @@ Partial Public Class page_ShipProperties
       If Not RectangleF.Intersect(g.VisibleClipBounds, xRectangle).IsEmpty Then
         xDelay = 0
         ' Delay is the average over fitted shields, scaled by both factors. Delays 2 and 4 with
-        ' factor 0.9 give 3 times 0.9, which is 2.7. The xliczba guard avoids dividing by zero.
-        If xliczba > 0 Then xDelay = CSng(xDelayTime * GetModificationValue("rechargedelay") * xRechargedelayFactor / xliczba)
+        ' factor 0.9 give 3 times 0.9, which is 2.7. The xFittedCount guard avoids dividing by zero.
+        If xFittedCount > 0 Then xDelay = CSng(xDelayTime * GetModificationValue("rechargedelay") * xRechargedelayFactor / xFittedCount)
 
         Dim xBackColor As Color = mBackColor
         If mNextItemIsOdd = False Then
@@ -335,12 +335,12 @@ Partial Public Class page_ShipProperties
         ' Both times use capacity over rate plus average delay, and neither applies
         ' GetModificationValue. Without a rate or a fitted shield both stay 0 and the row is
         ' uncolored.
-        If xRechargeRate > 0 And xliczba > 0 Then
-          xRegen = CSng(Math.Round(xCapacity * xCapacityFactor / xRechargeRate + xDelayTime / xliczba, 2))
+        If xRechargeRate > 0 And xFittedCount > 0 Then
+          xRegen = CSng(Math.Round(xCapacity * xCapacityFactor / xRechargeRate + xDelayTime / xFittedCount, 2))
           ' xRegen applies only the capacity factor and xTrueRegen adds the rate and delay
           ' factors. Capacity 1000, rate 100, average delay 2 and rate factor 1.25 give 12 against
           ' 10, so the row turns green.
-          xTrueRegen = CSng(Math.Round(xCapacity * xCapacityFactor / (xRechargeRate * xRechargerateFactor) + xDelayTime * xRechargedelayFactor / xliczba, 2))
+          xTrueRegen = CSng(Math.Round(xCapacity * xCapacityFactor / (xRechargeRate * xRechargerateFactor) + xDelayTime * xRechargedelayFactor / xFittedCount, 2))
         End If
 
         Dim xColumnFont As Font = uiF_NORMAL

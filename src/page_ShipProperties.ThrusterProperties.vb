@@ -164,10 +164,10 @@ Partial Public Class page_ShipProperties
             If thruster IsNot Nothing Then
 
                 'query relevant properties
-                Dim rot_score As Single = thruster("properties.thrust.strafe")
+                Dim strafeThrust As Single = thruster("properties.thrust.strafe")
                 ' Vertical drag divides the strafe thrust that is shared by the first three value
                 ' rows.
-                Dim pitch_score As Single = mShip("properties.physics.drag.vertical")
+                Dim verticalDrag As Single = mShip("properties.physics.drag.vertical")
 
                 'vertical strafe speed m/s: thrust / (drag * drag_modifier)
                 rect = ui_draw.uiGetRectangle(dx, dy, CInt(g.VisibleClipBounds.Width - dx - 5), ui_draw.uiSIZE_GROUP_HEIGHT)
@@ -190,11 +190,11 @@ Partial Public Class page_ShipProperties
                     ' default colour. For example, strafe 100, drag 4, strafethrust modifier 1.2
                     ' and drag modifier 1.0 give a baseline of 25 and a value of 30, which is
                     ' shown green.
-                    If rot_score <> 0.0 And pitch_score <> 0.0 Then
-                        strafeOptThrust = rot_score / pitch_score
+                    If strafeThrust <> 0.0 And verticalDrag <> 0.0 Then
+                        strafeOptThrust = strafeThrust / verticalDrag
                         ' The strafe thrust modifier scales the numerator and the drag modifier
                         ' scales the denominator, so a drag modifier below 1 raises the speed.
-                        strafeForce = rot_score * GetModificationValue("strafethrust") / (pitch_score * GetModificationValue("drag"))
+                        strafeForce = strafeThrust * GetModificationValue("strafethrust") / (verticalDrag * GetModificationValue("drag"))
                     End If
 
                     'set forecolor green if > opt, red if < opt
@@ -238,10 +238,10 @@ Partial Public Class page_ShipProperties
                 mNextItemIsOdd = Not mNextItemIsOdd
 
                 'horizontal strafe speed m/s: thrust / (drag * drag_modifier)
-                Dim yaw_score As Single = mShip("properties.physics.drag.horizontal")
+                Dim horizontalDrag As Single = mShip("properties.physics.drag.horizontal")
 
                 ' The horizontal row uses the same strafe thrust, divided by the ship's horizontal
-                ' drag, which is held in yaw_score.
+                ' drag, which is held in horizontalDrag.
                 rect = ui_draw.uiGetRectangle(dx, dy, CInt(g.VisibleClipBounds.Width - dx - 5), ui_draw.uiSIZE_GROUP_HEIGHT)
                 'only draw item if currently visible
                 If Not (RectangleF.Intersect(g.VisibleClipBounds, rect)).IsEmpty Then
@@ -260,11 +260,11 @@ Partial Public Class page_ShipProperties
                     strafeOptThrust = 0.0
                     ' Same zero guard as the vertical row. With strafe 100 and horizontal drag 5,
                     ' the baseline is 20.
-                    If rot_score <> 0.0 And yaw_score <> 0.0 Then
-                        strafeOptThrust = rot_score / yaw_score
+                    If strafeThrust <> 0.0 And horizontalDrag <> 0.0 Then
+                        strafeOptThrust = strafeThrust / horizontalDrag
                         ' The modifiers are the same as for the vertical row, so the two rows
                         ' differ only by the drag value.
-                        strafeForce = rot_score * GetModificationValue("strafethrust") / (yaw_score * GetModificationValue("drag"))
+                        strafeForce = strafeThrust * GetModificationValue("strafethrust") / (horizontalDrag * GetModificationValue("drag"))
                     End If
 
                     'set forecolor green if > opt, red if < opt
@@ -318,12 +318,12 @@ Partial Public Class page_ShipProperties
                     strafeOptThrust = 0.0
                     ' If mass is zero, the guard keeps the division from running and the row shows
                     ' 0.0.
-                    If rot_score <> 0.0 And strafeMass <> 0.0 Then
-                        strafeOptThrust = rot_score / strafeMass
+                    If strafeThrust <> 0.0 And strafeMass <> 0.0 Then
+                        strafeOptThrust = strafeThrust / strafeMass
                         ' Here the mass modifier replaces the drag modifier. For example, strafe
                         ' 100, mass 50, strafethrust modifier 1.2 and mass modifier 1.0 give a
                         ' baseline of 2 and a value of 2.4.
-                        strafeForce = rot_score * GetModificationValue("strafethrust") / (strafeMass * GetModificationValue("mass"))
+                        strafeForce = strafeThrust * GetModificationValue("strafethrust") / (strafeMass * GetModificationValue("mass"))
                     End If
 
                     'set forecolor green if > opt, red if < opt
