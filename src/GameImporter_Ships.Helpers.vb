@@ -24,15 +24,15 @@ Partial Class GameImporter_Ships
     Private Function Helper_Read_Source(reader As XmlTextReader, parent As xml_node, log As Boolean) As main.OperationStatus
         Try
             With reader
-                Dim r1 As String = .GetAttribute("job")
+                Dim job As String = .GetAttribute("job")
                 Dim class1 As String = .GetAttribute("class")
-                Dim r2 As String = .GetAttribute("sector")
+                Dim sector As String = .GetAttribute("sector")
                 ' Only job-class sources with a job attribute are kept.
-                If Not class1 = "job" OrElse r1 Is Nothing Then Return main.OperationStatus.Successfully
+                If Not class1 = "job" OrElse job Is Nothing Then Return main.OperationStatus.Successfully
 
                 Dim n As New xml_node("source")
-                n("job") = r1
-                If Not r2 Is Nothing Then n("sector") = Helper_Get_ID(r2)
+                n("job") = job
+                If Not sector Is Nothing Then n("sector") = Helper_Get_ID(sector)
                 parent.Nodes.add(n)
             End With
         Catch ex As Exception
@@ -46,11 +46,11 @@ Partial Class GameImporter_Ships
     ''' </summary>
     Private Function Helper_Read_Hull(reader As XmlTextReader, parent As xml_node) As main.OperationStatus
         Try
-            Dim r1 As String = reader.GetAttribute("value")
-            If r1 Is Nothing Then Return main.OperationStatus.Successfully
+            Dim value As String = reader.GetAttribute("value")
+            If value Is Nothing Then Return main.OperationStatus.Successfully
             ' Val reads the leading number of the text. "1500" gives 1500,
             ' "12abc" gives 12, and non-numeric text gives 0.
-            parent("hull") = Val(r1)
+            parent("hull") = Val(value)
         Catch ex As Exception
             Return main.OperationStatus.HasError
         End Try

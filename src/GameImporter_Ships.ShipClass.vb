@@ -312,10 +312,10 @@ Partial Class GameImporter_Ships
 
                             Case "software"
 
-                                Dim r1 As String = .GetAttribute("wares")
-                                If r1 Is Nothing Then Exit Select
+                                Dim wares As String = .GetAttribute("wares")
+                                If wares Is Nothing Then Exit Select
                                 Dim n As New xml_node("software")
-                                n("wares") = r1
+                                n("wares") = wares
                                 ship.Nodes.add(n)
 
                             Case "people"
@@ -333,8 +333,8 @@ Partial Class GameImporter_Ships
                             Case "connections"
                                 ' Connections are read with a context string made from the ship
                                 ' id. For example, id "abc" gives "ship:abc".
-                                Dim r1 As String = "ship:" & ship("id")
-                                Dim r2 As OperationStatus = Read_Connections(reader, ship, False, r1, ship, Nothing)
+                                Dim connectedToId As String = "ship:" & ship("id")
+                                Dim r2 As OperationStatus = Read_Connections(reader, ship, False, connectedToId, ship, Nothing)
                                 If r2 = OperationStatus.HasError Then Return r2
 
                             Case "subordinates"
@@ -343,21 +343,21 @@ Partial Class GameImporter_Ships
                                 If r1 = OperationStatus.HasError Then Return r1
 
                             Case "fleet"
-                                Dim r1 As String = .GetAttribute("name")
+                                Dim fleetName As String = .GetAttribute("name")
                                 ' Only the fleet name is kept, as a fleetname attribute; the rest
                                 ' of the fleet element is not copied.
-                                If Not r1 Is Nothing Then ship("fleetname") = r1
+                                If Not fleetName Is Nothing Then ship("fleetname") = fleetName
 
                             Case "subordinate"
 
-                                Dim r1 As String = .GetAttribute("group")
-                                If r1 Is Nothing Then Exit Select
+                                Dim group As String = .GetAttribute("group")
+                                If group Is Nothing Then Exit Select
 
                                 Dim subordinate As Object = ship("subordinate")
                                 Dim node As New xml_node("subordinate")
                                 ' Only the group attribute is copied. The ship is also registered
                                 ' in mSubordinatedShips so it can be linked up later.
-                                node("group") = r1
+                                node("group") = group
                                 ship.Nodes.add(node)
                                 SyncLock mSyncLock
                                     Me.mSubordinatedShips.Add(ship, ship("id"))
