@@ -179,10 +179,9 @@ Partial Public Class Form_Main
                             globalImportEquipments = False
 
                         Case Else
-                            Dim filePath = arg
-                            If File.Exists(filePath) Then
+                            If File.Exists(arg) Then
                                 Dim opStatus As OperationStatus = OperationStatus.Undefined
-                                Dim complex As xml_node = module_complex.ComplexLoad(opStatus, filePath)
+                                Dim complex As xml_node = module_complex.ComplexLoad(opStatus, arg)
                                 ' Each file that loads becomes the active complex, so when several
                                 ' files are given, the last one to load stays active.
                                 If complex IsNot Nothing Then

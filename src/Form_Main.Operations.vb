@@ -585,8 +585,7 @@ Partial Public Class Form_Main
                     mComplexBar.IOBlocked = False
 
                     stopwatch.Stop()
-                    Dim tmp = ""
-                    SetOperationInfo(languages.GetText(tText), tmp, True)
+                    SetOperationInfo(languages.GetText(tText), "", True)
                     Animator(AnimatorProcess.Result, OperationStatus.Successfully)
             End Select
 
