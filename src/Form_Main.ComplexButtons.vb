@@ -44,8 +44,8 @@ Partial Public Class Form_Main
 					Dim targetStation As xml_node = ComplexGetStationByKey(sourceModule.item("parent"))
 					If targetStation Is Nothing Then Exit Select
 					Dim targetModule As xml_node = StationAddConnection(targetStation, sourceModule.item("macro"), -1, True, True, True, 1)
-					Dim tmpNodeS As xml_node = sourceModule.item("connections")
-					If tmpNodeS IsNot Nothing Then targetModule.Nodes.Add(CloneFittings(tmpNodeS))
+					Dim sourceConnections As xml_node = sourceModule.item("connections")
+					If sourceConnections IsNot Nothing Then targetModule.Nodes.Add(CloneFittings(sourceConnections))
 
 					StationUpdate(targetStation, True, True, True)
 
@@ -255,27 +255,27 @@ Partial Public Class Form_Main
 					Dim station2 As xml_node = item(1)
 					If station1 Is Nothing Or station2 Is Nothing OrElse station2.item("connections") Is Nothing Then Exit Sub
 					' Poistetaan linkki
-					Dim temp_s2 As String = station1.item("id")
-					Dim temp_l2 As Collection = station2.item("connections").Nodes
-					Dim remove_l2 As New Collection
-					For Each link As xml_node In temp_l2
+					Dim linkedStationId As String = station1.item("id")
+					Dim links As Collection = station2.item("connections").Nodes
+					Dim removeLinks As New Collection
+					For Each link As xml_node In links
 						' Only virtual links are removed. They match on list_group when it is
 						' present, otherwise on class, and either must equal the linked station's
 						' id.
 						If link("virtual") = 1 Then
 							If link("list_group") IsNot Nothing Then
-								If link("list_group") <> temp_s2 Then Continue For ' muu kuin poistettava
-							ElseIf link("class") <> temp_s2 Then
+								If link("list_group") <> linkedStationId Then Continue For ' muu kuin poistettava
+							ElseIf link("class") <> linkedStationId Then
 								Continue For ' muu kuin poistettava
 							End If
-							remove_l2.Add(link)
+							removeLinks.Add(link)
 						End If
 					Next
 
 					' Matching links are gathered first and removed in a second pass, so the
 					' collection being enumerated is not changed inside its own loop.
-					For Each link As xml_node In remove_l2
-						temp_l2.Remove(link.Item("key"))
+					For Each link As xml_node In removeLinks
+						links.Remove(link.Item("key"))
 						DisposeNode(link)
 					Next
 
@@ -340,11 +340,11 @@ Partial Public Class Form_Main
 				Dim complex As xml_node = item
 				' Tuodaan siirrot, joissa *.sav -tiedostot
 				Dim gameImport_Ships As New GameImporter_Ships
-				Dim savefolder = gameImport_Ships.ImportSaveGame(Nothing)
+				Dim saveFile = gameImport_Ships.ImportSaveGame(Nothing)
 
-				If savefolder Is Nothing Then Exit Select
+				If saveFile Is Nothing Then Exit Select
 				taskOperation = "import"
-				taskOperationData = {savefolder, complex}
+				taskOperationData = {saveFile, complex}
 				taskOperationThread = New Thread(AddressOf OperationThread)
 				taskOperationThread.SetApartmentState(ApartmentState.STA)
 				taskOperationThread.CurrentCulture = CultureInfo.GetCultureInfo("en-us") ' force US for numbers
@@ -358,11 +358,11 @@ Partial Public Class Form_Main
 				If StationHasExpanding(station, hasBuilding, hasWharf, hasSHipyard, Nothing) Then
 					With form_StationExpanding
 						If (.ShowDialog(item) = DialogResult.OK) Then
-							Dim tmp As xml_node = .Expandings
-							If Not tmp Is Nothing Then
+							Dim expandings As xml_node = .Expandings
+							If Not expandings Is Nothing Then
 								Dim complex As xml_node = GetComplexByStationKey(item("key"))
 								taskOperation = "expanding"
-								taskOperationData = {complex, item, tmp}
+								taskOperationData = {complex, item, expandings}
 								taskOperationThread = New Thread(AddressOf OperationThread)
 								taskOperationThread.SetApartmentState(ApartmentState.STA)
 								taskOperationThread.CurrentCulture = CultureInfo.GetCultureInfo("en-us") ' force US for numbers
@@ -382,9 +382,9 @@ Partial Public Class Form_Main
 				ElseIf TypeOf station.item("parent") Is xml_node Then
 					' Walk up from the jump gate to the solar system node, whose complex value
 					' names the owning complex.
-					Dim f As String = station.item("parent")("parent")("parent")("parent")("complex")
-					If Complexes.Contains(f) Then
-						complex = Complexes(f)
+					Dim complexKey As String = station.item("parent")("parent")("parent")("parent")("complex")
+					If Complexes.Contains(complexKey) Then
+						complex = Complexes(complexKey)
 					End If
 				End If
 				If complex Is Nothing Then Exit Select

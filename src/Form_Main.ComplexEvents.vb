@@ -13,14 +13,14 @@ Partial Public Class Form_Main
 			Select Case item("class")
 				Case "complex" : SetActiveComplex(item, False, Nothing, True)
 				Case "station"
-					Dim complexkey As xml_node = Nothing
+					Dim ownerComplex As xml_node = Nothing
 					' A string parent key takes precedence over the "complex" entry.
 					If TypeOf item("parent") Is String Then
-						complexkey = Complexes(item("parent"))
+						ownerComplex = Complexes(item("parent"))
 					Else
-						complexkey = Complexes(item("complex"))
+						ownerComplex = Complexes(item("complex"))
 					End If
-					SetActiveComplex(complexkey, False, item, True)
+					SetActiveComplex(ownerComplex, False, item, True)
 
 				Case "sector"
 					Dim Sector = CType(item, xml_node)
@@ -76,17 +76,17 @@ Partial Public Class Form_Main
 						mComplexList.SelectedItemKey = item("code")
 						mComplexProperties.Item = item
 					Else
-						Dim ComplexKey As xml_node = Nothing
+						Dim ownerComplex As xml_node = Nothing
 						For Each ComplexRow As xml_node In Complexes
 							' The first complex holding the item's parent wins; if none does,
 							' nothing is selected.
 							If GetPlayerStations(ComplexRow).Contains(item("parent")) Then
-								ComplexKey = ComplexRow
+								ownerComplex = ComplexRow
 								Exit For
 							End If
 						Next
-						If ComplexKey IsNot Nothing Then
-							SetActiveComplex(ComplexKey, False, item, False)
+						If ownerComplex IsNot Nothing Then
+							SetActiveComplex(ownerComplex, False, item, False)
 						End If
 					End If
 

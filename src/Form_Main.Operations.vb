@@ -406,8 +406,8 @@ Partial Public Class Form_Main
                         mComplexList.ProcessingComplexKey = Nothing
                         mComplexBar.IOBlocked = False
                         stopwatch.Stop()
-                        Dim tmp = file.Name : file = Nothing
-                        SetOperationInfo(Replace(languages.GetText("{1001,7201}:"), "...", ""), tmp, True)
+                        Dim fileName = file.Name : file = Nothing
+                        SetOperationInfo(Replace(languages.GetText("{1001,7201}:"), "...", ""), fileName, True)
                         Animator(AnimatorProcess.Result, status)
                         callNotification = True
                     End If
@@ -442,8 +442,8 @@ Partial Public Class Form_Main
                         mComplexList.ProcessingComplexKey = Nothing
                         mComplexBar.IOBlocked = False
                         stopwatch.Stop()
-                        Dim tmp = file.Name : file = Nothing
-                        SetOperationInfo(Replace(languages.GetText("{1001,401}:"), "...", ""), tmp, True)
+                        Dim fileName = file.Name : file = Nothing
+                        SetOperationInfo(Replace(languages.GetText("{1001,401}:"), "...", ""), fileName, True)
                         Animator(AnimatorProcess.Result, status)
                         callNotification = True
                     End If
@@ -539,8 +539,8 @@ Partial Public Class Form_Main
                         mComplexBar.IOBlocked = False
                         ' Read before file is cleared so the result line still shows the save's
                         ' name.
-                        Dim complexName As String = file.Name : file = Nothing
-                        SetOperationInfo(languages.GetText("{1001,405}:"), complexName, True)
+                        Dim fileName As String = file.Name : file = Nothing
+                        SetOperationInfo(languages.GetText("{1001,405}:"), fileName, True)
                         Animator(AnimatorProcess.Result, status)
                         callNotification = True
                     End If

@@ -455,18 +455,18 @@ Partial Public Class Form_Main
 
     End Sub
     Private Sub mDlcPanel_ItenChanged(ByVal item As Object) Handles mDlcPanel.ItemChanged
-        Dim mFlag As Boolean = False
+        Dim extensionChanged As Boolean = False
         If TypeOf item Is ext.Extension Then
             ' The flag is set only when the active extension really changes: set, cleared, or
             ' replaced by one with a different Id. Only the map redraws at once. Other pages are
             ' not refreshed here.
-            If ext.ActiveExtension Is Nothing OrElse Not ext.ActiveExtension.Id = item.Id Then mFlag = True
+            If ext.ActiveExtension Is Nothing OrElse Not ext.ActiveExtension.Id = item.Id Then extensionChanged = True
             ext.ActiveExtension = item
         Else
-            If ext.ActiveExtension IsNot Nothing Then mFlag = True
+            If ext.ActiveExtension IsNot Nothing Then extensionChanged = True
             ext.ActiveExtension = Nothing
         End If
-        If mFlag Then
+        If extensionChanged Then
             Select Case Tab_Groups.SelectedTab.Name
                 Case "tabMap"
                     mMap.Redraw()

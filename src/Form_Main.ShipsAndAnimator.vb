@@ -94,13 +94,13 @@ Partial Public Class Form_Main
                 For Each conn As xml_node In item("connections").Nodes
 
                     'look for connected connection
-                    Dim cant As String = conn("connection")
+                    Dim connectionName As String = conn("connection")
 
-                    If cant IsNot Nothing Then
+                    If connectionName IsNot Nothing Then
 
                         ' The saved connection name must exist in the model's connections; the
                         ' lookup is by that name.
-                        Dim pconn As xml_node = ship("connections").Nodes(cant)
+                        Dim pconn As xml_node = ship("connections").Nodes(connectionName)
 
                         'virtual connection
                         pconn.Nodes.Clear()
@@ -127,7 +127,7 @@ Partial Public Class Form_Main
                                 ' updated.
                                 For Each pturrets As xml_node In prop.Nodes
 
-                                    If pturrets.Nodes.Contains(cant) Then
+                                    If pturrets.Nodes.Contains(connectionName) Then
 
                                         'found turret-group
                                         pturrets("macro") = conn("macro")
@@ -162,7 +162,7 @@ Partial Public Class Form_Main
                                                 End If
                                                 'small and medium ships
                                             ElseIf mShip("class") = "ship_s" Or mShip("class") = "ship_m" Then
-                                                If cant = pturrets("name") Then
+                                                If connectionName = pturrets("name") Then
                                                     Dim pweapon As xml_node = conn("weapon")
                                                     If pweapon IsNot Nothing AndAlso pturrets("weapon") Is Nothing Then
                                                         pturrets.Nodes.Add(module_equipment_mods.GetShipModificationParams(pweapon, "weapon", True))
@@ -184,7 +184,7 @@ Partial Public Class Form_Main
                                 For Each pshields As xml_node In prop.Nodes
                                     ' Shield groups are matched the same way as turret groups: by
                                     ' the connection name listed inside the group.
-                                    If pshields.Nodes.Contains(cant) Then
+                                    If pshields.Nodes.Contains(connectionName) Then
                                         'found shield-group
                                         pshields("macro") = conn("macro")
                                         pshields("exist") += 1
@@ -213,10 +213,10 @@ Partial Public Class Form_Main
                                 Dim prop As xml_node = ship("military.weapons")
                                 ' Weapon groups are keyed directly by the connection name, so no
                                 ' search over groups is needed.
-                                If prop.Nodes.Contains(cant) Then
+                                If prop.Nodes.Contains(connectionName) Then
 
                                     'found weapon-group
-                                    Dim pweapons As xml_node = prop.Nodes(cant)
+                                    Dim pweapons As xml_node = prop.Nodes(connectionName)
                                     pweapons("macro") = conn("macro")
                                     pweapons("exist") += 1
                                     If conn("launched") IsNot Nothing Then
