@@ -888,7 +888,7 @@ Module module_modules
             If time > 0 Then
                 ' Cycle scaling: with time 3600 and cycle times summing to 600, modulelevelQTE is
                 ' 6.
-                modulelevelQTE = CSng(time / totaltime)
+                modulelevelQTE = time / totaltime
             End If
 
             ' effect is ByRef and replaced here. A caller passing 0.25 with hullValue 0.8 gets 1.2
@@ -1018,7 +1018,7 @@ Module module_modules
             If time > 0 Then
                 ' Same cycle scaling as GetModuleBalance: time divided by the sum of the cycle
                 ' times of all produced wares.
-                productionTimeLevel = CSng(time / totaltime)
+                productionTimeLevel = time / totaltime
             End If
 
             For Each subware As xml_node In wareList
@@ -1288,7 +1288,7 @@ Module module_modules
                 hover = New ui_draw.ToolTipInfoString
                 hover.IsGroupCaption = False
                 hover.Caption = module_translate.Languages.GetText("{1001,1}")
-                hover.Status = "-" & Format(Fix(CInt(0 - hullPenality) * warePerHour), "### ### ##0").Trim
+                hover.Status = "-" & Format(Fix((0 - hullPenality) * warePerHour), "### ### ##0").Trim
                 hover.StatusColor = Color.DarkRed
                 hover.SignState = ui_draw.enumProductionSignState.None
                 wareInfo.Add(hover)
@@ -1322,7 +1322,7 @@ Module module_modules
                     hover.Status = "0"
                     hover.StatusColor = Color.Black
                 ElseIf sunlightPenality < 0 Then
-                    hover.Status = "-" & Format(Fix(CInt(0 - sunlightPenality) * warePerHour), "### ### ##0").Trim
+                    hover.Status = "-" & Format(Fix((0 - sunlightPenality) * warePerHour), "### ### ##0").Trim
                     hover.StatusColor = Color.DarkRed
                 Else
                     hover.Status = "+" & Format(Fix(sunlightPenality * warePerHour), "### ### ##0").Trim
