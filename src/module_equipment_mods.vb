@@ -70,9 +70,7 @@ Module module_equipment_mods
         xmlRules.Collector = groups
         Dim res = parse_xml_data(My.Resources.equipmentmods_defaults, xmlRules, Nothing)
         If res Is Nothing OrElse res.Count = 0 Then Return Nothing
-        Dim layouts = CType(res(1), xml_node)
-
-        Return layouts
+        Return CType(res(1), xml_node)
 
     End Function
     ''' <summary>
