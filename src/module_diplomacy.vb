@@ -187,7 +187,7 @@ Module module_diplomacy
             For Each action As xml_node In Diplomacy("actions").Nodes
                 Dim addClass As String = CStr(action("id"))
                 If CheckFilterMask(mask, action, Languages.GetText(CStr(action("name")))) Then
-                    If uiSORT_METHOD = 0 Then addClass = Languages.GetText(CStr(action("name"))) & "_" & addClass
+                    If uiSORT_METHOD = uiSortMethods.Name Then addClass = Languages.GetText(CStr(action("name"))) & "_" & addClass
                     sortedActions.Add(addClass, action)
                 End If
             Next

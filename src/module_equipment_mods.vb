@@ -167,8 +167,8 @@ Module module_equipment_mods
                                     End If
 
                                     'set sorted item key
-                                    If uiSORT_METHOD = 0 Then
-                                        ' With sort method 0 the key is "quality_name_ware", for
+                                    If uiSORT_METHOD = uiSortMethods.Name Then
+                                        ' With sort method Name the key is "quality_name_ware", for
                                         ' example "2_Name_wareid", so items sort by quality and
                                         ' then name. Otherwise items sort by ware id alone. A
                                         ' duplicate key makes Add throw.
@@ -555,7 +555,7 @@ Module module_equipment_mods
             data.IsGroupCaption = mainEffect
             data.Caption = attrName
             data.CaptionColor = Color.Black
-            data.SignState = -1
+            data.SignState = uiSTYLES_STATE_ICON.NONE
             data.Status = attrValue
             data.StatusColor = mod_effect("valueColor")
 
@@ -576,7 +576,7 @@ Module module_equipment_mods
         ' giving the order caption, A, B, C. Its text joins the mk caption reference and the name
         ' before the single translation call.
         data.Caption = Languages.GetText(changes("mkName") & " " & changes("name"))
-        data.SignState = -1
+        data.SignState = uiSTYLES_STATE_ICON.NONE
         data.CaptionColor = equipMod_visibleParams(0)
         result.Add(data, Nothing, 1)
 
