@@ -180,7 +180,7 @@ Module module_modules
 
         If buildmodule Is Nothing Then Exit Sub
 
-        Dim kuiperbelt As Boolean = False ' not compatible
+        Dim buildable As Boolean = False ' not compatible
         If module_ware.GetWareByRef(buildmodule("name")) Is Nothing Then Exit Sub
 
         ' build sets
@@ -188,7 +188,7 @@ Module module_modules
         For Each myset As xml_node In buildmodule("properties.build.sets").Nodes
             ' One matching set is enough, so the loop stops at the first.
             If myset("ref") = "factory" Or myset("ref") = "headquarters_player" Then
-                kuiperbelt = True
+                buildable = True
                 Exit For
             End If
         Next
@@ -200,7 +200,7 @@ Module module_modules
         ' defence parts too. Every class except dockarea and pier gets SetDefenceParts.
         Select Case ufoType
             Case "defencemodule"
-                If SetDefenceParts(buildmodule) = 0 Then kuiperbelt = False
+                If SetDefenceParts(buildmodule) = 0 Then buildable = False
             Case "dockarea", "pier"
                 SetDockParts(buildmodule)
             Case Else
@@ -208,7 +208,7 @@ Module module_modules
         End Select
 
         ' build cost
-        If kuiperbelt = True Then
+        If buildable = True Then
             ' SetBuildBalance appends a new buildbalance under "calculator" each time it runs.
             ' Calling this on a module that already has one leaves more than one child there.
             SetBuildBalance(buildmodule)
@@ -227,15 +227,15 @@ Module module_modules
 
         If file Is Nothing Or fileRules Is Nothing Then Return
 
-        Dim csvData As String = Nothing
+        Dim fileData As String = Nothing
         Dim patchId As String = Nothing
 
         ' The lock covers file reading and the extension lookup. Parsing happens outside it, so
         ' tasks overlap only in parse_xml_data and the per-module work.
         SyncLock mSyncLock
 
-            csvData = data_GetData(file, True)
-            If csvData Is Nothing Then Exit Sub
+            fileData = data_GetData(file, True)
+            If fileData Is Nothing Then Exit Sub
             ' Only files stored under an extensions folder are tagged. When several extension
             ' folders occur in the path, the last match in ext.Extensions sets patchId.
             If file.Storage.Contains("\extensions\") Then
@@ -254,7 +254,7 @@ Module module_modules
         Dim module_parse As Collection
 
         ' Each returned node is one macro with its Collector paths gathered as child nodes.
-        module_parse = parse_xml_data(csvData, fileRules, Nothing)
+        module_parse = parse_xml_data(fileData, fileRules, Nothing)
         For Each buildmodule As xml_node In module_parse
 
             ' do not read connection module
