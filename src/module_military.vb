@@ -264,7 +264,7 @@ Module module_military
 		End If
 
 		Dim alias_component As String
-		Dim connections As xml_node
+		Dim weaponParams As xml_node
 
 		If params.Item("identification.name") Is Nothing Then Return Nothing
 
@@ -301,9 +301,9 @@ Module module_military
 
 			' CalculateWeapon returns Nothing when a rate or length works out to zero. The item is
 			' then still returned, but without a "params" child and without the name-to-id rename.
-			connections = CalculateWeapon(macro)
-			If connections IsNot Nothing Then
-				macro.Nodes.Add(connections)
+			weaponParams = CalculateWeapon(macro)
+			If weaponParams IsNot Nothing Then
+				macro.Nodes.Add(weaponParams)
 				macroClearAndComplete(macro)
 			End If
 			macro.RemoveSubNodes(New String() {"component"})
@@ -327,9 +327,9 @@ Module module_military
 			macro("properties.bullet.class") = "missile_gen_s_guided_01_mk1_macro"
 		End If
 
-		Dim connections As xml_node = CalculateWeapon(macro)
-		If connections IsNot Nothing Then
-			macro.Nodes.Add(connections)
+		Dim weaponParams As xml_node = CalculateWeapon(macro)
+		If weaponParams IsNot Nothing Then
+			macro.Nodes.Add(weaponParams)
 			macroClearAndComplete(macro)
 		End If
 
@@ -943,16 +943,16 @@ Module module_military
 
 		If macro Is Nothing OrElse macro("properties.bullet.class") Is Nothing Then Return Nothing
 
-		Dim spike As Boolean = True
+		Dim bulletAttached As Boolean = True
 		Dim bullet As xml_node = CType(macro("properties.bullet"), xml_node)
 		' A bullet node with no children only names its class. The bullet macro is then loaded,
-		' and spike = False makes the end of the function store it on the macro, so later calls
+		' and bulletAttached = False makes the end of the function store it on the macro, so later calls
 		' skip the load.
 		If bullet IsNot Nothing AndAlso bullet.Nodes.Count = 0 Then
 			Dim bullet_rules As New xml_rules("macro")
 			bullet_rules.SkipNodes = New String() {"properties.effects", "properties.sounds"}
 			bullet = main.data_Macro_Load(CStr(macro("properties.bullet.class")), bullet_rules)
-			spike = False
+			bulletAttached = False
 		End If
 		If bullet Is Nothing OrElse bullet("properties") Is Nothing Then Return Nothing
 
@@ -1200,7 +1200,7 @@ Module module_military
 
 		' Stores the loaded bullet on the macro under the name "bullet", so the next call finds
 		' its children.
-		If spike = False Then
+		If bulletAttached = False Then
 			macro.Item("properties").RemoveSubNodes(New String() {"bullet"})
 			bullet.Name = "bullet"
 			macro.Item("properties").Nodes.Add(bullet)
@@ -1221,13 +1221,13 @@ Module module_military
 
 		If macro Is Nothing OrElse macro("properties.bullet.class") Is Nothing Then Return Nothing
 
-		Dim spike As Boolean = True
+		Dim bulletAttached As Boolean = True
 		Dim bullet As xml_node = CType(macro("properties.bullet"), xml_node)
 		If bullet IsNot Nothing AndAlso bullet.Nodes.Count = 0 Then
 			Dim bullet_rules As New xml_rules("macro")
 			bullet_rules.SkipNodes = New String() {"properties.effects", "properties.sounds"}
 			bullet = main.data_Macro_Load(CStr(macro("properties.bullet.class")), bullet_rules)
-			spike = False
+			bulletAttached = False
 		End If
 		If bullet Is Nothing OrElse bullet("properties") Is Nothing Then Return Nothing
 
@@ -1434,7 +1434,7 @@ Module module_military
 		If macro("properties.hull.max") IsNot Nothing Then result_params.Item("hull_max") = hull_max
 		If macro("properties.rotationspeed.max") IsNot Nothing Then result_params.Item("rotationspeed") = Val(macro("properties.rotationspeed.max")) * GetModificationValue(modification, "rotationspeed")
 
-		If spike = False Then
+		If bulletAttached = False Then
 			macro.Item("properties").RemoveSubNodes(New String() {"bullet"})
 			bullet.Name = "bullet"
 			macro.Item("properties").Nodes.Add(bullet)
@@ -1453,7 +1453,7 @@ Module module_military
 
 		If macro Is Nothing OrElse macro("properties.bullet.class") Is Nothing Then Return Nothing
 
-		Dim spike As Boolean = True
+		Dim bulletAttached As Boolean = True
 		Dim bullet As xml_node = CType(macro("properties.bullet"), xml_node)
 		If bullet IsNot Nothing AndAlso bullet.Nodes.Count = 0 Then
 			' A bullet node with no children is resolved through Missiles by its class. The found
@@ -1461,7 +1461,7 @@ Module module_military
 			' lookup. A launched override is never attached.
 			If Missiles IsNot Nothing AndAlso Missiles.Contains(CStr(macro("properties.bullet.class"))) Then
 				bullet = CType(Missiles.Item(macro("properties.bullet.class")), xml_node)
-				spike = False
+				bulletAttached = False
 			End If
 		End If
 
@@ -1495,7 +1495,7 @@ Module module_military
 		If macro("properties.hull.max") IsNot Nothing Then result_params.Item("hull_max") = Val(macro("properties.hull.max"))
 		If macro("properties.rotationspeed.max") IsNot Nothing Then result_params.Item("rotationspeed") = Val(macro("properties.rotationspeed.max")) * GetModificationValue(modification, "rotationspeed")
 
-		If spike = False Then
+		If bulletAttached = False Then
 			macro.Item("properties").RemoveSubNodes(New String() {"bullet"})
 			bullet.Name = "bullet"
 			macro.Item("properties").Nodes.Add(bullet)
