@@ -379,7 +379,7 @@ Module module_ware
             Next
 
             'Then sorted by index in groups:
-            Dim equipmentList As New Collection
+            Dim shipList As New Collection
             For Each item As KeyValuePair(Of String, xml_node) In index
                 Dim ware As xml_node = item.Value
                 ' The mask was lowered above. Wares the mask rejects are left out of every group.
@@ -390,7 +390,7 @@ Module module_ware
                         ' for the ship list, keyed by its translated name followed by its id in
                         ' parentheses. A classed ware without tags goes through normal grouping.
                         If ware("tags") IsNot Nothing AndAlso Not ware("tags").Contains("equipment") Then
-                            equipmentList.Add(ware, Languages.GetText(CStr(ware("name"))?.Trim) & " (" & ware("id") & ")")
+                            shipList.Add(ware, Languages.GetText(CStr(ware("name"))?.Trim) & " (" & ware("id") & ")")
                             Continue For
                         End If
                     End If
@@ -494,10 +494,10 @@ Module module_ware
             Next
 
             'Treat ships, stations and structureparts apart:
-            If equipmentList.Count > 0 Then
+            If shipList.Count > 0 Then
                 ' The ship list built by module_ship replaces the items of the "3_ship" class
                 ' group, which must exist in export.
-                Dim ships As Collection = module_ship.GetShipsList(equipmentList, mGroupsState, Nothing)
+                Dim ships As Collection = module_ship.GetShipsList(shipList, mGroupsState, Nothing)
                 DirectCast(export("3_ship"), uiGROUP).Items = ships
             End If
 
