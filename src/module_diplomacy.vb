@@ -185,10 +185,10 @@ Module module_diplomacy
             ' Actions are grouped in the order of their sort key: name_id when sorting by name, else id.
             Dim sortedActions As New SortedList(Of String, xml_node)
             For Each action As xml_node In Diplomacy("actions").Nodes
-                Dim addClass As String = CStr(action("id"))
+                Dim sortKey As String = CStr(action("id"))
                 If CheckFilterMask(mask, action, Languages.GetText(CStr(action("name")))) Then
-                    If uiSORT_METHOD = uiSortMethods.Name Then addClass = Languages.GetText(CStr(action("name"))) & "_" & addClass
-                    sortedActions.Add(addClass, action)
+                    If uiSORT_METHOD = uiSortMethods.Name Then sortKey = Languages.GetText(CStr(action("name"))) & "_" & sortKey
+                    sortedActions.Add(sortKey, action)
                 End If
             Next
             For Each action As xml_node In sortedActions.Values
@@ -218,7 +218,7 @@ Module module_diplomacy
             Dim groupeaaction As New uiGROUP("events", groupState, nheaaction, Nothing)
 
             For Each [event] As xml_node In Diplomacy("events").Nodes
-                Dim addClass As String = CStr([event]("id"))
+                Dim sortKey As String = CStr([event]("id"))
                 If mask IsNot Nothing Then 'filter items
                     ' A mask of the form "id=abc" filters by id substring "abc". A bare "id="
                     ' leaves an empty filter that matches every event. Any other mask filters by
