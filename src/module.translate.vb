@@ -314,14 +314,14 @@ errorHandler:
 
                     Path = Extension.Folder & "\t\" & Format(CInt(id), "0001-L###") & ".xml"
 
-                    Dim Text As String = "extensions\" & Extension.Id & "\t\" & Format(CInt(id), "0001-L###")
+                    Dim DataPath As String = "extensions\" & Extension.Id & "\t\" & Format(CInt(id), "0001-L###")
 
                     ' Each extension's translation is looked up in the data store under its
                     ' own id; extensions without one, or whose data comes back Nothing, are
                     ' passed over.
-                    If data_FileExist(Text) = True Then
+                    If data_FileExist(DataPath) = True Then
 
-                        Data = data_GetData(data_GetDataFile(Text), True)
+                        Data = data_GetData(data_GetDataFile(DataPath), True)
 
                         If Data IsNot Nothing Then
 
