@@ -629,7 +629,7 @@ Class page_DiplomacyProperties : Inherits ui_Page_Template
 
                                 ' Only successful actions get two sub-rows showing the negotiation
                                 ' and espionage experience recorded on the entry.
-                                If CBool((conclusion = "success")) And CBool(Not (xn("class") = "diplomacy_event")) Then
+                                If (conclusion = "success") And CBool(Not (xn("class") = "diplomacy_event")) Then
                                     caption_l.Font = uiF_NORMAL
                                     caption_l.ForeColor = mForeColor
                                     caption_cols = {caption_l}
@@ -811,7 +811,7 @@ Class page_DiplomacyProperties : Inherits ui_Page_Template
                 dy += rectItem.Height
                 ' A light grey line one pixel below the text box closes the section. dy then moves
                 ' 3 more pixels past it.
-                g.DrawLine(pen, CInt(rectItem.X), CInt(rectItem.Y + rectItem.Height + 1), CInt(rectItem.X + rectItem.Width), CInt(rectItem.Y + rectItem.Height + 1))
+                g.DrawLine(pen, rectItem.X, rectItem.Y + rectItem.Height + 1, rectItem.X + rectItem.Width, rectItem.Y + rectItem.Height + 1)
                 dy += 3
 
             End If
@@ -920,7 +920,7 @@ Class page_DiplomacyProperties : Inherits ui_Page_Template
             dy += rectItem.Height
 
             ' A line under the risk text, then 3 pixels of space before the next group.
-            g.DrawLine(pen, CInt(rectItem.X), CInt(rectItem.Y + rectItem.Height + 1), CInt(rectItem.X + rectItem.Width), CInt(rectItem.Y + rectItem.Height + 1))
+            g.DrawLine(pen, rectItem.X, rectItem.Y + rectItem.Height + 1, rectItem.X + rectItem.Width, rectItem.Y + rectItem.Height + 1)
             dy += 3
 
         End If
@@ -961,7 +961,7 @@ Class page_DiplomacyProperties : Inherits ui_Page_Template
 
             dy += rectItem.Height
             ' A line under the reward text, then 3 pixels of space.
-            g.DrawLine(pen, CInt(rectItem.X), CInt(rectItem.Y + rectItem.Height + 1), CInt(rectItem.X + rectItem.Width), CInt(rectItem.Y + rectItem.Height + 1))
+            g.DrawLine(pen, rectItem.X, rectItem.Y + rectItem.Height + 1, rectItem.X + rectItem.Width, rectItem.Y + rectItem.Height + 1)
             dy += 3
 
         End If
@@ -1098,7 +1098,7 @@ Class page_DiplomacyProperties : Inherits ui_Page_Template
 
                 Next
                 ' A line under the last extra ware, then 3 pixels of space.
-                g.DrawLine(pen, CInt(rectItem.X), CInt(dy + 1), CInt(rectItem.X + rectItem.Width), CInt(dy + 1))
+                g.DrawLine(pen, rectItem.X, dy + 1, rectItem.X + rectItem.Width, dy + 1)
                 dy += 3
 
             End If
@@ -1206,7 +1206,7 @@ Class page_DiplomacyProperties : Inherits ui_Page_Template
 
                 dy += rectItem.Height
                 ' A line under the description, then 3 pixels of space.
-                g.DrawLine(pen, CInt(rectItem.X), CInt(rectItem.Y + rectItem.Height + 1), CInt(rectItem.X + rectItem.Width), CInt(rectItem.Y + rectItem.Height + 1))
+                g.DrawLine(pen, rectItem.X, rectItem.Y + rectItem.Height + 1, rectItem.X + rectItem.Width, rectItem.Y + rectItem.Height + 1)
                 dy += 3
 
             End If

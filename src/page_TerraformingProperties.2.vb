@@ -70,7 +70,7 @@ Public Class page_TerraformingProperties
     ' Layout uses virtual coordinates: dy starts at the top padding minus the scroll offset, so a
     ' scroll value of 100 moves everything 100 pixels up.
     Dim iVirualDy As Integer = CType(Container.Padding.Top - iScrollValue, Integer)
-    Dim iVirualDx As Integer = CType(Container.Padding.Left, Integer)
+    Dim iVirualDx As Integer = Container.Padding.Left
 
     ' Runs before any painter adds hit-test items to mTrackedItems in this pass.
     InitTrackedItems()

@@ -1437,7 +1437,7 @@ Public Module ui_draw
         Dim item As New uiTRACKED_ITEM
         Dim cx As Integer = CInt(rect.X + rect.Width / 2)
         Dim cy As Integer = CInt(rect.Y + rect.Height / 2)
-        Dim irect As Rectangle = uiGetRectangle(CInt(cx - 7), CInt(cy - 7), uiSIZE_ICON, uiSIZE_ICON)
+        Dim irect As Rectangle = uiGetRectangle(cx - 7, cy - 7, uiSIZE_ICON, uiSIZE_ICON)
         Dim pen As New Pen(foreColor)
         Dim cap As New Drawing2D.AdjustableArrowCap(2.5, 2.5)
         Dim arrowEnd As Drawing2D.CustomLineCap = cap
@@ -1507,9 +1507,9 @@ Public Module ui_draw
         Dim cx As Integer = CInt(buttonRect.X + buttonRect.Width / 2)
         Dim cy As Integer = CInt(buttonRect.Y + buttonRect.Height / 2)
 
-        buttonTopLeft = uiGetPoint(cx - 4, CInt(cy - 2))
-        buttonBottomSpot = uiGetPoint(cx, CInt(cy + 2))
-        buttonTopRight = uiGetPoint(cx + 4, CInt(cy - 2))
+        buttonTopLeft = uiGetPoint(cx - 4, cy - 2)
+        buttonBottomSpot = uiGetPoint(cx, cy + 2)
+        buttonTopRight = uiGetPoint(cx + 4, cy - 2)
 
         If mouseOver Then
             borderPen.Color = SystemColors.HotTrack
@@ -1645,9 +1645,9 @@ Public Module ui_draw
         g.CompositingQuality = Drawing2D.CompositingQuality.HighQuality
 
         ' Three 4 px dots, 10 px apart, centred in the scroller.
-        g.FillEllipse(dotBrush, CInt(cx - 2), CInt(cy - 2), 4, 4)
-        g.FillEllipse(dotBrush, CInt(cx - 10 - 2), CInt(cy - 2), 4, 4)
-        g.FillEllipse(dotBrush, CInt(cx + 10 - 2), CInt(cy - 2), 4, 4)
+        g.FillEllipse(dotBrush, cx - 2, cy - 2, 4, 4)
+        g.FillEllipse(dotBrush, cx - 10 - 2, cy - 2, 4, 4)
+        g.FillEllipse(dotBrush, cx + 10 - 2, cy - 2, 4, 4)
 
         g.SmoothingMode = oldSmoothingMode
         g.CompositingQuality = oldSnoothingQuality
