@@ -62,8 +62,8 @@ Public Module ui_draw
     ''' <summary>
     ''' If values of this enum are serialized, their numbers are what gets stored, so existing
     ''' members must keep their values. The numbers 24 to 29 are not used.
-    ''' ToolTipInfoString.SignState carries these values as plain integers and compares them with -1
-    ''' for NONE.
+    ''' ToolTipInfoString.SignState carries these values as plain integers and compares them with NONE
+    ''' (-1).
     ''' Undefined shares 0 with Produced: a sign that still holds it has not been set to a fault.
     ''' </summary>
     <Serializable>
@@ -2209,7 +2209,7 @@ Public Module ui_draw
             End If
 
             Dim hasStateIcon As Boolean = False
-            If resultMults And itemInfo.SignState <> -1 Then hasStateIcon = True
+            If resultMults And itemInfo.SignState <> uiSTYLES_STATE_ICON.NONE Then hasStateIcon = True
             resultLineHeight += uiSIZE_CELL_HEIGHT
 
             maxColumnWidth = 0
@@ -2375,7 +2375,7 @@ Public Module ui_draw
                 hasIconState = False
                 ' In later columns the icon slot is only kept for entries that have their own
                 ' sign.
-                If useWidth And itemInfo.SignState = -1 = False Then hasIconState = True
+                If useWidth And itemInfo.SignState = uiSTYLES_STATE_ICON.NONE = False Then hasIconState = True
 
                 If maxHeight <> -1 AndAlso columnsLeft + uiSIZE_CELL_HEIGHT * 3 > gHeight And columnsWidth Is Nothing = False AndAlso columnNumber > columnsWidth.Count Then
                     Stop
