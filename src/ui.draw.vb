@@ -870,7 +870,7 @@ Public Module ui_draw
 
             'Heder group height
             itemsHeight = uiSIZE_CELL_HEIGHT * columns.Length
-            Dim column_rect_position_left As Integer
+            Dim column_index As Integer
             Dim column_rect_position_top As Integer
 
             For Each column As uiGROUP_COLUMN() In columns
@@ -887,12 +887,12 @@ Public Module ui_draw
 
                 'Position for column titles
                 column_rect_position_top = itemPosisionY
-                column_rect_position_left = 0
+                column_index = 0
 
                 Dim column_rect_position As Rectangle = uiGetRectangle(rect.X + rect.Width, column_rect_position_top, uiSIZE_CELL_WIDTH, uiSIZE_CELL_HEIGHT)
 
                 For Each col In column.Reverse
-                    column_rect_position_left += 1
+                    column_index += 1
                     column_rect_position.X = CInt(column_rect_position.X - col.Width * uiColumnWidthFactor)
                     column_rect_position.Width = CInt(col.Width * uiColumnWidthFactor)
 
@@ -917,7 +917,7 @@ Public Module ui_draw
                         trackedItem = uiDRAW_StateIcon(col.Sign, g, drSignRect, col.BackColor, False)
                         ' Tag is the column's position in its row, counted from the right and
                         ' starting at 1.
-                        trackedItem.Tag = column_rect_position_left
+                        trackedItem.Tag = column_index
                         trackedItems.Add(trackedItem)
                     End If
                 Next
@@ -1934,28 +1934,28 @@ Public Module ui_draw
         If TimeInSecond < 60 Then
             Result &= CStr(TimeInSecond) & Languages.GetText(" {1001,100}")
         ElseIf TimeInSecond < 3600 Then
-            Dim sec As Single = CSng(TimeInSecond / 60)
+            Dim minutes As Single = CSng(TimeInSecond / 60)
             ' Seconds are only added when the time is not a whole number of minutes, so 120 gives
             ' just 2 minutes.
-            If Math.Truncate(sec) <> sec Then
-                Result = CStr(Math.Truncate(sec)) & Languages.GetText(" {1001,103}")
-                Dim realsec As Single = TimeInSecond - (60 * Math.Truncate(sec))
+            If Math.Truncate(minutes) <> minutes Then
+                Result = CStr(Math.Truncate(minutes)) & Languages.GetText(" {1001,103}")
+                Dim realsec As Single = TimeInSecond - (60 * Math.Truncate(minutes))
                 Result &= " " & CStr(realsec) & Languages.GetText(" {1001,100}")
             Else
-                Result = CStr(Math.Truncate(sec)) & Languages.GetText(" {1001,103}")
+                Result = CStr(Math.Truncate(minutes)) & Languages.GetText(" {1001,103}")
             End If
 
         Else
-            Dim min As Single = CSng(TimeInSecond / 3600)
-            Dim day As Single = Fix(Math.Truncate(min) / 24)
-            If Math.Truncate(min) <> min Then
-                Result = CStr(Fix(min - (day * 24))) & Languages.GetText(" {1001,102}")
+            Dim hours As Single = CSng(TimeInSecond / 3600)
+            Dim day As Single = Fix(Math.Truncate(hours) / 24)
+            If Math.Truncate(hours) <> hours Then
+                Result = CStr(Fix(hours - (day * 24))) & Languages.GetText(" {1001,102}")
                 ' The remainder is always under an hour, so the recursion ends in one of the two
                 ' branches above.
-                Dim minstr As String = ui_FormatTime(CInt(TimeInSecond - (3600 * Math.Truncate(min))), FullFormat)
+                Dim minstr As String = ui_FormatTime(CInt(TimeInSecond - (3600 * Math.Truncate(hours))), FullFormat)
                 Result &= " " & minstr
             Else
-                Result = CStr(Fix(min - (day * 24))) & Languages.GetText(" {1001,102}")
+                Result = CStr(Fix(hours - (day * 24))) & Languages.GetText(" {1001,102}")
             End If
             If day > 0 Then Result = day.ToString & " " & Languages.GetText("{1001,104}") & " " & Result
         End If
@@ -2331,10 +2331,8 @@ Public Module ui_draw
             Dim backColor As Color = SystemColors.Window
             Dim foreColor As Color = SystemColors.WindowText
             Dim rect As Rectangle = uiGetRectangle(0, 0, gWidth - 1, gHeight - 1)
-            ' columnsLeft holds the y of the current row, and columnsTop holds the x of the
-            ' current column.
-            Dim columnsLeft As Integer = 1
-            Dim columnsTop As Integer = 3
+            Dim rowTop As Integer = 1
+            Dim columnLeft As Integer = 3
 
             g.Clear(backColor)
 
@@ -2360,14 +2358,14 @@ Public Module ui_draw
                 textIndent += 1
                 ' Without a maximum height, drawing stops at the bottom. With one, x moves right
                 ' by the finished column's width, and later columns start two rows down.
-                If columnsLeft + uiSIZE_CELL_HEIGHT > gHeight Then
+                If rowTop + uiSIZE_CELL_HEIGHT > gHeight Then
                     If maxHeight = -1 Then Exit For
-                    columnsTop += gWidth
+                    columnLeft += gWidth
                     columnNumber += 1
                     If columnNumber > columnsWidth.Count Then Exit For
 
                     gWidth = columnsWidth(columnNumber)
-                    columnsLeft = 1 + uiSIZE_CELL_HEIGHT * 2
+                    rowTop = 1 + uiSIZE_CELL_HEIGHT * 2
                     useWidth = True
                     hasSign = False
                 End If
@@ -2377,16 +2375,16 @@ Public Module ui_draw
                 ' sign.
                 If useWidth And itemInfo.SignState = uiSTYLES_STATE_ICON.NONE = False Then hasIconState = True
 
-                If maxHeight <> -1 AndAlso columnsLeft + uiSIZE_CELL_HEIGHT * 3 > gHeight And columnsWidth Is Nothing = False AndAlso columnNumber > columnsWidth.Count Then
+                If maxHeight <> -1 AndAlso rowTop + uiSIZE_CELL_HEIGHT * 3 > gHeight And columnsWidth Is Nothing = False AndAlso columnNumber > columnsWidth.Count Then
                     Stop
                 End If
 
                 Select Case itemInfo.IsGroupCaption
                     Case True 'Item - это заголовок раздела и имеет все возможные импликации
                         If itemInfo.IsGroupCaption = firstGroupItem Then
-                            Dim rt As Rectangle = uiGetRectangle(columnsTop, columnsLeft, gWidth, uiSIZE_CELL_HEIGHT)
+                            Dim rt As Rectangle = uiGetRectangle(columnLeft, rowTop, gWidth, uiSIZE_CELL_HEIGHT)
                             If hasSign Or hasIconState Then
-                                Dim rs As Rectangle = uiGetRectangle(columnsTop, columnsLeft, uiSIZE_CELL_HEIGHT, uiSIZE_CELL_HEIGHT)
+                                Dim rs As Rectangle = uiGetRectangle(columnLeft, rowTop, uiSIZE_CELL_HEIGHT, uiSIZE_CELL_HEIGHT)
                                 uiDRAW_StateIcon(itemInfo.SignState, g, rs, backColor)
                                 rt.X = rt.X + uiSIZE_CELL_HEIGHT
                             End If
@@ -2407,7 +2405,7 @@ Public Module ui_draw
                                     svgimage = GetSVG(itemInfo.SvgParams(0))
                                 End If
                                 If svgimage Is Nothing = False Then
-                                    Dim irect As Rectangle = uiGetRectangle(rt.X + 1, columnsLeft + 1, uiSIZE_CELL_HEIGHT - 2, uiSIZE_CELL_HEIGHT - 2)
+                                    Dim irect As Rectangle = uiGetRectangle(rt.X + 1, rowTop + 1, uiSIZE_CELL_HEIGHT - 2, uiSIZE_CELL_HEIGHT - 2)
                                     uiDRAW_SVG(True, svgimage, ImageLayout.Zoom, g, irect, backColor, itemInfo.SvgParams(1), False, Nothing, 0, False, {"black"})
                                     rt.X = rt.X + uiSIZE_CELL_HEIGHT
                                 End If
@@ -2419,16 +2417,16 @@ Public Module ui_draw
 
                                 ' Status text is right-aligned 3 px from the column's right edge,
                                 ' and 5 px further left in single-column mode.
-                                Dim rtr As Rectangle = uiGetRectangle(columnsTop + gWidth - 3 - rtsW, columnsLeft, rtsW, uiSIZE_CELL_HEIGHT)
+                                Dim rtr As Rectangle = uiGetRectangle(columnLeft + gWidth - 3 - rtsW, rowTop, rtsW, uiSIZE_CELL_HEIGHT)
                                 If maxHeight = -1 Then rtr.X = rtr.X - 5
                                 uiDRAW_Text(itemInfo.Status, g, rtr, itemInfo.StatusColor, backColor, uiF_BOLD, uiSF_RIGHT, False)
 
                             End If
                         End If
                     Case False
-                        Dim rt As Rectangle = uiGetRectangle(columnsTop, columnsLeft, gWidth, uiSIZE_CELL_HEIGHT)
+                        Dim rt As Rectangle = uiGetRectangle(columnLeft, rowTop, gWidth, uiSIZE_CELL_HEIGHT)
                         If hasSign Or hasIconState Then
-                            Dim rs As Rectangle = uiGetRectangle(columnsTop, columnsLeft, uiSIZE_CELL_HEIGHT, uiSIZE_CELL_HEIGHT)
+                            Dim rs As Rectangle = uiGetRectangle(columnLeft, rowTop, uiSIZE_CELL_HEIGHT, uiSIZE_CELL_HEIGHT)
                             uiDRAW_StateIcon(itemInfo.SignState, g, rs, backColor)
                             rt.X = rt.X + uiSIZE_CELL_HEIGHT
                         End If
@@ -2444,7 +2442,7 @@ Public Module ui_draw
                                 svgimage = GetSVG(itemInfo.SvgParams(0))
                             End If
                             If svgimage Is Nothing = False Then
-                                Dim irect As Rectangle = uiGetRectangle(rt.X + 1, columnsLeft + 1, uiSIZE_CELL_HEIGHT - 2, uiSIZE_CELL_HEIGHT - 2)
+                                Dim irect As Rectangle = uiGetRectangle(rt.X + 1, rowTop + 1, uiSIZE_CELL_HEIGHT - 2, uiSIZE_CELL_HEIGHT - 2)
                                 uiDRAW_SVG(True, svgimage, ImageLayout.Zoom, g, irect, backColor, itemInfo.SvgParams(1), False, Nothing, 0, False, {"black"})
                                 rt.X = rt.X + uiSIZE_CELL_HEIGHT
                             End If
@@ -2454,13 +2452,13 @@ Public Module ui_draw
                         If Len(itemInfo.Status) > 0 And (track Is Nothing = False) Then
                             Dim rtsW As Integer = CInt(g.MeasureString(itemInfo.Status, uiF_BOLD).Width + 2)
 
-                            Dim rtr As Rectangle = uiGetRectangle(columnsTop + gWidth - 3 - rtsW, columnsLeft, rtsW, uiSIZE_CELL_HEIGHT)
+                            Dim rtr As Rectangle = uiGetRectangle(columnLeft + gWidth - 3 - rtsW, rowTop, rtsW, uiSIZE_CELL_HEIGHT)
                             If maxHeight = -1 Then rtr.X = rtr.X - 5
                             uiDRAW_Text(itemInfo.Status, g, rtr, itemInfo.StatusColor, backColor, uiF_BOLD, uiSF_RIGHT, False)
                         End If
                 End Select
 
-                columnsLeft += uiSIZE_CELL_HEIGHT
+                rowTop += uiSIZE_CELL_HEIGHT
             Next
 
             'Check last column for use width and more wide string
