@@ -522,8 +522,7 @@ Public Module ui_draw
         Dim posX As Integer = rect.X
         ' CInt rounds half to even. With a group height of 23, rect heights of 23 and 46 give one
         ' and two rows.
-        Dim itemsHeight As Integer = CInt(rect.Height / uiSIZE_GROUP_HEIGHT)
-        Dim itemsCount As Integer = itemsHeight
+        Dim itemsCount As Integer = CInt(rect.Height / uiSIZE_GROUP_HEIGHT)
         'Value position
         Dim column_rect_position As Rectangle = uiGetRectangle(rightPosition, rect.Y, uiSIZE_CELL_WIDTH, uiSIZE_CELL_HEIGHT * itemsCount)
 
