@@ -1457,7 +1457,7 @@ Public Module ui_draw
             ' 0.6 first. Example: irect at X 10 with width 14 gives (10 + 14 - 8.4) / 0.6 = 26.
             ' That is drawn at 15.6 with a width of 8.4, so it ends on the right edge of the arrow
             ' square.
-            Dim signRect As Rectangle = uiGetRectangle(CInt((irect.X + irect.Width - (14 * scale)) / scale), CInt((irect.Y + irect.Height - (14 * scale)) / scale), irect.Width, irect.Height)
+            Dim signRect As Rectangle = uiGetRectangle(CInt((irect.X + irect.Width - (uiSIZE_ICON * scale)) / scale), CInt((irect.Y + irect.Height - (uiSIZE_ICON * scale)) / scale), irect.Width, irect.Height)
             g.ScaleTransform(scale, scale)
             uiDRAW_StateIcon(withSign, g, signRect, backColor)
             ' ResetTransform drops every transform set on g, including any the caller had set, not
