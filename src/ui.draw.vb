@@ -2562,14 +2562,14 @@ Public Module ui_draw
                     Dim brushFill1 As New SolidBrush(SystemColors.Window)
                     Dim starWidth As Integer = 18
                     Dim columnWidth As Integer = starWidth * 5
-                    Dim columnsLeft As Integer = 1
-                    Dim columnsTop As Integer = 3
+                    Dim rowTop As Integer = 1
+                    Dim columnLeft As Integer = 3
 
                     g.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
                     g.Clear(backColor)
                     For Each skill As xml_node In person.Nodes
-                        Dim trect As Rectangle = uiGetRectangle(rect.Width - columnWidth, columnsLeft, columnWidth, uiSIZE_CELL_HEIGHT)
-                        Dim brect As Rectangle = uiGetRectangle(columnsTop, columnsLeft, rect.Width - columnWidth, uiSIZE_CELL_HEIGHT)
+                        Dim trect As Rectangle = uiGetRectangle(rect.Width - columnWidth, rowTop, columnWidth, uiSIZE_CELL_HEIGHT)
+                        Dim brect As Rectangle = uiGetRectangle(columnLeft, rowTop, rect.Width - columnWidth, uiSIZE_CELL_HEIGHT)
 
                         Dim skillName As String = skill("name")
                         Dim isBase As Boolean = skill("base")
@@ -2583,7 +2583,7 @@ Public Module ui_draw
 
                         Dim X As Integer = trect.X
                         For I = 1 To 5
-                            Dim StarPoints() As PointF = Calculate5StarPoints(New PointF(X + 4, columnsLeft + (uiSIZE_CELL_HEIGHT - uiSIZE_STAR) / 2 + 4), uiSIZE_STAR, uiSIZE_STAR / 2.5)
+                            Dim StarPoints() As PointF = Calculate5StarPoints(New PointF(X + 4, rowTop + (uiSIZE_CELL_HEIGHT - uiSIZE_STAR) / 2 + 4), uiSIZE_STAR, uiSIZE_STAR / 2.5)
                             ' Each star stands for three points, so values run from 0 to 15. A
                             ' remainder of 1 or 2 fills the star and then paints over its right
                             ' part, starting at X + 3 or X + 5, which leaves a smaller or larger
@@ -2593,10 +2593,10 @@ Public Module ui_draw
                             Select Case skillValue - (3 * (I - 1))
                                 Case 1
                                     g.FillPolygon(brushFill, StarPoints)
-                                    g.FillRectangle(brushFill1, uiGetRectangle(X + 3, columnsLeft, 8, uiSIZE_CELL_HEIGHT))
+                                    g.FillRectangle(brushFill1, uiGetRectangle(X + 3, rowTop, 8, uiSIZE_CELL_HEIGHT))
                                 Case 2
                                     g.FillPolygon(brushFill, StarPoints)
-                                    g.FillRectangle(brushFill1, uiGetRectangle(X + 5, columnsLeft, 8, uiSIZE_CELL_HEIGHT))
+                                    g.FillRectangle(brushFill1, uiGetRectangle(X + 5, rowTop, 8, uiSIZE_CELL_HEIGHT))
                                 Case Is >= 3
                                     g.FillPolygon(brushFill, StarPoints)
                             End Select
@@ -2608,7 +2608,7 @@ Public Module ui_draw
                             X += starWidth
                         Next
 
-                        columnsLeft += uiSIZE_CELL_HEIGHT
+                        rowTop += uiSIZE_CELL_HEIGHT
                     Next
                     g.DrawRectangle(penBorder, rect)
                     g.Dispose()
