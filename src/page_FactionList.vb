@@ -162,11 +162,11 @@ Public Class page_FactionList : Inherits ui_Page_Template
             If Not Scroll Is Nothing Then
                 XScrollPos = Scroll.Value
             End If
-            ' Despite its name, dx is the vertical cursor: top padding minus scroll position. With
-            ' padding 4 and scroll 100 it starts at -96, so rows above the viewport land at
-            ' negative y and fail the clip test.
-            Dim dx As Int32 = Container.Padding.Top - XScrollPos
-            Dim dxString As Int32 = Container.Padding.Left
+            ' dy is the vertical cursor: top padding minus scroll position. With padding 4 and
+            ' scroll 100 it starts at -96, so rows above the viewport land at negative y and fail
+            ' the clip test.
+            Dim dy As Int32 = Container.Padding.Top - XScrollPos
+            Dim dx As Int32 = Container.Padding.Left
             Dim MyBufferGraphics As BufferedGraphics
             Dim MyGraphics As Graphics
             Dim XTargetGraphics As Graphics = Nothing
@@ -196,12 +196,12 @@ Public Class page_FactionList : Inherits ui_Page_Template
                 For Each EnumerationItem In mGroups
                     If TypeOf EnumerationItem Is uiGROUP Then
                         If EnumerationItem.Id = "coalitions" Then
-                            Paint_Coalition(MyGraphics, dxString, dx, EnumerationItem)
+                            Paint_Coalition(MyGraphics, dx, dy, EnumerationItem)
                         Else
-                            Paint_Group(MyGraphics, dxString, dx, EnumerationItem)
+                            Paint_Group(MyGraphics, dx, dy, EnumerationItem)
                         End If
                     ElseIf TypeOf EnumerationItem Is xml_node Then
-                        Paint_Faction(MyGraphics, dxString, dx, EnumerationItem)
+                        Paint_Faction(MyGraphics, dx, dy, EnumerationItem)
                     End If
                 Next
             End If
@@ -215,7 +215,7 @@ Public Class page_FactionList : Inherits ui_Page_Template
             XTargetGraphics.Dispose()
             '\___________________________________________________________
             '
-            If mEventEnabled Then UpdateScroll(XScrollPos, dx)
+            If mEventEnabled Then UpdateScroll(XScrollPos, dy)
         End If
     End Sub
     '\________________________________________________________________________________________________________________________________________
