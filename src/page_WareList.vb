@@ -113,11 +113,10 @@ Public Class page_WareList
         End If
 
         ' --- set start position
-        Dim x As Integer = Me.Container.Padding.Top - scrollValue
-        ' x carries the vertical offset and y the horizontal one. Paint_Group and Paint_Ware take
-        ' (dx, ByRef dy), so x is passed as dy and grows by every row height. After the loop it
-        ' marks the bottom of the content, which UpdateScroll receives.
-        Dim y As Integer = Me.Container.Padding.Left
+        Dim dy As Integer = Me.Container.Padding.Top - scrollValue
+        ' Paint_Group and Paint_Ware take dy ByRef, so it grows by every row height. After the
+        ' loop it marks the bottom of the content, which UpdateScroll receives.
+        Dim dx As Integer = Me.Container.Padding.Left
         Dim g As Graphics
         Dim gBuffer As BufferedGraphics
         Dim gScreen As Graphics = Nothing
@@ -148,10 +147,10 @@ Public Class page_WareList
             For Each item In Me.mGroups
                 If TypeOf item Is uiGROUP Then
                     If CType(item, uiGROUP).Tag IsNot Nothing Then
-                        Paint_Group(g, y, x, CType(item, uiGROUP))
+                        Paint_Group(g, dx, dy, CType(item, uiGROUP))
                     End If
                 ElseIf TypeOf item Is Xml_Node Then
-                    Paint_Ware(g, y, x, CType(item, Xml_Node), Nothing)
+                    Paint_Ware(g, dx, dy, CType(item, Xml_Node), Nothing)
                 End If
             Next
         End If
@@ -168,7 +167,7 @@ Public Class page_WareList
         ' The scroll range is recalculated only while events are enabled.
         If Me.mEventEnabled = True Then
             ' --- update trackbar
-            UpdateScroll(scrollValue, x)
+            UpdateScroll(scrollValue, dy)
         End If
     End Sub
 
