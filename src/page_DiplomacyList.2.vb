@@ -395,8 +395,8 @@ Class page_DiplomacyList : Inherits ui_Page_Template
             r.Width = g.VisibleClipBounds.Width - dx - 5
             Dim txt As String = Languages.GetText(item("name"))
 
-            Dim descr As String = agent("icon")
-            Dim condIcon As Object = New Object() {descr, Color.Black}
+            Dim img As String = agent("icon")
+            Dim condIcon As Object = New Object() {img, Color.Black}
 
             Dim trItems As uiTRACKED_ITEM() = uiDraw_GroupItem(True, txt, Nothing, g, r, uiF_BOLD, bc, mForeColor, False, False, False, selected, Nothing, Nothing, uiSTYLES_STATE_ICON.NONE, condIcon, Nothing, False)
 

@@ -1040,13 +1040,13 @@ Public Class page_Military
         Dim node As xml_node = Military_Defaults("columns").Nodes(cGroup).Nodes(selectedIndex + 1)
 
         'Enable / Disable item
-        Dim enable As Boolean = node("hidden")
-        enable = Not enable
+        Dim hidden As Boolean = node("hidden")
+        hidden = Not hidden
         ' After the toggle, true means the column is now hidden.
-        node("hidden") = enable
+        node("hidden") = hidden
 
         'Change sorting if to be removed
-        If enable = True And tag("sort_column") = node("id") Then tag("sort_column") = "name"
+        If hidden = True And tag("sort_column") = node("id") Then tag("sort_column") = "name"
         Painting()
 
     End Sub
