@@ -394,9 +394,9 @@ Class page_DiplomacyProperties : Inherits ui_Page_Template
                 ' prestige, speed and firepower blocks, each with a bonus, plus the cap
                 ' maxdurationreduction.
                 Dim shipDiplomacy As xml_node = GetShipDiplomacyInfo(ship, mComplex("universe"), mForeColor)
-                ' scales holds the ship icon and colour. Only row 0 uses it; every later row sets
+                ' icons holds the ship icon and colour. Only row 0 uses it; every later row sets
                 ' it to Nothing.
-                Dim scales As Object() = {shipDiplomacy("icon"), mForeColor}
+                Dim icons As Object() = {shipDiplomacy("icon"), mForeColor}
 
                 ' Adds up the bonus of each of rows 2 to 4 as that row is drawn. Row 5 shows the
                 ' sum, limited by the cap.
@@ -434,7 +434,7 @@ Class page_DiplomacyProperties : Inherits ui_Page_Template
                                 title = Languages.GetText("{1001,94}")
                                 caption_f.Text = shipDiplomacy("model")
                                 caption_cols = {caption_f}
-                                scales = Nothing
+                                icons = Nothing
 
                             Case 2
                                 Dim p As xml_node = shipDiplomacy("prestige")
@@ -445,7 +445,7 @@ Class page_DiplomacyProperties : Inherits ui_Page_Template
                                 title = Languages.GetText("{1001,12920}")
                                 caption_f.Text = p("level") & " (" & p("prestige") & ")"
                                 caption_l.Text = Format(p("bonus"), "##0%")
-                                scales = Nothing
+                                icons = Nothing
 
                             Case 3
                                 Dim p As xml_node = shipDiplomacy("speed")
@@ -456,7 +456,7 @@ Class page_DiplomacyProperties : Inherits ui_Page_Template
                                 ' followed by its unit text.
                                 caption_f.Text = Format(p("speed"), "### ### ###") & " " & Languages.GetText("{1001,113}")
                                 caption_l.Text = Format(p("bonus"), "##0%")
-                                scales = Nothing
+                                icons = Nothing
 
                             Case 4
                                 Dim p As xml_node = shipDiplomacy("firepower")
@@ -465,7 +465,7 @@ Class page_DiplomacyProperties : Inherits ui_Page_Template
                                 title = Languages.GetText("{1001,9093}")
                                 caption_f.Text = Format(p("dps"), "### ### ###") & " " & Languages.GetText("{1001,118}")
                                 caption_l.Text = Format(p("bonus"), "##0%")
-                                scales = Nothing
+                                icons = Nothing
 
                             Case 5
                                 ' The cap is read from the ship info as a fraction, like the
@@ -478,12 +478,12 @@ Class page_DiplomacyProperties : Inherits ui_Page_Template
                                 title = Languages.GetText("{1001,24}:")
                                 caption_f.Text = Languages.GetText("{1001,19}: ") & Format(maxReduction, "##0%")
                                 caption_l.Text = Format(prestigeBonus, "##0%")
-                                scales = Nothing
+                                icons = Nothing
                         End Select
 
-                        ' Only row 0 is drawn with an icon, because every later case set scales to
+                        ' Only row 0 is drawn with an icon, because every later case set icons to
                         ' Nothing.
-                        tracked_items = uiDraw_GroupItem(True, title, caption_cols, g, rectItem, uiF_NORMAL, itemColor, mForeColor, False, False, False, False, Nothing, Nothing, uiSTYLES_STATE_ICON.NONE, scales, Nothing, True)
+                        tracked_items = uiDraw_GroupItem(True, title, caption_cols, g, rectItem, uiF_NORMAL, itemColor, mForeColor, False, False, False, False, Nothing, Nothing, uiSTYLES_STATE_ICON.NONE, icons, Nothing, True)
 
                         SetTrackedItems(tracked_items, group_Id)
                     End If
