@@ -444,10 +444,10 @@ Public Class page_FactionProperties
             Dim vSortKey As String = licence("type")
             Dim vLicence As String = Languages.GetText(licence("name"))
             If vLicence Is Nothing Then Continue For
-            ' When uiSORT_METHOD is 0, rows sort by localized name with the type appended;
+            ' When uiSORT_METHOD is Name, rows sort by localized name with the type appended;
             ' otherwise they sort by type alone. Example: name "Alpha" with type "t1" gives the
             ' key "Alpha_t1". SortedList.Add throws if two licences produce the same key.
-            If uiSORT_METHOD = 0 Then vSortKey = vLicence & "_" & licence("type")
+            If uiSORT_METHOD = uiSortMethods.Name Then vSortKey = vLicence & "_" & licence("type")
             vFles.Add(vSortKey, licence)
         Next
 
@@ -570,8 +570,8 @@ Public Class page_FactionProperties
             Dim vSortKey As String = relation("faction")
             Dim vFactionName As String = Languages.GetText(vFaction("name"))
             ' Same key rule as licences: the localized name, "_" and the id when uiSORT_METHOD is
-            ' 0, otherwise the id alone.
-            If uiSORT_METHOD = 0 Then vSortKey = vFactionName & "_" & relation("faction")
+            ' Name, otherwise the id alone.
+            If uiSORT_METHOD = uiSortMethods.Name Then vSortKey = vFactionName & "_" & relation("faction")
             vFactionList.Add(vSortKey, relation)
         Next
 
