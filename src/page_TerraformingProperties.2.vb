@@ -868,26 +868,26 @@ Public Class page_TerraformingProperties
     Return mForeColor
   End Function
   ''' <summary>
-  ''' Tooltip text for one stat value, as "value: description", wrapped to about expectedSign
+  ''' Tooltip text for one stat value, as "value: description", wrapped to about lineLength
   ''' characters per line.
   ''' </summary>
-  Private Function GetStatValueDescription(stat As xml_node, value As Integer, Optional expectedSign As Integer = -1) As String
+  Private Function GetStatValueDescription(stat As xml_node, value As Integer, Optional lineLength As Integer = -1) As String
     Dim valueBegin As Integer = 0
     For Each range As xml_node In stat.Nodes
       If value >= valueBegin And value <= range("end") Then
         If range("description") IsNot Nothing Then
           Dim iResult As String = value.ToString & ": " & Languages.GetText(range("description")).Trim
-          ' Zero or negative expectedSign returns the text unwrapped; text no longer than the
+          ' Zero or negative lineLength returns the text unwrapped; text no longer than the
           ' limit is also returned as is.
-          If expectedSign <= 0 Then
+          If lineLength <= 0 Then
             Return iResult
           Else
-            If iResult.Length > expectedSign Then
+            If iResult.Length > lineLength Then
               Dim iStart As Integer = 0
               Dim iWorkString As String = ""
               Dim iResultString As String = ""
               Dim iIndx As Integer
-              ' Words are appended until the current chunk reaches expectedSign characters, and
+              ' Words are appended until the current chunk reaches lineLength characters, and
               ' the line breaks after that word, so a line can run past the limit. Once no space
               ' is left, the rest of the string, including any chunk not yet broken, becomes the
               ' last line. With 40, a 60-character text breaks at the first word end that brings
@@ -903,7 +903,7 @@ Public Class page_TerraformingProperties
                   Exit Do
                 End If
                 iWorkString &= Strings.Mid(iResult, iStart + 1, iIndx - iStart)
-                If iWorkString.Length >= expectedSign Then
+                If iWorkString.Length >= lineLength Then
                   If iResultString.Length = 0 Then
                     iResultString = iWorkString.Trim
                   Else
