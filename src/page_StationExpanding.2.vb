@@ -262,13 +262,13 @@ Public Class page_StationExpanding
                             ' Only wares with several production methods get a drop-down; a single
                             ' method is shown as plain text.
                             If subgroup And uiTrackedItem.Tag.tag = "method" Then
-                                Dim wareName As String = uiColumn.Text
-                                Dim uiDropList As uiTRACKED_ITEM = uiDRAW_DropList(wareName, g, uiTrackedItem.DrawRect, mForeColor, mBackColor, False, resource("enabled"))
+                                Dim methodName As String = uiColumn.Text
+                                Dim uiDropList As uiTRACKED_ITEM = uiDRAW_DropList(methodName, g, uiTrackedItem.DrawRect, mForeColor, mBackColor, False, resource("enabled"))
                                 If resource("enabled") Then
                                     If uiDropList.Tip.Length <> 0 Then uiDropList.ToolTip = New ToolTip
                                     ' tag(2) carries the resource node itself, which
                                     ' DropList_Activate reads to build the method list.
-                                    Dim tag() As Object = {wareName, "resources", resource}
+                                    Dim tag() As Object = {methodName, "resources", resource}
                                     uiDropList.Tag = tag
                                     mTrackedItems.Add(uiDropList)
                                 End If
