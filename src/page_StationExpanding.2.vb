@@ -315,7 +315,7 @@ Public Class page_StationExpanding
         dy += uiSIZE_GROUP_HEIGHT
         If group.Collapsed = False Then
             ' "default" is the method id used for multi-method wares that have none stored yet.
-            Dim wareGroup As String = "default"
+            Dim methodId As String = "default"
             Dim resources As New Collection
             For Each resource As xml_node In CType(group.Tag, xml_node).Nodes
                 ' Collection keys must be unique, so two resources with the same id in one group
@@ -323,7 +323,7 @@ Public Class page_StationExpanding
                 resources.Add(resource, resource("id"))
             Next
             SortBalance(resources, uiSortMethods.Name)
-            Call Paint_Resources(g, dx + uiSIZE_CELL_HEIGHT, dy, resources, wareGroup, True)
+            Call Paint_Resources(g, dx + uiSIZE_CELL_HEIGHT, dy, resources, methodId, True)
         End If
     End Sub
 
