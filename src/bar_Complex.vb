@@ -91,7 +91,7 @@ Public Class bar_Complex
                     ' If the buffer cannot be allocated (for example, on a zero-size panel), the
                     ' bar is left undrawn until the next repaint.
                     myTargetGfx = MyBase.Container.CreateGraphics()
-                    myBuffer = BufferedGraphicsManager.Current.Allocate(myTargetGfx, DirectCast(Me.Container, ScrollableControl).DisplayRectangle)
+                    myBuffer = BufferedGraphicsManager.Current.Allocate(myTargetGfx, Me.Container.DisplayRectangle)
                     gfx = myBuffer.Graphics
                 Catch ex As Exception
                     If myTargetGfx IsNot Nothing Then myTargetGfx.Dispose()

@@ -178,7 +178,7 @@ Public Class page_FactionList : Inherits ui_Page_Template
                 ' If the buffer cannot be allocated, for example because the panel has no handle
                 ' yet, nothing is drawn.
                 XTargetGraphics = Container.CreateGraphics()
-                MyBufferGraphics = BufferedGraphicsManager.Current.Allocate(XTargetGraphics, DirectCast(Container, ScrollableControl).DisplayRectangle)
+                MyBufferGraphics = BufferedGraphicsManager.Current.Allocate(XTargetGraphics, Container.DisplayRectangle)
                 MyGraphics = MyBufferGraphics.Graphics
             Catch ex As Exception
                 If XTargetGraphics IsNot Nothing Then XTargetGraphics.Dispose()
