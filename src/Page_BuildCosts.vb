@@ -223,7 +223,7 @@ Public Class page_BuildCosts
             ' amounts.
             Dim columnAmount As uiGROUP_COLUMN = New uiGROUP_COLUMN("", uiF_NORMAL, uiSF_CENTER, mGroupBackColor, mForeColor, uiSIZE_CELL_WIDTH, uiSTYLES_STATE_ICON.NONE)
             Dim gColumns() As uiGROUP_COLUMN = {groupColumn, columnAmount}
-            Dim tips() As String = Nothing
+            Dim buttons() As String = Nothing
             dItem = uiGetRectangle(dx, dy, g.VisibleClipBounds.Width - dx - 5, uiSIZE_GROUP_HEIGHT)
             ' This is reset so that the first ware row always gets the normal background colour.
             mNextItemIsOdd = True
@@ -254,12 +254,12 @@ Public Class page_BuildCosts
                         '/// Sortbutton
                         Select Case mSortBuild
                             Case uiSortMethods.Amount
-                                tips = {"button_sort_name"}
+                                buttons = {"button_sort_name"}
                             Case uiSortMethods.Name
-                                tips = {"button_sort_amount"}
+                                buttons = {"button_sort_amount"}
                         End Select
                     End If
-                    Dim gItems As uiTRACKED_ITEM() = uiDraw_GroupCaption(True, Languages.GetText(groupName).Trim, gColumns, collapsed, g, dItem, uiF_BOLD, mGroupBackColor, mForeColor, False, False, tips)
+                    Dim gItems As uiTRACKED_ITEM() = uiDraw_GroupCaption(True, Languages.GetText(groupName).Trim, gColumns, collapsed, g, dItem, uiF_BOLD, mGroupBackColor, mForeColor, False, False, buttons)
 
                     '/// Tooltip
                     For Each trackedItem As uiTRACKED_ITEM In gItems
@@ -325,7 +325,7 @@ Public Class page_BuildCosts
                 dx += uiSIZE_CELL_HEIGHT
 
                 '/// Check next Bar if event false stop
-                tips = Nothing
+                buttons = Nothing
 
                 For Each node As xml_node In balance
                     Dim wareId As String = node("id")
@@ -365,7 +365,7 @@ Public Class page_BuildCosts
                         groupColumn.BackColor = backColor
                         columnAmount.BackColor = backColor
 
-                        Dim gItems As uiTRACKED_ITEM() = uiDraw_GroupItem(True, srcWareName, gColumns, g, dItem, uiF_NORMAL, backColor, iconColor, False, True, enabled, False, tips)
+                        Dim gItems As uiTRACKED_ITEM() = uiDraw_GroupItem(True, srcWareName, gColumns, g, dItem, uiF_NORMAL, backColor, iconColor, False, True, enabled, False, buttons)
 
                         '/// Tooltip
                         For Each trackedItem As uiTRACKED_ITEM In gItems
