@@ -530,11 +530,11 @@ Public Class page_Military
             End If
 
             'Set empty values
-            Dim itemColumns() As String = Nothing
+            Dim buttons() As String = Nothing
 
             ' The row is narrowed by the indent used for items inside a group.
             rectVisible.Width = g.VisibleClipBounds.Width - dx - 5 - uiSIZE_CELL_HEIGHT
-            Dim trackedItems() As uiTRACKED_ITEM = uiDraw_GroupItem(True, itemName, visibleColumns, g, rectVisible, uiF_NORMAL, itemBackColor, mForeColor, False, False, False, itemIsSelected, itemColumns, uiSF_LEFT, uiSTYLES_STATE_ICON.NONE, Nothing, Nothing, True)
+            Dim trackedItems() As uiTRACKED_ITEM = uiDraw_GroupItem(True, itemName, visibleColumns, g, rectVisible, uiF_NORMAL, itemBackColor, mForeColor, False, False, False, itemIsSelected, buttons, uiSF_LEFT, uiSTYLES_STATE_ICON.NONE, Nothing, Nothing, True)
 
             'Add tracked items
             For Each item2 As uiTRACKED_ITEM In trackedItems

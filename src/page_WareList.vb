@@ -207,11 +207,11 @@ Public Class page_WareList
             End If
 
             Dim groupCaption As String = Languages.GetText(group.Tag("name")) & " (" & module_ware.WareInGroup(group, False) & ")"
-            Dim itemsForSearch As String() = Nothing
+            Dim buttons As String() = Nothing
 
             '// --- draw the group item and title
             r.Width = g.VisibleClipBounds.Width - dx - 5
-            Dim t = uiDraw_GroupCaption(True, groupCaption, colForGroup, group.Collapsed, g, r, uiF_BOLD, Me.mGroupBackColor, Me.mForeColor, False, True, itemsForSearch, False, False, False, uiSTYLES_STATE_ICON.NONE, Nothing, Nothing)
+            Dim t = uiDraw_GroupCaption(True, groupCaption, colForGroup, group.Collapsed, g, r, uiF_BOLD, Me.mGroupBackColor, Me.mForeColor, False, True, buttons, False, False, False, uiSTYLES_STATE_ICON.NONE, Nothing, Nothing)
             '// --- set the tracked items
             For Each cell In t
                 '// --- record the founded tracked item
