@@ -104,7 +104,7 @@ Partial Module module_Station
                     infoString = New ui_draw.ToolTipInfoString
                     infoString.IsGroupCaption = True
                     infoString.Caption = Languages.GetText("{1001,2004}:")
-                    infoString.SignState = -1
+                    infoString.SignState = uiSTYLES_STATE_ICON.NONE
                     infoString.Status = info1
                     infoString.StatusColor = col
                     info.Add(infoString)
@@ -113,7 +113,7 @@ Partial Module module_Station
                     infoString = New ui_draw.ToolTipInfoString
                     infoString.IsGroupCaption = False
                     infoString.Caption = Space(4) & Languages.GetText("{1001,1600}")
-                    infoString.SignState = -1 'no sign for hilghlight, debit has negative sing left from basic value
+                    infoString.SignState = uiSTYLES_STATE_ICON.NONE 'no sign for hilghlight, debit has negative sing left from basic value
 
                     'set string
                     Dim infoStr As String = Format(Math.Abs(balanceNode("debit")), "### ### ### ##0").Trim
@@ -127,7 +127,7 @@ Partial Module module_Station
                     infoString = New ui_draw.ToolTipInfoString
                     infoString.IsGroupCaption = False
                     infoString.Caption = Space(4) & Languages.GetText("{1001,1609}")
-                    infoString.SignState = -1 'no sign for hilghlight, credit has positive sing left from basic value
+                    infoString.SignState = uiSTYLES_STATE_ICON.NONE 'no sign for hilghlight, credit has positive sing left from basic value
 
                     'set string
                     infoStr = Format(Math.Abs(balanceNode("credit")), "### ### ### ##0").Trim
@@ -147,7 +147,7 @@ Partial Module module_Station
                     infoString = New ui_draw.ToolTipInfoString
                     infoString.IsGroupCaption = True
                     infoString.Caption = Languages.GetText("{1001,1113}:")
-                    infoString.SignState = -1 'set group sing
+                    infoString.SignState = uiSTYLES_STATE_ICON.NONE 'set group sing
                     info.Add(infoString)
                     isBarDefined = True
                 End If
@@ -159,7 +159,7 @@ Partial Module module_Station
                 infoString = New ui_draw.ToolTipInfoString
                 infoString.IsGroupCaption = False
                 infoString.Caption = Space(4) & Languages.GetText("{1001,2954}")
-                infoString.SignState = -1 'internal calculation no need to show sing
+                infoString.SignState = uiSTYLES_STATE_ICON.NONE 'internal calculation no need to show sing
 
                 'set string
                 Dim amount As String = Format(offerNode("amount"), "### ### ### ##0").Trim
@@ -193,7 +193,7 @@ Partial Module module_Station
                     infoString = New ui_draw.ToolTipInfoString
                     infoString.IsGroupCaption = True
                     infoString.Caption = Languages.GetText("{1001,1113}:")
-                    infoString.SignState = -1
+                    infoString.SignState = uiSTYLES_STATE_ICON.NONE
                     info.Add(infoString)
                     isBarDefined = True
                 End If
@@ -205,7 +205,7 @@ Partial Module module_Station
                 infoString = New ui_draw.ToolTipInfoString
                 infoString.IsGroupCaption = False
                 infoString.Caption = Space(4) & Languages.GetText("{1001,2955}")
-                infoString.SignState = -1 'do not show sing with color
+                infoString.SignState = uiSTYLES_STATE_ICON.NONE 'do not show sing with color
 
                 'set string
                 Dim amount As String = Format(offerNode("amount"), "### ### ### ##0").Trim
@@ -237,7 +237,7 @@ Partial Module module_Station
             infoString = New ui_draw.ToolTipInfoString 'ware have no balance
             infoString.IsGroupCaption = False
             infoString.Caption = Languages.GetText("{1001,39}")
-            infoString.SignState = -1
+            infoString.SignState = uiSTYLES_STATE_ICON.NONE
             info.Add(infoString)
         End If
 
@@ -348,7 +348,7 @@ Partial Module module_Station
                 infoString = New ui_draw.ToolTipInfoString
                 infoString.IsGroupCaption = True
                 infoString.Caption = groupName
-                infoString.SignState = -1 'do not use highlight
+                infoString.SignState = uiSTYLES_STATE_ICON.NONE 'do not use highlight
                 info.Add(infoString)
 
 
@@ -358,7 +358,7 @@ Partial Module module_Station
                     infoString = New ui_draw.ToolTipInfoString
                     infoString.IsGroupCaption = False
                     infoString.Caption = Space(4) & balanceEntry.Key
-                    infoString.SignState = -1 'do not use highlight
+                    infoString.SignState = uiSTYLES_STATE_ICON.NONE 'do not use highlight
 
                     infoString.Status = Format(Math.Abs(wareBalance("amount")), "### ### ### ##0").Trim
                     infoString.StatusColor = Color.Gray
@@ -393,7 +393,7 @@ Partial Module module_Station
             infoString = New ui_draw.ToolTipInfoString 'ware have no balance
             infoString.IsGroupCaption = False
             infoString.Caption = Languages.GetText("{1001,39}")
-            infoString.SignState = -1
+            infoString.SignState = uiSTYLES_STATE_ICON.NONE
             info.Add(infoString)
         End If
 
@@ -433,7 +433,7 @@ Partial Module module_Station
         infoString.IsGroupCaption = True
         infoString.Caption = Languages.GetText("{1001,8412}")
         infoString.Status = station("workexist")
-        infoString.SignState = -1
+        infoString.SignState = uiSTYLES_STATE_ICON.NONE
         ' Zero is tested first, so zero workers with a non-zero need show red, not orange. Less
         ' than the need shows orange, and need or more shows green.
         Select Case station("workexist")
@@ -448,7 +448,7 @@ Partial Module module_Station
         infoString.IsGroupCaption = True
         infoString.Caption = Languages.GetText("{1001,8413}")
         infoString.Status = calcWorkforce("need")
-        infoString.SignState = -1
+        infoString.SignState = uiSTYLES_STATE_ICON.NONE
         If calcWorkforce("need") = 0 Then
             infoString.StatusColor = Color.Gray
         Else
@@ -459,7 +459,7 @@ Partial Module module_Station
         infoString.IsGroupCaption = True
         infoString.Caption = Languages.GetText("{1001,2451}")
         infoString.Status = calcWorkforce("max")
-        infoString.SignState = -1
+        infoString.SignState = uiSTYLES_STATE_ICON.NONE
         ' Same colour rules as the workers row, this time comparing capacity with the need.
         Select Case calcWorkforce("max")
             Case 0 : infoString.StatusColor = Color.Red

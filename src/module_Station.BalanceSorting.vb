@@ -15,7 +15,7 @@ Partial Module module_Station
         ' The format pads with literal spaces as group separators, which Trim removes at the ends,
         ' e.g. 1234567 becomes "1 234 567".
         ToolTipInfoString.Status = Format(station("account.amount"), "### ### ### ### ### ##0").Trim() & text_credits
-        ToolTipInfoString.SignState = -1
+        ToolTipInfoString.SignState = uiSTYLES_STATE_ICON.NONE
         ' Case 0 is tested first, so an empty account shows red even when the minimum is also 0;
         ' otherwise anything below the minimum shows orange.
         Select Case station("account.amount")
@@ -31,14 +31,14 @@ Partial Module module_Station
         ToolTipInfoString.IsGroupCaption = True
         ToolTipInfoString.Caption = module_translate.Languages.GetText("{1001,1909}")
         ToolTipInfoString.Status = Format(station("account.min"), "### ### ### ### ### ##0").Trim() & text_credits
-        ToolTipInfoString.SignState = -1
+        ToolTipInfoString.SignState = uiSTYLES_STATE_ICON.NONE
         ToolTipInfoString.StatusColor = Color.Black
         ToolTipInfos.Add(ToolTipInfoString)
 
         ToolTipInfoString.IsGroupCaption = True
         ToolTipInfoString.Caption = module_translate.Languages.GetText("{1001,1910}")
         ToolTipInfoString.Status = Format(station("account.max"), "### ### ### ### ### ##0").Trim() & text_credits
-        ToolTipInfoString.SignState = -1
+        ToolTipInfoString.SignState = uiSTYLES_STATE_ICON.NONE
         ToolTipInfoString.StatusColor = Color.Black
         ToolTipInfos.Add(ToolTipInfoString)
 
@@ -71,7 +71,7 @@ Partial Module module_Station
                 ToolTipInfoString.IsGroupCaption = False
                 ToolTipInfoString.Caption = module_translate.Languages.GetText(food("name"))
                 ToolTipInfoString.Status = "-" & Format(-food("amount"), "### ### ### ### ### ##0").Trim()
-                ToolTipInfoString.SignState = -1
+                ToolTipInfoString.SignState = uiSTYLES_STATE_ICON.NONE
                 Select Case food("amount")
                     Case 0
                         ToolTipInfoString.StatusColor = Color.Gray
@@ -89,7 +89,7 @@ Partial Module module_Station
             ToolTipInfoString.IsGroupCaption = False
             ToolTipInfoString.Caption = module_translate.Languages.GetText("{1001,39}")
             ToolTipInfoString.StatusColor = Color.Black
-            ToolTipInfoString.SignState = -1
+            ToolTipInfoString.SignState = uiSTYLES_STATE_ICON.NONE
             ToolTipInfos.Add(ToolTipInfoString)
 
         End If
@@ -100,7 +100,7 @@ Partial Module module_Station
         ' When there is no consumption, text_credits is still Nothing, so the total line has no
         ' status.
         ToolTipInfoString.Status = text_credits
-        ToolTipInfoString.SignState = -1
+        ToolTipInfoString.SignState = uiSTYLES_STATE_ICON.NONE
         ' Inserting before item 1 puts the total line at the top, above the food lines.
         ToolTipInfos.Add(ToolTipInfoString, , 1)
 

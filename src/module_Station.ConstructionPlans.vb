@@ -148,7 +148,7 @@ Partial Module module_Station
                         {.Caption = node_stat("name"),
                         .CaptionColor = Color.Black,
                         .IsGroupCaption = True,
-                        .SignState = -1,
+                        .SignState = uiSTYLES_STATE_ICON.NONE,
                         .Status = CInt(node_stat("amount")).ToString & " / " & node_stat("max"),
                         .StatusColor = Color.Black}
                     sec_calc.Add(tipln)

@@ -267,7 +267,7 @@ Partial Module module_Station
                         Exclamation.Caption = node("name")
                         Exclamation.CaptionColor = Color.Black
                         Exclamation.IsGroupCaption = False
-                        Exclamation.SignState = -1
+                        Exclamation.SignState = uiSTYLES_STATE_ICON.NONE
                         Exclamation.Status = node("amount") & " / " & node("max")
                         Exclamation.StatusColor = Color.Black
                         lsysts.Add(Exclamation)

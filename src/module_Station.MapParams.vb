@@ -438,7 +438,7 @@ Partial Module module_Station
                     info.Caption = name
                     ' Shows amount over order, for example "3/5".
                     info.Status = unit("amount") & "/" & unit("order")
-                    info.SignState = -1
+                    info.SignState = uiSTYLES_STATE_ICON.NONE
                     info.StatusColor = Color.Black
 
                     unitsExclamation.Add(info)
@@ -451,7 +451,7 @@ Partial Module module_Station
         info.IsGroupCaption = True
         info.Caption = Languages.GetText("{1001, 8}")
         info.Status = unitsAmount
-        info.SignState = -1
+        info.SignState = uiSTYLES_STATE_ICON.NONE
         ' For example, with a max of 10: 0 units is red, 4 is orange, 10 or more is green; a max
         ' of 0 turns it gray below.
         Select Case unitsAmount
@@ -473,7 +473,7 @@ Partial Module module_Station
         info.IsGroupCaption = True
         info.Caption = Languages.GetText("{1001, 9062}")
         info.Status = unitsMax
-        info.SignState = -1
+        info.SignState = uiSTYLES_STATE_ICON.NONE
         Select Case unitsMax
             Case Is = 0
                 info.StatusColor = Color.Gray

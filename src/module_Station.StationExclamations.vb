@@ -218,7 +218,7 @@ Partial Module module_Station
                     ' group's sign.
                     tiList.IsGroupCaption = True
                     tiList.Caption = Languages.GetText("{1001, 2439}") & " (" & bmCount & ") : "
-                    tiList.SignState = -1
+                    tiList.SignState = uiSTYLES_STATE_ICON.NONE
                     tiLines.Add(tiList)
 
                     SortBalance(dictBMn, uiSortMethods.Name)
@@ -243,7 +243,7 @@ Partial Module module_Station
 
                     tiList.IsGroupCaption = True
                     tiList.Caption = Languages.GetText("{1001,1106}") & " (" & buildproduktionCount & "):"
-                    tiList.SignState = -1
+                    tiList.SignState = uiSTYLES_STATE_ICON.NONE
                     tiLines.Add(tiList)
 
                     SortBalance(dictBMp, uiSortMethods.Name)
@@ -304,7 +304,7 @@ Partial Module module_Station
                                     Dim v As Single = product("amount")
 
                                     tiList.IsGroupCaption = False
-                                    tiList.SignState = -1
+                                    tiList.SignState = uiSTYLES_STATE_ICON.NONE
                                     tiList.Caption = name
 
                                     tiList.Caption = Space(6) & tiList.Caption
@@ -336,7 +336,7 @@ Partial Module module_Station
 
                     tiList.IsGroupCaption = True
                     tiList.Caption = Languages.GetText("{1001,9621}") & " (" & buildProcessingCount & "):"
-                    tiList.SignState = -1
+                    tiList.SignState = uiSTYLES_STATE_ICON.NONE
                     tiList.Status = Nothing
                     tiLines.Add(tiList)
 
@@ -389,7 +389,7 @@ Partial Module module_Station
                                     Dim v As Single = product("amount")
 
                                     tiList.IsGroupCaption = False
-                                    tiList.SignState = -1
+                                    tiList.SignState = uiSTYLES_STATE_ICON.NONE
                                     tiList.Caption = name
 
                                     tiList.Caption = Space(6) & tiList.Caption
@@ -428,7 +428,7 @@ Partial Module module_Station
                     tiList.IsGroupCaption = False
                     tiList.Caption = Languages.GetText("{1001,9415}")
                     tiList.Status = Format(station("workexist"), "### ### ##0").Trim & " / " & Format(station("calculator.workforces.need"), "### ### ##0").Trim
-                    tiList.SignState = -1
+                    tiList.SignState = uiSTYLES_STATE_ICON.NONE
 
                     If station("workexist") >= station("calculator.workforces.need") Then
 

@@ -312,41 +312,41 @@ Partial Module module_map
                 If galaxyValue > 0 Then status = "+" & status : statusColor = Color.Green
                 If galaxyValue < 0 Then status = "-" & status : statusColor = Color.DarkRed
                 Dim number As Integer = trade("manufacturers") + trade("consumers")
-                result.Add(New ui_draw.ToolTipInfoString With {.IsGroupCaption = True, .Caption = Languages.GetText("{1001,2004}") & " (" & number & "): ", .SignState = -1, .Status = status, .StatusColor = statusColor})
+                result.Add(New ui_draw.ToolTipInfoString With {.IsGroupCaption = True, .Caption = Languages.GetText("{1001,2004}") & " (" & number & "): ", .SignState = uiSTYLES_STATE_ICON.NONE, .Status = status, .StatusColor = statusColor})
                 If trade("manufacturers") > 0 Then
-                    tti = New ui_draw.ToolTipInfoString With {.IsGroupCaption = False, .Caption = Space(4) & Languages.GetText("{1001,1600}") & " (" & trade("manufacturers") & ")", .SignState = -1, .Status = Format(Math.Abs(trade("debit")), "### ### ### ##0").Trim, .StatusColor = Color.Black}
+                    tti = New ui_draw.ToolTipInfoString With {.IsGroupCaption = False, .Caption = Space(4) & Languages.GetText("{1001,1600}") & " (" & trade("manufacturers") & ")", .SignState = uiSTYLES_STATE_ICON.NONE, .Status = Format(Math.Abs(trade("debit")), "### ### ### ##0").Trim, .StatusColor = Color.Black}
                     If trade("debit") > 0 Then tti.Status = "+" & tti.Status
                     result.Add(tti)
                 End If
                 If trade("consumers") > 0 Then
-                    tti = New ui_draw.ToolTipInfoString With {.IsGroupCaption = False, .Caption = Space(4) & Languages.GetText("{1001,1609}") & " (" & trade("consumers") & ")", .SignState = -1, .Status = Format(Math.Abs(trade("credit")), "### ### ### ##0").Trim, .StatusColor = Color.Black}
+                    tti = New ui_draw.ToolTipInfoString With {.IsGroupCaption = False, .Caption = Space(4) & Languages.GetText("{1001,1609}") & " (" & trade("consumers") & ")", .SignState = uiSTYLES_STATE_ICON.NONE, .Status = Format(Math.Abs(trade("credit")), "### ### ### ##0").Trim, .StatusColor = Color.Black}
                     If trade("credit") < 0 Then tti.Status = "-" & tti.Status
                     result.Add(tti)
                 End If
             Else
                 Dim offerBalance As Integer = trade("sell") - trade("buy")
                 galaxyValue = offerBalance
-                tti = New ui_draw.ToolTipInfoString With {.IsGroupCaption = True, .Caption = Languages.GetText("{1001,1113}") & " (" & trade("offers") & "):", .SignState = -1, .Status = Format(Math.Abs(offerBalance), "### ### ### ##0").Trim, .StatusColor = Color.Gray}
+                tti = New ui_draw.ToolTipInfoString With {.IsGroupCaption = True, .Caption = Languages.GetText("{1001,1113}") & " (" & trade("offers") & "):", .SignState = uiSTYLES_STATE_ICON.NONE, .Status = Format(Math.Abs(offerBalance), "### ### ### ##0").Trim, .StatusColor = Color.Gray}
                 If offerBalance > 0 Then tti.Status = "+" & tti.Status : tti.StatusColor = Color.Green
                 If offerBalance < 0 Then tti.Status = "-" & tti.Status : tti.StatusColor = Color.DarkRed
                 result.Add(tti)
                 If Not trade("sell") = 0 Then
-                    result.Add(New ui_draw.ToolTipInfoString With {.IsGroupCaption = False, .Caption = Space(4) & Languages.GetText("{1001,8308}") & " (" & trade("sellers") & ")", .SignState = -1, .Status = "+" & Format(trade("sell"), "### ### ### ##0").Trim, .StatusColor = Color.Black})
+                    result.Add(New ui_draw.ToolTipInfoString With {.IsGroupCaption = False, .Caption = Space(4) & Languages.GetText("{1001,8308}") & " (" & trade("sellers") & ")", .SignState = uiSTYLES_STATE_ICON.NONE, .Status = "+" & Format(trade("sell"), "### ### ### ##0").Trim, .StatusColor = Color.Black})
                 End If
                 If Not trade("buy") = 0 Then
-                    result.Add(New ui_draw.ToolTipInfoString With {.IsGroupCaption = False, .Caption = Space(4) & Languages.GetText("{1001,8309}") & " (" & trade("buyers") & ")", .SignState = -1, .Status = "-" & Format(trade("buy"), "### ### ### ##0").Trim, .StatusColor = Color.Black})
+                    result.Add(New ui_draw.ToolTipInfoString With {.IsGroupCaption = False, .Caption = Space(4) & Languages.GetText("{1001,8309}") & " (" & trade("buyers") & ")", .SignState = uiSTYLES_STATE_ICON.NONE, .Status = "-" & Format(trade("buy"), "### ### ### ##0").Trim, .StatusColor = Color.Black})
                 End If
             End If
         End If
 
         If minings IsNot Nothing AndAlso minings.Contains(analizedWareId) Then
-            tti = New ui_draw.ToolTipInfoString With {.IsGroupCaption = True, .Caption = Languages.GetText("{1001,8616}:"), .SignState = -1}
+            tti = New ui_draw.ToolTipInfoString With {.IsGroupCaption = True, .Caption = Languages.GetText("{1001,8616}:"), .SignState = uiSTYLES_STATE_ICON.NONE}
             SetRegionYieldValueParams(CInt(minings(analizedWareId)("yield")), tti.Status, tti.StatusColor)
             result.Add(tti)
         End If
 
         If result.Count = 0 Then
-            result.Add(New ui_draw.ToolTipInfoString With {.IsGroupCaption = False, .Caption = Languages.GetText("{1001,39}"), .SignState = -1})
+            result.Add(New ui_draw.ToolTipInfoString With {.IsGroupCaption = False, .Caption = Languages.GetText("{1001,39}"), .SignState = uiSTYLES_STATE_ICON.NONE})
         End If
 
         tti = New ui_draw.ToolTipInfoString With {.IsGroupCaption = True, .Caption = Languages.GetText(galaxy("properties.identification.name"))}

@@ -137,7 +137,7 @@ Partial Module module_map
             entry.IsGroupCaption = False
             entry.Caption = Languages.GetText(resource("name"))
             entry.CaptionColor = ui_draw.ui_WareTransportColor(Wares(resource("id"))("transport"))
-            entry.SignState = -1
+            entry.SignState = uiSTYLES_STATE_ICON.NONE
             ' entry.Status and entry.StatusColor are passed ByRef, so the yield text and its
             ' colour are written back into the entry.
             SetRegionYieldValueParams(resource("yield"), entry.Status, entry.StatusColor)

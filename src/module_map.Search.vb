@@ -86,7 +86,7 @@ Partial Module module_map
                                         If params(1) IsNot Nothing Then exclInfo.Caption &= " (" & Languages.GetText(params(1)("name")) & ")"
                                         exclInfo.CaptionColor = uiGetFactionColor(node("owner"), True)
                                         exclInfo.SvgParams = {params(2), exclInfo.CaptionColor}
-                                        exclInfo.SignState = -1
+                                        exclInfo.SignState = uiSTYLES_STATE_ICON.NONE
                                         exclInfo.StatusColor = exclInfo.CaptionColor
                                         exclInfo.Status = GetFactionName(node("owner"), Nothing)
                                         ' All three rows of one agent test the same count, so an
@@ -98,7 +98,7 @@ Partial Module module_map
                                         exclInfo.IsGroupCaption = False
                                         exclInfo.Caption = Languages.GetText("{1001,12820}")
                                         exclInfo.CaptionColor = Color.Black
-                                        exclInfo.SignState = -1
+                                        exclInfo.SignState = uiSTYLES_STATE_ICON.NONE
                                         exclInfo.StatusColor = exclInfo.CaptionColor
                                         exclInfo.Status = GetAgentExperienceInfo(node("diplomacy_exp_negotiation"), True)
                                         exclInfo.SvgParams = Nothing
@@ -108,7 +108,7 @@ Partial Module module_map
                                         exclInfo.IsGroupCaption = False
                                         exclInfo.Caption = Languages.GetText("{1001,12821}")
                                         exclInfo.CaptionColor = Color.Black
-                                        exclInfo.SignState = -1
+                                        exclInfo.SignState = uiSTYLES_STATE_ICON.NONE
                                         exclInfo.StatusColor = exclInfo.CaptionColor
                                         exclInfo.Status = GetAgentExperienceInfo(node("diplomacy_exp_espionage"), True)
                                         exclInfo.SvgParams = Nothing
@@ -127,7 +127,7 @@ Partial Module module_map
                                     exclInfo.Caption = mapSearch("name")
                                     exclInfo.CaptionColor = mapSearch("nameColor")
                                     exclInfo.SvgParams = {mapSearch("svg"), exclInfo.CaptionColor}
-                                    exclInfo.SignState = -1
+                                    exclInfo.SignState = uiSTYLES_STATE_ICON.NONE
                                     If count < 15 Then exclList.Add(exclInfo)
                                     mapSearch("enabled") = 1
                                 Else
@@ -167,7 +167,7 @@ Partial Module module_map
                                     exclInfo.Caption = mapSearch("name")
                                     exclInfo.CaptionColor = mapSearch("nameColor")
                                     exclInfo.SvgParams = {mapSearch("svg"), exclInfo.CaptionColor}
-                                    exclInfo.SignState = -1
+                                    exclInfo.SignState = uiSTYLES_STATE_ICON.NONE
                                     If count < 15 Then exclList.Add(exclInfo)
                                     mapSearch("enabled") = 1
                                 Else
@@ -181,7 +181,7 @@ Partial Module module_map
                                     exclInfo.Caption = mapSearch("name")
                                     exclInfo.CaptionColor = mapSearch("nameColor")
                                     exclInfo.SvgParams = {mapSearch("svg"), exclInfo.CaptionColor}
-                                    exclInfo.SignState = -1
+                                    exclInfo.SignState = uiSTYLES_STATE_ICON.NONE
                                     If count < 15 Then exclList.Add(exclInfo)
                                     mapSearch("enabled") = 1
                                 Else
@@ -225,7 +225,7 @@ Partial Module module_map
                                 exclInfo.Caption = mapSearch("name")
                                 exclInfo.CaptionColor = mapSearch("nameColor")
                                 exclInfo.SvgParams = {mapSearch("svg"), exclInfo.CaptionColor}
-                                exclInfo.SignState = -1
+                                exclInfo.SignState = uiSTYLES_STATE_ICON.NONE
                                 ' As in the other branches, the count rises before the cap test,
                                 ' so the 15th match is counted but not listed.
                                 count += 1
@@ -249,7 +249,7 @@ Partial Module module_map
                 ' so 1234 reads "1 234".
                 exclInfo.Status = Format((count - 14), "### ### ### ### ##0").Trim
                 exclInfo.StatusColor = Color.Black
-                exclInfo.SignState = -1
+                exclInfo.SignState = uiSTYLES_STATE_ICON.NONE
                 exclList.Add(exclInfo)
             End If
 
@@ -324,7 +324,7 @@ Partial Module module_map
                     exclInfo.CaptionColor = Color.Black
                     exclInfo.Status = Format(count, "### ### ### ### ##0").Trim
                     exclInfo.StatusColor = Color.Black
-                    exclInfo.SignState = -1
+                    exclInfo.SignState = uiSTYLES_STATE_ICON.NONE
                     If sectors < 15 Then exclList.Add(exclInfo)
                 Next
             Next
@@ -336,7 +336,7 @@ Partial Module module_map
             exclInfo.Caption = Languages.GetText("{1002,16008}")
             exclInfo.Status = Format((sectors - 14), "### ### ### ### ##0").Trim
             exclInfo.StatusColor = Color.Black
-            exclInfo.SignState = -1
+            exclInfo.SignState = uiSTYLES_STATE_ICON.NONE
             exclList.Add(exclInfo)
         End If
 

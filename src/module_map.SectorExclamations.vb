@@ -54,7 +54,7 @@ Partial Module module_map
         info.Caption = Languages.GetText("{1001,9041}")
         info.Status = popstr.Trim
         info.StatusColor = Color.Black
-        info.SignState = -1
+        info.SignState = uiSTYLES_STATE_ICON.NONE
         result.Add(info)
 
         ' The bonus is population divided by one billion, capped at 10 (1000%). The row is skipped
@@ -70,7 +70,7 @@ Partial Module module_map
             info.Caption = Languages.GetText("{1001, 11296}")
             info.Status = "+" + Format(populationBonus, "### ### ##0%").Trim
             info.StatusColor = Color.Green
-            info.SignState = -1
+            info.SignState = uiSTYLES_STATE_ICON.NONE
             result.Add(info)
         End If
 
@@ -101,7 +101,7 @@ Partial Module module_map
                     info.Status = Format(sun, "#0%")
                     info.StatusColor = Color.Black
             End Select
-            info.SignState = -1
+            info.SignState = uiSTYLES_STATE_ICON.NONE
             result.Add(info)
 
         End If
@@ -110,7 +110,7 @@ Partial Module module_map
             info = New ui_draw.ToolTipInfoString
             info.IsGroupCaption = True
             info.Caption = Languages.GetText("{1001, 4}: ") ' Stations
-            info.SignState = -1
+            info.SignState = uiSTYLES_STATE_ICON.NONE
             ' The header total is read from the sector's analyzer.stations.count value, not summed
             ' from the faction rows below.
             info.Status = Format(sector("analyzer.stations.count"), "### ### ##0").Trim
@@ -126,7 +126,7 @@ Partial Module module_map
                 info.IsGroupCaption = True
                 info.Caption = Space(4) + Languages.GetText(unit("name"))
                 info.CaptionColor = unit("color")
-                info.SignState = -1
+                info.SignState = uiSTYLES_STATE_ICON.NONE
                 info.Status = Format(unit("amount"), "### ### ##0").Trim
                 info.StatusColor = Color.Black
                 result.Add(info)
@@ -139,7 +139,7 @@ Partial Module module_map
                 info.IsGroupCaption = False
                 info.Caption = Space(4) + Languages.GetText(unit("name"))
                 info.CaptionColor = unit("color")
-                info.SignState = -1
+                info.SignState = uiSTYLES_STATE_ICON.NONE
                 info.Status = Format(unit("amount"), "### ### ##0").Trim
                 info.StatusColor = Color.Black
                 result.Add(info)
@@ -155,7 +155,7 @@ Partial Module module_map
             info = New ui_draw.ToolTipInfoString
             info.IsGroupCaption = True
             info.Caption = Languages.GetText("{1001,8616}:") ' production
-            info.SignState = -1
+            info.SignState = uiSTYLES_STATE_ICON.NONE
             result.Add(info)
 
             ' Each ware's caption colour comes from its transport type, looked up in Wares by the
@@ -166,7 +166,7 @@ Partial Module module_map
                 info.IsGroupCaption = False
                 info.Caption = Space(4) + Languages.GetText(unit("name"))
                 info.CaptionColor = ui_WareTransportColor(Wares(unit("id"))("transport"))
-                info.SignState = -1
+                info.SignState = uiSTYLES_STATE_ICON.NONE
 
                 ' info.Status and info.StatusColor are passed so the helper can set the text and
                 ' colour from the yield value.
@@ -230,7 +230,7 @@ Partial Module module_map
         info.Caption = Languages.GetText("{1001,2455}") ' OWNER
         info.Status = ownerStr
         info.StatusColor = ownerColor
-        info.SignState = -1
+        info.SignState = uiSTYLES_STATE_ICON.NONE
         ' Insertion at position 1 is valid here because the population row is always present, so
         ' the collection is never empty.
         result.Add(info,
@@ -365,7 +365,7 @@ Partial Module module_map
             info = New ui_draw.ToolTipInfoString
             info.IsGroupCaption = True
             info.Caption = Languages.GetText("{1001,2004}:")
-            info.SignState = -1
+            info.SignState = uiSTYLES_STATE_ICON.NONE
             result.Add(info)
 
             For Each child As xml_node In balances
@@ -374,7 +374,7 @@ Partial Module module_map
                     info = New ui_draw.ToolTipInfoString
                     info.IsGroupCaption = False
                     info.Caption = Space(4) + Languages.GetText(child("name"))
-                    info.SignState = -1
+                    info.SignState = uiSTYLES_STATE_ICON.NONE
                     ' The absolute value is formatted first, and the sign and colour are added
                     ' afterwards. For example, -1500 becomes "1 500", then "-1 500" in dark red.
                     info.Status = Format(Math.Abs(child("amount")), "### ### ### ##0").Trim
@@ -401,7 +401,7 @@ Partial Module module_map
             info = New ui_draw.ToolTipInfoString
             info.IsGroupCaption = False
             info.Caption = Languages.GetText("{1001,39}") ' Ok. tutto ok!
-            info.SignState = -1
+            info.SignState = uiSTYLES_STATE_ICON.NONE
             result.Add(info)
         End If
 

@@ -222,7 +222,7 @@ Partial Module module_map
             node.IsGroupCaption = False
             node.Caption = module_translate.Languages.GetText(CStr(ware("name")))
             node.CaptionColor = ui_WareTransportColor(CStr(module_ware.Wares(ware("id"))("transport")))
-            node.SignState = -1
+            node.SignState = uiSTYLES_STATE_ICON.NONE
             SetRegionYieldValueParams(CInt(ware("yield")), node.Status, node.StatusColor)
             nodes.Add(node)
         Next
@@ -296,7 +296,7 @@ Partial Module module_map
             node.IsGroupCaption = False
             node.Caption = CStr(resource("name"))
             node.CaptionColor = ui_WareTransportColor(CStr(resource("transport")))
-            node.SignState = -1
+            node.SignState = uiSTYLES_STATE_ICON.NONE
             ' The format groups digits with spaces, and Trim drops the padding left by unused
             ' placeholders; for example, 12500 becomes "12 500" before the unit text is appended.
             node.Status = Format(resource("yield"), "### ### ### ##0").Trim & " " & module_translate.Languages.GetText("{1001,110}")

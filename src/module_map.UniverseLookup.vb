@@ -258,7 +258,7 @@ Partial Module module_map
             ttis = New ToolTipInfoString
             ttis.IsGroupCaption = True
             ttis.Caption = Languages.GetText(value)
-            ttis.SignState = -1
+            ttis.SignState = uiSTYLES_STATE_ICON.NONE
             ttis.CaptionColor = valueColor
             getMapObjectExclamations.Add(ttis)
         End If
@@ -325,7 +325,7 @@ Partial Module module_map
         ttis = New ToolTipInfoString
         ttis.IsGroupCaption = True
         ttis.Caption = Languages.GetText("{20001,203}:") '{20001,203} Sectors
-        ttis.SignState = -1
+        ttis.SignState = uiSTYLES_STATE_ICON.NONE
         ' The literal spaces group the digits and Trim drops the unused leading ones, so 1234567
         ' shows as "1 234 567" and 12 as "12".
         ttis.Status = Format(galaxy("analyzer.sectors"), "### ### ### ##0").Trim
@@ -337,7 +337,7 @@ Partial Module module_map
             ttis = New ToolTipInfoString
             ttis.IsGroupCaption = True
             ttis.Caption = Languages.GetText("{1001,4}:") '{1001,4} Station
-            ttis.SignState = -1
+            ttis.SignState = uiSTYLES_STATE_ICON.NONE
             ttis.Status = Format(stationAL("count"), "### ### ##0").Trim
             ttis.StatusColor = Color.Black
             ex.Add(ttis)
@@ -349,7 +349,7 @@ Partial Module module_map
                 ttis.IsGroupCaption = True
                 ttis.Caption = Space(4) & Languages.GetText(stationTypeL("name"))
                 ttis.CaptionColor = stationTypeL("color")
-                ttis.SignState = -1
+                ttis.SignState = uiSTYLES_STATE_ICON.NONE
                 ttis.Status = Format(stationTypeL("amount"), "### ### ##0").Trim
                 ttis.StatusColor = Color.Black
                 ex.Add(ttis)
@@ -362,7 +362,7 @@ Partial Module module_map
                     ttis.IsGroupCaption = False
                     ttis.Caption = Space(4) & Languages.GetText(stationTypeL("name"))
                     ttis.CaptionColor = stationTypeL("color")
-                    ttis.SignState = -1
+                    ttis.SignState = uiSTYLES_STATE_ICON.NONE
                     ttis.Status = Format(stationTypeL("amount"), "### ### ##0").Trim
                     ttis.StatusColor = Color.Black
                     ex.Add(ttis)
@@ -379,7 +379,7 @@ Partial Module module_map
             ttis = New ToolTipInfoString
             ttis.IsGroupCaption = True
             ttis.Caption = Languages.GetText("{1001,8616}:") '{1001,8616} Mining
-            ttis.SignState = -1
+            ttis.SignState = uiSTYLES_STATE_ICON.NONE
             ex.Add(ttis)
 
 
@@ -388,7 +388,7 @@ Partial Module module_map
                 ttis.IsGroupCaption = False
                 ttis.Caption = Space(4) & Languages.GetText(amn("name"))
                 ttis.CaptionColor = ui_WareTransportColor(Wares(amn("id"))("transport"))
-                ttis.SignState = -1
+                ttis.SignState = uiSTYLES_STATE_ICON.NONE
                 SetRegionYieldValueParams(CInt(amn("yield")), ttis.Status, ttis.StatusColor)
                 ex.Add(ttis)
             Next

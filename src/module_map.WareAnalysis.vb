@@ -54,14 +54,14 @@ Partial Module module_map
                 ' The group caption shows how many manufacturers and consumers there are, for
                 ' example "(3)" for 2 manufacturers plus 1 consumer.
                 Dim number As Integer = trade("manufacturers") + trade("consumers")
-                tti = New ui_draw.ToolTipInfoString With {.IsGroupCaption = True, .Caption = module_translate.Languages.GetText("{1001,2004}") & " (" & number & "): ", .SignState = -1, .Status = status, .StatusColor = statusColor}
+                tti = New ui_draw.ToolTipInfoString With {.IsGroupCaption = True, .Caption = module_translate.Languages.GetText("{1001,2004}") & " (" & number & "): ", .SignState = uiSTYLES_STATE_ICON.NONE, .Status = status, .StatusColor = statusColor}
                 result.Add(tti)
 
                 'production
                 If trade("manufacturers") > 0 Then
                     ' The format ends in ##0, so a zero debit still shows "0". A plus sign is
                     ' added only for a positive debit.
-                    tti = New ui_draw.ToolTipInfoString With {.IsGroupCaption = False, .Caption = Space(4) & module_translate.Languages.GetText("{1001,1600}") & " (" & trade("manufacturers") & ")", .SignState = -1, .Status = Format(Math.Abs(trade("debit")), "### ### ### ##0").Trim, .StatusColor = Color.Black}
+                    tti = New ui_draw.ToolTipInfoString With {.IsGroupCaption = False, .Caption = Space(4) & module_translate.Languages.GetText("{1001,1600}") & " (" & trade("manufacturers") & ")", .SignState = uiSTYLES_STATE_ICON.NONE, .Status = Format(Math.Abs(trade("debit")), "### ### ### ##0").Trim, .StatusColor = Color.Black}
                     If trade("debit") > 0 Then tti.Status = "+" & tti.Status
                     result.Add(tti)
                 End If
@@ -70,7 +70,7 @@ Partial Module module_map
                 If trade("consumers") > 0 Then
                     ' Abs removes the sign before formatting. A minus is put back only when credit
                     ' is negative, so a zero or positive credit shows no sign.
-                    tti = New ui_draw.ToolTipInfoString With {.IsGroupCaption = False, .Caption = Space(4) & module_translate.Languages.GetText("{1001,1609}") & " (" & trade("consumers") & ")", .SignState = -1, .Status = Format(Math.Abs(trade("credit")), "### ### ### ##0").Trim, .StatusColor = Color.Black}
+                    tti = New ui_draw.ToolTipInfoString With {.IsGroupCaption = False, .Caption = Space(4) & module_translate.Languages.GetText("{1001,1609}") & " (" & trade("consumers") & ")", .SignState = uiSTYLES_STATE_ICON.NONE, .Status = Format(Math.Abs(trade("credit")), "### ### ### ##0").Trim, .StatusColor = Color.Black}
                     If trade("credit") < 0 Then tti.Status = "-" & tti.Status
                     result.Add(tti)
                 End If
@@ -78,7 +78,7 @@ Partial Module module_map
                 'active offers markets
                 Dim offerBalance As Integer = trade("sell") - trade("buy")
                 sectorValue = offerBalance
-                tti = New ui_draw.ToolTipInfoString With {.IsGroupCaption = True, .Caption = module_translate.Languages.GetText("{1001,1113}") & " (" & trade("offers") & "):", .SignState = -1}
+                tti = New ui_draw.ToolTipInfoString With {.IsGroupCaption = True, .Caption = module_translate.Languages.GetText("{1001,1113}") & " (" & trade("offers") & "):", .SignState = uiSTYLES_STATE_ICON.NONE}
                 ' In a single-line If, each group of statements joined by colons belongs to its
                 ' own branch. This gives three cases: green with a plus, dark red with a minus, or
                 ' gray "0".
@@ -87,13 +87,13 @@ Partial Module module_map
 
                 'sell offer
                 If Not trade("sell") = 0 Then
-                    tti = New ui_draw.ToolTipInfoString With {.IsGroupCaption = False, .Caption = Space(4) & module_translate.Languages.GetText("{1001,8308}") & " (" & trade("sellers") & ")", .SignState = -1}
+                    tti = New ui_draw.ToolTipInfoString With {.IsGroupCaption = False, .Caption = Space(4) & module_translate.Languages.GetText("{1001,8308}") & " (" & trade("sellers") & ")", .SignState = uiSTYLES_STATE_ICON.NONE}
                     tti.Status = "+" & Format(trade("sell"), "### ### ### ##0").Trim
                     tti.StatusColor = Color.Black
                     result.Add(tti)
 
                     'sell offer price
-                    tti = New ui_draw.ToolTipInfoString With {.IsGroupCaption = False, .Caption = Space(4) & module_translate.Languages.GetText("{1041,10070}"), .SignState = -1}
+                    tti = New ui_draw.ToolTipInfoString With {.IsGroupCaption = False, .Caption = Space(4) & module_translate.Languages.GetText("{1041,10070}"), .SignState = uiSTYLES_STATE_ICON.NONE}
                     ' Prices are stored in hundredths, so min_sell_price 12345 is priced as
                     ' 123.45. The deviation comes from GetDiscount for that ware and price.
                     Dim discountNumber As Single = module_ware.GetDiscount(trade("id"), trade("min_sell_price") / 100)
@@ -111,13 +111,13 @@ Partial Module module_map
 
                 'buy offer
                 If Not trade("buy") = 0 Then
-                    tti = New ui_draw.ToolTipInfoString With {.IsGroupCaption = False, .Caption = Space(4) & module_translate.Languages.GetText("{1001,8309}") & " (" & trade("buyers") & ")", .SignState = -1}
+                    tti = New ui_draw.ToolTipInfoString With {.IsGroupCaption = False, .Caption = Space(4) & module_translate.Languages.GetText("{1001,8309}") & " (" & trade("buyers") & ")", .SignState = uiSTYLES_STATE_ICON.NONE}
                     tti.Status = "-" & Format(trade("buy"), "### ### ### ##0").Trim
                     tti.StatusColor = Color.Black
                     result.Add(tti)
 
                     'buy offer price
-                    tti = New ui_draw.ToolTipInfoString With {.IsGroupCaption = False, .Caption = Space(4) & module_translate.Languages.GetText("{1041,10059}"), .SignState = -1}
+                    tti = New ui_draw.ToolTipInfoString With {.IsGroupCaption = False, .Caption = Space(4) & module_translate.Languages.GetText("{1041,10059}"), .SignState = uiSTYLES_STATE_ICON.NONE}
                     ' The buy price works the same way as the sell price, using max_buy_price in
                     ' hundredths.
                     Dim discountNumber As Single = module_ware.GetDiscount(trade("id"), trade("max_buy_price") / 100)
@@ -135,7 +135,7 @@ Partial Module module_map
 
         'minner
         If minings IsNot Nothing AndAlso minings.Contains(analizedWareId) Then
-            tti = New ui_draw.ToolTipInfoString With {.IsGroupCaption = True, .Caption = module_translate.Languages.GetText("{1001,8616}:"), .SignState = -1}
+            tti = New ui_draw.ToolTipInfoString With {.IsGroupCaption = True, .Caption = module_translate.Languages.GetText("{1001,8616}:"), .SignState = uiSTYLES_STATE_ICON.NONE}
             ' Yield 1 shows black and yield 2 shows green. Any other value, including a missing
             ' one, falls to the gray text.
             Select Case minings(analizedWareId)("yield")
@@ -154,7 +154,7 @@ Partial Module module_map
 
         'empty
         If result.Count = 0 Then
-            tti = New ui_draw.ToolTipInfoString With {.IsGroupCaption = False, .Caption = module_translate.Languages.GetText("{1001,39}"), .SignState = -1}
+            tti = New ui_draw.ToolTipInfoString With {.IsGroupCaption = False, .Caption = module_translate.Languages.GetText("{1001,39}"), .SignState = uiSTYLES_STATE_ICON.NONE}
             result.Add(tti)
         End If
 

@@ -544,7 +544,7 @@ Partial Public Class page_ComplexList
     Private Function GetModuleExclamation(connection As xml_node) As ToolTipInfoString
         Dim ret As New ToolTipInfoString
         ret.IsGroupCaption = False
-        ret.SignState = -1
+        ret.SignState = uiSTYLES_STATE_ICON.NONE
         ret.StatusColor = Color.Green
         If connection IsNot Nothing Then
             ret.Caption = Languages.GetText(connection("name"))
@@ -569,7 +569,7 @@ Partial Public Class page_ComplexList
                 ret.Status = Languages.GetText("{1001,4231}")
                 ret.StatusColor = Color.Red
             ElseIf state = "building" Then
-                ret.SignState = -1
+                ret.SignState = uiSTYLES_STATE_ICON.NONE
                 ret.Status = Languages.GetText("{1001,8353}")
                 ret.StatusColor = Color.Gray
             Else
