@@ -85,6 +85,8 @@ Public Class DataTests
         Assert.Equal(2L, statistics.Nodes("medium.turret")("max"))
         Assert.Equal(1L, statistics.Nodes("large.shield")("max"))
         Assert.Equal("turret.medium.standard", module_military.GetMilitaryConnectionID(statistics.Nodes("medium.turret")("tags")))
+        ' A size other than medium is named once.
+        Assert.Equal("shield.large.standard", module_military.GetMilitaryConnectionID(statistics.Nodes("large.shield")("tags")))
         Assert.Same(military, main.GetComponentMilitary("prod_gen_refinedmetals"))
         Assert.Equal(0, main.GetComponentMilitary("hab_arg_s_01").Nodes.Count)
     End Sub
