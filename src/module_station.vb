@@ -272,7 +272,7 @@ Partial Module module_Station
         Dim result As Collection = New Collection
         Dim factor As Single = 1
         Dim primary As xml_node
-        If workAmount = 0 Then
+        If idle Or workAmount = 0 Then
             primary = GetWareByMethod("workunit_idle", workRace)
         Else
             primary = GetWareByMethod("workunit_busy", workRace)

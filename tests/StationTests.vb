@@ -159,4 +159,34 @@ Public Class StationTests
         Assert.Equal("11110", module_Station.ChangeExclamationTrigger("11111", module_Station.exclamationParameter.ProdWaitingForResources, False))
     End Sub
 
+    <Fact>
+    Public Sub IdleFoodConsumptionUsesTheIdleWorkUnit()
+        ' A temporary idle work unit for argon eating 50 energy cells per 500 units in 600 s.
+        Dim ware As New xml_node("ware")
+        ware("id") = "workunit_idle"
+        Dim price As New xml_node("price")
+        price("average") = CDbl(0)
+        ware.Nodes.Add(price)
+        Dim production As New xml_node("production")
+        production("method") = "argon"
+        production("time") = CDbl(600)
+        production("amount") = CDbl(500)
+        Dim primary As New xml_node("primary")
+        Dim input As New xml_node("ware")
+        input("ware") = "energycells"
+        input("amount") = CDbl(50)
+        primary.Nodes.Add(input)
+        production.Nodes.Add(primary)
+        ware.Nodes.Add(production)
+        Try
+            module_ware.Wares.Add(ware, "workunit_idle")
+            ' 90 idle workers for an hour: 6 cycles, 50 * 90 / 500 * 6 = 54 energy cells.
+            Dim result As Collection = module_Station.GetFoodConsumption(90, "argon", True)
+            Assert.False(result.Contains("foodrations"))
+            Assert.Equal(-54, CInt(CType(result("energycells"), xml_node)("amount")))
+        Finally
+            If module_ware.Wares.Contains("workunit_idle") Then module_ware.Wares.Remove("workunit_idle")
+        End Try
+    End Sub
+
 End Class
