@@ -47,7 +47,8 @@ Partial Module module_Station
             If Text.RegularExpressions.Regex.IsMatch(check, pattern) Then trigger = check
         End If
 
-        station("exclamations") = ChangeExclamationTrigger(trigger, exclamation, value)
+        ' Padded with "1" (on) to one digit per flag, as GetExclamationTrigger expects.
+        station("exclamations") = ChangeExclamationTrigger(trigger.PadRight(stationExclamationsText.Length, "1"c), exclamation, value)
         ' The map's cached exclamation entries are dropped, so no value derived from the old flags
         ' stays stored.
         If station("map.localExclamationType") IsNot Nothing Then station("map.localExclamationType") = Nothing

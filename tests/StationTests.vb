@@ -157,6 +157,19 @@ Public Class StationTests
         ' A short flag string is padded with flags that count as on.
         Assert.Equal("1111110", module_Station.ChangeExclamationTrigger("11111", module_Station.exclamationParameter.Loadout, False))
         Assert.Equal("11110", module_Station.ChangeExclamationTrigger("11111", module_Station.exclamationParameter.ProdWaitingForResources, False))
+        ' A station without stored flags starts from the owner's five-flag default.
+        Dim savedPlayer As String = module_Station.stationExclamationsPlayer
+        Try
+            module_Station.stationExclamationsPlayer = "11111"
+            Dim fresh As New xml_node("station")
+            fresh("owner") = "player"
+            module_Station.SetExclamationTrigger(fresh, module_Station.exclamationParameter.Manager, False)
+            Assert.False(module_Station.GetExclamationTrigger(fresh, module_Station.exclamationParameter.Manager))
+            Assert.True(module_Station.GetExclamationTrigger(fresh, module_Station.exclamationParameter.ShipTrader))
+            Assert.True(module_Station.GetExclamationTrigger(fresh, module_Station.exclamationParameter.Loadout))
+        Finally
+            module_Station.stationExclamationsPlayer = savedPlayer
+        End Try
     End Sub
 
     <Fact>
