@@ -224,9 +224,9 @@ Partial Module module_Station
                     If mLnewvalue < 0 Then
                         node("value") = 0
                     ElseIf mLnewvalue > node("amount") Then
-                        '++Positiv ++Negativ: (Morepeople) 4=(-1 = 4+1)=(-1 -0)
+                        '++Positiv ++Negativ: (Morepeople) 6 in a node of 4: amount drops by 2 (6 = mLnewvalue - offset)
                         node("value") = node("amount")
-                        amount = (amount - (mLnewvalue + 1 - node("amount")))
+                        amount = (amount - (mLnewvalue - offset - node("amount")))
                     Else
                         If mLnewvalue >= 0 And Not mLnewvalue > node("amount") Then
                             node("value") += offset

@@ -64,6 +64,23 @@ Public Class StationTests
     End Sub
 
     <Fact>
+    Public Sub SavedWorkersAboveARaceHousingAreSpreadToFullHousing()
+        ' As the calculation hands them over for housing of two races (250 each) when the saved
+        ' argon workers exceed their housing by one and the station is staffed to the full 500.
+        Dim station As xml_node = NewStation()
+        Dim workforces As xml_node = station("calculator.workforces")
+        Dim argon As xml_node = workforces.Nodes("argon")
+        argon("value") = 251
+        Dim xenon As New xml_node("workunits")
+        xenon("race") = "xenon"
+        xenon("amount") = 250
+        workforces.Nodes.Add(xenon, "xenon")
+        Assert.True(Threading.Tasks.Task.Run(Sub() module_Station.SetStationWorkforces(station, 500)).Wait(5000))
+        Assert.Equal(250, CInt(argon("value")))
+        Assert.Equal(250, CInt(xenon("value")))
+    End Sub
+
+    <Fact>
     Public Sub UpdateDropsCachedResultsButKeepsTheLoadout()
         Dim station As xml_node = NewStation()
         Dim storages As xml_node = module_Station.Analyzer_Station_Storages(station)
