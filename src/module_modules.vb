@@ -209,8 +209,7 @@ Module module_modules
 
         ' build cost
         If buildable = True Then
-            ' SetBuildBalance appends a new buildbalance under "calculator" each time it runs.
-            ' Calling this on a module that already has one leaves more than one child there.
+            ' SetBuildBalance replaces any buildbalance already under "calculator".
             SetBuildBalance(buildmodule)
         End If
 
@@ -748,7 +747,8 @@ Module module_modules
 
             If buildmodule("calculator") Is Nothing Then buildmodule.Nodes.Add(New xml_node("calculator"))
             ' The calculator node is created on first use and shared with the docks and defences
-            ' results.
+            ' results. A second run on the same module replaces the earlier buildbalance.
+            buildmodule("calculator").RemoveSubNodes("buildbalance")
             buildmodule("calculator").Nodes.add(buildBalance)
 
         End If
@@ -1545,8 +1545,8 @@ Module module_modules
         Next
 
         If dockMacro("calculator") Is Nothing Then dockMacro.Nodes.Add(New xml_node("calculator"))
-        ' Added with the key "docks", so running this twice on the same module makes the add
-        ' throw.
+        ' Added with the key "docks". A second run on the same module replaces the earlier node.
+        dockMacro("calculator").RemoveSubNodes("docks")
         dockMacro("calculator").Nodes.add(sub_nodeparams, "docks")
 
         Return sub_nodeparams.Nodes.Count
@@ -1774,7 +1774,8 @@ Module module_modules
         Next
 
         If defenceMacro("calculator") Is Nothing Then defenceMacro.Nodes.Add(New xml_node("calculator"))
-        ' Added with the key "defences", so a second run on the same module makes this add throw.
+        ' Added with the key "defences". A second run on the same module replaces the earlier node.
+        defenceMacro("calculator").RemoveSubNodes("defences")
         defenceMacro("calculator").Nodes.add(productsnode, "defences")
 
 

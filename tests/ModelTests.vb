@@ -243,4 +243,24 @@ Public Class ModelTests
         Assert.Equal(0, CInt(CType(skills.Nodes("morale"), xml_node)("value")))
     End Sub
 
+    <Fact>
+    Public Sub SetModuleOnALoadedModuleKeepsItsDefencesDocksAndBuildBalance()
+        ' load_Station_Module already set the calculator parts; set_Module sets them again in place.
+        Dim buildmodule As xml_node = module_modules.Buildmodules("prod_gen_refinedmetals_macro")
+        Dim parts As Func(Of Collection, List(Of String)) = Function(col) col.Cast(Of xml_node).Select(Function(p) Id(p) & " " & CStr(p("tags")) & "=" & CStr(p("amount"))).ToList
+        Dim defences As List(Of String) = parts(module_modules.GetDefenceParts(buildmodule))
+        Assert.NotEmpty(defences)
+
+        module_modules.set_Module(buildmodule)
+        Assert.Equal(defences, parts(module_modules.GetDefenceParts(buildmodule)))
+        Assert.Equal(CStr(module_ware.GetWareByRef("prod_gen_refinedmetals_macro")("production.time")), CStr(module_modules.GetBuildBalance(buildmodule)("time")))
+
+        ' A dock area gets its docks the same way, so a second run must not add them twice.
+        Dim dock As xml_node = buildmodule.Clone
+        dock("class") = "dockarea"
+        module_modules.set_Module(dock)
+        module_modules.set_Module(dock)
+        Assert.NotNull(module_modules.GetDockParts(dock))
+    End Sub
+
 End Class
