@@ -178,9 +178,9 @@ Partial Module module_Station
                 For Each group As xml_node In Loadout.Nodes
                     Dim sortedLines As New SortedList(Of String, xml_node)
                     For Each line As xml_node In group.Nodes
-                        ' SortedList.Add throws on a repeated key, so type plus name must be
-                        ' unique within a group, even for lines with different macros.
-                        sortedLines.Add(line("type") & " " & line("name"), line)
+                        ' Sorted by type, then name; the macro keeps the key unique, as lines
+                        ' with different macros may share type and name.
+                        sortedLines.Add(line("type") & " " & line("name") & " " & line("macro"), line)
                     Next
                     group.Nodes.Clear()
                     ' Добавляем в отcортированном порядке

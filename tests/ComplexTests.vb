@@ -303,4 +303,33 @@ Public Class ComplexTests
         Assert.Equal({EnergyModule}, ModuleMacros(kept))
     End Sub
 
+    <Fact>
+    Public Sub LoadoutListsTwoTurretsOfTheSameNameAndSizeWithDifferentMacros()
+        ' A second turret macro: the medium pulse turret filed under another macro name, so its
+        ' loadout line gets the same type and name as the first one's.
+        Const Pulse As String = "turret_arg_m_pulse_01_mk1_macro"
+        Const Twin As String = "turret_arg_m_pulse_01_twin_macro"
+        main.Macros.Add(main.GetMacro(Pulse), Twin)
+        Try
+            Dim station As xml_node = module_complex.GetPlayerStations(NewComplex(MetalModule, MetalModule))(1)
+            Dim turret As New xml_node("turret")
+            turret("macro") = Pulse
+            module_Station.SetStationLoadoutItem(station, turret, "turret.medium")
+            ' The second metal module's two medium turret slots get the other macro.
+            Dim slots As xml_node = station("connections").Nodes(2)("connections")
+            Dim twins As New Collection
+            For Each slot As xml_node In slots.Nodes
+                Dim twinSlot As xml_node = slot.Clone()
+                twinSlot("macro") = Twin
+                twins.Add(twinSlot, twinSlot("connection"))
+            Next
+            slots.Nodes = twins
+            module_Station.StationUpdate(station, False, False, True)
+            Dim lines As Collection = module_Station.GetStationLoadoutInfo(station)("turret").Nodes
+            Assert.True(lines.Contains(Pulse) AndAlso lines.Contains(Twin))
+        Finally
+            main.Macros.Remove(Twin)
+        End Try
+    End Sub
+
 End Class
