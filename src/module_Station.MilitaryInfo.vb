@@ -297,9 +297,9 @@ Partial Module module_Station
             If temp.Count > 0 Then
                 Dim orderedNodes As New SortedList(Of String, xml_node)
                 For Each child As xml_node In temp
-                    ' Sorts elements by type, then name. SortedList.Add throws if two different
-                    ' macros share the same type and name.
-                    orderedNodes.Add(child("type") & " " & child("name"), child)
+                    ' Sorts elements by type, then name. The macro keeps the key unique, as two
+                    ' different macros may share the same type and name.
+                    orderedNodes.Add(child("type") & " " & child("name") & " " & child("macro"), child)
                 Next
                 temp.Clear()
 

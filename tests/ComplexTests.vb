@@ -327,6 +327,11 @@ Public Class ComplexTests
             module_Station.StationUpdate(station, False, False, True)
             Dim lines As Collection = module_Station.GetStationLoadoutInfo(station)("turret").Nodes
             Assert.True(lines.Contains(Pulse) AndAlso lines.Contains(Twin))
+            ' The first module holds both macros.
+            station("connections").Nodes(1)("connections").Nodes(2)("macro") = Twin
+            module_Station.StationUpdate(station, False, False, True)
+            lines = station("connections").Nodes(1)("analyzer.loadout.militaryinfo.turret").Nodes
+            Assert.True(lines.Contains(Pulse) AndAlso lines.Contains(Twin))
         Finally
             main.Macros.Remove(Twin)
         End Try
